@@ -1,0 +1,6 @@
+using System;
+
+namespace CalraVia.GalviVex
+{
+    internal delegate void AddProjectXmlPathModifiedEventHandler(String path);
+}

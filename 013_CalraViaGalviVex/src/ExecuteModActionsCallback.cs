@@ -1,0 +1,6 @@
+using CalraVia.GalviVex.Model;
+
+namespace CalraVia.GalviVex
+{
+    internal delegate void ExecuteModActionsCallback(Node node, ModelEntity originEntity, GridEntity originRow);
+}

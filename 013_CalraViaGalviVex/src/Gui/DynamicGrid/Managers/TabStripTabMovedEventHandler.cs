@@ -1,0 +1,6 @@
+using DevComponents.DotNetBar;
+
+namespace CalraVia.GalviVex.Gui.DynamicGrid.Managers
+{
+    internal delegate void TabManagerPageMovedEventHandler(TabStripTabMovedEventArgs e);
+}

@@ -1,0 +1,6 @@
+using System;
+
+namespace CalraVia.GalviVex
+{
+    internal delegate void LogExceptionRequiredEventHandler(object sender, String sourceDescription, Exception ex);
+}

@@ -1,0 +1,7 @@
+using System.Collections.Generic;
+using CalraVia.GalviVex.Model;
+
+namespace CalraVia.GalviVex.Managers
+{
+    internal delegate void LinkedNodeRemoveRequestedCallback(DynamicNode node, NodeEvent nodeEvent, List<int> removedEntityIds);
+}

@@ -1,0 +1,7 @@
+using System;
+using CalraVia.GalviVex.Model;
+
+namespace CalraVia.GalviVex
+{
+    internal delegate bool PluginCallRequiredCallback(ModelEntity modelEntity, out String pluginValue, out String pluginDescription);
+}

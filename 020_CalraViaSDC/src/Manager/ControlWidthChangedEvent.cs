@@ -1,0 +1,4 @@
+namespace CalraVia.SDC.Manager
+{
+    internal delegate void ControlWidthChangedEvent(int row, int columns);
+}

@@ -1,0 +1,34 @@
+using System;
+
+using CalraVia.Core.Exceptions;
+using CalraVia.Core.Xml;
+
+using CalraVia.SVM.Parser;
+using System.Xml;
+
+namespace CalraVia.SVM.Model.RulesImplementation.DependencyRules
+{
+    // <summary>
+    // Conflict rule
+    // </summary>
+    internal class ConflictRule : DependencyBaseRule
+    {
+
+        // <summary>
+        // Conflict rule contructor
+        // </summary>
+        // <param name="n">The 'constraint...' XmlNode to parse</param>
+        internal ConflictRule(XmlNode node) : base(node, RuleType.Conflict)
+        {
+        }
+
+        protected override bool Check(XmlDocument doc, String slaveLeaf, String masterLeaf, out XmlNode errNode)
+        {
+            errNode = null;
+            XmlNode n;
+            if (!Rule.ExistLeaf(doc, masterLeaf, out n)) return true;
+            if (!Rule.ExistLeaf(doc, slaveLeaf, out errNode)) return true;
+            return false;
+        }
+    }
+}

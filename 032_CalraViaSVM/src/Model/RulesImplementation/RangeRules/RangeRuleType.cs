@@ -1,0 +1,8 @@
+namespace CalraVia.SVM.Model.RulesImplementation.RangeRules
+{
+    internal enum RangeRuleType
+    {
+        InRange,
+        OutOfRange
+    }
+}

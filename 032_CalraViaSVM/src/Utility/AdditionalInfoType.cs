@@ -1,0 +1,8 @@
+namespace CalraVia.SVM.Utility
+{
+    internal enum AdditionalInfoType
+    {
+        Attribute,
+        SubNode
+    }
+}

@@ -1,0 +1,10 @@
+namespace CalraVia.GUIDirector.Utilities
+{
+    internal enum ConversionResult
+    {
+        NotConverted,
+        ConvertedWithSuccess,
+        Error,
+        Undefined
+    }
+}

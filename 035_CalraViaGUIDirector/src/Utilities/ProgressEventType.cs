@@ -1,0 +1,10 @@
+using System;
+
+namespace CalraVia.GUIDirector.Utilities
+{
+    public enum ProgressEventType
+    {
+        MaxValue,
+        Progress
+    }
+}

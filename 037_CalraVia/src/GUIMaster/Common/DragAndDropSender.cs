@@ -1,0 +1,9 @@
+namespace CalraVia.GUIMaster.Common
+{
+    public enum DragAndDropSender
+    {
+        Undefined,
+        Searcher,
+        DeviceSelector,
+    }
+}

@@ -1,0 +1,10 @@
+using System.Runtime.Serialization.Formatters.Binary;
+
+
+namespace CalraVia.GUIMasterCommon
+{
+  internal class GuiMasterCommonUtils
+  {
+    
+  }
+}

@@ -1,0 +1,10 @@
+namespace CalraVia.GUIMasterCommon.Reflection
+{
+    public enum Anchorages
+    {
+        Left,
+        Right,
+        Bottom,
+        Center
+    }
+}

@@ -1,0 +1,54 @@
+using System;
+using System.Runtime.InteropServices;
+
+namespace Nit.Pelsario.Comm.Command
+{
+	[ClassInterface(ClassInterfaceType.AutoDual), Guid("ED824E68-0855-49b4-ADA4-006928ECFCCF")]
+	public class AskUsedFontDimension : UsedFontDimension, IMessage, IParse  
+	{
+		public AskUsedFontDimension() 
+		{
+			this.FieldFT = 126; // Represents the command type.
+			this.FieldFC = new byte[] {0x68}; // Represents the command code.
+			this.FieldPD = new byte[] { 0x00 }; 
+		}
+		#region IMessage Members
+
+		[DispId(50)]
+		public new string ToString()
+		{
+			return "AskUsedFontDimension"; 
+		}
+
+
+		[DispId(51)]
+		public new IMessage Clone()
+		{
+			AskUsedFontDimension msg = new AskUsedFontDimension();
+			//Copy members
+			byte[] fieldPD = null;
+			if(this.FieldPD != null )
+			{
+				fieldPD = new byte[this.FieldPD.Length];
+				for(int i = 0; i < this.FieldPD.Length; i++)
+				{
+					fieldPD[i] = this.FieldPD[i];
+				}
+			}
+			msg.FieldPD = fieldPD;
+			byte[] fieldINFO = null;
+			if(this.FieldINFO != null)
+			{
+				fieldINFO = new byte[this.FieldINFO.Length];
+				for(int i = 0; i < this.FieldINFO.Length; i++)
+				{
+					fieldINFO[i] = this.FieldINFO[i];
+				}
+			}
+			msg.FieldINFO = fieldINFO;
+			return msg;
+		}
+		#endregion
+
+	}
+}

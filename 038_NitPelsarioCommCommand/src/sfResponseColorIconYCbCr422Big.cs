@@ -1,0 +1,120 @@
+namespace Nit.Pelsario.Comm.Command
+{
+    using System;
+    using System.Runtime.InteropServices;
+
+    [ClassInterface(ClassInterfaceType.AutoDual), Guid("02688371-A3AF-491e-8947-6B862AB7C157")]
+    public class sfResponseColorIconYCbCr422Big : sfColorIconYCbCr422Big, IMessageSoft, IMessage, IParse
+    {
+        public sfResponseColorIconYCbCr422Big()
+        {
+            base.FieldFT = 0x7f;
+            base.FieldFC = new byte[] { 0x71 };
+        }
+
+        public sfResponseColorIconYCbCr422Big(ushort iconProgressiveIndex, ushort widthPixel, ushort heightPixel, byte[] bitmapArray) : this()
+        {
+            short num = (short) iconProgressiveIndex;
+            short num2 = (short) widthPixel;
+            short num3 = (short) heightPixel;
+            this.Init(num, num2, num3, ref bitmapArray);
+        }
+
+        [DispId(50)]
+        public void Init(short iconProgressiveIndex, short widthPixel, short heightPixel, ref byte[] bitmapArray)
+        {
+            long num = 0L;
+            if (bitmapArray != null)
+            {
+                num = bitmapArray.Length;
+            }
+            long newSize = 6L + num;
+            byte[] buffer = base.FieldINFO = new byte[newSize];
+            buffer[0] = (byte) (iconProgressiveIndex >> 8);
+            buffer[1] = (byte) iconProgressiveIndex;
+            buffer[2] = (byte) (widthPixel >> 8);
+            buffer[3] = (byte) widthPixel;
+            buffer[4] = (byte) (heightPixel >> 8);
+            buffer[5] = (byte) heightPixel;
+            for (int i = 0; i < num; i++)
+            {
+                base.FieldINFO[6 + i] = bitmapArray[i];
+            }
+            this.IconProgressiveIndex = iconProgressiveIndex;
+            this.WidthPixel = widthPixel;
+            this.HeightPixel = heightPixel;
+            this.BitmapArray = bitmapArray;
+        }
+
+        [DispId(0x33)]
+        public byte[] FieldINFO
+        {
+            get
+            {
+                return base.FieldINFO;
+            }
+            set
+            {
+                base.FieldINFO = value;
+                if ((value != null) && (value.Length >= 6))
+                {
+                    byte[] bytes = new byte[2];
+                    bytes[1] = this.FieldINFO[0];
+                    bytes[0] = this.FieldINFO[1];
+                    this.IconProgressiveIndex = BitConverter.ToInt16(bytes, 0);
+                    bytes[1] = this.FieldINFO[2];
+                    bytes[0] = this.FieldINFO[3];
+                    this.WidthPixel = BitConverter.ToInt16(bytes, 0);
+                    bytes[1] = this.FieldINFO[4];
+                    bytes[0] = this.FieldINFO[5];
+                    this.HeightPixel = BitConverter.ToInt16(bytes, 0);
+                    this.BitmapArray = new byte[this.FieldINFO.Length - 6];
+                    for (int i = 6; i < this.FieldINFO.Length; i++)
+                    {
+                        this.BitmapArray[i - 6] = this.FieldINFO[i];
+                    }
+                }
+            }
+        }
+
+        [DispId(0x34)]
+        public string ToString()
+        {
+            return "sfResponseColorIconYCbCr422Big";
+        }
+
+        [DispId(0x35)]
+        public bool IsValid(byte[] pd)
+        {
+            byte num = 5;
+            return (pd[0] == num);
+        }
+
+        [DispId(0x35)]
+        public IMessage Clone()
+        {
+            ResponseColorIconYCbCr422Big big = new ResponseColorIconYCbCr422Big();
+            byte[] buffer = null;
+            if (this.FieldPD != null)
+            {
+                buffer = new byte[this.FieldPD.Length];
+                for (int i = 0; i < this.FieldPD.Length; i++)
+                {
+                    buffer[i] = this.FieldPD[i];
+                }
+            }
+            big.FieldPD = buffer;
+            byte[] buffer2 = null;
+            if (this.FieldINFO != null)
+            {
+                buffer2 = new byte[this.FieldINFO.Length];
+                for (int j = 0; j < this.FieldINFO.Length; j++)
+                {
+                    buffer2[j] = this.FieldINFO[j];
+                }
+            }
+            big.FieldINFO = buffer2;
+            return big;
+        }
+    }
+}
