@@ -105,6 +105,21 @@ namespace CyneVex
 
 
     /* 
+     * automation
+     * 
+     */
+    [Flags]
+    public enum Automation_BitMask_A : int
+    {
+        device_disable              = 32,
+        system_error                = 8,
+        configuration_error         = 4,
+        hardware_error              = 2,
+        device_busy                 = 1
+    }
+
+
+    /* 
      * termoregulation
      * 
      */
