@@ -1,0 +1,7 @@
+namespace CalraVia.SdcComponent.Interfaces
+{
+    public interface IExportCsv
+    {
+        void ExportCSV(string defaultPath);
+    }
+}

@@ -1,0 +1,9 @@
+using System.Collections.Generic;
+
+namespace CalraVia.SdcComponent.Interfaces
+{
+    public interface ILocalizable
+    {
+        void SetLocalizationString(List<string> locStrings);
+    }
+}

@@ -1,0 +1,7 @@
+namespace CalraVia.SdcComponent.Interfaces
+{
+    public interface IStyle
+    {
+        void ResetStyleToDefault();
+    }
+}

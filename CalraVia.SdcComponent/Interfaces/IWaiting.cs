@@ -1,0 +1,8 @@
+namespace CalraVia.SdcComponent.Interfaces
+{
+    public interface IWaiting
+    {
+        void StartWait();
+        void StopWait();
+    }
+}
