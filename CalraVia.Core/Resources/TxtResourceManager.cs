@@ -36,6 +36,13 @@ namespace CalraVia.Core.Resources
             return _strings.TryGetValue(name, out value) ? value : null;
         }
 
+        /// <summary>The text of the key formatted with args, or null if the file lacks it.</summary>
+        public string GetString(string name, params object[] args)
+        {
+            string value = GetString(name);
+            return value == null || args.Length == 0 ? value : string.Format(value, args);
+        }
+
         public override string GetString(string name, CultureInfo culture)
         {
             return GetString(name);

@@ -3,7 +3,6 @@ using System;
 using System.IO;
 using System.Collections.Generic;
 using System.Windows;
-using CalraVia.Core.Localization;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.Utils;
 using System.Security;
@@ -14,6 +13,7 @@ namespace CalraVia.GUIMasterCommon
 {
     #region Public Enumerators ...
 
+#if false // repeat of FolderTypes and FolderAttributes of BasicTypes.cs, which the build takes
     #region FolderTypes Enumerator ...
 
     /// <summary>
@@ -58,7 +58,7 @@ namespace CalraVia.GUIMasterCommon
     }
 
     #endregion
-
+#endif
     #endregion
 
     public class AppFolderManager
@@ -205,6 +205,14 @@ namespace CalraVia.GUIMasterCommon
 
                 folder = new Folder(FolderTypes.HelpFolder, Path.Combine(MyDocumentsFolder, HelpFolderName), FolderAttributes.Permanent);
                 _foldersDB.Add(folder.FolderType, folder);
+
+                foreach (Folder appDataFolder in new[] {
+                    new Folder(FolderTypes.AppDataFolder, AppDataFolder, FolderAttributes.Permanent),
+                    new Folder(FolderTypes.StaticResources, Path.Combine(AppDataFolder, "resources"), FolderAttributes.Permanent),
+                    new Folder(FolderTypes.Commands, Path.Combine(AppDataFolder, "commands"), FolderAttributes.Permanent),
+                    new Folder(FolderTypes.FcrTemplate, Path.Combine(AppDataFolder, "fcrTemplate"), FolderAttributes.Permanent),
+                    new Folder(FolderTypes.Update, Path.Combine(UserTemporaryFolder, "Update"), FolderAttributes.Temporary) })
+                    _foldersDB.Add(appDataFolder.FolderType, appDataFolder);
 
                 _inited = true;
             }

@@ -36,7 +36,20 @@ namespace CalraVia.GUIMasterCommon
         /// <summary>
         /// Rappresenta una cartella contenente le risorse di plugin.
         /// </summary>
-        PluginsDataRepository = (1 << 23)
+        PluginsDataRepository = (1 << 23),
+
+        AppDataFolder = (1 << 18),
+        Commands = (1 << 19),
+        Update = (1 << 20),
+        FcrTemplate = (1 << 21),
+
+        // names used by callers for the folders above
+        Temp = TemporaryFolder,
+        TmpFolder = TemporaryFolder,
+        Log = LogFolder,
+        DataFolder = IniFolder,
+        Resource = StaticResources,
+        SkinRepoFolder = SkinsRepository
     }
 
     /// <summary>
@@ -70,7 +83,14 @@ namespace CalraVia.GUIMasterCommon
         /// <summary>
         /// Modificato rispetto alla versione salvata (backuppata)
         /// </summary>
-        Modified = 4
+        Modified = 4,
+
+        // names used by callers
+        Unknown = Undefined,
+        Dirty = Modified,
+        NewPlant = NotSaved,
+        SavedPlant = Saved,
+        ModifiedPlant = Modified
     }
 
     /// <summary>
@@ -104,7 +124,20 @@ namespace CalraVia.GUIMasterCommon
         /// <summary>
         /// Identifica la modalità di sistema che attiva un applicazione modulo in una shell
         /// </summary>
-        PmGui
+        PmGui,
+
+        Validator,
+
+        // names used by callers
+        UNDEFINED = Undefined,
+        NOTHING = Nothing,
+        NothingVisual = Nothing,
+        NothingPanel = Nothing,
+        SDC = Sdc,
+        ConfigurationMode = Sdc,
+        PP = ProjectAndPlantManager,
+        PlantManagement = ProjectAndPlantManager,
+        PPNDD = ProjectAndPlantManagerNoDeviceDef
     }
 
     public enum CheckModes
@@ -154,6 +187,14 @@ namespace CalraVia.GUIMasterCommon
         NoDevicesInPlant,
         NoDeviceSelected,
         OneDeviceSelected,
-        MoreThanOneDeviceSelected
+        MoreThanOneDeviceSelected,
+        Any,
+
+        // names used by callers
+        None = NoDevicesInPlant,
+        FirstDevSel = NoDeviceSelected,
+        NothingSelected = NoDeviceSelected,
+        MonoDevSel = OneDeviceSelected,
+        PartialDevSel = MoreThanOneDeviceSelected
     }
 }

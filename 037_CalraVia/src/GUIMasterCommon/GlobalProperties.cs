@@ -1,16 +1,16 @@
 using System.Windows;
 using CalraVia.Core;
-using CalraVia.Core.Localization;
-using CalraVia.Core.Ini;
 using CalraVia.Core.Utils;
 namespace CalraVia.GUIMasterCommon
 {
+#if false // repeat of CheckModes of BasicTypes.cs, which the build takes (its members are the protocol's noCheckMode)
   public enum CheckModes
   {
     EXPERT,
     INSTALLER_MODE,
     USER_MODE
   };
+#endif
 
   public class GlobalProperties
   {

@@ -12,6 +12,13 @@ namespace CalraVia.GUIMasterCommon
   {
     private const string _timingLogFileName = "TimingLog";
 
+    /// <summary>Log levels that callers pass to SetLogLevel.</summary>
+    public static class logLevel
+    {
+      public const int LogDisattivo = 0;
+      public const int LogStandard = 1;
+    }
+
     #region Pubbliche Proprietà per la classe
     public static Logger MyLogger { get; set; }
     public static Logger TimingLogger { get; set; }

@@ -5,6 +5,11 @@ namespace CalraVia.GUIMasterCommon.Reflection
         Left,
         Right,
         Bottom,
-        Center
+        Center,
+        DOCKED,
+
+        // names used by callers
+        NoAnchorage = Center,
+        Fill = Center
     }
 }
