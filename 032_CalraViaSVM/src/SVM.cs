@@ -68,7 +68,14 @@ namespace CalraVia.SVM
         /// - the project(s) added
         /// - the plant and the multiproject rules
         /// </summary>
-        ProjectAdded = 0x08
+        ProjectAdded = 0x08,
+        // The names that the GUIDirector uses for the same reasons
+        None = Undefined,
+        PrjUpdate = ProjectModified,
+        ProjectImported = ProjectModified,
+        DeviceChanged = PlantModified,
+        DeviceRemoved = ProjectDeleted,
+        AllOrNewDevices = ProjectAdded
     }
 
     /// <summary>
@@ -606,6 +613,7 @@ namespace CalraVia.SVM
 
         private void MultiProjectValidation(Dictionary<Guid, XmlDocument> projects)
         {
+            _validityStatus.RemoveOwnerId(-102);
             if (resetValidityItemNeededEventHandler != null)
             {
                 resetValidityItemNeededEventHandler(this, -102);
