@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Resources;
 
 namespace CalraVia.Core.Resources
 {
@@ -39,13 +40,13 @@ namespace CalraVia.Core.Resources
         /// <summary>The text of the key formatted with args, or null if the file lacks it.</summary>
         public string GetString(string name, params object[] args)
         {
-            string value = GetString(name);
+            string value = ((ResourceManager)this).GetString(name);
             return value == null || args.Length == 0 ? value : string.Format(value, args);
         }
 
         public override string GetString(string name, CultureInfo culture)
         {
-            return GetString(name);
+            return ((ResourceManager)this).GetString(name);
         }
     }
 }
