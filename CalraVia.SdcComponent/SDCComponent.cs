@@ -19,6 +19,7 @@ namespace CalraVia.SdcComponent
     public abstract class SDCComponent
     {
         readonly List<string> _modifiedPaths = new List<string>();
+        object _wpfControl;
 
         protected SDCComponent(string applicationName, SDCComponentConfiguration configuration, string language, string basePath,
             string workingFolder, bool textId, BTThemeParser themeParser, Logger logger, TxtResourceManager callerResourceManager)
@@ -58,8 +59,13 @@ namespace CalraVia.SdcComponent
 
         /// <summary>The WinForms control of the component, or null.</summary>
         public virtual System.Windows.Forms.UserControl TheControl { get { return null; } }
-        /// <summary>The WPF control of the component, or null.</summary>
-        public virtual System.Windows.Controls.UserControl TheWPFControl { get { return null; } }
+        /// <summary>The WPF control of the component, or null: a WPF component sets it. (Neither
+        /// virtual nor kept in a field of its type, so that components load where WPF is absent.)</summary>
+        public System.Windows.Controls.UserControl TheWPFControl
+        {
+            get { return (System.Windows.Controls.UserControl)_wpfControl; }
+            protected set { _wpfControl = value; }
+        }
         #endregion
 
         #region Called by the container

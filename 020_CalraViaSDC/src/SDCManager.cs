@@ -23,7 +23,7 @@ using CalraVia.Core.Resources;
 using CalraVia.SdcComponent.Interfaces;
 using CalraVia.Core.ParametersManagement;
 using CalraVia.Core.Validation.ProjectsValidity;
-using CalraVia.Database.Manager.src;
+using DatabaseManager = CalraVia.Database.Manager.src.DatabaseManager;
 using CalraVia.Localizer.Manager;
 using CalraVia.SdcComponent;
 using CalraVia.SDC.Gui;
