@@ -1,4 +1,5 @@
 using System.Collections.Generic;
+using CalraVia.GUIMasterComponent;
 
 namespace CalraVia.SpecificBehaviorManager
 {
@@ -7,13 +8,22 @@ namespace CalraVia.SpecificBehaviorManager
         NoError = 0,
         MethodOrPrpKeyNotFound,
         ParamKeyNotFound,
-        Error
+        Error,
+
+        // names used by callers
+        Success = NoError,
+        OK = NoError,
+        InputError = ParamKeyNotFound,
+        MissingParameter = ParamKeyNotFound,
+        Exception = Error
     }
+#if false // the same enum as CalraVia.GUIMasterComponent.EventAssignmentStatus, which the build takes
     public enum EventAssignmentStatus
     {
         Assigned = 0,
         NotAssigned
     }
+#endif
 
     public delegate void SpecificBehaviorEventHandler(SpecificBehavior specBehavior, string eventKey, Dictionary<string, object> parameters, out object returnValue);
 

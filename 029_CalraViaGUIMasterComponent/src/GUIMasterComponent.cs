@@ -10,7 +10,14 @@ namespace CalraVia.GUIMasterComponent
     public enum EventAssignmentStatus
     {
         Assigned,
-        NotAssigned
+        NotAssigned,
+
+        // names used by callers
+        OK = Assigned,
+        Success = Assigned,
+        NotManaged = NotAssigned,
+        EventNotAssignedError = NotAssigned,
+        Failure = NotAssigned
     }
     #endregion Event assignment enum
 
@@ -21,7 +28,22 @@ namespace CalraVia.GUIMasterComponent
         GmcKeyNotFound,            // error
         MethodOrPrpKeyNotFound,    // error
         ParamKeyNotFound,          // error
-        Error                      // generic error
+        Error,                     // generic error
+        ExecutionFailure,          // the call was valid, its execution failed
+        Processing,                // the call goes on, its result comes later
+
+        // names used by callers
+        OK = NoError,
+        Success = NoError,
+        ProcessCompletedCorrectly = NoError,
+        GMCNotInTheList = GmcKeyNotFound,
+        MethodKeyNotFound = MethodOrPrpKeyNotFound,
+        NotImplemented = MethodOrPrpKeyNotFound,
+        FunctionalityNotSupported = MethodOrPrpKeyNotFound,
+        InvalidParameters = ParamKeyNotFound,
+        WrongParametersOrUncompleteData = ParamKeyNotFound,
+        Failed = ExecutionFailure,
+        ProcessCompletedWithError = ExecutionFailure
 
     }
     #endregion Exceptions
@@ -29,7 +51,12 @@ namespace CalraVia.GUIMasterComponent
     public enum TimeConsumingTaskMode
     {
         ProgressUnknown,
-        ProgressKnown
+        ProgressKnown,
+
+        // names used by callers
+        Spinning = ProgressUnknown,
+        Indeterminate = ProgressUnknown,
+        Bar = ProgressKnown
     }
 
     #region define
