@@ -5,5 +5,6 @@ namespace CalraVia.GUIMaster.Common
         Undefined,
         Searcher,
         DeviceSelector,
+        Project,
     }
 }
