@@ -10,6 +10,10 @@ namespace CalraVia.GUI.CommonComponents.ThreadSafety
         Undefined,
         EnabledUI,
         BusyUI,
-        FaildUI
+        FaildUI,
+
+        // names used by callers
+        Enabled = EnabledUI,
+        Disabled = BusyUI
     }
 }
