@@ -180,7 +180,7 @@ namespace calravia.GUIMaster.Managers
                 return IncomingCallResult.GMCNotInTheList;
             }
 
-            returnValue = gmc.GetWFormsControlGUI();
+            returnValue = (System.Windows.Forms.UserControl)gmc.GetWFormsControlGUI();
 
             return IncomingCallResult.OK;
         }
