@@ -1216,6 +1216,7 @@ namespace CalraVia.SDC
             SDCComponent wI = (compObj as SDCComponent);
             wI.Id = ctrl.Id;
             wI.StepId = ctrl.StepId;
+            wI.XmlIsolated = c.XmlIsolated;
 
             SetCustomProperties(wI, c);
 

@@ -51,7 +51,7 @@ namespace SDC.Tests
         {
             if (Leaf == null)
                 return null;
-            ProjectValidity validity = new ProjectValidity();
+            ProjectValidity validity = new ProjectValidity { OwnerId = Id };
             validity.Add(new ValidityItem { OwnerId = Id, AbsolutePath = Leaf, Severity = Severity.Error });
             return validity;
         }
