@@ -1,5 +1,4 @@
 using CalraVia.GUIMasterComponent;
-using CalraVia.GUIMasterComponent.Interface;
 using CalraVia.Localizer.Manager;
 using CalraVia.SdcComponent;
 using System;
