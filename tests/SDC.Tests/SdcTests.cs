@@ -4,7 +4,6 @@ using System.Linq;
 using System.Xml;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.Validation.ProjectsValidity;
-using CalraVia.GUIMasterComponent;
 using CalraVia.SDC.Manager;
 using CalraVia.SDC.Model;
 using CalraVia.SdcComponent.Interfaces;
