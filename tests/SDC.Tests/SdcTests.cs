@@ -133,7 +133,7 @@ namespace SDC.Tests
         }
 
         [Fact]
-        public void CollectsCustomErrorsAndLeafDescriptions()
+        public void CollectsCustomErrorsAndLeafDescriptionsAndHandsOnTheValidation()
         {
             SdcTestHost host = InitializedHost("basic");
 
@@ -143,6 +143,10 @@ namespace SDC.Tests
             Assert.Equal(new List<string> { "component 4" }, ((Hashtable)leaves)["/project/outputs"]);
             Assert.Equal(4, ((Hashtable)leaves).Count);
             Assert.Contains("data of 1", host.Component(2).Received);
+
+            host.Call("ProjectValidated", new ProjectValidityGroup());
+            Assert.Equal("validated True", host.Component(1).Received.Last());
+            Assert.Equal("validated False", host.Component(4).Received.Last());
         }
 
         [Fact]

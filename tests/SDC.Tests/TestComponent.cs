@@ -63,7 +63,7 @@ namespace SDC.Tests
 
         public object ValidityItemDoubleClicked(ValidityItem item) { return "node " + item.AbsolutePath; }
 
-        public void ValidationPerformed(ProjectValidityGroup projectValidityGroup, bool updateGraphic) { }
+        public void ValidationPerformed(ProjectValidityGroup projectValidityGroup, bool updateGraphic) { Received.Add("validated " + updateGraphic); }
 
         public int? GetLinkedComponentId()
         {
