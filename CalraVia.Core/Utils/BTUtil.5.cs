@@ -10,9 +10,10 @@ namespace CalraVia.Core.Utils
         /// </summary>
         public static string GetStringFromMultipleDictionary(string key, TxtResourceManager first, TxtResourceManager second)
         {
-            string text = first == null ? null : first.GetString(key);
+            // Called through the base type: the plain GetString(key) of the class itself.
+            string text = first == null ? null : ((BTResourceManager)first).GetString(key);
             if (text == null && second != null)
-                text = second.GetString(key);
+                text = ((BTResourceManager)second).GetString(key);
             return text ?? key;
         }
     }

@@ -113,6 +113,8 @@ public class SvmTests
     [InlineData("<rule name='existonvalue'><masterLeaf leaf='p/m'/><masterLeafValue>1</masterLeafValue><slaveLeaf leaf='p/s'/></rule>", "<p><m>1</m><s/></p>", "<p><m>1</m></p>")]
     [InlineData("<rule name='dynamicvaluedependency'><masterLeaf dataSource='p/a' leaf='v'/><slaveLeaf dataSource='p/b' leaf='v'/></rule>",
         "<p><a><item id='1'><v>1</v></item><item id='2'><v>2</v></item></a><b><item id='1'><v>2</v></item></b></p>", "<p><a><item id='1'><v>1</v></item></a><b><item id='1'><v>3</v></item></b></p>")]
+    [InlineData("<rule name='dynamicopenaddressdependency'><interfacesLeaf dataSource='p/i' leaf='v'/><addressesLeaf dataSource='p/a' leaf='v' end='3'/></rule>",
+        "<p><i><item id='1'><v>if1</v></item></i><a><item id='1'><v>if1#3</v></item><item id='2'><v>7</v></item></a></p>", "<p><i><item id='1'><v>if1</v></item></i><a><item id='1'><v>if2#3</v></item></a></p>")]
     [InlineData("<rule name='conditioneddynamicvaluedependency'><masterLeaf dataSource='p/l' leaf='m'/><slaveLeaf dataSource='p/l' leaf='s'/><controlLeaf dataSource='p/l' leaf='on'><compare>equals</compare><value>1</value></controlLeaf></rule>",
         "<p><l><item id='1'><on>1</on><m>5</m><s>5</s></item><item id='2'><on>0</on><m>5</m><s>6</s></item></l></p>", "<p><l><item id='1'><on>1</on><m>5</m><s>6</s></item></l></p>")]
     [InlineData("<rule name='netmask'><leaf leaf='p/mask'/></rule>", "<p><mask>255.255.255.0</mask></p>", "<p><mask>255.0.255.0</mask></p>")]
