@@ -18,14 +18,13 @@ using CalraVia.Core.Exceptions;
 using CalraVia.Core.Logging;
 using CalraVia.Core.Resources;
 using CalraVia.Core.SDCCore;
-using CalraVia.Core.Utilities;
 using CalraVia.Core.Validation.ProjectsValidity;
 using CalraVia.Core.XML;
 using CalraVia.Database.Manager.src.DatabaseManager;
 using CalraVia.Core.ParametersManagement;
 using CalraVia.GUI.Plugins.Common;
 using CalraVia.GUI.Template.v2;
-using CalraVia.Localizer.Manager.LocalizerDatabaseManager;
+using CalraVia.Localizer.Manager;
 using CalraVia.SdcComponent;
 using CalraVia.SdcComponent.Interfaces;
 
@@ -486,7 +485,7 @@ namespace CalraVia.GalviVex
                     {
                         foreach (Node ntt in _modelInstance.GetNodes())
                         {
-                            if (ntt.Mode == ModeType.Read)
+                            if (ntt.Mode == NodeViewMode.PropertyGrid)
                             {
                                 ExecuteModActions(ntt, null, null);
                             }
@@ -1582,7 +1581,7 @@ namespace CalraVia.GalviVex
                                 ManageNodeEvents(originNode, nodeEvent, false, gridCellEntity, gridCellEntity.GetDisplayedText(), out thereAreModifications);
                             }
                         }
-                        else if (originNode.Mode == ModeType.Read)
+                        else if (originNode.Mode == NodeViewMode.PropertyGrid)
                         {
                             List<Parameter> parameters = new List<Parameter>();
                             if (originCellPar == null)
@@ -2067,7 +2066,7 @@ namespace CalraVia.GalviVex
             {
                 foreach (Node node in ntts)
                 {
-                    if (node.Mode == ModeType.Read)
+                    if (node.Mode == NodeViewMode.PropertyGrid)
                     {
                         ExecuteModActions(node, null, null);
                     }

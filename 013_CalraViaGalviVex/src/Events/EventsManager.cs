@@ -90,7 +90,7 @@ namespace CalraVia.GalviVex.Events
             // Get publisher
             List<GridEntity> targetEntities;
             // Check event conditions and publishers
-            var check = e.Check(model, out targetEntities, projectXml: projectXml);
+            var check = e.Check(model, out targetEntities, null, projectXml);
             // Check if the event need to run on init, else return;
             if (!check || !e.RunOnInit())
                 return false;

@@ -2,7 +2,6 @@ using System.Windows.Forms;
 using CalraVia.GUI.Core.Magrathea;
 using CalraVia.GUI.CommonComponents.WinForms;
 using CalraVia.GUI.CommonComponents;
-using SmartPropertyGrid;
 
 namespace CalraVia.GalviVex.Gui
 {

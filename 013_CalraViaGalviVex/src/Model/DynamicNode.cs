@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.Misc;
 using CalraVia.GalviVex.Model;
-using CalraVia.Localization.Utility;
 using System.Linq;
 
 namespace CalraVia.GalviVex.Model

@@ -1,6 +1,5 @@
 using System.IO;
 using System.Linq;
-using CalraVia.GalviVex.Settings;
 using CalraVia.Core.Misc;
 using CalraVia.Core.Exceptions;
 

@@ -4,16 +4,12 @@ using System.Collections.Generic;
 using System.Text;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.ParametersManagement;
-using CalraVia.ComponentExchangeIf;
 using CalraVia.Core;
-using CalraVia.Core.Interfaces;
 using CalraVia.GUI.Template;
 using CalraVia.GalviVex.Utility;
 using CalraVia.GalviVex.Localization;
-using CalraVia.GalviVex.Exceptions;
 using System.Linq;
 using CalraVia.GalviVex.Parser;
-using CalraVia.Core.EventsManagement;
 using CalraVia.Core.Validation;
 using CalraVia.Core.Misc;
 using CalraVia.Core.SDCCore;
@@ -61,7 +57,7 @@ namespace CalraVia.GalviVex.Model
         Dictionary<String, String> _dictEntityIdNodeId = new Dictionary<String, String>();
 
 
-        Dictionary<string, Template.Interface.Template> _dictTemplates = new Dictionary<System.String, Template.Interface.Template>();
+        Dictionary<string, Template> _dictTemplates = new Dictionary<System.String, Template>();
 
         List<Event> _eventsList = new List<Event>();
 
@@ -488,7 +484,7 @@ namespace CalraVia.GalviVex.Model
 
         #region Template
 
-        internal Template.Interface.Template GetTemplate(string templateId)
+        internal Template GetTemplate(string templateId)
         {
             if (!_dictTemplates.ContainsKey(templateId))
                 return null;
@@ -496,7 +492,7 @@ namespace CalraVia.GalviVex.Model
             return _dictTemplates[templateId];
         }
 
-        internal List<Template.Interface.Template> GetAllTemplates()
+        internal List<Template> GetAllTemplates()
         {
             return _dictTemplates.Values.ToList();
         }
@@ -749,7 +745,7 @@ namespace CalraVia.GalviVex.Model
         }
 
         //-----------------------------------------------------------------------------
-        internal bool AddTemplate(Template.Interface.Template template)
+        internal bool AddTemplate(Template template)
         {
             if (_dictTemplates.ContainsKey(template.Tid))
                 return false;
@@ -1106,7 +1102,7 @@ namespace CalraVia.GalviVex.Model
 
         private void TranslateTemplates()
         {
-            foreach (Template.Interface.Template template in GetAllTemplates())
+            foreach (Template template in GetAllTemplates())
             {
                 foreach (Parameter par in template.Parameters)
                 {
@@ -1207,7 +1203,7 @@ namespace CalraVia.GalviVex.Model
         #endregion UI
 
         #region static clone
-        internal Node CreateTemplatedNode(string baseDataSource, string fatherGridEntityId, string fatherNodeId, Template.Interface.Template t, out List<String> cids, out Dictionary<String, String> pids, out Dictionary<String, String> oldEntityIdNewEntityId, out Dictionary<String, String> oldTemplateIdNewTemplateId)
+        internal Node CreateTemplatedNode(string baseDataSource, string fatherGridEntityId, string fatherNodeId, Template t, out List<String> cids, out Dictionary<String, String> pids, out Dictionary<String, String> oldEntityIdNewEntityId, out Dictionary<String, String> oldTemplateIdNewTemplateId)
         {
             oldTemplateIdNewTemplateId = new Dictionary<string, string>();
             Node n = t.Node.CloneNode(_nidGenerator, _eidGenerator, t.Tid, baseDataSource);
@@ -1251,7 +1247,7 @@ namespace CalraVia.GalviVex.Model
 
                 foreach (NodeEvent ne in n.HtNodeEvents.Values)
                 {
-                    foreach (Core.EventsManagement.Action a in ne.Actions)
+                    foreach (Action a in ne.Actions)
                     {
                         if (a is EntityModelModifiedAction)
                         {
@@ -1264,12 +1260,12 @@ namespace CalraVia.GalviVex.Model
             return n;
         }
 
-        internal List<Node> CreateTemplatedNodes(string baseDataSource, string fatherGridEntityId, string fatherNodeId, Template.Interface.Template t, out List<String> cids, out Dictionary<String, String> pids, out Dictionary<String, String> oldEntityIdNewEntityId, out Dictionary<String, String> oldTemplateIdNewTemplateId)
+        internal List<Node> CreateTemplatedNodes(string baseDataSource, string fatherGridEntityId, string fatherNodeId, Template t, out List<String> cids, out Dictionary<String, String> pids, out Dictionary<String, String> oldEntityIdNewEntityId, out Dictionary<String, String> oldTemplateIdNewTemplateId)
         {
             List<Node> retList = new List<Node>();
             Node root = CreateTemplatedNode(baseDataSource, fatherGridEntityId, fatherNodeId, t, out cids, out pids, out oldEntityIdNewEntityId, out oldTemplateIdNewTemplateId);
             retList.Add(root);
-            foreach (Template.Interface.Template template in t.ChildTemplate)
+            foreach (Template template in t.ChildTemplate)
             {
                 List<String> childCids;
                 Dictionary<String, String> childPids;
@@ -1294,7 +1290,7 @@ namespace CalraVia.GalviVex.Model
             return retList;
         }
 
-        private void CreateParametersAndCategoriesForStaticTemplatedNode(Template.Interface.Template t, Node theNode, String fatherGridEntityId, out List<String> cids, out Dictionary<String, String> oldPidsNewPids)
+        private void CreateParametersAndCategoriesForStaticTemplatedNode(Template t, Node theNode, String fatherGridEntityId, out List<String> cids, out Dictionary<String, String> oldPidsNewPids)
         {
             Dictionary<String, String> oldNewCids = CreateCategoriesFromTemplatedNode(t, theNode.Nid);
             cids = oldNewCids.Values.ToList<String>();
@@ -1315,7 +1311,7 @@ namespace CalraVia.GalviVex.Model
             }
         }
 
-        private Dictionary<String, String> CreateCategoriesFromTemplatedNode(Template.Interface.Template t, String nid)
+        private Dictionary<String, String> CreateCategoriesFromTemplatedNode(Template t, String nid)
         {
             Dictionary<String, String> oldValueNewValue = new Dictionary<String, String>();
 
@@ -1385,7 +1381,7 @@ namespace CalraVia.GalviVex.Model
             return null;
         }
 
-        private Dictionary<String, String> CreateParametersFromTemplatedNode(Node node, Template.Interface.Template t, String oldCid, String newCid, string fatherGridEntityId)
+        private Dictionary<String, String> CreateParametersFromTemplatedNode(Node node, Template t, String oldCid, String newCid, string fatherGridEntityId)
         {
             Dictionary<String, String> oldValueNewValue = new Dictionary<String, String>();
             foreach (Parameter p in t.Parameters)

@@ -5,7 +5,6 @@ using System.Xml;
 
 using CalraVia.GalviVex.Localization;
 using CalraVia.GalviVex.Managers;
-using CalraVia.GalviVex.EventManagement;
 using CalraVia.GalviVex.Utility;
 using CalraVia.Core;
 using CalraVia.Core.Validation.ProjectsValidity;

@@ -4,7 +4,6 @@ using System.Text;
 
 using CalraVia.GalviVex.Localization;
 using CalraVia.GalviVex.Managers;
-using CalraVia.GalviVex.EventManagement;
 using CalraVia.GalviVex.Utility;
 using System.ComponentModel;
 using CalraVia.Core;

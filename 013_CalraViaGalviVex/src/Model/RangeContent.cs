@@ -1,5 +1,4 @@
 using System;
-using CalraVia.GalviVex.Model.EventsAndCode.Events;
 
 namespace CalraVia.GalviVex.Model
 {

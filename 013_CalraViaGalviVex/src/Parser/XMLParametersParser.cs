@@ -1566,7 +1566,7 @@ namespace CalraVia.GalviVex.Parser
                     }
                     for (int i = 0; i < evSpec.Origins.Count; i++)
                     {
-                        if (i != evSpec.Origins.Count - 1 && evSpec.Origins[i].Operator == E_EvOriginOperator.Undefined)
+                        if (i != evSpec.Origins.Count - 1 && evSpec.Origins[i].Operator == E_EvOriginOperator.NotSetted)
                             throw new BTException(String.Format(CalraVia.GalviVex.Localization.Localize.GetString("err.XmlConfFile.EventNoOperatorNode"), evSpec.Origins[i].Origin, evSpec.Target));
                     }
                 }

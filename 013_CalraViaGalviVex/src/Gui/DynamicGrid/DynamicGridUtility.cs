@@ -52,7 +52,7 @@ namespace CalraVia.GalviVex.Gui.DynamicGrid
             return row.Cells["dynamic_entity"].Value as GridEntity;
         }
 
-        internal static bool TryGetGridEntity(GridEXRow row, out GridEntity entity)
+        internal static bool TryGetGridEntity(this GridEXRow row, out GridEntity entity)
         {
             try
             {
@@ -71,7 +71,7 @@ namespace CalraVia.GalviVex.Gui.DynamicGrid
             return GetGridEntity(row).Id;
         }
 
-        internal static bool TryGetGridEntityId(GridEXRow row, out int entityId)
+        internal static bool TryGetGridEntityId(this GridEXRow row, out int entityId)
         {
             try { entityId = GetGridEntityId(row); return true; }
             catch { entityId = -1; return false; }
