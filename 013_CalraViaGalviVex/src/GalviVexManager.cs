@@ -27,6 +27,7 @@ using CalraVia.GUI.Template.v2;
 using CalraVia.Localizer.Manager;
 using CalraVia.SdcComponent;
 using CalraVia.SdcComponent.Interfaces;
+using Parameter = CalraVia.GalviVex.Model.Parameter;
 
 namespace CalraVia.GalviVex
 {

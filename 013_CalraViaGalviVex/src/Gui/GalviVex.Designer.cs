@@ -1,6 +1,5 @@
 using System.Windows.Forms;
 using CalraVia.GUI.Core.Magrathea;
-using CalraVia.GUI.CommonComponents.WinForms;
 using CalraVia.GUI.CommonComponents;
 
 namespace CalraVia.GalviVex.Gui

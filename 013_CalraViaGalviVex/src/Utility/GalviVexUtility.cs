@@ -3,6 +3,7 @@ namespace CalraVia.GalviVex.Utility
     using CalraVia.GalviVex.Model;
     using CalraVia.Core.Resources;
     using CalraVia.Core.Validation;
+    using ProjectsValidity = CalraVia.Core.Validation.ProjectsValidity;
     using System;
     using System.Collections.Generic;
     using System.IO;
