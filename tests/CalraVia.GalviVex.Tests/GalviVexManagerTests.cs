@@ -19,7 +19,7 @@ namespace CalraVia.GalviVex.Tests
     public class GalviVexManagerTests : IDisposable
     {
         const string Config =
-            "<parametersManager localize='false' showHelp='true'><nodes>" +
+            "<parametersManager localize='true' showHelp='true' filterable='true'><plugins><plugin type='picker' assembly='CalraVia.GalviVex.Tests.dll' class='CalraVia.GalviVex.Tests.PickerPlugin'/></plugins><nodes>" +
             "<node id='1'><categories><category id='c1' tag='General'/></categories>" +
             "<parameters dataSource='/project/device'>" +
             "<parameter id='p1' idCat='c1' type='int' leaf='speed' tag='Speed'><default>10</default></parameter>" +
@@ -27,6 +27,9 @@ namespace CalraVia.GalviVex.Tests
             "<list><list-item text='Off' value='0'/><list-item text='On' value='1'/></list></parameter>" +
             "<parameter id='p3' idCat='c1' type='numericrange' leaf='level' tag='Level'><default>5</default><range min='0' max='10'/></parameter>" +
             "<parameter id='p4' idCat='c1' leaf='total' tag='Total' computedOperator='+' computedValues='p1;p3'/>" +
+            "<parameter id='p5' idCat='c1' leaf='gap' tag='Gap' computedOperator='-' computedValues='p3;p1'/>" +
+            "<parameter id='p6' idCat='c1' leaf='label' tag='Label' computedOperator='concat' computedValues='p1;p3' concatenationString='/' prefix='L'/>" +
+            "<parameter id='p7' idCat='c1' type='plugin' leaf='pick' tag='Pick' pluginType='picker'><pluginPars><par name='choice' value='B7'/></pluginPars></parameter>" +
             "</parameters></node>" +
             "<node id='2'><style><view mode='grd'/><editing allowAddOrRemoveItem='true' maxItems='16'/></style>" +
             "<parameters dataSource='/project/zones'><entity id='zone' tag='Zones'>" +
@@ -40,7 +43,7 @@ namespace CalraVia.GalviVex.Tests
             "</event-declarations></parametersManager>";
 
         const string Project =
-            "<project><device><speed>10</speed><mode>0</mode><level>5</level><total/></device>" +
+            "<project><device><speed>7</speed><mode>0</mode><level>5</level><total/><gap/><label/><pick>A1</pick></device>" +
             "<zones><item id='1001'><name>Zone A</name><addr>1</addr></item></zones></project>";
 
         readonly string _dir = Path.Combine(Path.GetTempPath(), "galvivex" + Guid.NewGuid().ToString("N"));
@@ -100,11 +103,160 @@ namespace CalraVia.GalviVex.Tests
             _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", "1" } });
             var grid = All(_editor.TheControl).OfType<VisualHint.SmartPropertyGrid.PropertyGrid>().Single();
             Assert.True(grid.Visible);
-            Assert.Equal(new[] { "General", "Speed: 10", "Mode: Off", "Level: 5", "Total: 15" }, Texts(grid));
+            Assert.Equal(new[] { "General", "Speed: 7", "Mode: Off", "Level: 5", "Total: 12", "Gap: -2", "Label: L7/5", "Pick: A1" }, Texts(grid));
 
             _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", "2" } });
             var rows = All(_editor.TheControl).OfType<Janus.Windows.GridEX.GridEX>().Single().GetRows();
             Assert.Equal("Zone A", rows.Single().Cells["name"].Text);
         }
+
+        VisualHint.SmartPropertyGrid.PropertyGrid ShowStaticPage()
+        {
+            _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", "1" } });
+            return All(_editor.TheControl).OfType<VisualHint.SmartPropertyGrid.PropertyGrid>().Single();
+        }
+
+        static VisualHint.SmartPropertyGrid.PropertyEnumerator Property(Control grid, string name)
+        {
+            return (VisualHint.SmartPropertyGrid.PropertyEnumerator)Flatten(All(grid).OfType<TreeView>().Single().Nodes)
+                .First(n => n.Text.StartsWith(name + ":")).Tag;
+        }
+
+        Janus.Windows.GridEX.GridEX ShowGridPage()
+        {
+            _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", "2" } });
+            return All(_editor.TheControl).OfType<Janus.Windows.GridEX.GridEX>().Single();
+        }
+
+        void Click(string button)
+        {
+            All(_editor.TheControl).OfType<Button>().First(b => b.Text == button).PerformClick();
+        }
+
+        string Leaf(string path)
+        {
+            return _project.SelectSingleNode(path).InnerText;
+        }
+
+        [Fact]
+        public void EditsParametersAndCellsWithTheirChecks()
+        {
+            var grid = ShowStaticPage();
+            Assert.False(grid.EditValue(Property(grid, "Speed"), "fast"));
+            Assert.False(grid.EditValue(Property(grid, "Level"), "11"));
+            Assert.True(grid.EditValue(Property(grid, "Speed"), "20"));
+            Assert.Equal("20", Leaf("/project/device/speed"));
+            Assert.Contains(_events, e => e.Key == "ProjectModified");
+
+            var gridEx = ShowGridPage();
+            var row = gridEx.GetRows().Single();
+            string error;
+            Assert.False(gridEx.UpdateCell(row, gridEx.Columns.First(c => c.Key == "addr"), "one", out error));
+            Assert.True(gridEx.UpdateCell(row, gridEx.Columns.First(c => c.Key == "name"), "Zone B", out error));
+            Assert.Equal("Zone B", Leaf("/project/zones/item[@id=1001]/name"));
+        }
+
+        [Fact]
+        public void AddsMovesAndRemovesRows()
+        {
+            var gridEx = ShowGridPage();
+            Click("Add");
+            Assert.Equal("2", Leaf("/project/zones/item[@id=2000]/addr"));
+            Assert.Equal("Zone", Leaf("/project/zones/item[@id=2000]/name"));
+
+            gridEx = ShowGridPage();
+            gridEx.SelectRows(1);
+            Click("Up");
+            Assert.Equal("2000", _project.SelectSingleNode("/project/zones/item[1]/@id").Value);
+
+            gridEx = ShowGridPage();
+            gridEx.SelectRows(0);
+            AnswerNextDialog(DialogResult.Yes);
+            Click("Remove");
+            Assert.Null(_project.SelectSingleNode("/project/zones/item[@id=2000]"));
+            Assert.Equal(1, _events.Last(e => e.Key == "DynamicNodeCountChanged").Value["count"]);
+        }
+
+        void AnswerNextDialog(DialogResult answer)
+        {
+            var timer = new Timer { Interval = 50 };
+            timer.Tick += (s, e) =>
+            {
+                Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
+                if (dialog == null) return;
+                timer.Stop();
+                dialog.DialogResult = answer;
+            };
+            timer.Start();
+        }
+
+        [Fact]
+        public void EventsAndComputedParametersFollowAnEdit()
+        {
+            var grid = ShowStaticPage();
+            Assert.False(Property(grid, "Level").Property.Enabled);
+            Assert.True(grid.EditValue(Property(grid, "Mode"), "On"));
+            Assert.Equal("10", Leaf("/project/device/speed"));
+            Assert.Contains("Total: 15", Texts(grid));
+            Assert.Contains("Gap: -5", Texts(grid));
+        }
+
+        [Fact]
+        public void ValidatesAndExchangesValuesWithTheDevice()
+        {
+            _project.SelectSingleNode("/project/device/speed").InnerText = "x";
+            _editor.SetProjectXml(_project, SetProjectXmlAction.Reload);
+            var errors = ((IValidable)_editor).GetCustomErrors();
+            Assert.Equal("/project/device/speed", errors.Items.Single().AbsolutePath);
+
+            _editor.Update(new Hashtable { { "p3", "8" } }, true);
+            Assert.Contains("Level: 8", Texts(ShowStaticPage()));
+            Assert.Equal("8|*", _editor.RetrieveWritableParameters()["p3"]);
+        }
+
+        [Fact]
+        public void FiltersChangesLanguageAndCallsAPlugin()
+        {
+            Assert.True(_editor.Filter(new List<CalraVia.Core.SDCCore.GUIItemStatus> { new CalraVia.Core.SDCCore.GUIItemStatus("p3", "", false) }));
+            _editor.Draw();
+            var grid = ShowStaticPage();
+            Assert.DoesNotContain("Level: 5", Texts(grid));
+
+            string path = Path.Combine(_dir, "master.it");
+            File.WriteAllLines(path, new[] { "Speed=Velocita", "General=Generale" });
+            _editor.ChangeLanguage("en", new CalraVia.Core.Resources.TxtResourceManager(path, "it"));
+            grid = ShowStaticPage();
+            Assert.Contains("Velocita: 7", Texts(grid));
+
+            grid.SelectAndFocusProperty(Property(grid, "Pick"), false);
+            All(grid).OfType<Button>().Single(b => b.Text == "...").PerformClick();
+            Assert.Equal("B7", Leaf("/project/device/pick"));
+        }
+    }
+
+    /// <summary>A plugin that picks the value its "choice" parameter names.</summary>
+    public class PickerPlugin : CalraVia.GUI.Plugins.Common.PluginManagerBase
+    {
+        readonly string _choice;
+        string _value;
+
+        public PickerPlugin(Dictionary<string, object> caller, Dictionary<string, string> pars, Dictionary<string, object> call)
+        {
+            _choice = pars["choice"];
+        }
+
+        public override void Show() { _value = _choice; }
+
+        public override CalraVia.GUI.Plugins.Common.Response GetResponse() { return CalraVia.GUI.Plugins.Common.Response.OK; }
+
+        public override string GetDescription() { return _value; }
+
+        public override ArrayList GetValues() { return new ArrayList { _value }; }
+
+        public override void SetValues(ArrayList values) { _value = (string)values[0]; }
+
+        public override string GetXmlData() { return _value; }
+
+        public override void SetXmlData(string data) { _value = data; }
     }
 }

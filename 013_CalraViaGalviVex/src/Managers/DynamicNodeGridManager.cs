@@ -463,6 +463,7 @@ namespace CalraVia.GalviVex.Managers
                         _templatedNodeAddRequested(_getNode, nodeEvent, newEntity.Id.ToString());
                     }
                 }
+                _theGridManagerInstance.Draw(_getNode);
                 RaiseProjectModified();
             }
             catch (Exception exc)
@@ -805,6 +806,7 @@ namespace CalraVia.GalviVex.Managers
                         }
                     }
                 }
+                _theGridManagerInstance.Draw(_getNode);
                 // disable buttons
                 SetButtonsEnabled();
 
