@@ -35,6 +35,8 @@ static class Program
         {
             if (type == "RidRequired")
                 return rids.GetNextId();
+            if (type == "ProjectModified")
+                editor.Redraw(); // as the host does after each change of the project
             if (type == "ErrorCollected")
                 Console.Error.WriteLine(parameters["exception"]);
             return tree.ManageEvent(type, parameters);

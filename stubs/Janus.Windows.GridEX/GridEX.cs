@@ -53,8 +53,8 @@ namespace Janus.Windows.GridEX
             };
             _view.CellDoubleClick += (s, e) =>
             {
-                if (e.RowIndex >= 0 && e.ColumnIndex >= 0 && CellDoubleClick != null)
-                    CellDoubleClick(this, new ColumnActionEventArgs(ColumnAt(e.ColumnIndex)));
+                if (e.RowIndex >= 0 && e.ColumnIndex >= 0)
+                    DoubleClickCell(RowAt(e.RowIndex), ColumnAt(e.ColumnIndex));
             };
             _view.CellContentClick += (s, e) =>
             {
@@ -153,6 +153,13 @@ namespace Janus.Windows.GridEX
             row.Cells[column.Index].Text = null;
             if (CellUpdated != null) CellUpdated(this, new ColumnActionEventArgs(column));
             return true;
+        }
+
+        /// <summary>The user's double click on a cell: it becomes the current cell and CellDoubleClick is raised.</summary>
+        public void DoubleClickCell(GridEXRow row, GridEXColumn column)
+        {
+            SetCurrent(row, column);
+            if (CellDoubleClick != null) CellDoubleClick(this, new ColumnActionEventArgs(column));
         }
 
         /// <summary>Makes the cell the current one, as a click on it does.</summary>

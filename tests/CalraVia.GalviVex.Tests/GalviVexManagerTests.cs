@@ -34,9 +34,12 @@ namespace CalraVia.GalviVex.Tests
             "<node id='2'><style><view mode='grd'/><editing allowAddOrRemoveItem='true' maxItems='16'/></style>" +
             "<parameters dataSource='/project/zones'><entity id='zone' tag='Zones'>" +
             "<col key='name' colName='Name' type='string' leaf='name'><default>Zone</default></col>" +
+            "<col key='on' colName='On' type='list' leaf='on'><default>0</default><list><list-item text='No' value='0'/><list-item text='Yes' value='1'/></list></col>" +
             "<col key='addr' colName='Address' type='int' leaf='addr'><default mode='max'><range in='true'>" +
             "<min type='fix' value='1'/><max type='fix' value='99'/></range><columns><col mode='single' key='addr'/></columns></default></col>" +
-            "</entity></parameters></node></nodes>" +
+            "</entity></parameters></node>" +
+            "<node id='3'><style><view mode='grd'/><editing allowAddOrRemoveItem='true' maxPages='4'><tabPages allowRename='true'/></editing></style>" +
+            "<parameters dataSource='/project/rooms'><entity id='room' tag='Rooms'><col key='name' colName='Name' type='string' leaf='name'/></entity></parameters></node></nodes>" +
             "<event-declarations maxCycle='10'>" +
             "<event id='disable-property' priority='1' target='p3' origin='p2' conditionOp='=' conditionValue='0'/>" +
             "<event id='set-property-value' priority='2' target='p1' origin='p2' conditionOp='=' conditionValue='1' targetValue='{[p3]*2}'/>" +
@@ -44,7 +47,8 @@ namespace CalraVia.GalviVex.Tests
 
         const string Project =
             "<project><device><speed>7</speed><mode>0</mode><level>5</level><total/><gap/><label/><pick>A1</pick></device>" +
-            "<zones><item id='1001'><name>Zone A</name><addr>1</addr></item></zones></project>";
+            "<zones><item id='1001'><name>Zone A</name><addr>1</addr><on>0</on></item></zones>" +
+            "<rooms><tabPage name='Ground'><item id='1002'><name>Hall</name></item></tabPage></rooms></project>";
 
         readonly string _dir = Path.Combine(Path.GetTempPath(), "galvivex" + Guid.NewGuid().ToString("N"));
         readonly List<KeyValuePair<string, Dictionary<string, object>>> _events = new List<KeyValuePair<string, Dictionary<string, object>>>();
@@ -65,6 +69,8 @@ namespace CalraVia.GalviVex.Tests
             _editor.SdcEvent += (type, publisher, parameters) =>
             {
                 _events.Add(new KeyValuePair<string, Dictionary<string, object>>(type, parameters));
+                if (type == "ProjectModified")
+                    _editor.Redraw(); // the host redraws the step after each change of the project
                 return type == "RidRequired" ? (_nextRid++).ToString() : null;
             };
             _editor.Init();
@@ -154,6 +160,8 @@ namespace CalraVia.GalviVex.Tests
             Assert.False(gridEx.UpdateCell(row, gridEx.Columns.First(c => c.Key == "addr"), "one", out error));
             Assert.True(gridEx.UpdateCell(row, gridEx.Columns.First(c => c.Key == "name"), "Zone B", out error));
             Assert.Equal("Zone B", Leaf("/project/zones/item[@id=1001]/name"));
+            gridEx.DoubleClickCell(row, gridEx.Columns.First(c => c.Key == "on"));
+            Assert.Equal("1", Leaf("/project/zones/item[@id=1001]/on"));
         }
 
         [Fact]
@@ -171,13 +179,14 @@ namespace CalraVia.GalviVex.Tests
 
             gridEx = ShowGridPage();
             gridEx.SelectRows(0);
-            AnswerNextDialog(DialogResult.Yes);
+            OnNextDialog(dialog => dialog.DialogResult = DialogResult.Yes);
             Click("Remove");
             Assert.Null(_project.SelectSingleNode("/project/zones/item[@id=2000]"));
             Assert.Equal(1, _events.Last(e => e.Key == "DynamicNodeCountChanged").Value["count"]);
         }
 
-        void AnswerNextDialog(DialogResult answer)
+        // Acts on the next modal dialog, as the user would.
+        void OnNextDialog(Action<Form> act)
         {
             var timer = new Timer { Interval = 50 };
             timer.Tick += (s, e) =>
@@ -185,9 +194,28 @@ namespace CalraVia.GalviVex.Tests
                 Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal);
                 if (dialog == null) return;
                 timer.Stop();
-                dialog.DialogResult = answer;
+                act(dialog);
             };
             timer.Start();
+        }
+
+        [Fact]
+        public void AddsRenamesAndRemovesTabPages()
+        {
+            _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", "3" } });
+            Click("Add page");
+            Assert.Equal(2, _project.SelectNodes("/project/rooms/tabPage").Count);
+
+            OnNextDialog(dialog =>
+            {
+                All(dialog).OfType<Janus.Windows.GridEX.EditControls.MaskedEditBox>().Single().Text = "Upstairs";
+                All(dialog).OfType<Janus.Windows.EditControls.UIButton>().First(b => b.Text == "OK").PerformClick();
+            });
+            Click("Rename page");
+            Assert.NotNull(_project.SelectSingleNode("/project/rooms/tabPage[@name='Upstairs']"));
+
+            Click("Remove page");
+            Assert.Equal("Ground", _project.SelectSingleNode("/project/rooms/tabPage/@name").Value);
         }
 
         [Fact]

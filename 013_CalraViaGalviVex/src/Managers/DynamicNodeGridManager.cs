@@ -463,7 +463,6 @@ namespace CalraVia.GalviVex.Managers
                         _templatedNodeAddRequested(_getNode, nodeEvent, newEntity.Id.ToString());
                     }
                 }
-                _theGridManagerInstance.Draw(_getNode);
                 RaiseProjectModified();
             }
             catch (Exception exc)
@@ -806,7 +805,6 @@ namespace CalraVia.GalviVex.Managers
                         }
                     }
                 }
-                _theGridManagerInstance.Draw(_getNode);
                 // disable buttons
                 SetButtonsEnabled();
 
