@@ -32,6 +32,7 @@ namespace CalraVia.GalviVex.Tests
             "<parameter id='p7' idCat='c1' type='plugin' leaf='pick' tag='Pick' pluginType='picker'><pluginPars><par name='choice' value='B7'/></pluginPars></parameter>" +
             "</parameters></node>" +
             "<node id='2'><style><view mode='grd'/><editing allowAddOrRemoveItem='true' maxItems='16'/></style>" +
+            "<events><onAddItem><action type='addNode'><template id='zoneTpl'/></action></onAddItem><onRemoveItem><action type='removeNode'/></onRemoveItem></events>" +
             "<parameters dataSource='/project/zones'><entity id='zone' tag='Zones'>" +
             "<col key='name' colName='Name' type='string' leaf='name'><default>Zone</default></col>" +
             "<col key='on' colName='On' type='list' leaf='on'><default>0</default><list><list-item text='No' value='0'/><list-item text='Yes' value='1'/></list></col>" +
@@ -40,6 +41,8 @@ namespace CalraVia.GalviVex.Tests
             "</entity></parameters></node>" +
             "<node id='3'><style><view mode='grd'/><editing allowAddOrRemoveItem='true' maxPages='4'><tabPages allowRename='true'/></editing></style>" +
             "<parameters dataSource='/project/rooms'><entity id='room' tag='Rooms'><col key='name' colName='Name' type='string' leaf='name'/></entity></parameters></node></nodes>" +
+            "<Templates><Template template_id='zoneTpl'><node id='zt'><categories><category id='zc' tag='Zone settings'/></categories>" +
+            "<parameters dataSource='settings'><parameter id='zp' idCat='zc' type='int' leaf='delay' tag='Delay'><default>3</default></parameter></parameters></node></Template></Templates>" +
             "<event-declarations maxCycle='10'>" +
             "<event id='disable-property' priority='1' target='p3' origin='p2' conditionOp='=' conditionValue='0'/>" +
             "<event id='set-property-value' priority='2' target='p1' origin='p2' conditionOp='=' conditionValue='1' targetValue='{[p3]*2}'/>" +
@@ -47,7 +50,7 @@ namespace CalraVia.GalviVex.Tests
 
         const string Project =
             "<project><device><speed>7</speed><mode>0</mode><level>5</level><total/><gap/><label/><pick>A1</pick></device>" +
-            "<zones><item id='1001'><name>Zone A</name><addr>1</addr><on>0</on></item></zones>" +
+            "<zones><item id='1001'><name>Zone A</name><addr>1</addr><on>0</on><settings><delay>4</delay></settings></item></zones>" +
             "<rooms><tabPage name='Ground'><item id='1002'><name>Hall</name></item></tabPage></rooms></project>";
 
         readonly string _dir = Path.Combine(Path.GetTempPath(), "galvivex" + Guid.NewGuid().ToString("N"));
@@ -216,6 +219,22 @@ namespace CalraVia.GalviVex.Tests
 
             Click("Remove page");
             Assert.Equal("Ground", _project.SelectSingleNode("/project/rooms/tabPage/@name").Value);
+        }
+
+        [Fact]
+        public void AddedRowGetsANodeFromItsTemplate()
+        {
+            ShowGridPage();
+            Click("Add");
+            var added = _events.Last(e => e.Key == "AddNode").Value;
+            Assert.Equal(new List<string> { "2" }, added["fatherNodeIds"]);
+            Assert.Equal(new List<string> { "zoneTpl" }, added["newNodeTemplateIds"]);
+
+            string nodeId = ((List<string>)added["newNodeIds"]).Single();
+            _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", nodeId } });
+            var grid = All(_editor.TheControl).OfType<VisualHint.SmartPropertyGrid.PropertyGrid>().Single();
+            Assert.Equal(new[] { "Zone settings", "Delay: 3" }, Texts(grid));
+            Assert.Equal("3", Leaf("/project/zones/item[@id=2000]/settings/delay"));
         }
 
         [Fact]
