@@ -20,13 +20,11 @@ namespace Janus.Windows.GridEX
         private readonly List<GridEXRow> _rows = new List<GridEXRow>();
         private bool _filling;
 
-        public event EventHandler<EditingCellEventArgs> EditingCell;
         public event EventHandler<UpdatingCellEventArgs> UpdatingCell;
         public event EventHandler<ColumnActionEventArgs> CellUpdated;
         public event EventHandler<ColumnActionEventArgs> CellDoubleClick;
         public event EventHandler<ColumnActionEventArgs> ColumnButtonClick;
         public event EventHandler<ColumnActionEventArgs> ColumnResized;
-        public event EventHandler<RowLoadEventArgs> LoadingRow;
         public event EventHandler SelectionChanged;
         public event EventHandler CurrentCellChanged;
 
@@ -34,12 +32,7 @@ namespace Janus.Windows.GridEX
         {
             Controls.Add(_view);
             AllowEdit = true;
-            _view.CellBeginEdit += (s, e) =>
-            {
-                var args = new EditingCellEventArgs(ColumnAt(e.ColumnIndex), RowAt(e.RowIndex).Cells[ColumnAt(e.ColumnIndex).Index].Value);
-                if (EditingCell != null) EditingCell(this, args);
-                e.Cancel = args.Cancel || !AllowEdit;
-            };
+            _view.CellBeginEdit += (s, e) => e.Cancel = !AllowEdit;
             _view.CellValidating += (s, e) =>
             {
                 if (_filling || !_view.IsCurrentCellInEditMode)
@@ -190,7 +183,6 @@ namespace Janus.Windows.GridEX
             }
             foreach (var row in _rows)
             {
-                if (LoadingRow != null) LoadingRow(this, new RowLoadEventArgs(row));
                 var visible = _columns.Where(c => c.Visible).ToList();
                 _view.Rows.Add(visible.Select(c => (object)(c.PasswordChar != '\0' ? new string(c.PasswordChar, row.Cells[c.Index].Text.Length) : row.Cells[c.Index].Text)).ToArray());
             }

@@ -58,11 +58,6 @@ namespace VisualHint.SmartPropertyGrid
             }
         }
 
-        internal object GetValue()
-        {
-            return _descriptor.GetValue(TargetInstance);
-        }
-
         /// <summary>Sets the value as it is (no conversion, no check).</summary>
         public void SetValue(object value)
         {

@@ -16,7 +16,6 @@ namespace CalraVia.GalviVex.Gui.DynamicGrid.Managers
     {
         private const string EntityColumnKey = "dynamic_entity";
         private readonly GridEX _grid = new GridEX { Dock = DockStyle.Fill };
-        private readonly PGImagesContainer _imagesContainer;
         private DynamicNode _node;
 
         internal event ArrowEnabledChangedEventHandler ArrowEnabledChanged;
@@ -33,7 +32,6 @@ namespace CalraVia.GalviVex.Gui.DynamicGrid.Managers
 
         internal PMGridManager(PGImagesContainer imagesContainer)
         {
-            _imagesContainer = imagesContainer;
             _grid.UpdatingCell += GridUpdatingCell;
             _grid.CellUpdated += GridCellUpdated;
             _grid.CellDoubleClick += GridCellDoubleClick;
