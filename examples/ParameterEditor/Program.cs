@@ -45,7 +45,7 @@ static class Program
         tree.Init();
         editor.Init();
         var form = new Form { Text = "Parameter editor", Width = 900, Height = 600 };
-        var split = new SplitContainer { Dock = DockStyle.Fill, SplitterDistance = 250 };
+        var split = new SplitContainer { Dock = DockStyle.Fill };
         split.Panel1.Controls.Add(tree.TheControl);
         split.Panel2.Controls.Add(editor.TheControl);
         tree.TheControl.Dock = editor.TheControl.Dock = DockStyle.Fill;
@@ -55,7 +55,7 @@ static class Program
         tree.SetData(editor.GetData());
         tree.Draw();
         editor.Draw();
-        form.Shown += (s, e) => tree.AfterAllComponentsDrawn();
+        form.Shown += (s, e) => { split.SplitterDistance = 250; tree.AfterAllComponentsDrawn(); };
         form.FormClosed += (s, e) => project.Save(Path.Combine(folder, "project.saved.xml"));
         Application.Run(form);
     }
