@@ -21,6 +21,7 @@ namespace CalraVia.Protocol.ProtocolManager
     {
         private const string LoggerName = "CalraVia.Protocol.ProtocolManager";
         private const string ResourcesName = "CalraVia.Protocol.ProtocolManager";
+        private const string DefaultLanguage = "en";
 
         /// <summary>Events of the provider for the host: "ParametersUpdatedEvent" {Pars, ParameterTypes}, "ErrorDataCycle" {ErrorMessage}, ...</summary>
         public event ProviderEventHandler NotifyToVC3;
@@ -45,9 +46,11 @@ namespace CalraVia.Protocol.ProtocolManager
             ProtocolManagerContext.LogFolder = logFolder;
             ProtocolManagerContext.NoCheckMode = noCheckMode;
             ProtocolManagerContext.Brand = brand;
-            ProtocolManagerContext.MyLogger = new Logger(logFolder, LoggerName, ProtocolManagerContext.LogLevel);
+            ProtocolManagerContext.MyLogger = new Logger(logFolder, LoggerName, logLevel);
+            string lang = LanguageManager.ContainsResource(ResourcesName + ".Resources",
+                string.Format("{0}.strings.{1}.resources", ResourcesName, language), AssemblyFolder()) ? language : DefaultLanguage;
             ProtocolManagerContext.RM = LanguageManager.InitLanguage(ResourcesName + ".Resources",
-                string.Format("{0}.strings.{1}", ResourcesName, language), language, AssemblyFolder());
+                string.Format("{0}.strings.{1}", ResourcesName, lang), lang, AssemblyFolder());
 
             string tmp = Path.Combine(Path.GetTempPath(), LoggerName, Guid.NewGuid().ToString("N"));
             ProtocolManagerContext.ProjectTmpFolder = Path.Combine(tmp, "tmp");

@@ -10,7 +10,6 @@ using CalraVia.Core.Exceptions;
 using CalraVia.Core.Resources;
 using CalraVia.Core.Logging;
 
-using CalraVia.Converters.XmlToXml.Converter.Common;
 using CalraVia.GUI.Template.v2;
 
 using CalraVia.Protocol.ProtocolManager.GUI.Common;
@@ -20,13 +19,7 @@ using CalraVia.Protocol.ProtocolManager.GUI.Utility;
 using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.Common.Model;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
-using CalraVia.Protocol.ProtocolManager.Common.Model.DevParams;
-using CalraVia.Protocol.ProtocolManager.Common.Model.DevParams.EncodingDecodingData;
 using CalraVia.Protocol.ProtocolManager.Common.Model.Providers;
-using CalraVia.Protocol.ProtocolManager.Common.Analyzer;
-using CalraVia.Protocol.ProtocolManager.Common.Analyzer.ConcreteComponentOperations.NormalizationOps;
-using CalraVia.Protocol.ProtocolManager.Common.Validator;
-using CalraVia.Protocol.ProtocolManager.Common.Validator.ConcreteComponentOperations.CheckingOps;
 using CalraVia.Core.Tests;
 
 

@@ -10,6 +10,8 @@ namespace CalraVia.GUI.CommonComponents.ThreadSafety
         Undefined,
         EnabledUI,
         BusyUI,
-        FaildUI
+        FaildUI,
+        Enabled = EnabledUI,
+        Disabled = BusyUI
     }
 }

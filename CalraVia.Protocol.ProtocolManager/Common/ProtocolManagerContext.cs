@@ -83,8 +83,8 @@ namespace CalraVia.Protocol.ProtocolManager.Common
         /// <returns>true if the user confirmed (or nothing was asked)</returns>
         public static bool SendErrorLog(string msgKey, string titleKey, ErrorType errorType, bool confirm)
         {
-            string text = RM != null ? RM.GetString(msgKey) : msgKey;
-            string title = RM != null ? RM.GetString(titleKey) : titleKey;
+            string text = RM != null ? RM.GetString(msgKey, (string[])null) : msgKey;
+            string title = RM != null ? RM.GetString(titleKey, (string[])null) : titleKey;
             if (MyLogger != null)
                 MyLogger.Log(string.Format("[ProtocolManager][{0}] {1}", errorType, text));
             if (RunMode != RunningMode.GUI)

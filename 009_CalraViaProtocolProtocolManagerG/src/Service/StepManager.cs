@@ -58,6 +58,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Service
             {
                 this._steps = new Steps();
                 this.InitStepList(requestedOperations);
+                this.StepList.ForEach(c => this.AssignEventHandlers((Step)c));
                 this.UnvisibleAll();
             }
             catch (Exception)

@@ -7,15 +7,11 @@ using System.Linq;
 using System.Text;
 using System.Windows.Forms;
 using System.Threading;
-using CalraVia.GUI.CommonComponents.Grids.Common;
-using CalraVia.GUI.CommonComponents.Grids.StatusBars;
-using CalraVia.Log;
 using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.Common.Model;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.Common.Model.Providers;
 using CalraVia.Protocol.ProtocolManager.GUI.Internationalization;
-using CalraVia.GUI.CommonComponents.Grids.Common.CustomGrids;
 using CalraVia.Core.Resources;
 using CalraVia.Converters.XmlToXml;
 using CalraVia.Protocol.ProtocolManager.GUI.Service;
@@ -28,7 +24,6 @@ using CalraVia.GUI.CommonComponents.Protocol;
 using CalraVia.Core.FileManagement;
 using CalraVia.GUI.CommonComponents.ThreadSafety;
 using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
-using CalraVia.GUI.CommonComponents.Effects;
 
 namespace CalraVia.Protocol.ProtocolManager.GUI.Steps
 {
@@ -441,7 +436,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Steps
                                         te = ex.ErrorEnumType;
                                         Enum en = (Enum)Enum.Parse(te, ex.ErrorCode.ToString(), true);
                                         string errorCode = "err." + en;                                    
-                                        DefaultEndOperation(OperationResult.KO, errorCode, ex.Args);
+                                        DefaultEndOperation(OperationResult.KO, errorCode, Array.ConvertAll(ex.Args, Convert.ToString));
                                         operationFailed = true;
                                     }
                                     finally

@@ -1,0 +1,9 @@
+// Stand-in for Janus.Windows.UI.Dock.PanelVisualStyle (Janus Windows Forms controls).
+namespace Janus.Windows.UI.Dock
+{
+    public enum PanelVisualStyle
+    {
+        Standard,
+        Office2003
+    }
+}
