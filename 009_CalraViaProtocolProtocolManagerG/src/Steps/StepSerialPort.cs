@@ -27,7 +27,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Steps
             comboPorts.Items.Clear();
             comboPorts.Items.AddRange(SerialPort.GetPortNames().Cast<object>().ToArray());
             string preset = comboPorts.Items.Cast<string>().FirstOrDefault(p => PortNumber(p) == ProtocolManagerContext.PresetComPort);
-            if (preset != null)
+            if (preset != null && ProtocolManagerContext.PresetComPort > 0)
                 comboPorts.Text = preset;
         }
 
