@@ -35,7 +35,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
         private bool LaunchGUI(ProtocolManagerGUI pm, MultiDeviceInfo mInfo, params Func<MainForm, bool>[] script)
         {
             int next = 0;
-            DateTime deadline = DateTime.Now.AddSeconds(30);
+            DateTime deadline = DateTime.Now.AddSeconds(15);
             Timer timer = new Timer { Interval = 50 };
             timer.Tick += delegate
             {
