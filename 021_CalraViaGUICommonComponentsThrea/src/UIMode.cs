@@ -11,6 +11,8 @@ namespace CalraVia.GUI.CommonComponents.ThreadSafety
         EnabledUI,
         BusyUI,
         FaildUI,
+
+        // names used by callers
         Enabled = EnabledUI,
         Disabled = BusyUI
     }
