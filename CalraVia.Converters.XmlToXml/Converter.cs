@@ -13,9 +13,9 @@ namespace CalraVia.Converters.XmlToXml
         private string _xmlPath;
         private string _tmpFolder;
         private string _rulesPath;
-        private TxtResourceManager _rm;
+        private BTResourceManager _rm;
 
-        public void Init(string xmlPath, string tmpFolder, string rulesPath, TxtResourceManager rm)
+        public void Init(string xmlPath, string tmpFolder, string rulesPath, BTResourceManager rm)
         {
             _xmlPath = xmlPath;
             _tmpFolder = tmpFolder;

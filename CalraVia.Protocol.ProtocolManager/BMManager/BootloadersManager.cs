@@ -17,7 +17,7 @@ namespace CalraVia.Protocol.ProtocolManager.BMManager
     {
         private const string ToolNamespaceFormat = "CalraVia.Protocol.ProtocolManager.Providers.{0}.BM";
 
-        public static BootloaderTool GetBootloaderTool(string bootloaderToolId, Logger logger, TxtResourceManager rm)
+        public static BootloaderTool GetBootloaderTool(string bootloaderToolId, Logger logger, BTResourceManager rm)
         {
             string ns = string.Format(ToolNamespaceFormat, bootloaderToolId);
             string typeName = string.Format("{0}.{1}BootloaderTool", ns, bootloaderToolId);
@@ -39,7 +39,7 @@ namespace CalraVia.Protocol.ProtocolManager.BMManager
         /// True if the device answers on its bootloader's USB ids. Tools that can't detect the boot mode answer false.
         /// </summary>
         public static bool IsInBootMode(string bootloaderToolId, string vid, string pid, string deviceGuid,
-            string hexBaseAddress, int? lastAddress, Logger logger, TxtResourceManager rm, int? comPortNum, bool throwOnError)
+            string hexBaseAddress, int? lastAddress, Logger logger, BTResourceManager rm, int? comPortNum, bool throwOnError)
         {
             IBootModeDetectable tool = null;
             try

@@ -57,7 +57,7 @@ namespace CalraVia.Protocol.ProtocolManager.Common
         public static ProtocolOperationInfo CurrentOperation { get; set; }
         public static SupportedProtocol CurrentChannel { get; set; }
         public static MultiDeviceInfo MultiDevInfo { get; set; }
-        public static TxtResourceManager RM { get; set; }
+        public static BTResourceManager RM { get; set; }
         public static Logger MyLogger { get; set; }
         public static Logger.LogLevelEnum LogLevel { get; set; }
         public static string LogFolder { get; set; }

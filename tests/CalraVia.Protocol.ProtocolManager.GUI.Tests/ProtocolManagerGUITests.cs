@@ -52,6 +52,12 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             pm.LaunchGUI(null, null, "Test", "en", "CalraVia", _folder, mInfo, UPNPSelectionMode.NoUPNPSelectedInitially,
                 _folder, 2, "UTC", 0, false, true, out completed);
             timer.Dispose();
+            // the host's message loop goes on: the transfer thread's last updates of the closed page run
+            for (int i = 0; i < 20; i++)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(25);
+            }
             Assert.Equal(script.Length, next);
             return completed;
         }

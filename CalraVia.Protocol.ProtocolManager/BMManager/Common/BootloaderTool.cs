@@ -20,7 +20,7 @@ namespace CalraVia.Protocol.ProtocolManager.BMManager.Common
         public string DeviceGuid { get; protected set; }
         public int? ComPortNum { get; protected set; }
         public Logger Logger { get; set; }
-        public TxtResourceManager ResManager { get; set; }
+        public BTResourceManager ResManager { get; set; }
 
         /// <returns>the tool's result code; <see cref="GetNotConnectedIntCode"/> when no device answers</returns>
         public virtual int Init(string vid, string pid, string deviceGuid, int? comPortNum)

@@ -1,6 +1,6 @@
 namespace CalraVia.Core.Resources
 {
-    public partial class TxtResourceManager
+    public partial class BTResourceManager
     {
         /// <summary>The text of the key (the key itself if the file lacks it) formatted with the arguments.</summary>
         public string GetString(string name, string[] args)
