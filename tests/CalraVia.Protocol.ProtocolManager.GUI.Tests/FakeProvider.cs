@@ -20,6 +20,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
         public bool Monitoring;
         public bool Logging;
         public string Port;
+        public static bool RefuseReading;
 
         public FakeProvider()
         {
@@ -51,6 +52,8 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
 
         public object[] GetAllDeviceParameters()
         {
+            if (RefuseReading)
+                throw new BTException((int)FakeErrorCodes.ValueRefused, typeof(FakeErrorCodes));
             RaiseOperationStatusChangedEvent(CoreGUINotificationType.OperationProgressChanged, 50, "initOperation", "read");
             return new object[] { "readable", "writeable", null };
         }

@@ -7,6 +7,7 @@ using System.Windows.Forms;
 using System.Xml;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.FileManagement;
+using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
 using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.GUI.Steps;
@@ -97,6 +98,11 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             };
         }
 
+        private static Func<MainForm, bool> Done(ProtocolOperationInfo op)
+        {
+            return f => op.OpResult != OperationResult.NotExecuted;
+        }
+
         private static Func<MainForm, bool> Check(string radioText)
         {
             return f => { Find<RadioButton>(f, r => r.Text == radioText).Checked = true; return true; };
@@ -139,7 +145,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
                 On<StepModbusSerial>(s => Find<ComboBox>(s, c => true).Text = "/dev/ttyS7"), Click("< Back"),
                 On<StepCommunicationType>(), Click("Next >"),
                 On<StepModbusSerial>(), Click("Next >"),
-                On<StepDataTransfer>(), Click("OK"));
+                On<StepDataTransfer>(), Done(getAll), Click("OK"));
 
             Assert.True(completed);
             Assert.Equal("/dev/ttyS7@1", FakeProvider.Last.Port);
@@ -164,9 +170,10 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             {
                 BootloaderToolId = "TST", BootloaderVid = "04D8", BootloaderPid = "003C", BootloaderDeviceGuid = Guid.NewGuid().ToString()
             };
-            bool completed = LaunchGUI(pm, Devices(device, new FileBasedOperationInfo(OperationType.FirmwareUpdateBM)),
+            FileBasedOperationInfo update = new FileBasedOperationInfo(OperationType.FirmwareUpdateBM);
+            bool completed = LaunchGUI(pm, Devices(device, update),
                 On<StepCommunicationType>(), Check("USB"), Click("Next >"),
-                On<StepDataTransfer>(), Click("OK"));
+                On<StepDataTransfer>(), Done(update), Click("OK"));
 
             Assert.True(completed);
             Assert.True(device.IsInBootMode);
@@ -174,7 +181,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
         }
 
         [Fact]
-        public void RefusedBackgroundOperationIsLoggedThroughSendErrorLogAndFails()
+        public void RefusedOperationIsReportedAndEndsKO()
         {
             ProtocolManagerGUI pm = new ProtocolManagerGUI();
             pm.InitCoreParameters(Devices(new MODBUSSingleDeviceInfo()), _folder, "en", "UTC", 2, _folder, 0, "CalraVia");
@@ -188,6 +195,19 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             string log = File.ReadAllText(ProtocolManagerContext.MyLogger.FilePath);
             Assert.Contains("[eAlert] err.ValueRefused", log);
             pm.Dispose();
+
+            // in the wizard the refused operation ends KO in the page's log, and OK does not complete the flow
+            EntitiesBasedOperationInfo getAll = new EntitiesBasedOperationInfo(OperationType.GetAllParams);
+            PrpProtocolOperations grid = null;
+            FakeProvider.RefuseReading = true;
+            bool completed = LaunchGUI(pm, Devices(new MODBUSSingleDeviceInfo(), getAll),
+                On<StepCommunicationType>(), Check("USB"), Click("Next >"),
+                On<StepDataTransfer>(s => grid = Find<PrpProtocolOperations>(s, g => true)), Done(getAll), Click("OK"));
+            FakeProvider.RefuseReading = false;
+
+            Assert.False(completed);
+            Assert.Equal(OperationResult.KO, getAll.OpResult);
+            Assert.Contains(grid.Operations, op => op.Icon == PrpProtocolOperations.PrpIcon.Error && op.Text == "err.ValueRefused");
         }
     }
 }
