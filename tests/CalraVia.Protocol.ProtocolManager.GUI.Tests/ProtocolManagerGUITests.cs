@@ -98,11 +98,6 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             };
         }
 
-        private static Func<MainForm, bool> Done(ProtocolOperationInfo op)
-        {
-            return f => op.OpResult != OperationResult.NotExecuted;
-        }
-
         private static Func<MainForm, bool> Check(string radioText)
         {
             return f => { Find<RadioButton>(f, r => r.Text == radioText).Checked = true; return true; };
@@ -145,7 +140,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
                 On<StepModbusSerial>(s => Find<ComboBox>(s, c => true).Text = "/dev/ttyS7"), Click("< Back"),
                 On<StepCommunicationType>(), Click("Next >"),
                 On<StepModbusSerial>(), Click("Next >"),
-                On<StepDataTransfer>(), Done(getAll), Click("OK"));
+                On<StepDataTransfer>(), Click("OK"));
 
             Assert.True(completed);
             Assert.Equal("/dev/ttyS7@1", FakeProvider.Last.Port);
@@ -170,10 +165,9 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             {
                 BootloaderToolId = "TST", BootloaderVid = "04D8", BootloaderPid = "003C", BootloaderDeviceGuid = Guid.NewGuid().ToString()
             };
-            FileBasedOperationInfo update = new FileBasedOperationInfo(OperationType.FirmwareUpdateBM);
-            bool completed = LaunchGUI(pm, Devices(device, update),
+            bool completed = LaunchGUI(pm, Devices(device, new FileBasedOperationInfo(OperationType.FirmwareUpdateBM)),
                 On<StepCommunicationType>(), Check("USB"), Click("Next >"),
-                On<StepDataTransfer>(), Done(update), Click("OK"));
+                On<StepDataTransfer>(), Click("OK"));
 
             Assert.True(completed);
             Assert.True(device.IsInBootMode);
@@ -202,7 +196,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             FakeProvider.RefuseReading = true;
             bool completed = LaunchGUI(pm, Devices(new MODBUSSingleDeviceInfo(), getAll),
                 On<StepCommunicationType>(), Check("USB"), Click("Next >"),
-                On<StepDataTransfer>(s => grid = Find<PrpProtocolOperations>(s, g => true)), Done(getAll), Click("OK"));
+                On<StepDataTransfer>(s => grid = Find<PrpProtocolOperations>(s, g => true)), Click("OK"));
             FakeProvider.RefuseReading = false;
 
             Assert.False(completed);

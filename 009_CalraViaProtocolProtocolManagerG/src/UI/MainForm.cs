@@ -1,7 +1,9 @@
 using System;
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 using CalraVia.Protocol.ProtocolManager.Common;
+using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.GUI.Common;
 using CalraVia.Protocol.ProtocolManager.GUI.Internationalization;
 using CalraVia.Protocol.ProtocolManager.GUI.Service;
@@ -11,7 +13,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.UI
 {
     /// <summary>
     /// The wizard's window: shows the pages of the StepManager one at a time, moves with Back and Next,
-    /// and ends with OK (OkCancelButtonMode OK) or Cancel (Confirm).
+    /// and ends with OK (OkCancelButtonMode OK), once every operation has its result, or Cancel (Confirm).
     /// </summary>
     [System.Runtime.InteropServices.ComVisible(false)]
     public class MainForm : Form, LocalizedObj
@@ -92,7 +94,8 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.UI
             bool idle = !ProtocolManagerContext.IsRunning;
             buttonPrev.Enabled = idle && !step.IsFirst() && !step.IsLast();
             buttonNext.Enabled = idle && !step.IsLast();
-            buttonOK.Enabled = idle && step.IsLast();
+            buttonOK.Enabled = idle && step.IsLast() && ProtocolManagerContext.MultiDevInfo.DeviceInfos
+                .SelectMany(d => d.Operations).All(op => op.OpResult != OperationResult.NotExecuted);
             buttonCancel.Enabled = idle;
         }
 
