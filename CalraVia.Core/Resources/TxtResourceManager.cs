@@ -32,6 +32,11 @@ namespace CalraVia.Core.Resources
         /// <summary>The text of the key, or null if the file lacks it.</summary>
         public override string GetString(string name)
         {
+            return Lookup(name);
+        }
+
+        string Lookup(string name)
+        {
             string value;
             return _strings.TryGetValue(name, out value) ? value : null;
         }
@@ -39,13 +44,13 @@ namespace CalraVia.Core.Resources
         /// <summary>The text of the key formatted with args, or null if the file lacks it.</summary>
         public string GetString(string name, params object[] args)
         {
-            string value = GetString(name);
+            string value = Lookup(name);
             return value == null || args.Length == 0 ? value : string.Format(value, args);
         }
 
         public override string GetString(string name, CultureInfo culture)
         {
-            return GetString(name);
+            return Lookup(name);
         }
     }
 }
