@@ -16,8 +16,6 @@ namespace CalraVia.Data.Backoffice.DBManager_WPF
 {
     using System.Windows.Navigation;
 
-    public delegate void stopDeviceWizard(bool doSave);
-
     /// <summary>
     /// Logica di interazione per BackOfficeWizard.xaml
     /// </summary>

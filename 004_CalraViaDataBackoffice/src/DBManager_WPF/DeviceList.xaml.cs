@@ -77,10 +77,10 @@ namespace CalraVia.Data.Backoffice.DBManager_WPF
             deviceFirmwareTa.FillByDevice(dataSet.DeviceFirmware);
 
             {
-                List<Localization> localizations = (CalraVia.Data.Backoffice.Wizard.Firmware.GetLocalizations());
+                List<Wizard.Localization> localizations = (CalraVia.Data.Backoffice.Wizard.Firmware.GetLocalizations());
                 foreach (DataRow item in dataSet.DeviceFirmware)
                 {
-                    foreach (Localization localization in localizations)
+                    foreach (Wizard.Localization localization in localizations)
                     {
                         if (localization.Code == item[dataSet.Firmware.LocalizationLevelColumn.ColumnName].ToString())
                         {

@@ -241,7 +241,7 @@ namespace CalraVia.Data.Backoffice.Wizard {
 		/// </summary>
 		/// <param name="sender"></param>
 		/// <param name="e"></param>
-		private void deviceDataForm_AddingNewItem(object sender, AddingNewItemEventArgs e) {
+		private void deviceDataForm_AddingNewItem(object sender, Telerik.Windows.Controls.Data.DataForm.AddingNewItemEventArgs e) {
 			_caller.IsUpdating = true;
 		}
 

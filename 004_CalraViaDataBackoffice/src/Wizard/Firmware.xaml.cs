@@ -13,7 +13,6 @@ namespace CalraVia.Data.Backoffice.Wizard
     using System.Windows.Data;
     using Telerik.Windows.Controls;
     using Telerik.Windows.Controls.Data.DataForm;
-    using Telerik.Windows.Controls.Input;
 
 /// <summary>
     /// Interaction logic for Firmware.xaml

@@ -6,7 +6,6 @@ using System.Windows.Controls;
 
 using CalraVia.Data.Backoffice.Database;
 using CalraVia.Data.Backoffice.DBManager_WPF;
-using CalraVia.Data.Backoffice.DBManager_WPF.Database;
 
 using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.Data.DataForm;
@@ -382,7 +381,7 @@ namespace CalraVia.Data.Backoffice.Wizard
             _caller.IsUpdating = true;
         }
 
-        private void languageDataForm_AddingNewItem(object sender, AddingNewItemEventArgs e)
+        private void languageDataForm_AddingNewItem(object sender, Telerik.Windows.Controls.Data.DataForm.AddingNewItemEventArgs e)
         {
             _caller.IsUpdating = true;
         }

@@ -320,7 +320,7 @@ namespace CalraVia.Data.Backoffice.Wizard
         /// </summary>
         /// <param name="sender">The RadDataForm</param>
         /// <param name="e">Adding new item event arguments</param>
-        private void fileDataForm_AddingNewItem(object sender, AddingNewItemEventArgs e)
+        private void fileDataForm_AddingNewItem(object sender, Telerik.Windows.Controls.Data.DataForm.AddingNewItemEventArgs e)
         {
             _caller.IsUpdating = true;
         }
