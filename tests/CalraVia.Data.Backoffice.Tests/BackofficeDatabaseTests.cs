@@ -208,7 +208,7 @@ namespace CalraVia.Data.Backoffice.Tests
             catalog.Code = "X1";
             Assert.NotEmpty(db.ValidateCatalog(catalog));
 
-            package.GL = 2;
+            package.GL = "2";
             Assert.NotEmpty(db.ValidatePackage(package));
             Db.UnicodeRangeRow range = db.UnicodeRange.Single();
             range.Min = "0050";

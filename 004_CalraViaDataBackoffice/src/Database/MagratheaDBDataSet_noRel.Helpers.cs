@@ -111,7 +111,7 @@ namespace CalraVia.Data.Backoffice.Database
         public string ValidateFirmware(FirmwareRow row)
         {
             string result = ValidateRequired(row);
-            if (result.Length == 0 && !(row["LocalizationLevel"].Equals(1) || row["LocalizationLevel"].Equals(2)))
+            if (result.Length == 0 && !(row["LocalizationLevel"].Equals("1") || row["LocalizationLevel"].Equals("2")))
                 result = "Localization level must be 1 or 2.";
             return result;
         }

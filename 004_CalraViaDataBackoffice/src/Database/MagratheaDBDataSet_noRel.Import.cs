@@ -74,7 +74,8 @@ namespace CalraVia.Data.Backoffice.Database
         public int UpdatePackage(int firmwareId, int uniSetId, Loc oldLoc)
         {
             XElement element = oldLoc.Root.Element("Package");
-            int gl = (int)element.Attribute("GL"), version = (int)element.Attribute("Version"),
+            string gl = (string)element.Attribute("GL");
+            int version = (int)element.Attribute("Version"),
                 release = (int)element.Attribute("Release"), build = (int)element.Attribute("Build");
             PackageRow row = GetPackagesTiedToFirmware(firmwareId)
                 .FirstOrDefault(p => p.GL == gl && p.Version == version && p.Release == release && p.Build == build);

@@ -93,7 +93,8 @@ namespace CalraVia.Data.Backoffice.Database
                 Column("Version", typeof(int), true);
                 Column("Release", typeof(int), true);
                 Column("Build", typeof(int), true);
-                Column("LocalizationLevel", typeof(int), true, 1);
+                // text, as the level's combo box gives it (Localization.Code)
+                Column("LocalizationLevel", typeof(string), true, "1");
                 Key("Id");
             }
         }
@@ -130,7 +131,8 @@ namespace CalraVia.Data.Backoffice.Database
             {
                 Column("Id", typeof(int), true);
                 Column("Name", typeof(string), true);
-                Column("GL", typeof(int), true);
+                // text, as the GL combo box gives it (LangPackCmbItem.GL)
+                Column("GL", typeof(string), true);
                 Column("Version", typeof(int), true);
                 Column("Release", typeof(int), true);
                 Column("Build", typeof(int), true);
@@ -144,7 +146,7 @@ namespace CalraVia.Data.Backoffice.Database
             internal PackageRow(DataRowBuilder b) : base(b) { }
             public int Id { get { return Get<int>("Id"); } set { Set("Id", value); } }
             public string Name { get { return Get<string>("Name"); } set { Set("Name", value); } }
-            public int GL { get { return Get<int>("GL"); } set { Set("GL", value); } }
+            public string GL { get { return Get<string>("GL"); } set { Set("GL", value); } }
             public int Version { get { return Get<int>("Version"); } set { Set("Version", value); } }
             public int Release { get { return Get<int>("Release"); } set { Set("Release", value); } }
             public int Build { get { return Get<int>("Build"); } set { Set("Build", value); } }
