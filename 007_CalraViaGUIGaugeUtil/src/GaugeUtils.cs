@@ -1,5 +1,4 @@
 using CalraVia.Core.Logging;
-using CalraVia.Core.Logging.Layouts;
 using CalraVia.Core.Resources;
 using CalraVia.Core.Utils;
 using System.IO;

@@ -1,11 +1,8 @@
 namespace CalraVia.BTValidityManagerWpf {
     using CalraVia.BTValidityManagerWpf.Converter;
     using CalraVia.BTValidityManagerWpf.Utility;
-    using CalraVia.Core.Grids.GridView;
     using CalraVia.Core.Validation.ProjectsValidity;
     using CalraVia.GUI.CommonComponents.Grids.TelerikGridView;
-    using CalraVia.GUI.CommonComponents.src.Grids.TelerikGridView;
-    using CalraVia.GUI.CommonComponents.Utility;
     using CalraVia.GUI.Template.v2;
     using System;
     using System.Collections;
@@ -24,8 +21,6 @@ namespace CalraVia.BTValidityManagerWpf {
     using Telerik.Windows;
     using Telerik.Windows.Controls;
     using Telerik.Windows.Controls.GridView;
-    using Telerik.Windows.Controls.Navigation;
-    using Telerik.Windows.Data;
 
     public partial class BTValidity : UserControl, IComponentConnector {
         private const string _radTabItemPrefix = "radTabItem_";

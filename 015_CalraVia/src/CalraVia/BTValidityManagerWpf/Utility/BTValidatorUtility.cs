@@ -1,9 +1,5 @@
 using CalraVia.Core;
-using CalraVia.Core.ConfUtils;
-using CalraVia.Core.Installer;
-using CalraVia.Core.Xml;
 using CalraVia.Core.Resources;
-using CalraVia.Core.ISS.Objects;
 using CalraVia.Core.Utils;
 using CalraVia.Core.Validation.ProjectsValidity;
 using CalraVia.Core.Logging;
