@@ -23,7 +23,7 @@ using CalraVia.Core.Resources;
 using CalraVia.SdcComponent.Interfaces;
 using CalraVia.Core.ParametersManagement;
 using CalraVia.Core.Validation.ProjectsValidity;
-using CalraVia.Database.Manager.src;
+using DatabaseManager = CalraVia.Database.Manager.src.DatabaseManager;
 using CalraVia.Localizer.Manager;
 using CalraVia.SdcComponent;
 using CalraVia.SDC.Gui;
@@ -1216,6 +1216,7 @@ namespace CalraVia.SDC
             SDCComponent wI = (compObj as SDCComponent);
             wI.Id = ctrl.Id;
             wI.StepId = ctrl.StepId;
+            wI.XmlIsolated = c.XmlIsolated;
 
             SetCustomProperties(wI, c);
 
