@@ -81,7 +81,7 @@ namespace CalraVia.BTValidityManagerWpf.Tests
                 new Dictionary<string, object> { { "ownerIds", new List<int> { -100 } }, { "guid", ProjectA } }));
             _mgr.Update(Group());
             Assert.Equal(new[] { "a error", "a warning" }, Shown().Select(m => m.Desc));
-            Assert.Equal(new[] { Severity.Error, Severity.Warning }, Shown().Select(m => m.MsgType));
+            Assert.Equal(new[] { Severity.Error, Severity.Warning }, Shown().Select(m => m.MsgType).ToArray());
         }
 
         [Fact]
