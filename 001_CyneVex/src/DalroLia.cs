@@ -56,8 +56,14 @@ namespace CyneVex
         INTERF_AUTOM_L3 = 10, INTERF_AUTOM_L4 = 11, INTERF_AI_L3 = 12, INTERF_MM_L2 = 13, INTERF_MM_L3 = 14, INTERF_VCT_8_L2 = 15,
         INTERF_VCT_8_L3 = 16, TEL = 17, LIGHT_M = 18, VCT_IP = 19, ENERGY_CTRL = 20
     };
-    public enum ConfigModeEnum { PhyConf = 0, VirtConf = 1, AdvConf = 2 };
-    public enum ConfigTypeEnum { CollectionConf = 1, PunctualAddrConf = 2, GroupConf = 3, ModeConf = 4 };
+    public enum ConfigModeEnum
+    {
+        PhyConf = 0, VirtConf = 1, AdvConf = 2,
+        // names of the same modes in other pieces
+        StandAlone = PhyConf, Virtualised = VirtConf, enConfMode_Advanced = AdvConf, Advanced = AdvConf, Adv = AdvConf, AdvanceD = AdvConf,
+        HiddenD = 3, MixedD = 4, SmartInstall = 5, CompleteSmartInstall = 6, PartialSmartInstall = 7, PresetConfig_AMB_AUT = 8, PresetConfig_ZONE_T = 9
+    };
+    public enum ConfigTypeEnum { CollectionConf = 1, PunctualAddrConf = 2, GroupConf = 3, ModeConf = 4, Filter = 5, AutomaticAddressing = 6, PresetConfig_AMB_AUT = 7, PresetConfig_ZONE_T = 8 };
     public enum ConfStatus { Configured = 1, Not_Configured = 2, Uknown = 3 };
     public enum GeneralStatus { Ok = 1, Warning = 2, Error = 3, Uknown = 4 };
     public enum ScanStatus { Found = 1, Not_Found = 2, Uknown = 3 };

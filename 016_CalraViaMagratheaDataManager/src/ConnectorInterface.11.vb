@@ -138,17 +138,6 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-    ''' <summary>
-    ''' Zero is success, 1 is nothing found, and negative values are failures.
-    ''' </summary>
-    Public Enum enListDeviceByGateway
-        enNoError = 0 ' elenco di dispositivo trovati 
-        enNoData = 1 ' nessun dispositivo trovato
-        enGenericError = -1  'errore generico
-        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
-        enProjectNotinitialise = -3  ' project non inizializzato
-        enBusy = -4
-    End Enum
 
 
     ''' <summary>
@@ -270,14 +259,6 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-    Public Enum enListBusByGateway
-        enNoError = 0 ' elenco di trovati 
-        enNoData = 1 ' nessuno trovato
-        enGenericError = -1  'errore generico
-        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
-        enProjectNotinitialise = -3  ' project non inizializzato
-        enBusy = -4
-    End Enum
 
 
     ''' <summary>
@@ -393,19 +374,6 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-    ''' <summary>
-    ''' enBusNottrovati is the only positive code besides enNodata, so callers cannot treat every
-    ''' positive value as no data.
-    ''' </summary>
-    Public Enum enListBusByBus
-        enNoError = 0
-        enNodata = 1
-        enGenericError = -1  'errore generico
-        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
-        enProjectNotinitialise = -3  ' project non inizializzato
-        enBusy = -4
-        enBusNottrovati = 2
-    End Enum
 
     ''' <summary>
     ''' Per ricavare i Bus collegati 

@@ -48,7 +48,7 @@ Partial Public Class ConnectorInterface
 
             ' The destination bus is the first bus that contains the requested system.
             Dim TmpObjectList = From aBus In lcCacheBTInstallation.GetBTBuss() _
-                            , System In aBus.GetSystems() _
+                            , System In aBus.GetBTSystems() _
                             Where System.ID_RT_System = ID_RT_SYSTEM _
                             Select aBus
 
@@ -104,7 +104,7 @@ Partial Public Class ConnectorInterface
                         Dim ID_SYSTEM_DST As Integer
 
                         Dim TmpSId = From SrchBus In lcCacheBTInstallation.GetBTBuss() _
-                                     , SrchSystem In SrchBus.GetSystems() _
+                                     , SrchSystem In SrchBus.GetBTSystems() _
                                      Where SrchSystem.ID_RT_System = KO.ID_RT_System _
                                      Select SrchSystem
 
@@ -118,7 +118,7 @@ Partial Public Class ConnectorInterface
                                 ' ID_RT_SYSTEM_DST. A new system is created on the destination bus
                                 ' only when no bus has one.
                                 Dim TmpId = From SrchBus In lcCacheBTInstallation.GetBTBuss() _
-                                            , BTS In SrchBus.GetSystems() _
+                                            , BTS In SrchBus.GetBTSystems() _
                                             Where CType(BTS, CatalogueBTSystem).ID_System = CType(aSystem, CatalogueBTSystem).ID_System _
                                             Select BTS
 
@@ -149,8 +149,8 @@ Partial Public Class ConnectorInterface
 
                                 Ins2Log("ACTMoveDeviceToBus", String.Format("Found source collection"))
                                 Dim TmpCol = From SrchBus In lcCacheBTInstallation.GetBTBuss() _
-                                             , SrchSystem In SrchBus.GetSystems() _
-                                             , SrchCollection In SrchSystem.GetCollections() _
+                                             , SrchSystem In SrchBus.GetBTSystems() _
+                                             , SrchCollection In SrchSystem.GetBTCollections() _
                                              Where SrchCollection.ID_RT_Collection = KO.ID_RT_Collection _
                                              Select SrchCollection
 
@@ -179,8 +179,8 @@ Partial Public Class ConnectorInterface
                                         ' is tried. If the database check rejects it, the whole
                                         ' move is aborted rather than trying the next.
                                         Dim TmpCollDest = From SrchBus In lcCacheBTInstallation.GetBTBuss() _
-                                                     , SrchSystem In SrchBus.GetSystems() _
-                                                     , SrchCollection In SrchSystem.GetCollections() _
+                                                     , SrchSystem In SrchBus.GetBTSystems() _
+                                                     , SrchCollection In SrchSystem.GetBTCollections() _
                                                      Where SrchCollection.Collection_type = Out_Collection_type _
                                                      And SrchCollection.key_conf_collection = Out_key_conf_collection _
                                                      And SrchCollection.key_value_collection = Out_key_value_collection _
@@ -351,7 +351,7 @@ Partial Public Class ConnectorInterface
                         Select Device
 
                     If SearchDevice.Count > 0 Then
-                        For Each Devices In SearchDevice
+                        For Each Devices As BTDevice In SearchDevice
                             Devices.ID_RT_Bus = Loc_ID_RT_BUS
                             Devices.ID_RT_System = MainSystem
                             BTDevice.ID_RT_Bus = Loc_ID_RT_BUS
@@ -438,7 +438,7 @@ Partial Public Class ConnectorInterface
                 ' If several cached devices share the ID, the status of the last one is returned.
                 ' Status is left unchanged on every result other than enNoError.
                 If TmpObjectList.Count > 0 Then
-                    For Each Devices In TmpObjectList
+                    For Each Devices As BTDevice In TmpObjectList
                         Status = Devices.DevGeneralStatus
                     Next
                     Ins2Log("ReadDeviceStatus", String.Format("For ID_RT_DEVICE:{0} Status:{1}", ID_RT_DEVICE, Status))

@@ -42,7 +42,7 @@ Partial Public Class ConnectorInterface
             ' Pairs each cached device with each of its key objects whose ID_RT_OBJECT matches. A
             ' device can appear more than once.
             Dim Devices = From Devicekey In lcCacheBtDevice
-                          From QueryKO In Devicekey.Key_Object
+                          From QueryKO In Devicekey.KeyObjects
                           Where QueryKO.ID_RT_OBJECT = ID_RT_OBJECT
                           Select QueryKO, QueryDevice = Devicekey
 

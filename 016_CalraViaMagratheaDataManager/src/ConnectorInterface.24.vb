@@ -21,9 +21,9 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ActionRetriveCatalogKeyObject", "Start")
             Dim Lc_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enGetCatalogueKeyObjectGeneralData = lcSqlConnector.GetCatalogueKeyObjectGeneralData(DictionaryIn, Lc_DS)
+            Dim result As SqlConnector.enGetCatalogueKeyObjectGeneralData = lcSqlConnector.GetCatalogueKeyObjectGeneralData(DictionaryIn, Lc_DS)
             Select Case result
-                Case SQLConnector.SqlConnector.enGetCatalogueKeyObjectGeneralData.OK
+                Case SqlConnector.enGetCatalogueKeyObjectGeneralData.OK
                     KeyObjectData = New CatalogueKeyObject
                     Dim dt_CalraVia_Object_Keyconf As DataTable = Nothing
                     ' This table feeds the hidden-link join, which only runs inside the KOCONF
@@ -178,7 +178,7 @@ Partial Public Class ConnectorInterface
                     Next
                     Ins2Log("ActionRetriveCatalogKeyObject", "Procedure Ok")
                     Return True
-                Case SQLConnector.SqlConnector.enGetCatalogueKeyObjectGeneralData.NO_DATA_RESPONSE
+                Case SqlConnector.enGetCatalogueKeyObjectGeneralData.NO_DATA_RESPONSE
                     Ins2Log("ActionRetriveCatalogKeyObject", "No data")
                     Return False
                 Case Else
@@ -197,11 +197,11 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ACTGetBusses", "Start")
             Dim CL_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListBus(myDictionary, CL_DS)
+            Dim result As SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListBus(myDictionary, CL_DS)
 
             Select Case result
 
-                Case SQLConnector.SqlConnector.enGetCatalogueListBus.OK
+                Case SqlConnector.enGetCatalogueListBus.OK
                     Dim ListBus_DT As DataTable = CL_DS.Tables("LIST_BUS")
                     Dim Lc_Dr As DataRow
                     Dim Bus As CyneVex.CatalogueBTBus
@@ -262,11 +262,11 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ACTGetSystem", "Start")
             Dim CL_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListSystem(myDictionary, CL_DS)
+            Dim result As SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListSystem(myDictionary, CL_DS)
 
             Select Case result
 
-                Case SQLConnector.SqlConnector.enGetCatalogueListBus.OK
+                Case SqlConnector.enGetCatalogueListBus.OK
                     Dim ListSystem_DT As DataTable = CL_DS.Tables("LIST_SYSTEM")
                     Dim Lc_Dr As DataRow
                     Dim System As CyneVex.CatalogueBTSystem
@@ -366,9 +366,9 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ActionRetrivePictureDevice", "Start")
             Dim Lc_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enResultGetDeviceCataloguePic = lcSqlConnector.GetDeviceCataloguePic(DictionaryIn, Lc_DS)
+            Dim result As SqlConnector.enResultGetDeviceCataloguePic = lcSqlConnector.GetDeviceCataloguePic(DictionaryIn, Lc_DS)
             Select Case result
-                Case SQLConnector.SqlConnector.enResultGetDeviceCataloguePic.OK
+                Case SqlConnector.enResultGetDeviceCataloguePic.OK
                     ' Pictures is replaced, not appended to.
                     Pictures = New List(Of String)
                     For Each Lc_DT As DataTable In Lc_DS.Tables
@@ -391,7 +391,7 @@ Partial Public Class ConnectorInterface
                     Next
                     Ins2Log("ActionRetrivePictureDevice", "Procedure Ok")
                     Return True
-                Case SQLConnector.SqlConnector.enResultGetDeviceCataloguePic.NO_DATA_RESPONSE
+                Case SqlConnector.enResultGetDeviceCataloguePic.NO_DATA_RESPONSE
                     Ins2Log("ActionRetrivePictureDevice", "No data")
                     Return False
                 Case Else
@@ -437,11 +437,11 @@ Partial Public Class ConnectorInterface
             ' The database write comes first and the cache is touched only on OK, so
             ' lcCacheBTInstallation never gains a bus the database did not accept. The apartment
             ' comes from lcID_APARTMENT; ID_BUS and NAME go only to the cached object.
-            Dim result As SQLConnector.SqlConnector.enResultSetNewBus = lcSqlConnector.SetNewBus(lcID_APARTMENT, BusType, Level, User_Descr, ID_RT_BUS, Progressive)
+            Dim result As SqlConnector.enResultSetNewBus = lcSqlConnector.SetNewBus(lcID_APARTMENT, BusType, Level, User_Descr, ID_RT_BUS, Progressive)
 
             Select Case result
 
-                Case SQLConnector.SqlConnector.enResultSetNewBus.OK
+                Case SqlConnector.enResultSetNewBus.OK
 
                     Dim BusRT_Obj As New CyneVex.BTBus
                     CType(BusRT_Obj, ABaseBus).Desc = User_Descr

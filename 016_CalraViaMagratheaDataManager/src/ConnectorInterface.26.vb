@@ -6,16 +6,6 @@ Imports FWBL
 Partial Public Class ConnectorInterface
 
 #Region "Action"
-    ''' <summary>
-    ''' Result of ACTInsertDevice. Only enNoError means the device was committed.
-    ''' </summary>
-    Private Enum enRetriveNewDevice
-        enNoError
-        enGenericError
-        enDataInputError
-        enKeyObjectMissing
-        enID_RT_SYSTEMnotValid
-    End Enum
 
     ''' <summary>
     ''' Adds BTDevice to the project, filling in its bus, system, key objects and conf values in

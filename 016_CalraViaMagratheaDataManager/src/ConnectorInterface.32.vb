@@ -37,10 +37,10 @@ Partial Public Class ConnectorInterface
             ' Yields one room ID per matching device, so a room repeats once for each of its
             ' devices.
             Dim oQueryDev As IEnumerable(Of Integer) = (From d In lcCacheBtDevice
-                                      Join b In lcCacheBTInstallation.GetBTBuss On d.BUS_ID _
-                                      Equals b.busId
+                                      Join b In lcCacheBTInstallation.GetBTBuss On d.ID_RT_Bus _
+                                      Equals b.ID_RT_Bus
                                       Where b.type = t1Buss Or b.type = t2Buss
-                                      Select d.ROOM_ID)
+                                      Select d.ID_RT_Room)
 
             ' With no matching devices nothing is added and the result is still True.
             If oQueryDev.Count > 0 Then

@@ -401,7 +401,7 @@ Partial Public Class ConnectorInterface
                     ' only from the bus matched above.
                     BTBusArrayQuery = _
                         From bt In lcCacheBTInstallation.GetBTBuss _
-                        From bts In bt _
+                        From bts In bt.GetBTSystems _
                         Where bts.Type.Equals(ID_SYSTEM) _
                         Select bts
 

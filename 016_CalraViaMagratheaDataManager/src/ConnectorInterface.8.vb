@@ -339,7 +339,7 @@ Partial Public Class ConnectorInterface
             ' a device with two such keys is added twice.
             Dim dv = From d In lcCacheBtDevice
                       From c In d.KeyObjects
-                      From kcfg In c.ConfKeys
+                      From kcfg In c.GetBTKConfs
                      Where kcfg.ID_RT_Group = CInt(_ID_RT_Group)
                    Select d
 

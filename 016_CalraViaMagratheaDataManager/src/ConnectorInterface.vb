@@ -573,18 +573,6 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-    'Restituisce il dettaglio di un device di catalogo in termini di classe CatalogueBTDevice
-    Public Function RetriveDeviceCatalogueDetail(ByVal DeviceCode As String, ByVal Id_system As Integer, ByRef Device As CatalogueBTDevice, ByRef Unique As Boolean) As enRetriveDeviceCatalogueDetail
-
-        If lcBusy Then
-            Return enRetriveDeviceCatalogueDetail.enBusy
-        End If
-
-        Dim Risultato As enRetriveDeviceCatalogueDetail = ACTRetriveDeviceCatalogueDetail(DeviceCode, Id_system, Device, Unique)
-
-        Return Risultato
-
-    End Function
 
 #End Region
 

@@ -29,8 +29,8 @@ Partial Public Class ConnectorInterface
             ' A missing device cache is reported as enNoData, the same as an unknown ID.
             If Not lcCacheBtDevice Is Nothing Then
 
-                Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyList _
-                                  Where KeyObject.Keyo_RT_Keyo_ID = ID_RT_KeyObject _
+                Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyObjects _
+                                  Where KeyObject.ID_RT_Object = ID_RT_KeyObject _
                                   Select KeyObject)
 
 
@@ -234,8 +234,8 @@ Partial Public Class ConnectorInterface
 
                 Case CyneVex.Error_History.Error_History_TypeEnum.KeyObject
 
-                    Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyList _
-                                    Where KeyObject.Keyo_RT_Keyo_ID = ID _
+                    Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyObjects _
+                                    Where KeyObject.ID_RT_Object = ID _
                                     Select KeyObject)
 
 

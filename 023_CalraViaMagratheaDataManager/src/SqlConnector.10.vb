@@ -468,6 +468,9 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        RecordModified = enNoError
+        NewValidRecord = enNoError
+        OK = enNoError
     End Enum
     Public Enum enResultSetNewSystem
         enNoError = 0
@@ -527,6 +530,9 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        Ok = enNoError
+        Result = enNoError
+        NoData = enNoData
     End Enum
 
     ''' <summary>
@@ -538,12 +544,15 @@ Partial Public Class SqlConnector
         enGenericError = -1
         enNoData = -2
         enDbDataError = -4
+        NoError = enNoError
+        Success = enNoError
     End Enum
     Public Enum enResultGetCONF_SYMBOL_REFbyKey_System
         enNoError = 0
         enGenericError = -1
         enNoData = -2
         enDbDataError = -4
+        enItemNotFound = enNoData
     End Enum
 
     Public Enum enResultListCollection
@@ -551,6 +560,7 @@ Partial Public Class SqlConnector
         enGenericError = -1
         enNoData = -2
         enDbDataError = -4
+        EndProcessOk = enNoError
     End Enum
 #End Region
 
@@ -561,6 +571,7 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        OK = enNoError
     End Enum
 
     Public Enum enResultUpdateBox4Device_KO
@@ -608,6 +619,7 @@ Partial Public Class SqlConnector
         enGenericError = -1
         enNoData = -2
         enDbDataError = -4
+        EndProcessOk = enNoError
     End Enum
     Public Enum enResultInsertNewKeyObject
         enNoError = 0
@@ -615,43 +627,14 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        OK = enNoError
     End Enum
 
 
-    Public Enum enGetReadStatusLog
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enGetListStatusLog
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
 
 
-    Public Enum enGetReadDeviceStatus
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
-    Public Enum enGetReadKeyOStatus
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
 
-    Public Enum enSetUpdateStatus
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
+
     Public Enum enGetFamily
         enNoError = 0
         enGenericError = -1
@@ -662,13 +645,6 @@ Partial Public Class SqlConnector
 #End Region
 
 #Region " Enumerators "
-    Public Enum enLoadInstallation
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDictionaryError = -3
-        enDbDataError = -4
-    End Enum
 
     Public Enum enGetAllowedVirginKeyObject4Device
         enNoError = 0
@@ -676,6 +652,7 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        Success = enNoError
     End Enum
     Public Enum enGetAllowedKeyObject4VirginKeyO
         enNoError = 0
@@ -683,13 +660,7 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
-    End Enum
-    Public Enum enDeleteKeyObject
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDictionaryError = -3
-        enDbDataError = -4
+        Success = enNoError
     End Enum
 
     Public Enum enGetCatalogueKeyObjectGeneralData
@@ -698,6 +669,8 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        OK = enNoError
+        NO_DATA_RESPONSE = enNoData
     End Enum
 
     Public Enum enGetCatalogueCollection4KeyObject
@@ -706,6 +679,7 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        enItemNotFound = enNoData
     End Enum
 
     Public Enum enGetCatalogueListBus
@@ -714,6 +688,7 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        OK = enNoError
     End Enum
 
     Public Enum enGetCatalogueListSystem
@@ -724,13 +699,6 @@ Partial Public Class SqlConnector
         enDbDataError = -4
     End Enum
 
-    Public Enum enGetRT_AS_BUS_INTERFACE
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDictionaryError = -3
-        enDbDataError = -4
-    End Enum
 
     Public Enum enResultUpdateBusInterface_Address
         enNoError = 0
@@ -754,6 +722,7 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        enItemNoFound = enNoData
     End Enum
 
     Public Enum enGetListAddressForCollection
@@ -762,6 +731,7 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        enItemNoFound = enNoData
     End Enum
 
     Public Enum enGetListAllowedKeyObject4Device
@@ -778,6 +748,8 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDictionaryError = -3
         enDbDataError = -4
+        OK = enNoError
+        NO_DATA_RESPONSE = enNoData
     End Enum
 #End Region
 
@@ -838,6 +810,14 @@ Partial Public Class SqlConnector
     Public Enum enXMLType
         XML_L3 = 1
         XML_L2 = 2
+        Livello3 = XML_L3
+        IsL3 = XML_L3
+        XMLType_3 = XML_L3
+        XML25 = XML_L3
+        Livello2 = XML_L2
+        IsL2 = XML_L2
+        xmlfrontcontroll = XML_L3
+        xmlcache = XML_L2
     End Enum
 #End Region
 

@@ -87,6 +87,7 @@ Partial Public Class SqlConnector
         enNoError = 0
         enGenericError = 1
         enNoData = 2
+        enLibNotinitialize = 3
     End Enum
 
     ''' <summary>
