@@ -6,7 +6,7 @@ namespace CyneVex
     /// A key object (function) of a device of the plant (table RT_OBJECT).
     /// </summary>
     [Serializable]
-    public class KeyObject : DefaultKeyObject
+    public class KeyObject : CatalogueKeyObject
     {
         public int ID_RT_Object { get; set; }
         public int ID_RT_Device { get; set; }

@@ -271,7 +271,7 @@ Partial Public Class ConnectorInterface
 
                     Dim ModobjCounterTMP As Integer = 0
 
-                    Dim QIModObjcounter As EnumerableRowCollection(Of Integer) = lcDT_AS_DEVICE_SYSTEM.AsEnumerable.Where(Function(x As DataRow) x("Id_device") = ID_DeviceCatalogue).Select(Function(x As DataRow) CType(x("ModObj"), Integer))
+                    Dim QIModObjcounter As EnumerableRowCollection(Of Integer) = lcDT_AS_DEVICE_SYSTEM.AsEnumerable.Where(Function(x As DataRow) x("Id_device") = ID_DeviceCatalogue).Select(Function(x As DataRow) CType(x("device_modobj"), Integer))
 
                     ' Counts distinct ModObj values, for example rows with 5, 5 and 7 give 2,
                     ' while the loop below adds one entry per row.

@@ -221,32 +221,36 @@ Partial Public Class ConnectorInterface
             ' device code alone.
             If Id_Device <> -1 Then
                 Ins2Log("GetID_Device", "Query with ID_Device:" & Id_Device)
-                ' Every branch sorts by Order_On_Page ascending, then id_Device descending. A
+                ' Every branch sorts by progressive ascending, then id_Device descending. A
                 ' null in either column throws while sorting, and the function returns False.
-                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where row.Item("id_Device") = Id_Device Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where row.Item("id_Device") = Id_Device Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
             ElseIf Id_System <> -1 And ObjectModel <> -1 Then
                 If id_Brand <> -1 And Id_Line <> -1 Then
                     Ins2Log("GetID_Device", String.Format("Query with ID_System:{0} ModObj{1} id_Brand:{2} Id_Line:{3}", Id_System, ObjectModel, id_Brand, Id_Line))
-                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("OBJECT_MODEL") = ObjectModel And row.Item("id_Brand") = id_Brand And row.Item("id_Line") = Id_Line) Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("modobj") = ObjectModel And row.Item("id_Brand") = id_Brand And row.Item("id_Line") = Id_Line) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
                 ElseIf id_Brand <> -1 Then
                     Ins2Log("GetID_Device", String.Format("Query with ID_System:{0} ModObj{1} id_Brand:{2}", Id_System, ObjectModel, id_Brand))
-                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("OBJECT_MODEL") = ObjectModel And row.Item("id_Brand") = id_Brand) Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("modobj") = ObjectModel And row.Item("id_Brand") = id_Brand) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
                 ElseIf Id_Line <> -1 Then
                     Ins2Log("GetID_Device", String.Format("Query with ID_System:{0} ModObj{1} Id_Line:{2}", Id_System, ObjectModel, Id_Line))
-                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("OBJECT_MODEL") = ObjectModel And row.Item("id_Line") = Id_Line) Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("modobj") = ObjectModel And row.Item("id_Line") = Id_Line) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
                 Else
                     Ins2Log("GetID_Device", String.Format("Query with ID_System:{0} ModObj{1}", Id_System, ObjectModel))
-                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("OBJECT_MODEL") = ObjectModel) Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                    myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_system") = Id_System And row.Item("modobj") = ObjectModel) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
                 End If
             ElseIf DeviceCode <> "" And Id_System <> -1 Then
                 Ins2Log("GetID_Device", String.Format("Query with DeviceCode:{0} Id_System{1}", DeviceCode, Id_System))
-                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("DeviceCode") = DeviceCode And row.Item("id_system") = Id_System) Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("code") = DeviceCode And row.Item("id_system") = Id_System) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
             ElseIf DeviceCode <> "" Then
                 Ins2Log("GetID_Device", "Query with DeviceCode:" & DeviceCode)
-                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("DeviceCode") = DeviceCode) Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("code") = DeviceCode) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
             ElseIf Id_Device <> -1 Then
                 Ins2Log("GetID_Device", "Query with ID_Device:" & Id_Device)
-                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_Device") = Id_Device) Order By CInt(row.Item("Order_On_Page")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (row.Item("id_Device") = Id_Device) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
+            ElseIf MakeList <> -1 Then
+                ' The whole list, only the visible devices when asked.
+                Ins2Log("GetID_Device", "Query for the device list")
+                myQuery = From row In lcDT_EN_DEVICE.AsEnumerable Where (Visible = -1 OrElse CBool(row.Item("visible")) = CBool(Visible)) Order By CInt(row.Item("progressive")) Ascending, CInt(row.Item("id_Device")) Descending Select row
             End If
 
             ' myQuery stays Nothing when no supported filter combination is given, for example

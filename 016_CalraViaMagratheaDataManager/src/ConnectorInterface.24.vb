@@ -106,14 +106,11 @@ Partial Public Class ConnectorInterface
                                         If _Dt_CALRAVIA_KCONF_VALUES IsNot Nothing Then
                                             Dim _BtValues_DatarRow As EnumerableRowCollection(Of DataRow) = Nothing
 
-                                            ' Values belong to a conf through their key_conf
-                                            ' matching the conf's idx column, not its ID, and are
-                                            ' listed in ascending po order. The query runs lazily
-                                            ' in the For Each below; a DBNull key_conf or po
-                                            ' throws there and fails the whole key object.
+                                            ' Values belong to a conf through its key_conf name and are listed in ascending
+                                            ' range progressive. The query runs lazily in the For Each below.
                                             _BtValues_DatarRow = (From Row In _Dt_CALRAVIA_KCONF_VALUES
-                                                               Where Row.Field(Of Integer)("key_conf") = Lc_DR.Item("idx")
-                                                               Order By CType(Row.Field(Of Integer)("po").ToString(), Integer)).Select(Function(row) row)
+                                                               Where Row.Field(Of String)("key_conf") = Lc_DR.Item("key_conf")
+                                                               Order By Row.Field(Of Integer)("Progressive")).Select(Function(row) row)
 
                                             Dim BTCOnfvalues_obj As BTConfValue = Nothing
                                             For Each LcDr_BTvalue As DataRow In _BtValues_DatarRow
@@ -206,17 +203,14 @@ Partial Public Class ConnectorInterface
                     Dim Lc_Dr As DataRow
                     Dim Bus As CyneVex.CatalogueBTBus
 
-                    ' Only LIST_BUS rows whose id_bus_type appears in lcDT_EN_BUS are kept; buses
-                    ' of other types are dropped.
-                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_BUS Join Row2 In ListBus_DT On Row1.Field(Of Integer)("Id_Type_Bus") Equals Row2.Field(Of Integer)("id_bus_type")
-                                      Select Row2)
+                    ' Each bus id of LIST_BUS is joined to its catalogue row of lcDT_EN_BUS, which holds
+                    ' the columns read below.
+                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_BUS Join Row2 In ListBus_DT On Row1.Field(Of Integer)("id_bus") Equals Row2.Field(Of Integer)("id_bus")
+                                      Select Row1)
 
 
                     Buses = New List(Of CyneVex.CatalogueBTBus)
-                    ' DataRow does not override Equals, so Distinct only drops the same row object
-                    ' returned twice. The join returns such repeats when lcDT_EN_BUS holds several
-                    ' rows with one Id_Type_Bus. Example: two rows of type 3 make each type-3 bus
-                    ' appear twice, and Distinct keeps one.
+                    ' Distinct drops the same catalogue row returned twice.
                     For Each Lc_Dr In Lc_Dr_Join.Distinct
                         Bus = New CyneVex.CatalogueBTBus
 
@@ -272,10 +266,10 @@ Partial Public Class ConnectorInterface
                     Dim System As CyneVex.CatalogueBTSystem
 
                     ' There is no Distinct here, so each lcDT_EN_SYSTEM row sharing an ID_SYSTEM
-                    ' adds another copy of the matching system. A DBNull in ID_SYSTEM or SYS_LK
+                    ' adds another copy of the matching system. A DBNull in ID_SYSTEM
                     ' makes Field(Of Integer) throw, and the whole call returns False.
-                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_SYSTEM Join Row2 In ListSystem_DT On Row1.Field(Of Integer)("ID_SYSTEM") Equals Row2.Field(Of Integer)("SYS_LK")
-                                      Select Row2)
+                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_SYSTEM Join Row2 In ListSystem_DT On Row1.Field(Of Integer)("ID_SYSTEM") Equals Row2.Field(Of Integer)("id_system")
+                                      Select Row1)
 
                     Systems = New List(Of CyneVex.CatalogueBTSystem)
                     For Each Lc_Dr In Lc_Dr_Join

@@ -293,7 +293,7 @@ Partial Public Class ConnectorInterface
                                 KeyObject = New Generic.List(Of CatalogueKeyObject)
 
                                 ' Filtro lista catalogue con allow key object list
-                                Dim DTin_DTcatalogue = From row In DT_As_Whe_OI Order By row.Field(Of String)("Condition"), row.Field(Of Integer)("FirstSlot") Select myKEY_OBJECT = row.Field(Of String)("KeyObject"), myFIRST_SLOT = row.Field(Of Integer)("FirstSlot")
+                                Dim DTin_DTcatalogue = From row In DT_As_Whe_OI Order By row.Field(Of String)("Condition"), row.Field(Of Integer)("FIRST_SLOT") Select myKEY_OBJECT = CStr(row("KEY_OBJECT")), myFIRST_SLOT = row.Field(Of Integer)("FIRST_SLOT")
 
                                 If DTin_DTcatalogue.Count > 0 Then
 
