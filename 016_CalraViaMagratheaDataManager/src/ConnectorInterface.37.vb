@@ -155,6 +155,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy 
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -198,6 +199,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy 
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -233,6 +235,8 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy 
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
+        Success = enNoError
     End Enum
 
     ''' <summary>
@@ -272,6 +276,7 @@ Partial Public Class ConnectorInterface
         ''' Dll busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -298,6 +303,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -432,6 +438,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -560,6 +567,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -590,6 +598,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -624,6 +633,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -980,6 +990,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1087,6 +1098,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1113,6 +1125,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
     ''' <summary>
     ''' Tipo di retrive systems a catalogo by device id
@@ -1267,6 +1280,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1309,6 +1323,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1479,6 +1494,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1575,6 +1591,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1609,6 +1626,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1639,6 +1657,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1711,6 +1730,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1903,6 +1923,7 @@ Partial Public Class ConnectorInterface
         ''' reaching it. Keep new codes clear of -100 so busy stays distinguishable everywhere.
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1933,6 +1954,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -1968,6 +1990,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2007,6 +2030,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
 
@@ -2113,6 +2137,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2148,6 +2173,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
 
@@ -2184,6 +2210,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2219,6 +2246,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2258,6 +2286,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2320,6 +2349,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2382,6 +2412,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2413,6 +2444,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2448,6 +2480,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2491,6 +2524,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2538,6 +2572,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>
@@ -2581,6 +2616,7 @@ Partial Public Class ConnectorInterface
         ''' Dll Busy
         ''' </summary>
         [enBusy] = -100
+        NoError = enNoError
     End Enum
 #End Region
 

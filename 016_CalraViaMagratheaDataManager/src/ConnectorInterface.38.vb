@@ -18,6 +18,7 @@ Partial Public Class ConnectorInterface
         enID_RT_SYSTEMnotValid = -7
         enKeyObjectMissing = -8
         enBusy = -100
+        NoError = enNoError
     End Enum
 
 	Public Enum enRetriveUpdateDevice
@@ -29,6 +30,7 @@ Partial Public Class ConnectorInterface
 		enProjectNotinitialise = -5
         enConfigModeNotvalid = -6
 		enBusy = -100
+	    NoError = enNoError
 	End Enum
 
     ''' <summary>
@@ -68,6 +70,7 @@ Partial Public Class ConnectorInterface
         enErrorDuringUpdate = -4
         enProjectNotinitialise = -5
         enBusy = -100
+        NoError = enNoError
     End Enum
     Public Enum enUpdateBusInterfaceAddress
         enNoError = 0
@@ -114,6 +117,7 @@ Partial Public Class ConnectorInterface
         enKeyObjectNotValid = -6
         enBusConnectionNotValid = -7
         enBusy = -100
+        NoError = enNoError
     End Enum
 
     Public Enum enUpdateKeyObject
@@ -125,6 +129,7 @@ Partial Public Class ConnectorInterface
         enProjectNotinitialise = -5
         enErrorDuringUpdate = -6
         enBusy = -100
+        NoError = enNoError
     End Enum
     Public Enum enUpdateBox
         enNoError = 0
@@ -150,6 +155,7 @@ Partial Public Class ConnectorInterface
         enProjectNotinitialise = -5
         enRoomFixed = -6
         enBusy = -100
+        NoError = enNoError
     End Enum
 
     Public Enum enUpdateSystem
@@ -161,6 +167,7 @@ Partial Public Class ConnectorInterface
         enErrorDuringUpdate = -4
         enProjectNotinitialise = -5
         enBusy = -100
+        NoError = enNoError
     End Enum
 
     ''' <summary>

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Linq;
 using CyneVex;
-using CyneVex.Error_History;
+using static CyneVex.Error_History;
 using CalraVia.Core.Asynch;
 using CalraVia.Data.DMController;
 using CalraVia.GUIMasterCommon;
