@@ -37,6 +37,10 @@ Public Class PlantTests
             Dim Device = L.BTFlatPlant.Single
             Assert.Equal("Actuator", Device.Name)
             Assert.Equal(IdSys, Device.GetKeyObjects.Single.ID_RT_System)
+
+            ' Deleting a box moves its devices to the default box.
+            Assert.Equal(ConnectorInterface.enDeleteBox.enNoError, L.DeleteBox(IdBox))
+            Assert.Equal(0, Device.ID_RT_Box)
         End Using
     End Sub
 
