@@ -18,6 +18,9 @@ Public Class CatalogueTests
             Device = Nothing
             Assert.Equal(ConnectorInterface.enRetriveDeviceCatalogueDetail.enNoError, L.RetriveDeviceCatalogueDetail("F412", Device, Unique))
             Assert.Equal(101, Device.ID_Device)
+            Dim Pictures As New List(Of String)
+            Assert.Equal(ConnectorInterface.enRetriveDeviceCataloguePic.enNoError, L.RetriveDeviceCataloguePic(100, Pictures))
+            Assert.Equal("f411.png", Pictures.Single)
 
             Dim Devices As New List(Of CatalogueBTDevice)
             Assert.Equal(ConnectorInterface.enRetriveListDevicesCatalogue.enNoError, L.ListDevicesCatalogue(Devices))
@@ -33,6 +36,9 @@ Public Class CatalogueTests
             Dim Brands As New List(Of Brand), Lines As New List(Of Line), Families As New List(Of CatalogueBTFamily), Icons As New List(Of BTIcon)
             L.ListBrand(Brands) : L.ListLine(Lines) : L.ListFamilies(Families) : L.ListIcon(Icons)
             Assert.Equal({"Brand A", "Line A", "Actuators", "lamp.png"}, {Brands.Single.Brand_Name, Lines.Single.Line_Name, Families.Single.Name, Icons.Single.Icon_File})
+            Dim KOIcons As New List(Of BTIconKO)
+            L.ListIconSubTypeForKeyObjectSubTypeForKeyObject(5, KOIcons)
+            Assert.Equal("Lamp/2", KOIcons.Single.Desc & "/" & KOIcons.Single.SubType)
 
             Dim Buses As New List(Of CatalogueBTBus), DeviceBuses As New List(Of CatalogueBTBus)
             L.ListBusCatalogue(Buses)

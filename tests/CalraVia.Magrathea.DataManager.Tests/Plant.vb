@@ -47,6 +47,8 @@ Public NotInheritable Class Plant
             "INSERT INTO EN_CONF_RANGE VALUES (7,1,'OFF','0','Off','',1,0,NULL),(7,2,'ON','1','On','',0,0,NULL);" &
             "INSERT INTO AS_ITEM_CONF VALUES (10,'ADDR',7,1,1,'ADDR','Address',2,'INT','0','0','9',0);" &
             "INSERT INTO EN_ICON VALUES (1,'lamp.png',1,'Lamp');" &
+            "INSERT INTO AS_ICON_KO VALUES (1,5,2,'Lamp KO',1);" &
+            "INSERT INTO EN_PICTURE VALUES (4,'f411.png');INSERT INTO AS_DEVICE_PICTURE VALUES (100,4);" &
             "INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (1,1,1,1,'A','1','Lights',0),(2,1,2,2,'GR','1','Group lights',0);" &
             "INSERT INTO RIF_MH_OBJECT VALUES (1,1,1,5);" &
             "INSERT INTO RIF_ANA_GROUP VALUES (1,1,'Group 1',1,'red'),(2,2,'Group 2',0,'blue');")
