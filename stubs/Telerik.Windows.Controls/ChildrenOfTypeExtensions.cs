@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: ChildrenOfType lists the elements of a type under an element of the visual tree.
+// Stand-in for Telerik UI for WPF: the descendants of a type in an element's visual tree.
 using System.Collections.Generic;
 using System.Windows;
 using System.Windows.Media;
@@ -7,17 +7,16 @@ namespace Telerik.Windows.Controls
 {
     public static class ChildrenOfTypeExtensions
     {
-        public static IList<T> ChildrenOfType<T>(this DependencyObject element) where T : DependencyObject
+        public static IEnumerable<T> ChildrenOfType<T>(this DependencyObject element) where T : DependencyObject
         {
-            List<T> found = new List<T>();
             for (int i = 0; i < VisualTreeHelper.GetChildrenCount(element); i++)
             {
                 DependencyObject child = VisualTreeHelper.GetChild(element, i);
                 if (child is T)
-                    found.Add((T)child);
-                found.AddRange(child.ChildrenOfType<T>());
+                    yield return (T)child;
+                foreach (T descendant in child.ChildrenOfType<T>())
+                    yield return descendant;
             }
-            return found;
         }
     }
 }

@@ -1,51 +1,14 @@
-// Stand-in for Telerik UI for WPF: the columns of a RadGridView; what it holds is shown by the grid, and a column can be
-// found by its UniqueName.
+// Stand-in for Telerik UI for WPF: the columns of a RadGridView, also found by UniqueName.
 using System.Collections.ObjectModel;
 using System.Linq;
-using System.Windows.Controls;
 
 namespace Telerik.Windows.Controls
 {
-    public class GridViewColumnCollection : ObservableCollection<DataGridColumn>
+    public class GridViewColumnCollection : Collection<GridViewColumn>
     {
-        private readonly ObservableCollection<DataGridColumn> _shown;
-
-        public GridViewColumnCollection(ObservableCollection<DataGridColumn> shown)
+        public GridViewColumn this[string uniqueName]
         {
-            _shown = shown;
-        }
-
-        public DataGridColumn this[string uniqueName]
-        {
-            get
-            {
-                return this.FirstOrDefault(c => (c is GridViewDataColumn ? ((GridViewDataColumn)c).UniqueName
-                    : c is GridViewComboBoxColumn ? ((GridViewComboBoxColumn)c).UniqueName : null) == uniqueName);
-            }
-        }
-
-        protected override void InsertItem(int index, DataGridColumn item)
-        {
-            base.InsertItem(index, item);
-            _shown.Insert(index, item);
-        }
-
-        protected override void RemoveItem(int index)
-        {
-            base.RemoveItem(index);
-            _shown.RemoveAt(index);
-        }
-
-        protected override void SetItem(int index, DataGridColumn item)
-        {
-            base.SetItem(index, item);
-            _shown[index] = item;
-        }
-
-        protected override void ClearItems()
-        {
-            base.ClearItems();
-            _shown.Clear();
+            get { return this.FirstOrDefault(c => c.UniqueName == uniqueName); }
         }
     }
 }

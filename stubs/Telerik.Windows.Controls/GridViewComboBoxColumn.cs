@@ -1,23 +1,39 @@
-// Stand-in for Telerik UI for WPF: a column of a RadGridView whose value is chosen in a combo box of ItemsSource.
+// Stand-in for Telerik UI for WPF: a column whose bound member is a value of ItemsSource (found by
+// SelectedValueMemberPath); each cell shows that item's DisplayMemberPath in a combo box.
+using System.Collections;
+using System.Windows;
 using System.Windows.Controls;
+using System.Windows.Controls.Primitives;
 using System.Windows.Data;
 
 namespace Telerik.Windows.Controls
 {
-    public class GridViewComboBoxColumn : DataGridComboBoxColumn
+    public class GridViewComboBoxColumn : GridViewBoundColumnBase
     {
-        public string UniqueName { get; set; }
+        public static readonly DependencyProperty ItemsSourceProperty =
+            DependencyProperty.Register("ItemsSource", typeof(IEnumerable), typeof(GridViewComboBoxColumn));
 
-        public Binding DataMemberBinding
+        /// <summary>The items; cells shown already take a new list.</summary>
+        public IEnumerable ItemsSource
         {
-            get { return SelectedValueBinding as Binding; }
-            set { SelectedValueBinding = value; }
+            get { return (IEnumerable)GetValue(ItemsSourceProperty); }
+            set { SetValue(ItemsSourceProperty, value); }
         }
 
-        public string SelectedValueMemberPath
+        public string DisplayMemberPath { get; set; }
+
+        public string SelectedValueMemberPath { get; set; }
+
+        internal override FrameworkElementFactory CreateCell()
         {
-            get { return SelectedValuePath; }
-            set { SelectedValuePath = value; }
+            FrameworkElementFactory box = new FrameworkElementFactory(typeof(ComboBox));
+            box.SetBinding(ItemsControl.ItemsSourceProperty, new Binding("ItemsSource") { Source = this });
+            box.SetValue(ItemsControl.DisplayMemberPathProperty, DisplayMemberPath);
+            box.SetValue(Selector.SelectedValuePathProperty, SelectedValueMemberPath);
+            box.SetValue(UIElement.IsEnabledProperty, false);
+            if (DataMemberBinding != null)
+                box.SetBinding(Selector.SelectedValueProperty, DataMemberBinding);
+            return box;
         }
     }
 }

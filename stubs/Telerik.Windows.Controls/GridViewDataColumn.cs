@@ -1,17 +1,7 @@
-// Stand-in for Telerik UI for WPF: a text column of a RadGridView, bound by DataMemberBinding.
-using System.Windows.Controls;
-using System.Windows.Data;
-
+// Stand-in for Telerik UI for WPF: a column that shows the bound member of each row as text.
 namespace Telerik.Windows.Controls
 {
-    public class GridViewDataColumn : DataGridTextColumn
+    public class GridViewDataColumn : GridViewBoundColumnBase
     {
-        public string UniqueName { get; set; }
-
-        public Binding DataMemberBinding
-        {
-            get { return Binding as Binding; }
-            set { Binding = value; }
-        }
     }
 }

@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: a tab control holding RadTabItem items.
+// Stand-in for Telerik UI for WPF: a tab control. A TabControl holding RadTabItem items.
 using System.Windows.Controls;
 
 namespace Telerik.Windows.Controls

@@ -51,7 +51,7 @@ namespace SDC.Tests
         {
             if (Leaf == null)
                 return null;
-            ProjectValidity validity = new ProjectValidity();
+            ProjectValidity validity = new ProjectValidity { OwnerId = Id };
             validity.Add(new ValidityItem { OwnerId = Id, AbsolutePath = Leaf, Severity = Severity.Error });
             return validity;
         }
@@ -63,7 +63,7 @@ namespace SDC.Tests
 
         public object ValidityItemDoubleClicked(ValidityItem item) { return "node " + item.AbsolutePath; }
 
-        public void ValidationPerformed(ProjectValidityGroup projectValidityGroup, bool updateGraphic) { }
+        public void ValidationPerformed(ProjectValidityGroup projectValidityGroup, bool updateGraphic) { Received.Add("validated " + updateGraphic); }
 
         public int? GetLinkedComponentId()
         {

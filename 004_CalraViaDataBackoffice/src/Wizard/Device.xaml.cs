@@ -203,7 +203,7 @@ namespace CalraVia.Data.Backoffice.Wizard {
 		private void deviceDataForm_EditEnded(object sender, EditEndedEventArgs e) {
 			_caller.IsUpdating = false;
 
-			var column = deviceDataForm.ChildrenOfType<DataFormDataField>();
+			var column = new List<DataFormDataField>(deviceDataForm.ChildrenOfType<DataFormDataField>());
 			for (int i = 0; i < column.Count; i++) {
 				if (column[i].Label.ToString() == "Id") {
 					column[i].IsEnabled = false;
