@@ -108,7 +108,7 @@ namespace Nit.Pelsario.MultimediaHelper
                             execFChar.FieldFC = new byte[1];
                             execFChar.FieldFC[0] = 105;
                             execFChar.FieldPD = new byte[3];
-                            execFChar.FieldPD[0] = MultimediaHelper.Graphics.PD_INFOBYTEFONTCHAR;
+                            execFChar.FieldPD[0] = (byte)MultimediaHelper.Graphics.PD_INFOBYTEFONTCHAR;
                             execFChar.FieldPD[2] = (byte)pdLenght;
                             execFChar.FieldPD[1] = (byte)(pdLenght >> 8);
                             byte[] infoField = new byte[pdLenght];

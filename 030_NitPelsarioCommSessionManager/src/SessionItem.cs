@@ -36,7 +36,12 @@ namespace Nit.Pelsario.Comm.SessionManager
         public enum DirectionType
         {
             Output = 0x00,  //Comando da Inviare
-            Input = 0x01    //Comando da Ricevere
+            Input = 0x01,   //Comando da Ricevere
+            // names the callers use for the same two directions
+            TX = Output, RX = Input,
+            outbound = Output, inbound = Input,
+            Execute = Output, Receive = Input,
+            IN = Output, OUT = Input    // as seen from the device: into it, out of it
         };
 
         /// <summary>

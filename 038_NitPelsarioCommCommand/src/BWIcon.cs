@@ -387,7 +387,7 @@ namespace Nit.Pelsario.Comm.Command
         public byte[] BitmapArray { get; internal set; }
 
         [DispId(44)]
-        public new byte[] FieldINFO
+        public new virtual byte[] FieldINFO
         {
             get
             {
@@ -413,13 +413,13 @@ namespace Nit.Pelsario.Comm.Command
         }
 
         [DispId(45)]
-        new public string ToString()
+        new public virtual string ToString()
         {
             return "BWIconBig";
         }
 
         [DispId(46)]
-        new public IMessage Clone()
+        new public virtual IMessage Clone()
         {
             BWIconBig m = new BWIconBig();
             byte[] barray = null;

@@ -46,7 +46,7 @@ namespace Nit.Pelsario.Comm.Command
 		/// FieldINFO field
 		/// </summary>
 		[DispId(43)]
-		public byte[] FieldINFO
+		public virtual byte[] FieldINFO
 		{
 			get 
 			{

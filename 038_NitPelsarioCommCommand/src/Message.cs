@@ -115,7 +115,7 @@ namespace Nit.Pelsario.Comm.Command
 		[DispId(13)]
 		[Category("Message fields")]
 		[Editor(typeof(ByteArrayEditor.ByteArrayEditor), typeof(UITypeEditor))]
-		public byte[] FieldINFO
+		public virtual byte[] FieldINFO
 		{
 			get {return fieldINFO;} 
 			set 
@@ -168,6 +168,30 @@ namespace Nit.Pelsario.Comm.Command
         private OnValidate validateEvent;
 
 		#endregion MESSAGE FIELDS
+
+		#region OLDER FIELD NAMES
+		/// <summary>FT value of a command message (older name)</summary>
+		[ComVisible(false)]
+		public const byte TYPE_MESSAGE_EXECUTE = EXECUTE;
+		/// <summary>FT value of an ask message (older name)</summary>
+		[ComVisible(false)]
+		public const byte TYPE_MESSAGE_ASK = ASK;
+		/// <summary>FT value of a response message (older name)</summary>
+		[ComVisible(false)]
+		public const byte TYPE_MESSAGE_RESPONSE = RESPONSE;
+		/// <summary>FT field (older name)</summary>
+		[Browsable(false)]
+		public byte FT { get { return FieldFT; } set { FieldFT = value; } }
+		/// <summary>FC field (older name)</summary>
+		[Browsable(false)]
+		public byte[] FC { get { return FieldFC; } set { FieldFC = value; } }
+		/// <summary>PD field (older name)</summary>
+		[Browsable(false)]
+		public byte[] PD { get { return FieldPD; } set { FieldPD = value; } }
+		/// <summary>INFO field (older name)</summary>
+		[Browsable(false)]
+		public byte[] INFO { get { return FieldINFO; } set { FieldINFO = value; } }
+		#endregion OLDER FIELD NAMES
 		/// <summary>
         /// default constructor
 		/// </summary>
@@ -179,7 +203,7 @@ namespace Nit.Pelsario.Comm.Command
 		/// </summary>
 		/// <returns>string</returns>
 		[DispId(18)]
-		public new string ToString()
+		public new virtual string ToString()
 		{
 			return "Message";
 		}
@@ -188,7 +212,7 @@ namespace Nit.Pelsario.Comm.Command
 		/// </summary>
 		/// <returns>new IMessage</returns>
 		[DispId(19)]
-		public IMessage Clone()
+		public virtual IMessage Clone()
 		{
 			Message result = new Message();
 			result.FieldFT = FieldFT;

@@ -19,7 +19,7 @@ namespace Nit.Pelsario.Comm.Command
         }
 
         [DispId(0x2f)]
-        public IMessage Clone(byte[] pd)
+        public virtual IMessage Clone(byte[] pd)
         {
             return null;
         }

@@ -51,7 +51,7 @@ namespace Nit.Pelsario.Comm.Command
         }
 
         [DispId(46)]
-        public override IMessageSoft Clone(byte[] pd)
+        public override IMessage Clone(byte[] pd)
         {
             sfTextualMessage tmmTextualMessage = new sfTextualMessage();
             tmmTextualMessage.FieldPD = pd;
