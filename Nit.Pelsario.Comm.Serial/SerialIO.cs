@@ -13,6 +13,8 @@ namespace Nit.Pelsario.Comm.Serial
     /// fire under Mono). The settings come from an XML element whose attributes are all optional, for example
     /// &lt;serial baudRate="115200" parity="None" dataBits="8" stopBits="One" rxTimeout="1000" txTimeout="1000" sessionTimeout="30000"/&gt;
     /// (times in milliseconds).
+    /// Mono's SerialPort refuses a pseudo-terminal (it sets the DTR line, which a pseudo-terminal lacks): such a port
+    /// is used as a file, with the line settings it has; it must return from a read with no data (vmin 0, vtime 1).
     /// </summary>
     public class SerialIO
     {
@@ -50,6 +52,7 @@ namespace Nit.Pelsario.Comm.Serial
         private const byte RESPONSE = 0x7F;
 
         private SerialPort port;
+        private Stream stream;
         private Thread reader;
         private volatile bool running;
         private readonly object timeoutLock = new object();
@@ -88,6 +91,16 @@ namespace Nit.Pelsario.Comm.Serial
             try
             {
                 port.Open();
+                stream = port.BaseStream;
+            }
+            catch (IOException)
+            {
+                if (!File.Exists(deviceName))
+                {
+                    port = null;
+                    return false;
+                }
+                stream = new FileStream(deviceName, FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1);
             }
             catch (Exception)
             {
@@ -107,11 +120,14 @@ namespace Nit.Pelsario.Comm.Serial
         {
             running = false;
             if (reader != null && reader != Thread.CurrentThread)
-                reader.Join();
+                reader.Join(1000);
             reader = null;
-            if (port == null)
+            if (stream == null)
                 return false;
-            port.Close();
+            stream.Close();
+            if (port.IsOpen)
+                port.Close();
+            stream = null;
             port = null;
             return true;
         }
@@ -122,7 +138,7 @@ namespace Nit.Pelsario.Comm.Serial
         /// </summary>
         public bool Write(MessageDataStruct message, bool waitAnswer, bool armTimeout, bool flag3, bool flag4)
         {
-            if (port == null || !port.IsOpen)
+            if (stream == null)
                 return false;
             List<byte> frame = new List<byte>();
             frame.Add(message.fieldFT);
@@ -142,7 +158,8 @@ namespace Nit.Pelsario.Comm.Serial
             }
             try
             {
-                port.Write(frame.ToArray(), 0, frame.Count);
+                stream.Write(frame.ToArray(), 0, frame.Count);
+                stream.Flush();
                 return true;
             }
             catch (TimeoutException)
@@ -180,7 +197,7 @@ namespace Nit.Pelsario.Comm.Serial
             {
                 try
                 {
-                    int count = port.Read(buffer, 0, buffer.Length);
+                    int count = stream.Read(buffer, 0, buffer.Length);
                     for (int i = 0; i < count; i++)
                         received.Add(buffer[i]);
                     while (TakeFrame()) { }

@@ -1,0 +1,46 @@
+using System.Threading;
+using Nit.Pelsario.Comm.Command;
+using Nit.Pelsario.Comm.CommandManager;
+using Nit.Pelsario.Comm.Core;
+using Xunit;
+
+namespace Nit.Pelsario.Tests
+{
+    [Collection("link")]
+    public class CoreTests
+    {
+        private readonly LinkFixture link;
+
+        public CoreTests(LinkFixture link)
+        {
+            this.link = link;
+        }
+
+        [Fact]
+        public void OpenAndCloseTheLink()
+        {
+            Core core = CoreFactory.GetCore();
+            Assert.True(core.Close());
+            Assert.False(core.IsConnected);
+            Assert.False(core.SendMessage(new ExecuteTryConnection()));
+            Assert.True(core.Open(link.HostPort, false));
+            Assert.True(core.IsConnected);
+        }
+
+        [Fact]
+        public void SendAMessageAndGetTheTypedResponse()
+        {
+            object received = null;
+            ManualResetEvent done = new ManualResetEvent(false);
+            Core.OnDataReceivedEventHandler handler = m => { received = m; done.Set(); };
+            link.Core.OnDataReceived += handler;
+            link.Core.SendMessage(CommandController.CommandsList["AskFwVersion"].Clone());
+            Assert.True(done.WaitOne(3000));
+            link.Core.OnDataReceived -= handler;
+            link.Core.SendMessage(new ExecuteAck());
+
+            ResponseFwVersion response = Assert.IsType<ResponseFwVersion>(received);
+            Assert.Equal(link.Device.FwVersion, new[] { (byte)response.Version, (byte)response.Release, (byte)response.Build });
+        }
+    }
+}
