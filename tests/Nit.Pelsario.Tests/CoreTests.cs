@@ -1,3 +1,4 @@
+using System.Text;
 using System.Threading;
 using Nit.Pelsario.Comm.Command;
 using Nit.Pelsario.Comm.CommandManager;
@@ -41,6 +42,23 @@ namespace Nit.Pelsario.Tests
 
             ResponseFwVersion response = Assert.IsType<ResponseFwVersion>(received);
             Assert.Equal(link.Device.FwVersion, new[] { (byte)response.Version, (byte)response.Release, (byte)response.Build });
+        }
+
+        [Fact]
+        public void SendAFragmentedMessage()
+        {
+            ExecuteTextualMessage text = new ExecuteTextualMessage(7, 1, 30, Encoding.ASCII.GetBytes("thirty characters of some text"));
+            bool? ended = null;
+            ManualResetEvent done = new ManualResetEvent(false);
+            Core.OnBlockedMessagesEndSendingEventHandler handler = ok => { ended = ok; done.Set(); };
+            link.Core.OnBlockedMessagesEndSending += handler;
+            Assert.Equal(5, link.Core.NumOfBlockedMessages(text, 16));
+            link.Core.SendBlockedMessage(text, 16);
+            Assert.True(done.WaitOne(3000));
+            link.Core.OnBlockedMessagesEndSending -= handler;
+
+            Assert.True(ended);
+            Assert.Equal(text.FieldINFO, link.Device.Records[0x72][0]);
         }
     }
 }
