@@ -60,7 +60,8 @@ namespace Nit.Pelsario.Comm.Core
         internal Core()
         {
             serialDevice =new SerialIO();
-            serialDevice.OnInternalDataReceived+=new SerialIO.OnInternalDataReceivedEventHandler(serialDevice_OnInternalDataReceived);
+            // a frame is handled only after the send that it answers has finished its own bookkeeping
+            serialDevice.OnInternalDataReceived += delegate(SerialIO.MessageDataStruct message) { lock (coreLock) serialDevice_OnInternalDataReceived(message); };
             serialDevice.OnInternalError += new SerialIO.OnInternalErrorEventHandler(serialDevice_OnInternalError);
         }
         [DispId(5)]
@@ -239,8 +240,9 @@ namespace Nit.Pelsario.Comm.Core
                         {
                             if (OnBlockedMessagesEndSending!=null)
                             {
+                                IMessage[] endedMessages = blockedMessages;
                                 OnBlockedMessagesEndSending(true);
-                                if (blockedMessageCount == 0)
+                                if (blockedMessages == endedMessages) // the handler sent no other blocked message
                                 {
                                     blockedMessages = null;
                                 }

@@ -202,6 +202,7 @@ namespace Nit.Pelsario.Comm.Command
 
             EraseCode = eraseCode;
             ObjIndex = objIndex;
+            CalculateFCS();
         }
 
         [DispId(50)]

@@ -52,6 +52,11 @@ namespace Nit.Pelsario.Comm.Command
                     Release = FieldINFO[2];
                     Build = FieldINFO[3];
                 }
+                if (value != null && value.Length >= 10)
+                {
+                    BGColor = (uint)(FieldINFO[4] << 16 | FieldINFO[5] << 8 | FieldINFO[6]);
+                    FGColor = (uint)(FieldINFO[7] << 16 | FieldINFO[8] << 8 | FieldINFO[9]);
+                }
             }
         }
         //=======================================

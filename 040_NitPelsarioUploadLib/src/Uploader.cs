@@ -490,7 +490,8 @@ namespace Nit.Pelsario.UploadLib
                 byte[] array = BitConverter.GetBytes(newStart);
                 Log.WriteMessage("UPLOADLIB", "OnUploadCounterSessionResult", "incremented 4 byte array: " + BitConverter.ToString(array));
                 Log.WriteMessage("UPLOADLIB", "OnUploadCounterSessionResult", "incremented int value: " + BitConverter.ToInt32(array, 0));
-                // sostituisco il valore del campo info con quello appena incrementato
+                // sostituisco il valore del campo info con quello appena incrementato, lungo quanto il valore di start (PD)
+                System.Array.Resize(ref array, start_info_value.Length);
                 current_ask.FieldINFO = array;
 
                 sc = new SessionController();

@@ -5,7 +5,8 @@
 //    message is handled when the last one (remaining 0) arrives. Go2Cfg (02) enters and EndOfCfg (04) leaves the
 //    configuration mode, which sections (Go2CfgEx), erasing (09) and firmware blocks (7B) need; TryConnection (08)
 //    is ACKed; a firmware block [module, ver, rel, build, base32, data] sets that module's version and image;
-//    any other Execute with INFO stores the INFO as a record of its FC, replacing the record with the same first byte.
+//    any other Execute with INFO stores the INFO as a record of its FC, replacing the record with the same index
+//    (the first byte, or the first two bytes of an INFO longer than 4 bytes).
 //  - Ask (7E): Response (7F, same FC) with the object model (80), firmware (81) and hardware (82) versions, state (79),
 //    buffer size (60), language group (62), skin (64; the long form when the skin holds colours) and a sub-module's
 //    firmware version (7B [module]). For other FCs it reads the records: INFO = position (little-endian) answers that
@@ -233,7 +234,8 @@ namespace PelsarioDevice
                     if (info.Length > 0)
                     {
                         List<byte[]> records = RecordsOf(fc);
-                        int at = records.FindIndex(r => r[0] == info[0]);
+                        int keyLength = info.Length > 4 ? 2 : 1;
+                        int at = records.FindIndex(r => r.Length >= keyLength && r[0] == info[0] && r[keyLength - 1] == info[keyLength - 1]);
                         if (at >= 0)
                             records[at] = info;
                         else
