@@ -124,9 +124,10 @@ namespace Nit.Pelsario.Comm.Serial
             reader = null;
             if (stream == null)
                 return false;
-            stream.Close();
             if (port.IsOpen)
                 port.Close();
+            else
+                stream.Close();
             stream = null;
             port = null;
             return true;
