@@ -70,9 +70,14 @@ namespace CalraVia.Data.Backoffice.Tests
             Db manage = new Db();
             manage.FillAllDevice();
             manage.Device.Single().DeviceName = "Keypad 2";
-            Assert.True(manage.HasChanges() && manage.UpdateDb(false));
-
+            System.Data.DataRow taken = manage.Catalog.Rows.Add(db.Catalog.Single().Id, "X9", "", "", -1);
+            Assert.False(manage.UpdateDb(false));
             MagratheaDBDataSet list = new MagratheaDBDataSet();
+            new DeviceTableAdapter().Fill(list.Device);
+            Assert.Equal("Keypad", list.Device.Rows[0]["DeviceName"]);
+
+            taken.Delete();
+            Assert.True(manage.HasChanges() && manage.UpdateDb(false));
             new DeviceTableAdapter().Fill(list.Device);
             new DeviceFirmwareTableAdapter().FillByDevice(list.DeviceFirmware);
             Assert.Equal("Keypad 2", list.Device.Rows[0]["DeviceName"]);
