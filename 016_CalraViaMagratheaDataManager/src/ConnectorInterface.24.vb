@@ -21,9 +21,9 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ActionRetriveCatalogKeyObject", "Start")
             Dim Lc_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enGetCatalogueKeyObjectGeneralData = lcSqlConnector.GetCatalogueKeyObjectGeneralData(DictionaryIn, Lc_DS)
+            Dim result As SqlConnector.enGetCatalogueKeyObjectGeneralData = lcSqlConnector.GetCatalogueKeyObjectGeneralData(DictionaryIn, Lc_DS)
             Select Case result
-                Case SQLConnector.SqlConnector.enGetCatalogueKeyObjectGeneralData.OK
+                Case SqlConnector.enGetCatalogueKeyObjectGeneralData.OK
                     KeyObjectData = New CatalogueKeyObject
                     Dim dt_CalraVia_Object_Keyconf As DataTable = Nothing
                     ' This table feeds the hidden-link join, which only runs inside the KOCONF
@@ -106,14 +106,11 @@ Partial Public Class ConnectorInterface
                                         If _Dt_CALRAVIA_KCONF_VALUES IsNot Nothing Then
                                             Dim _BtValues_DatarRow As EnumerableRowCollection(Of DataRow) = Nothing
 
-                                            ' Values belong to a conf through their key_conf
-                                            ' matching the conf's idx column, not its ID, and are
-                                            ' listed in ascending po order. The query runs lazily
-                                            ' in the For Each below; a DBNull key_conf or po
-                                            ' throws there and fails the whole key object.
+                                            ' Values belong to a conf through its key_conf name and are listed in ascending
+                                            ' range progressive. The query runs lazily in the For Each below.
                                             _BtValues_DatarRow = (From Row In _Dt_CALRAVIA_KCONF_VALUES
-                                                               Where Row.Field(Of Integer)("key_conf") = Lc_DR.Item("idx")
-                                                               Order By CType(Row.Field(Of Integer)("po").ToString(), Integer)).Select(Function(row) row)
+                                                               Where Row.Field(Of String)("key_conf") = Lc_DR.Item("key_conf")
+                                                               Order By Row.Field(Of Integer)("Progressive")).Select(Function(row) row)
 
                                             Dim BTCOnfvalues_obj As BTConfValue = Nothing
                                             For Each LcDr_BTvalue As DataRow In _BtValues_DatarRow
@@ -178,7 +175,7 @@ Partial Public Class ConnectorInterface
                     Next
                     Ins2Log("ActionRetriveCatalogKeyObject", "Procedure Ok")
                     Return True
-                Case SQLConnector.SqlConnector.enGetCatalogueKeyObjectGeneralData.NO_DATA_RESPONSE
+                Case SqlConnector.enGetCatalogueKeyObjectGeneralData.NO_DATA_RESPONSE
                     Ins2Log("ActionRetriveCatalogKeyObject", "No data")
                     Return False
                 Case Else
@@ -197,26 +194,23 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ACTGetBusses", "Start")
             Dim CL_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListBus(myDictionary, CL_DS)
+            Dim result As SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListBus(myDictionary, CL_DS)
 
             Select Case result
 
-                Case SQLConnector.SqlConnector.enGetCatalogueListBus.OK
+                Case SqlConnector.enGetCatalogueListBus.OK
                     Dim ListBus_DT As DataTable = CL_DS.Tables("LIST_BUS")
                     Dim Lc_Dr As DataRow
                     Dim Bus As CyneVex.CatalogueBTBus
 
-                    ' Only LIST_BUS rows whose id_bus_type appears in lcDT_EN_BUS are kept; buses
-                    ' of other types are dropped.
-                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_BUS Join Row2 In ListBus_DT On Row1.Field(Of Integer)("Id_Type_Bus") Equals Row2.Field(Of Integer)("id_bus_type")
-                                      Select Row2)
+                    ' Each bus id of LIST_BUS is joined to its catalogue row of lcDT_EN_BUS, which holds
+                    ' the columns read below.
+                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_BUS Join Row2 In ListBus_DT On Row1.Field(Of Integer)("id_bus") Equals Row2.Field(Of Integer)("id_bus")
+                                      Select Row1)
 
 
                     Buses = New List(Of CyneVex.CatalogueBTBus)
-                    ' DataRow does not override Equals, so Distinct only drops the same row object
-                    ' returned twice. The join returns such repeats when lcDT_EN_BUS holds several
-                    ' rows with one Id_Type_Bus. Example: two rows of type 3 make each type-3 bus
-                    ' appear twice, and Distinct keeps one.
+                    ' Distinct drops the same catalogue row returned twice.
                     For Each Lc_Dr In Lc_Dr_Join.Distinct
                         Bus = New CyneVex.CatalogueBTBus
 
@@ -262,20 +256,20 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ACTGetSystem", "Start")
             Dim CL_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListSystem(myDictionary, CL_DS)
+            Dim result As SqlConnector.enGetCatalogueListBus = lcSqlConnector.GetCatalogueListSystem(myDictionary, CL_DS)
 
             Select Case result
 
-                Case SQLConnector.SqlConnector.enGetCatalogueListBus.OK
+                Case SqlConnector.enGetCatalogueListBus.OK
                     Dim ListSystem_DT As DataTable = CL_DS.Tables("LIST_SYSTEM")
                     Dim Lc_Dr As DataRow
                     Dim System As CyneVex.CatalogueBTSystem
 
                     ' There is no Distinct here, so each lcDT_EN_SYSTEM row sharing an ID_SYSTEM
-                    ' adds another copy of the matching system. A DBNull in ID_SYSTEM or SYS_LK
+                    ' adds another copy of the matching system. A DBNull in ID_SYSTEM
                     ' makes Field(Of Integer) throw, and the whole call returns False.
-                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_SYSTEM Join Row2 In ListSystem_DT On Row1.Field(Of Integer)("ID_SYSTEM") Equals Row2.Field(Of Integer)("SYS_LK")
-                                      Select Row2)
+                    Dim Lc_Dr_Join = (From Row1 In lcDT_EN_SYSTEM Join Row2 In ListSystem_DT On Row1.Field(Of Integer)("ID_SYSTEM") Equals Row2.Field(Of Integer)("id_system")
+                                      Select Row1)
 
                     Systems = New List(Of CyneVex.CatalogueBTSystem)
                     For Each Lc_Dr In Lc_Dr_Join
@@ -366,9 +360,9 @@ Partial Public Class ConnectorInterface
         Try
             Ins2Log("ActionRetrivePictureDevice", "Start")
             Dim Lc_DS As DataSet = Nothing
-            Dim result As SQLConnector.SqlConnector.enResultGetDeviceCataloguePic = lcSqlConnector.GetDeviceCataloguePic(DictionaryIn, Lc_DS)
+            Dim result As SqlConnector.enResultGetDeviceCataloguePic = lcSqlConnector.GetDeviceCataloguePic(DictionaryIn, Lc_DS)
             Select Case result
-                Case SQLConnector.SqlConnector.enResultGetDeviceCataloguePic.OK
+                Case SqlConnector.enResultGetDeviceCataloguePic.OK
                     ' Pictures is replaced, not appended to.
                     Pictures = New List(Of String)
                     For Each Lc_DT As DataTable In Lc_DS.Tables
@@ -391,7 +385,7 @@ Partial Public Class ConnectorInterface
                     Next
                     Ins2Log("ActionRetrivePictureDevice", "Procedure Ok")
                     Return True
-                Case SQLConnector.SqlConnector.enResultGetDeviceCataloguePic.NO_DATA_RESPONSE
+                Case SqlConnector.enResultGetDeviceCataloguePic.NO_DATA_RESPONSE
                     Ins2Log("ActionRetrivePictureDevice", "No data")
                     Return False
                 Case Else
@@ -437,11 +431,11 @@ Partial Public Class ConnectorInterface
             ' The database write comes first and the cache is touched only on OK, so
             ' lcCacheBTInstallation never gains a bus the database did not accept. The apartment
             ' comes from lcID_APARTMENT; ID_BUS and NAME go only to the cached object.
-            Dim result As SQLConnector.SqlConnector.enResultSetNewBus = lcSqlConnector.SetNewBus(lcID_APARTMENT, BusType, Level, User_Descr, ID_RT_BUS, Progressive)
+            Dim result As SqlConnector.enResultSetNewBus = lcSqlConnector.SetNewBus(lcID_APARTMENT, BusType, Level, User_Descr, ID_RT_BUS, Progressive)
 
             Select Case result
 
-                Case SQLConnector.SqlConnector.enResultSetNewBus.OK
+                Case SqlConnector.enResultSetNewBus.OK
 
                     Dim BusRT_Obj As New CyneVex.BTBus
                     CType(BusRT_Obj, ABaseBus).Desc = User_Descr
