@@ -16,9 +16,15 @@ using Xunit;
 
 namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
 {
-    public class ProtocolManagerGUITests
+    public class ProtocolManagerGUITests : IDisposable
     {
         private readonly string _folder = Path.Combine(Path.GetTempPath(), "pmgui-" + Guid.NewGuid().ToString("N"));
+
+        public void Dispose()
+        {
+            if (Directory.Exists(_folder))
+                Directory.Delete(_folder, true);
+        }
 
         /// <summary>The devices and the providers configuration, as the host hands them.</summary>
         private static MultiDeviceInfo Devices(SingleDeviceInfo device, params ProtocolOperationInfo[] ops)
