@@ -7,6 +7,7 @@ using System.Windows.Forms;
 using System.Xml;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.FileManagement;
+using CalraVia.Protocol.ProtocolManager.BMManager;
 using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
 using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
@@ -178,6 +179,9 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             Assert.True(completed);
             Assert.True(device.IsInBootMode);
             Assert.Contains("FirmwareUpdateBootloader", FakeProvider.Last.Calls);
+            // a device that does not answer on the bootloader's ids, or a tool that can't be found, is not in boot mode
+            Assert.False(BootloadersManager.IsInBootMode("TST", "0000", "003C", device.BootloaderDeviceGuid, null, null, null, null, null, false));
+            Assert.False(BootloadersManager.IsInBootMode("NONE", "04D8", "003C", device.BootloaderDeviceGuid, null, null, null, null, null, false));
         }
 
         [Fact]
