@@ -187,20 +187,8 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
         [Fact]
         public void RefusedOperationIsReportedAndEndsKO()
         {
-            ProtocolManagerGUI pm = new ProtocolManagerGUI();
-            pm.InitCoreParameters(Devices(new MODBUSSingleDeviceInfo()), _folder, "en", "UTC", 2, _folder, 0, "CalraVia");
-            object arg = null;
-
-            BTException ex = Assert.Throws<BTException>(() =>
-                pm.LaunchInBackground(OperationType.OP_BM_SET_PARAMETERS, ref arg, new Hashtable { { "readOnly", "1" } }));
-
-            Assert.Equal((int)FakeErrorCodes.ValueRefused, ex.ErrorCode);
-            Assert.Equal(typeof(FakeErrorCodes), ex.ErrorEnumType);
-            string log = File.ReadAllText(ProtocolManagerContext.MyLogger.FilePath);
-            Assert.Contains("[eAlert] err.ValueRefused", log);
-            pm.Dispose();
-
             // in the wizard the refused operation ends KO in the page's log, and OK does not complete the flow
+            ProtocolManagerGUI pm = new ProtocolManagerGUI();
             EntitiesBasedOperationInfo getAll = new EntitiesBasedOperationInfo(OperationType.GetAllParams);
             PrpProtocolOperations grid = null;
             FakeProvider.RefuseReading = true;
@@ -212,6 +200,16 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             Assert.False(completed);
             Assert.Equal(OperationResult.KO, getAll.OpResult);
             Assert.Contains(grid.Operations, op => op.Icon == PrpProtocolOperations.PrpIcon.Error && op.Text == "err.ValueRefused");
+
+            // afterwards, without the wizard, the provider's refusal goes to the log through SendErrorLog and the call fails
+            object arg = null;
+            BTException ex = Assert.Throws<BTException>(() =>
+                pm.LaunchInBackground(OperationType.OP_BM_SET_PARAMETERS, ref arg, new Hashtable { { "readOnly", "1" } }));
+
+            Assert.Equal((int)FakeErrorCodes.ValueRefused, ex.ErrorCode);
+            Assert.Equal(typeof(FakeErrorCodes), ex.ErrorEnumType);
+            Assert.Contains("[eAlert] err.ValueRefused", File.ReadAllText(ProtocolManagerContext.MyLogger.FilePath));
+            pm.Dispose();
         }
     }
 }

@@ -124,6 +124,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.UI
             if (disposing)
             {
                 ProtocolManagerContext.OperationStatusChanged -= Context_OperationStatusChanged;
+                ProtocolManagerContext.RunMode = ProtocolManagerContext.RunningMode.Background;
                 InternationalizationHandler.RemoveObject(this);
                 foreach (Control step in _stepManager.StepList)
                     if (step is LocalizedObj)
