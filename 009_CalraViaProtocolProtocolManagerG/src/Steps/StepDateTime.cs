@@ -17,11 +17,6 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Steps
             flow.Controls.Add(pickerDateTime);
         }
 
-        public DateTime SelectedDateTime
-        {
-            get { return pickerDateTime.Value; }
-        }
-
         public override void Initialize()
         {
             base.Initialize();
