@@ -45,7 +45,7 @@ namespace CalraVia.Protocol.ProtocolManager
             ProtocolManagerContext.LogFolder = logFolder;
             ProtocolManagerContext.NoCheckMode = noCheckMode;
             ProtocolManagerContext.Brand = brand;
-            ProtocolManagerContext.MyLogger = new Logger(logFolder, LoggerName, ProtocolManagerContext.LogLevel);
+            ProtocolManagerContext.MyLogger = new Logger(logFolder, LoggerName, logLevel);
             ProtocolManagerContext.RM = LanguageManager.InitLanguage(ResourcesName + ".Resources",
                 string.Format("{0}.strings.{1}", ResourcesName, language), language, AssemblyFolder());
 

@@ -8,6 +8,8 @@ using System.Diagnostics;
 
 using Calravia.ModBusLibrary;
 using CalraVia.Core;
+using CalraVia.Core.Logging;
+using CommonEnums = CalraVia.Core.CommonEnums;
 
 using CalraVia.Core.Utils;
 using CalraVia.Core.Exceptions;

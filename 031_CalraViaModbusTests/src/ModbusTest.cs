@@ -28,7 +28,7 @@ namespace CalraVia.ModbusTests
             Name_IDS = test.Name_IDS;
             Description = test.Description;
             Description_IDS = test.Description_IDS;
-            Type = test.Type;
+            Type = (ModbusTestType)test.Type;
         }
         public ModbusTestType Type { get; set; }
         public ModbusTestParameter Dato_2_MSB

@@ -1,0 +1,6 @@
+namespace CalraVia.Core.Tests
+{
+    public partial class DeviceTest
+    {
+    }
+}
