@@ -111,7 +111,7 @@ namespace CalraVia.ModbusTests
         public override string GetValueToDisplay()
         {
             if (Value == null)
-                SetValue(GetDefaultValue());
+                Value = GetDefaultValue();
             switch (ParameterType)
             {
                 case ParameterType.Integer:

@@ -50,7 +50,6 @@ namespace Calravia.ModBusLibrary
         public string PathSystem { get; set; }
         public enBrand Brand { get; set; }
 
-        private bool _sessionOpen;
         private SimulatedDevice _device;
         private Thread _monitor;
         private volatile bool _stopMonitor;
@@ -62,16 +61,12 @@ namespace Calravia.ModBusLibrary
                 return enErrorOpenWorkingSession.ErrorParameterNotYetInitialized;
             if (!SimulatedDevice.Current.Passwords.TryGetValue((int)type, out expected) || expected != password)
                 return enErrorOpenWorkingSession.ErrorParameterAreDifferent;
-            _sessionOpen = true;
             return enErrorOpenWorkingSession.NoError;
         }
 
         public enErrorCloseWorkingSession CloseWorkingSession()
         {
-            if (!_sessionOpen)
-                return enErrorCloseWorkingSession.CloseWorkingSessionNotYetPerformed;
             StopMonitoredItemsValue();
-            _sessionOpen = false;
             _device = null;
             return enErrorCloseWorkingSession.NoError;
         }

@@ -9,9 +9,6 @@ namespace Calravia.ModBusLibrary
 {
     public class SimulatedDevice
     {
-        /// <summary>The device on the line.</summary>
-        public static SimulatedDevice Current = new SimulatedDevice();
-
         public int ObjectCode = 101;
         public int ComPort = 1;
         public byte Address = 1;
@@ -83,5 +80,8 @@ namespace Calravia.ModBusLibrary
         }
 
         internal static double[] Multiples = { 1.1, 1.5, 2, 3, 5, 8, 10 };
+
+        /// <summary>The device on the line (declared after the layout that it is made from).</summary>
+        public static SimulatedDevice Current = new SimulatedDevice();
     }
 }
