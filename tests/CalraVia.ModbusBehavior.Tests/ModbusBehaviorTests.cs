@@ -1,4 +1,5 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -6,6 +7,7 @@ using System.Threading;
 using System.Xml;
 using Calravia.ModBusCurve;
 using Calravia.ModBusLibrary;
+using CalraVia.Core.Exceptions;
 using CalraVia.Core.Logging;
 using CalraVia.Core.SDCCore;
 using CalraVia.GUI.CurveRenderer;
@@ -28,7 +30,17 @@ namespace CalraVia.ModbusBehavior.Tests
             _behavior.SpecificBehaviorEvent += (SpecificBehavior sender, string key, Dictionary<string, object> pars, out object returnValue) =>
             {
                 _events.Add(new KeyValuePair<string, Dictionary<string, object>>(key, pars));
-                returnValue = key == "GetDataForControl" ? _host.Provider.GetDataForGraphicControl(pars["RenderingMode"]) : null;
+                returnValue = null;
+                if (key == "GetDataForControl")
+                    returnValue = _host.Provider.GetDataForGraphicControl(pars["RenderingMode"]);
+                else if (key == "ShowMessage")
+                    returnValue = true;
+                else if (key == "RetrieveWritableParameters")
+                    returnValue = new Hashtable { { "PNW|2|2|1|1|0", "250" } };
+                else if (key == "WriteWriteableParameters")
+                    _host.Provider.WriteWriteableParams((Hashtable)pars["Ht"]);
+                else if (key == "GetWriteableParameters")
+                    _host.Provider.GetWriteableParams();
             };
         }
 
@@ -120,6 +132,32 @@ namespace CalraVia.ModbusBehavior.Tests
             Assert.Equal(true, update(101));
             Assert.Equal("2.0", SimulatedDevice.Current.FirmwareVersion);
             Assert.Equal("closeSession", _events.First().Key);
+        }
+    
+        [Fact]
+        public void DownloadWritesTheScreenValuesToTheDeviceAndUploadReadsThemBack()
+        {
+            Screen();
+            Call("Download");
+            Assert.Equal(250, SimulatedDevice.Current.Read(1, 1, 2, 2));
+
+            SimulatedDevice.Current.Write(1, 1, 2, 2, 300);
+            int updates = _host.Events.Count;
+            Call("Upload");
+            Assert.Equal(300, ((CalraVia.Core.ParametersManagement.ParametersTree)_host.Events.Skip(updates).Single().Value["Pars"])
+                .Categories.SelectMany(c => c.Parameters).Single(p => p.Description == "TripDelay").Value);
+        }
+
+        [Fact]
+        public void DeviceErrorsStopTheCurvesOrCloseTheApplication()
+        {
+            Call("ErrorInCurve", new Dictionary<string, object> { { "Exception", new BTException("modbus.error.MakeCurveIt.1") { ErrorCode = 1 } } });
+            Assert.Equal(new[] { "stopMonitoring", "StopPolling", "ShowMessage" }, _events.Take(3).Select(e => e.Key));
+            Assert.Null(Call("GetDataForControl", new Dictionary<string, object> { { "RenderingMode", 0 } }));
+
+            BTException wrongPassword = Assert.Throws<BTException>(() => new ModbusHost(password: "guess"));
+            Call("ExceptionRaised", new Dictionary<string, object> { { "Exception", wrongPassword } });
+            Assert.Equal("CloseApplication", _events.Last().Key);
         }
     }
 }

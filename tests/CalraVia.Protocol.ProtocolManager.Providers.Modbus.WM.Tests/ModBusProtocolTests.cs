@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Threading;
 using Calravia.ModBusLibrary;
@@ -78,6 +79,14 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
 
             Assert.True(seen());
             Assert.NotNull(host.Provider.GetDataForGraphicControl(CalraVia.Core.CommonEnums.ModbusCurveType.It));
+
+            // the device goes off the line while monitored: the host hears of the broken data cycle
+            host.Provider.StartDeviceParamsMonitor();
+            SimulatedDevice.Current = new SimulatedDevice();
+            Func<bool> broken = () => { lock (host.Events) return host.Events.Any(e => e.Key == "ErrorDataCycle"); };
+            for (int i = 0; i < 100 && !broken(); i++)
+                Thread.Sleep(20);
+            Assert.True(broken());
         }
 
         [Fact]
@@ -110,6 +119,40 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
             ModbusHost host = new ModbusHost();
             BTException noDevice = Assert.Throws<BTException>(() => host.Provider.SetVirtualComParams(false, null, "COM2", 38400, 2));
             Assert.Contains("ErrorDeviceNotFound", noDevice.Args);
+        }
+    
+        [Fact]
+        public void PrintsTheParametersReadToAFile()
+        {
+            ModbusHost host = new ModbusHost();
+            host.Provider.GetAllDeviceParameters();
+            SimulatedDevice.Current.Write(1, 1, 1, 2, 231);
+
+            string folder = host.Provider.PrintParametersToFile(true);
+
+            Assert.Contains("Measures;Voltage;231", File.ReadAllLines(Path.Combine(folder, "parameters.csv")));
+        }
+
+        [Fact]
+        public void ReadsOnlyTheNodesLeftVisible()
+        {
+            ModbusHost host = new ModbusHost();
+            ParametersTree readable = (ParametersTree)host.Provider.GetAllDeviceParameters()[0];
+            List<GenericTreeItem> nodes = readable.Categories.Select(c =>
+            {
+                GenericTreeItem node = new GenericTreeItem { LinkedItem = c };
+                node.Children.AddRange(c.Parameters.Select(p => new GenericTreeItem { LinkedItem = p, IsChecked = p.Description != "Current" }));
+                return node;
+            }).ToList();
+            Assert.True(host.Provider.SetFavorite(nodes));
+
+            SimulatedDevice.Current.Write(1, 1, 1, 1, 9.0);
+            SimulatedDevice.Current.Write(1, 1, 1, 2, 230);
+            string folder = host.Provider.PrintParametersToFile(false);
+
+            string[] lines = File.ReadAllLines(Path.Combine(folder, "parameters.csv"));
+            Assert.Contains("Measures;Voltage;230", lines);
+            Assert.Contains("Measures;Current;0", lines);
         }
     }
 }

@@ -34,7 +34,7 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
             ProtocolManagerContext.ID_HWs = new List<int> { idHw };
             ProtocolManagerContext.CurrentChannel = SupportedProtocol.Modbus;
             Manager.NotifyToVC3 += (id, pars) => { lock (Events) Events.Add(new KeyValuePair<string, Dictionary<string, object>>(id, pars)); };
-            Manager.InitCoreParameters(devices, Path.GetTempPath(), "en", "UTC", 0, Path.GetTempPath(), 0, "CalraVia");
+            Manager.InitCoreParameters(devices, Path.GetTempPath(), "en", "UTC", 0, Path.Combine(Path.GetTempPath(), System.Guid.NewGuid().ToString("N")), 0, "CalraVia");
             Provider.SetVirtualComParams(false, new List<string> { "COM1" }, "COM1", 38400, 1);
         }
 
