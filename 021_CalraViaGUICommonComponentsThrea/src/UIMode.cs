@@ -11,8 +11,11 @@ namespace CalraVia.GUI.CommonComponents.ThreadSafety
         EnabledUI,
         BusyUI,
         FaildUI,
+<<<<<<< HEAD
 
         // names used by callers
+=======
+>>>>>>> issue12
         Enabled = EnabledUI,
         Disabled = BusyUI
     }
