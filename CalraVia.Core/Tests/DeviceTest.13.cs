@@ -1,6 +1,0 @@
-namespace CalraVia.Core.Tests
-{
-    public partial class DeviceTest
-    {
-    }
-}
