@@ -49,7 +49,8 @@ namespace CalraVia.Converters.ModBus
 
         /// <summary>
         /// The SDC XML of the device's screen: a step of readable parameters, one of writeable parameters
-        /// (the parameter components of the SDC) and a step for each curve that the device gives.
+        /// (the parameter components of the SDC, with their configuration files) and a step for each curve that
+        /// the device gives.
         /// </summary>
         public static GUIMasterData ParametersTreeToGMData(ParametersTree readable, ParametersTree writeable, CurvesPresence curves, string language)
         {
@@ -91,7 +92,46 @@ namespace CalraVia.Converters.ModBus
                 Append(Append(step, "layout"), "column", "id", "0").SetAttribute("width", "100%");
                 Append(step, "item", "id", s[0].ToString()).SetAttribute("column", "0");
             }
-            return new GUIMasterData(document);
+            GUIMasterData data = new GUIMasterData(document);
+            if (readable != null && !readable.IsEmpty())
+                data.ComponentFiles["modbusReadable.xml"] = ParametersConfiguration(readable, true);
+            if (writeable != null && !writeable.IsEmpty())
+                data.ComponentFiles["modbusWriteable.xml"] = ParametersConfiguration(writeable, false);
+            return data;
+        }
+
+        /// <summary>
+        /// The configuration of a parameters component (flat form: categories and parameters), a parameter a
+        /// parameter of the tree under its id, typed by its value; a yes/no value is a list of 0 and 1.
+        /// </summary>
+        private static XmlDocument ParametersConfiguration(ParametersTree tree, bool readOnly)
+        {
+            XmlDocument document = new XmlDocument();
+            XmlElement root = Append(document, "parameters_conf", "updatable", "true");
+            root.SetAttribute("filterable", "true");
+            root.SetAttribute("localize", "false");
+            XmlElement categories = Append(root, "categories");
+            XmlElement parameters = Append(root, "parameters", "dataSource", "/modbus");
+            foreach (Category category in tree.Categories)
+            {
+                Append(categories, "category", "id", category.Id).SetAttribute("tag", category.Description);
+                foreach (Parameter parameter in category.Parameters)
+                {
+                    XmlElement element = Append(parameters, "parameter", "id", parameter.Id);
+                    element.SetAttribute("idCat", category.Id);
+                    element.SetAttribute("tag", parameter.Description);
+                    element.SetAttribute("readOnly", readOnly ? "true" : "false");
+                    object value = parameter.OriginalValue ?? parameter.Value;
+                    element.SetAttribute("type", value is bool ? "list" : value is int || value is long ? "int" : value is float || value is double ? "float" : "string");
+                    if (value is bool)
+                    {
+                        XmlElement list = Append(element, "list");
+                        Append(list, "list-item", "text", "0").SetAttribute("value", "0");
+                        Append(list, "list-item", "text", "1").SetAttribute("value", "1");
+                    }
+                }
+            }
+            return document;
         }
 
         private static XmlElement Append(XmlNode parent, string name, string attribute = null, string value = null)

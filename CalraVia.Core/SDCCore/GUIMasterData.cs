@@ -1,9 +1,13 @@
+using System.Collections.Generic;
 using System.IO;
 using System.Xml;
 
 namespace CalraVia.Core.SDCCore
 {
-    /// <summary>The definition of a device's screen for the GUI master: an SDC XML, which the SDC loads from where it is saved.</summary>
+    /// <summary>
+    /// The definition of a device's screen for the GUI master: an SDC XML and the configuration files of its
+    /// components, which the SDC loads from the folder where they are saved.
+    /// </summary>
     public partial class GUIMasterData
     {
         private readonly XmlDocument _document;
@@ -11,7 +15,11 @@ namespace CalraVia.Core.SDCCore
         public GUIMasterData(XmlDocument document)
         {
             _document = document;
+            ComponentFiles = new Dictionary<string, XmlDocument>();
         }
+
+        /// <summary>The components' configuration files by file name.</summary>
+        public Dictionary<string, XmlDocument> ComponentFiles { get; private set; }
 
         /// <summary>The configuration of the screen: an SDCMainConfiguration when the document is an SDC XML.</summary>
         public object GetMainConfiguration()
@@ -24,6 +32,8 @@ namespace CalraVia.Core.SDCCore
         {
             Directory.CreateDirectory(folder);
             _document.Save(Path.Combine(folder, fileName));
+            foreach (KeyValuePair<string, XmlDocument> file in ComponentFiles)
+                file.Value.Save(Path.Combine(folder, file.Key));
         }
     }
 }

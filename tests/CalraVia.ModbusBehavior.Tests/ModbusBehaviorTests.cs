@@ -23,6 +23,7 @@ namespace CalraVia.ModbusBehavior.Tests
         readonly List<KeyValuePair<string, Dictionary<string, object>>> _events = new List<KeyValuePair<string, Dictionary<string, object>>>();
         readonly ModbusBehavior _behavior = new ModbusBehavior { ConfFileFullPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ModbusGraphic.xml") };
         ModbusHost _host;
+        string _screenFolder;
 
         public ModbusBehaviorTests()
         {
@@ -64,10 +65,10 @@ namespace CalraVia.ModbusBehavior.Tests
             {
                 { "readablePars", trees[0] }, { "writeablePars", trees[1] }, { "curvesPresence", trees[2] }, { "language", "en" }, { "disabledfrw", 0 }
             });
-            string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
-            data.Save(folder, "sdc.xml");
+            _screenFolder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            data.Save(_screenFolder, "sdc.xml");
             XmlDocument sdc = new XmlDocument();
-            sdc.Load(Path.Combine(folder, "sdc.xml"));
+            sdc.Load(Path.Combine(_screenFolder, "sdc.xml"));
             return sdc;
         }
 
@@ -90,6 +91,9 @@ namespace CalraVia.ModbusBehavior.Tests
             Assert.Equal("false", sdc.SelectSingleNode("/sdc/steps/step[@id='2']/@visible").Value);
             Assert.Equal("false", sdc.SelectSingleNode("/sdc/steps/step[@id='5']/@visible").Value);
             Assert.Equal("idn", sdc.SelectSingleNode("/sdc/items/*/CurveRenderer[@id='5']/@type").Value);
+            XmlDocument writeable = new XmlDocument();
+            writeable.Load(Path.Combine(_screenFolder, sdc.SelectSingleNode("/sdc/items/*/BTWriteableParametersManager/@xmlfilename").Value));
+            Assert.Equal("float", writeable.SelectSingleNode("//parameter[@id='PNW|2|1|1|1|0']/@type").Value);
         }
 
         [Fact]
