@@ -11,11 +11,8 @@ namespace CalraVia.GUI.CommonComponents.ThreadSafety
         EnabledUI,
         BusyUI,
         FaildUI,
-<<<<<<< HEAD
 
         // names used by callers
-=======
->>>>>>> issue12
         Enabled = EnabledUI,
         Disabled = BusyUI
     }
