@@ -114,7 +114,7 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
 
             BTException wrongPassword = Assert.Throws<BTException>(() => new ModbusHost(password: "guess"));
             Assert.Equal(4, wrongPassword.ErrorCode);
-            Assert.Contains("ErrorParameterAreDifferent", wrongPassword.Args);
+            Assert.Equal("Fatal error of the Modbus library in OpenWorkingSession: ErrorParameterAreDifferent", wrongPassword.Message);
 
             ModbusHost host = new ModbusHost();
             BTException noDevice = Assert.Throws<BTException>(() => host.Provider.SetVirtualComParams(false, null, "COM2", 38400, 2));
