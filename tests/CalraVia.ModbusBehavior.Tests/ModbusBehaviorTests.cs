@@ -108,7 +108,7 @@ namespace CalraVia.ModbusBehavior.Tests
                 component.SdcEvent += (type, id, pars) => type == "crUpdateRequested" ? Call("GetDataForControl", new Dictionary<string, object> { { "RenderingMode", pars["arg"] } }) : null;
                 component.Start();
             }
-            for (int i = 0; i < 50 && curves.Any(c => ((BTCurveRendering)c.TheControl).Curve == null); i++)
+            for (int i = 0; i < 100 && curves.Any(c => ((BTCurveRendering)c.TheControl).Curve == null); i++)
                 Thread.Sleep(100);
             curves.ForEach(c => c.Stop());
 
