@@ -10,7 +10,7 @@ namespace CalraVia.Core.ParametersManagement
             Children = new List<GenericTreeItem>();
         }
 
-        public ParametersTreeItem LinkedItem { get; set; }
+        public IParametersTreeItem LinkedItem { get; set; }
         public string Desc { get; set; }
         public bool? IsChecked { get; set; }
         public List<GenericTreeItem> Children { get; private set; }

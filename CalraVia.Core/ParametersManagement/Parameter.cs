@@ -1,10 +1,14 @@
 namespace CalraVia.Core.ParametersManagement
 {
-    /// <summary>A device parameter and its value, as read from the device.</summary>
-    public partial class Parameter : ParametersTreeItem
+    /// <summary>
+    /// A device parameter: its id, its value as shown and, where the value was converted, the value as the device gave it.
+    /// </summary>
+    public partial class Parameter
     {
+        public string Id { get; set; }
+
         public object Value { get; set; }
-        /// <summary>The value in the device's own type, where Value holds it for display.</summary>
+
         public object OriginalValue { get; set; }
     }
 }
