@@ -9,6 +9,8 @@ using CalraVia.Converters.ModBus;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.ParametersManagement;
 using CalraVia.ModbusTests;
+using CalraVia.Protocol.ProtocolManager.Common;
+using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.Common.Model.Providers;
 using Xunit;
 
@@ -119,6 +121,11 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
             ModbusHost host = new ModbusHost();
             BTException noDevice = Assert.Throws<BTException>(() => host.Provider.SetVirtualComParams(false, null, "COM2", 38400, 2));
             Assert.Contains("ErrorDeviceNotFound", noDevice.Args);
+
+            ProtocolManagerContext.CurrentChannel = SupportedProtocol.COM_USB;
+            SimulatedDevice.Current.UsbConnected = false;
+            BTException noUsbDevice = Assert.Throws<BTException>(() => host.Provider.GetAllDeviceParameters());
+            Assert.Contains("Error_No_disp", noUsbDevice.Args);
         }
     
         [Fact]
