@@ -20,7 +20,7 @@ namespace CalraVia.Converters.ModBus
         /// One category a function of the device, one parameter a parameter of its readable or writeable
         /// items; a parameter's id is "PN" + "R|item|parameter|group|function|complexity" (W for writeable).
         /// </summary>
-        public static ParametersTree ConvertModbusDataToParametersTree(cDeviceData data, ConvertionParameterTypes type, TxtResourceManager rm)
+        public static ParametersTree ConvertModbusDataToParametersTree(cDeviceData data, ConvertionParameterTypes type, BTResourceManager rm)
         {
             bool writeable = type == ConvertionParameterTypes.WritableParameters;
             ParametersTree tree = new ParametersTree();
@@ -42,7 +42,7 @@ namespace CalraVia.Converters.ModBus
             return tree;
         }
 
-        private static string Text(TxtResourceManager rm, string name)
+        private static string Text(BTResourceManager rm, string name)
         {
             return (rm == null ? null : rm.GetString(name)) ?? name;
         }
