@@ -981,10 +981,10 @@ namespace CalraVia.Data.MetadataAdapter
                 {
                   CatalogueBTBus btBus = new CatalogueBTBus();
                   btBus.Id_Bus = bus.Id_Bus ?? 0;
-                  // A null bus type is cast as 0.
-                  btBus.Type = (BusTypeEnum) (bus.Id_Bus_Type ?? 0);
+                  // A null bus type becomes 0.
+                  btBus.Type = bus.Id_Bus_Type ?? 0;
                   btBus.Desc = bus.Descr;
-                  btBus.Level = bus.Level_Descr;
+                  btBus.Level = bus.Level ?? 0;
                   btBus.Level_Id = bus.Level ?? 0;
                   lC.Add(btBus);
                 }
@@ -1016,9 +1016,9 @@ namespace CalraVia.Data.MetadataAdapter
                 foreach(En_System sys in sysColl)
                 {
                     CatalogueBTSystem btSys = new CatalogueBTSystem();
-                    btSys.ID_System = (sys.Id_System ?? 0).ToString();
-                    // A null modobj is cast as 0.
-                    btSys.ModObj = (SystemModObjEnum) (sys.Sys_Modobj ?? 0);
+                    btSys.ID_System = sys.Id_System ?? 0;
+                    // A null modobj becomes 0.
+                    btSys.ModObj = sys.Sys_Modobj ?? 0;
                     btSys.Name = sys.Name;
                     btSys.Desc = sys.Descr;
                     // Type holds the system's XML key, not its name.

@@ -11,10 +11,11 @@ using CalraVia.Magrathea.DataManager;
  
 namespace CalraVia.PlantDatabaseManager
 {
+    public delegate void ConnectorInterfaceAsyncResultReturnedHandler(int asyncAction, bool resultOk, bool resultWarning, string message, List<object> parameters);
+
     public class DatabaseManager
     {
         #region DELEGATES
-        public delegate void ConnectorInterfaceAsyncResultReturnedHandler(int asyncAction, bool resultOk, bool resultWarning, string message, List<object> parameters);
         public event ConnectorInterfaceAsyncResultReturnedHandler ConnectorInterfaceAsyncResultReturned;
 
         public EventHandler VCUpdateDeviceStarted;
@@ -37,7 +38,11 @@ namespace CalraVia.PlantDatabaseManager
         {
             DataManager = 0x01,
             VirtualConfiguration = 0x02,
-            VirtualConfigurationSecondary = 0x04
+            VirtualConfigurationSecondary = 0x04,
+            // names of the callers
+            LIBRARY_DATABASE = DataManager | VirtualConfiguration | VirtualConfigurationSecondary,
+            CONFIGURATOR_DATABASE = VirtualConfigurationSecondary,
+            VCSecondary = VirtualConfigurationSecondary
         };
 
         public bool PerfCheck { get; set; }
@@ -143,7 +148,7 @@ namespace CalraVia.PlantDatabaseManager
         #region DB and VC Init
 
         [Obsolete("Use SetConnection")]
-        public bool Connect(string connectionName, string connectionStr, string provider, string providerClass, DataMangerCtrl.SqlType sqlType, string providerMetaDataKey, string databaseVersion, out string errorMessage)
+        public bool Connect(string connectionName, string connectionStr, string provider, string providerClass, DataMangerCtrl.SqlType sqlType, string providerMetaDataKey, string databaseVersion, ref string errorMessage)
         {
             return SetConnection(connectionName, connectionStr, provider, providerClass, sqlType, providerMetaDataKey, databaseVersion, out errorMessage);
         }
@@ -176,9 +181,9 @@ namespace CalraVia.PlantDatabaseManager
         ///     Setup connection to the bo database
         /// </summary>
         /// <returns>True if the connection has been set  </returns>
-        public bool Connect(string connectionName, string connectionStr, string provider, string providerClass, string  providerMetaDataKey, string databaseVersion, out string errorMessage)
+        public bool Connect(string connectionName, string connectionStr, string provider, string providerClass, string  providerMetaDataKey, string databaseVersion, ref string errorMessage)
         {
-            return Connect(connectionName, connectionStr, provider, providerClass, DataMangerCtrl.SqlType.All, providerMetaDataKey, databaseVersion, out errorMessage);
+            return Connect(connectionName, connectionStr, provider, providerClass, DataMangerCtrl.SqlType.All, providerMetaDataKey, databaseVersion, ref errorMessage);
         }
  
         /// <summary>
@@ -785,12 +790,12 @@ namespace CalraVia.PlantDatabaseManager
             }
         }
 
-        public bool VCInit(string databasePath, string projectPath, string pathWorking, string loggingPath, int logLevel, out string errorMessage)
+        public bool VCInit(string databasePath, string projectPath, string pathWorking, string loggingPath, int logLevel, ref string errorMessage)
         {
-            return VCInit(Databases.VirtualConfiguration, databasePath, projectPath, pathWorking, loggingPath, logLevel, out errorMessage);
+            return VCInit(Databases.VirtualConfiguration, databasePath, projectPath, pathWorking, loggingPath, logLevel, ref errorMessage);
         }
 
-        public bool VCInit(Databases databaseToUse, string databasePath, string projectPath, string pathWorking, string loggingPath, int logLevel, out string errorMessage)
+        public bool VCInit(Databases databaseToUse, string databasePath, string projectPath, string pathWorking, string loggingPath, int logLevel, ref string errorMessage)
         {
             try
             {

@@ -1,0 +1,19 @@
+using CyneVex;
+
+namespace CalraVia.PlantDatabaseManager
+{
+    /// <summary>A device of the catalogue: its list entry and its full catalogue detail.</summary>
+    public class Device
+    {
+        public Device(CatalogueDeviceMC catalogueDevice, CatalogueBTDevice catalogueDetail)
+        {
+            CatalogueDevice = catalogueDevice;
+            CatalogueDetail = catalogueDetail;
+        }
+
+        public CatalogueDeviceMC CatalogueDevice { get; }
+        public CatalogueBTDevice CatalogueDetail { get; }
+        public string Code { get { return CatalogueDevice.Code; } }
+        public int IdItem { get { return CatalogueDevice.IdItem; } }
+    }
+}
