@@ -2563,7 +2563,8 @@ namespace CalraVia.PlantDatabaseManager
                     }
                 }
 
-                ConnectorInterfaceAsyncResultReturned((int)asyncAction, message.Contains("enNoError"), message.Contains("WithWarning"), message, parameters);
+                // A result name reads enNoError or its alias NoError.
+                ConnectorInterfaceAsyncResultReturned((int)asyncAction, message.Contains("NoError"), message.Contains("WithWarning"), message, parameters);
             }
         }
         #endregion ConnectorInterface EventHandlers
