@@ -76,7 +76,7 @@ namespace CyneVex
         VIDEO_DOOR_ENTRY_SYSTEM = 6, ACCESS_CONTROL = 7, MULTIMEDIA_DISTRIBUTION = 8, AUXILIARY = 9, INTEGRATION_FUNCTIONS = 15,
         ENERGY_MANAGEMENT_FUNCTIONS = 17, GENERAL_FUNCTIONS = 18, VIRTUAL_CONFIGURATION_FUNCTION = 20, SOFTWARE_CHARACTERISTICS = 21
     };
-    public enum VisibilityTypeEnum : int { UNDEFINED = -1, ALL = 0, NO_ONE = 1, EDC = 2, VDC = 3, NULL = -2 };
+    public enum VisibilityTypeEnum : int { UNDEFINED = -1, ALL = 0, NO_ONE = 1, EDC = 2, VDC = 3, NULL = UNDEFINED };
     public enum RoomTypeEnum
     {
         Kitchen = 1, Living_room = 2, Bathroom = 3, Bath_service = 4, Service_room = 5,

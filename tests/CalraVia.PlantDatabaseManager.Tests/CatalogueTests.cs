@@ -61,7 +61,9 @@ namespace CalraVia.PlantDatabaseManager.Tests
 
                 Assert.Equal("F411", m.GetDeviceInfoByDeviceId(100, out error).Code);
                 Assert.Equal("101", m.GetDeviceInfoByCode("F411D", out error).CatalogueDevice.IDDevice);
-                Assert.Equal("F411D", m.GetDependenciesByCode(100, out error).Single().Code);
+                Device dependent = m.GetDependenciesByCode(100, out error).Single();
+                Assert.Equal(new object[] { "F411D", true, CyneVex.VisibilityTypeEnum.EDC },
+                    new object[] { dependent.Code, dependent.CatalogueDevice.Dependent, dependent.CatalogueDevice.VisibilityType });
                 Assert.Equal("F411", m.GetFatherByCode(101, out error).Code);
                 Assert.Equal(2, m.GetDevicesByIdItem(10, out error).Count());
                 Assert.Equal("Brand A", m.GetBrandById(1, out error).Name);
