@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Data.SQLite;
 using System.IO;
 using System.Linq;
 using System.Threading;
@@ -20,17 +21,25 @@ namespace CalraVia.PlantDatabaseManager.Tests
             "INSERT INTO AS_BUS_SYSTEM VALUES (2,1);" +
             "INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (1,1,1,1,'A','1','Lights',0);";
 
+        /// <summary>The library set on a catalogue and a project template, with a new project named Flat.</summary>
+        private static DatabaseManager Start(Databases dbs)
+        {
+            string catalogue = dbs.Make("MHCatalogue.db", "MHCatalogue.sql", CatalogueRows);
+            string template = dbs.Make("MHPrj.db", "MHPrj.sql", "INSERT INTO RT_ROOM_TYPE VALUES (1,'Kitchen');INSERT INTO RT_FLOOR_TYPE VALUES (0,'Ground floor');");
+            DatabaseManager m = DatabaseManager.GetInstance(DatabaseManager.Databases.LIBRARY_DATABASE);
+            string error = null;
+            Assert.True(m.VCInit(catalogue, template, dbs.Folder, dbs.Folder, 0, ref error), error);
+            Assert.True(m.VCNewProject("Flat", "1", Guid.NewGuid(), out error), error);
+            return m;
+        }
+
         [Fact]
         public void PlantProjectsStructureAndMhzExport()
         {
             using (var dbs = new Databases())
             {
-                string catalogue = dbs.Make("MHCatalogue.db", "MHCatalogue.sql", CatalogueRows);
-                string template = dbs.Make("MHPrj.db", "MHPrj.sql", "INSERT INTO RT_ROOM_TYPE VALUES (1,'Kitchen');INSERT INTO RT_FLOOR_TYPE VALUES (0,'Ground floor');");
-                DatabaseManager m = DatabaseManager.GetInstance(DatabaseManager.Databases.LIBRARY_DATABASE);
-                string error = null;
-                Assert.True(m.VCInit(catalogue, template, dbs.Folder, dbs.Folder, 0, ref error), error);
-                Assert.True(m.VCNewProject("Flat", "1", Guid.NewGuid(), out error), error);
+                DatabaseManager m = Start(dbs);
+                string error;
 
                 Assert.Equal(2, m.VCListBusCatalogue(out error).Count);
                 Assert.Equal("AUTOM", m.VCListSystemCatalogue(out error).Single().Type);
@@ -73,6 +82,32 @@ namespace CalraVia.PlantDatabaseManager.Tests
                 m.VCDeleteBus(bus, out error);
                 Assert.Empty(m.VCGetListRoom(out error));
                 Assert.Empty(m.VCGetListBus(out error));
+            }
+        }
+
+        [Fact]
+        public void ADeviceOfALoadedProjectIsReadAndDeleted()
+        {
+            using (var dbs = new Databases())
+            {
+                DatabaseManager m = Start(dbs);
+                string error;
+                string saved = Path.Combine(dbs.Folder, "saved.db");
+                Assert.True(m.VCCloseProject(saved, out error), error);
+                using (var connection = new SQLiteConnection("data source=" + saved))
+                {
+                    connection.Open();
+                    new SQLiteCommand("INSERT INTO RT_DEVICE (ID_RT_DEVICE,ID_DEVICE,ID_BUS,ID_SYSTEM,ID_ROOM,ID_BOX) VALUES (7,100,0,0,0,0);", connection).ExecuteNonQuery();
+                }
+                SQLiteConnection.ClearAllPools();
+                Assert.True(m.VCLoadProject(saved, out error), error);
+
+                Assert.Equal("Actuator", m.VCReadDeviceByIdRTDevice(7, out error).Name);
+                Assert.Equal("F411", m.VCReadDeviceDetails(7, out error).Code);
+                Assert.True(m.VCDeleteDeviceByIdRTDevice(7, out error), error);
+                Assert.Empty(m.VCBTFlatPlant);
+                Assert.Null(m.VCReadDeviceByIdRTDevice(7, out error));
+                Assert.Equal("enNodata", error);
             }
         }
     }
