@@ -66,7 +66,7 @@ Partial Public Class ComponentManager
                         Dim isGroup As Boolean = False
                         For Each conf As BTKConf In ko.GetBTKConfs
                             Select Case conf.ConfigType
-                                Case ConfigTypeEnum.T_Group
+                                Case ConfigTypeEnum.GroupConf
                                     ID_Conf_Value = ID_Conf_Value
                                     conf.ConfValue = ID_Conf_Value
                                     ko.User_Descr &= " " & ID_Conf_Value
@@ -238,6 +238,7 @@ Partial Public Class ComponentManager
                             deviceSource.System = mySystem.Desc
                             deviceSource.Bus = myBus.Desc
                             deviceSource.Key_Object = queryRez.myQueryKO.ID_Object
+                            deviceSource.ControlledGroup = CStr(deviceSource.Key_Object)
                             deviceSource.AvailableIcon = Me.FindIconAvailable(deviceSource.Key_Object)
                             deviceSource.AvailableIconFromDb = Me.FindIconAvailable(deviceSource.Key_Object)
                             Dim Filename As String
@@ -278,7 +279,7 @@ Partial Public Class ComponentManager
                         Dim deviceSource As cDeviceSource
                         deviceSource = Nothing
                         Dim resultsKOBy = From myQueryKOBy In queryReixGKO.GetBTKConfs _
-                                          Where myQueryKOBy.ConfigType = ConfigTypeEnum.T_Group _
+                                          Where myQueryKOBy.ConfigType = ConfigTypeEnum.GroupConf _
                                           Select myQueryKOBy
 
                         If resultsKOBy.Count > 0 Then
@@ -304,6 +305,7 @@ Partial Public Class ComponentManager
                                 If resultsKOForChannel2.Count > 0 Then
                                     For Each res In resultsKOForChannel2
                                         deviceSource.GUID = res.GUID
+                                        deviceSource.ControlledGroup = res.GUID
                                         deviceSource.Interface_Address = res.Interface_Address
                                         deviceSource.DeviceCode = res.DeviceCode
                                         deviceSource.DeviceDescription = res.DeviceDescription
@@ -339,6 +341,7 @@ Partial Public Class ComponentManager
                             If resultsKOForChannel2.Count > 0 Then
                                 For Each res In resultsKOForChannel2
                                     deviceSource.GUID = res.GUID
+                                    deviceSource.ControlledGroup = res.GUID
                                     deviceSource.Interface_Address = res.Interface_Address
                                     deviceSource.DeviceCode = res.DeviceCode
                                     deviceSource.DeviceDescription = res.DeviceDescription

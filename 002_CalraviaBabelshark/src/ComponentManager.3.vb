@@ -26,15 +26,15 @@ Partial Public Class ComponentManager
             ' The query runs only when the lcListDeviceSource field has items, while the join uses
             ' the ListDeviceSource argument.
             If lcListDeviceSource.Count > 0 Then
-                ' Type and subtype must both match. A configurator found on several devices,
-                ' objects or sources gives one row for each, so Distinct is applied below.
+                ' The configurators of the key objects of the given sources. A configurator found on
+                ' several devices, objects or sources gives one row for each, so Distinct is applied
+                ' below.
                 Dim lcconfig = (From ldevice In lcListBTDevice
-                    From lKo In ldevice.Item2
-                    From lconf In lKo.Item3
+                    From lKo In ldevice.GetKeyObjects
+                    From lconf In lKo.GetBTKConfs
                     Join Source In ListDeviceSource
-                    On lconf.Type_Configurator Equals Source.Si_Type And
-                       lconf.SubType_Configurator Equals Source.Si_SubType
-                    Select Name = lconf.Name_Configurator, Desc = lconf.Description_Configurator)
+                    On lKo.ID_RT_Object Equals Source.ID_RT_OBJECT
+                    Select Name = lconf.Name, Desc = lconf.Desc)
 
                 If lcconfig.Count > 0 Then
                     For Each Itm In lcconfig.Distinct
@@ -64,10 +64,10 @@ Partial Public Class ComponentManager
             ListConfiguratorValue = New List(Of cItem)
 
             Dim confvalue = (From ldevice In lcListBTDevice
-                From lKo In ldevice.Item2
-                From lconf In lKo.Item3
-                Where lconf.Name_Configurator = ConfName
-                Select (lconf.Value_Configurator)).Distinct.OrderBy(Function(value) value)
+                From lKo In ldevice.GetKeyObjects
+                From lconf In lKo.GetBTKConfs
+                Where lconf.Name = ConfName
+                Select (lconf.ConfValue)).Distinct.OrderBy(Function(value) value)
 
             If confvalue.Count > 0 Then
                 For Each Itm In confvalue

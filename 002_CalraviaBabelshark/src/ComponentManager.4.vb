@@ -221,7 +221,7 @@ Partial Public Class ComponentManager
                                     If res.Count > 0 Then
 
 
-                                        For Each devices In res
+                                        For Each devices As cDeviceSource In res
                                             Dim pages = From myPage In devices.PagesContext Where myPage.PageCId = myfilterControl.PageCid AndAlso myPage.ControlId = myKeyValue
 
                                             If pages.Count > 0 Then

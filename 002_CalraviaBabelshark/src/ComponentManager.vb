@@ -329,7 +329,7 @@ Partial Public Class ComponentManager
                             ' returns on its first pass, so only the first match is converted.
                             ' With no match, nothing is converted and the call ends with
                             ' Success and a null returnValue.
-                            Dim result = From cds In lcListDeviceSource Where cds.ID_RT_DEVICE = SelectedRowID Select cds
+                            Dim result = From cds In lcListDeviceSource Where cds.GUID = SelectedRowID Select cds
                             If result.Count > 0 Then
                                 For Each lcDeviceSource In result
                                     Dim key_object As Integer
@@ -441,7 +441,7 @@ Partial Public Class ComponentManager
     ''' </summary>
     Private Sub Gui_ChangeDeviceName(ByVal GUID As Guid, ByVal NewDecription As String, ByRef Result As Boolean)
         Try
-            Dim result_ = From cds In lcListDeviceSource Where cds.ID_RT_DEVICE = GUID Select cds
+            Dim result_ = From cds In lcListDeviceSource Where cds.GUID = GUID Select cds
 
             If result_.Count > 0 Then
                 For Each lcDeviceSource In result_
@@ -473,21 +473,18 @@ Partial Public Class ComponentManager
     ''' </summary>
     Private Sub GUI_ChangeSubType(ByVal GUID As Guid, ByVal NewSUBTYPE As Integer, ByRef Result As Boolean)
         Try
-            Dim result_ = From cds In lcListDeviceSource Where cds.ID_RT_DEVICE = GUID Select cds
+            Dim result_ = From cds In lcListDeviceSource Where cds.GUID = GUID Select cds
 
             If result_.Count > 0 Then
                 For Each lcDeviceSource In result_
                     Dim ID_RT_DEVICE = lcDeviceSource.ID_RT_DEVICE
                     Dim ID_RT_OBJECT = lcDeviceSource.ID_RT_OBJECT
 
-                    Dim deviceL = From cdl In lcListBTDevice Where cdl.ID = ID_RT_DEVICE Select cdl
+                    Dim deviceL = From cdl In lcListBTDevice Where cdl.ID_RT_Device = ID_RT_DEVICE Select cdl
                     If deviceL.Count > 0 Then
                         For Each dev In deviceL
-                            ' The key object ID is converted with CInt before it is compared,
-                            ' so a non-numeric ID throws, and the exception is swallowed
-                            ' below.
-                            Dim confs = From keyObj In dev.GetKeyObjects, conf In keyObj.GetConfs
-                                        Where CInt(keyObj.ID) = ID_RT_OBJECT
+                            Dim confs = From keyObj In dev.GetKeyObjects, conf In keyObj.GetBTKConfs
+                                        Where keyObj.ID_RT_Object = ID_RT_OBJECT
                                         Select conf
 
                             If confs.Count > 0 Then

@@ -11,7 +11,7 @@ using Telerik.Windows.Controls.GridView;
 
 namespace Telerik.Windows.Controls
 {
-    public class RadGridView : GridViewDataControl
+    public partial class RadGridView : GridViewDataControl
     {
         public RadGridView()
         {

@@ -16,11 +16,11 @@ Namespace GUI
         ''' </summary>
         Public Event FindConfValue(ByVal myQuery As String, ByRef GetValueMask As List(Of cItem))
 
-        Public Event ChangeDeviceName(ByVal GUID As System.Guid, ByVal NewDescription As String)
+        Public Event ChangeDeviceName(ByVal GUID As System.Guid, ByVal NewDescription As String, ByRef Result As Boolean)
 
-        Public Event ChangeSubType(ByVal GUID As System.Guid, ByVal Id_icon As Integer, ByVal NewSubType As Integer, ByVal mydevice As cDeviceSource)
+        Public Event ChangeSubType(ByVal GUID As System.Guid, ByVal NewSubType As Integer, ByRef Result As Boolean)
 
-        Public Event ButtonOpenClicked(ByRef myCdevice As cDeviceSource)
+        Public Event ButtonOpenClicked(ByVal sender As Object)
 
         Private lcListDeviceSource As List(Of cDeviceSource)
 
