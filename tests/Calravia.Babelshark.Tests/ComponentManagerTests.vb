@@ -1,0 +1,100 @@
+Imports System.IO
+Imports System.Xml
+Imports CalraVia.GUIMasterComponent
+Imports Xunit
+
+''' <summary>
+''' The pane's calls, as the GUIMaster makes them. CURRENTCONTEXT and CHANGELANGUAGE end by handing
+''' their result to the WPF view, which does not run here: what they do before it is checked.
+''' </summary>
+Public Class ComponentManagerTests
+
+    <Fact>
+    Public Sub InitListsTheDevicesAndConfiguratorsOfThePlant()
+        Using P As New Pane
+            Assert.Equal(IncomingCallResult.Success, P.Init())
+            Dim Device = P.Sources.Single
+            Assert.Equal({"Actuator", "Local", "Lights", "5"}, {Device.DeviceDescription, Device.Bus, Device.System, CStr(Device.ControlledGroup)})
+            Assert.StartsWith("1 Kitchen", Device.Room)
+            Assert.True(Device.KConf.ContainsKey("MODE"))
+            Assert.Equal({"MODE"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
+
+            ' A configuration folder without the filter file stops INIT with its own code.
+            Dim Folder = Path.Combine(P.Plant.Folder, "config")
+            Directory.CreateDirectory(Folder)
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config", "BabelShark.xml"), Path.Combine(Folder, "BabelShark.xml"))
+            Dim Value As Object = Nothing
+            Assert.Equal(IncomingCallResult.Error, P.Call_("INIT", New Dictionary(Of String, Object) From {
+                {"log", 0}, {"LanguageCodes", "en"}, {"btThemeParser", Nothing}, {"ConfigFilePath", Folder}, {"ProjectGuid", P.Project}}, Value))
+            Assert.Equal(ComponentManager.RetValueError.BabelSharkFilterFileNotFound, Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CurrentContextLinksTheDevicesOfTheAllowedKeyObjectsToTheirPages()
+        Using P As New Pane
+            P.Init()
+            P.Call_("CURRENTCONTEXT", Pane.Context(1, 1), Nothing)
+            Dim Page = P.Sources.Single.PagesContext.Single
+            Assert.Equal({1, 1}, {Page.ID, Page.CID})
+            Assert.Equal(2, CType(P.Field("lcFilters"), List(Of cFilters)).Count)
+            Assert.Equal({"MODE"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DragPositionAddsTheDeviceAsAnItemOfThePage()
+        Using P As New Pane
+            P.Init()
+            Dim Project As New XmlDocument
+            Project.LoadXml("<configuratore><gui><page><id>1</id><cid>1</cid></page></gui></configuratore>")
+            P.Component.SetProjectXml(Me, Project, Nothing, Nothing)
+            Dim Device = P.Sources.Single
+            Dim Parameters = Pane.Context(1, 1, "PageId", -1, "Square", 4, "LastItemID", 41)
+            Parameters("RowId") = Device.GUID
+            Dim Value As Object = Nothing
+            Assert.Equal(IncomingCallResult.Success, P.Call_("DRAGPOSITION", Parameters, Value))
+            Assert.Equal(ComponentManager.RetValueError.Noerror, Value)
+
+            Dim Changed = P.Events.Single
+            Dim Item = CType(Changed("projectXml"), XmlDocument).SelectSingleNode("configuratore/gui/page[id=1 and cid=1]/item[cid=10]")
+            Assert.Equal({"42", "4", Device.DeviceName, "1"},
+                         {Item("itemID").InnerText, Item("square").InnerText, Item("name").InnerText, Item("enabled").InnerText})
+            Assert.Equal({"configuratore/gui/page[id=1 and cid=1]/item[cid=10]"}, CType(Changed("modifiedPaths"), List(Of String)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADropThatNoTemplateFitsFailsAndLeavesTheProject()
+        Using P As New Pane
+            P.Init()
+            Dim Project As New XmlDocument
+            Project.LoadXml("<configuratore><gui><page><id>2</id><cid>1</cid></page></gui></configuratore>")
+            P.Component.SetProjectXml(Me, Project, Nothing, Nothing)
+            Dim Parameters = Pane.Context(2, 1, "PageId", -1, "Square", 4, "LastItemID", 41)
+            Parameters("RowId") = P.Sources.Single.GUID
+            Dim Value As Object = Nothing
+            Assert.Equal(IncomingCallResult.Failed, P.Call_("DRAGPOSITION", Parameters, Value))
+            Assert.Equal(ComponentManager.RetValueError.ErrorDuringDragPosition, Value)
+            Assert.Empty(P.Events)
+            Assert.Null(Project.SelectSingleNode("//item"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangeLanguageLoadsTheTextsAndDisposeStopsTheContextCalls()
+        Using P As New Pane
+            P.Init()
+            P.Call_("CHANGELANGUAGE", New Dictionary(Of String, Object) From {{"langCode", "en"}}, Nothing)
+            Dim Texts = CType(P.Field("lcLocalize"), Localize)
+            Assert.Equal({"en", "Room"}, {Texts.Language, Texts.GetString("ColRoom.Header")})
+
+            Dim Value As Object = Nothing
+            Assert.Equal(IncomingCallResult.Success, P.Call_("DISPOSE", New Dictionary(Of String, Object), Value))
+            Assert.Equal(IncomingCallResult.Success, P.Call_("CURRENTCONTEXT", Pane.Context(1, 1), Value))
+            Assert.Null(Value)
+            Assert.Empty(P.Sources.Single.PagesContext)
+        End Using
+    End Sub
+
+End Class

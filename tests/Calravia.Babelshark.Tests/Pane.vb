@@ -1,0 +1,87 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Xml
+Imports CalraVia.GUI.Template.v2
+Imports CalraVia.GUIMasterComponent
+Imports CalraVia.Magrathea.DataManager
+Imports CalraVia.PlantDatabaseManager
+Imports Xunit
+
+''' <summary>
+''' The pane on a plant of one bus, system and room holding one actuator, reached through the
+''' plant database manager as the program sets it up; the project-modified events it raises are kept.
+''' The pane's WPF view cannot be made under Mono, so the constructor stops before it makes the
+''' pane's Localize, which is made here as the constructor would.
+''' </summary>
+Public NotInheritable Class Pane
+    Implements IDisposable
+
+    Public Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+    Public ReadOnly Plant As New Plant
+    Public ReadOnly Library As ConnectorInterface
+    Public ReadOnly Project As Guid = Guid.NewGuid
+    Public ReadOnly Component As ComponentManager
+    Public ReadOnly Events As New List(Of Dictionary(Of String, Object))
+
+    Public Sub New()
+        Dim Db = DatabaseManager.GetInstance(DatabaseManager.Databases.VirtualConfiguration)
+        Dim Err As String = Nothing
+        Assert.True(Db.VCInit(Plant.Catalogue, Plant.Template, Plant.Folder, Plant.Folder, 0, Err), Err)
+        Library = Db.ConnectorInterface
+        Library.NewProject("Flat", "1", Project)
+        Dim IdBus, IdSys, IdRoom, IdDevice As Integer
+        Library.NewBus(2, "Local", IdBus)
+        Library.NewSystem(IdBus, 1, "Lights", IdSys)
+        Library.NewRoom("Kitchen", 1, 0, IdRoom)
+        Library.NewDevice(100, IdSys, IdRoom, Nothing, IdDevice)
+
+        Component = New ComponentManager("en", New BTThemeParser, AppDomain.CurrentDomain.BaseDirectory)
+        Field("lcLocalize") = New Localize
+        AddHandler Component.GMCEvent, Function(Key As String, EventKey As String, Parameters As Dictionary(Of String, Object), ByRef Value As Object)
+                                           Events.Add(Parameters)
+                                           Return EventAssignmentStatus.Assigned
+                                       End Function
+    End Sub
+
+    Public Property Field(ByVal Name As String) As Object
+        Get
+            Return GetType(ComponentManager).GetField(Name, Flags).GetValue(Component)
+        End Get
+        Set(value As Object)
+            GetType(ComponentManager).GetField(Name, Flags).SetValue(Component, value)
+        End Set
+    End Property
+
+    Public ReadOnly Property Sources As List(Of cDeviceSource)
+        Get
+            Return CType(Field("lcListDeviceSource"), List(Of cDeviceSource))
+        End Get
+    End Property
+
+    Public Function Call_(ByVal MethodKey As String, ByVal Parameters As Dictionary(Of String, Object), ByRef Value As Object) As IncomingCallResult
+        Return Component.IncomingCallHandler(MethodKey, Parameters, Value)
+    End Function
+
+    ''' <summary>INIT with the configuration files shipped with the part.</summary>
+    Public Function Init(Optional ByVal ConfigFilePath As String = Nothing) As IncomingCallResult
+        Dim Value As Object = Nothing
+        Return Call_("INIT", New Dictionary(Of String, Object) From {
+            {"log", 0}, {"LanguageCodes", "en"}, {"btThemeParser", New BTThemeParser},
+            {"ConfigFilePath", If(ConfigFilePath, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config"))}, {"ProjectGuid", Project}}, Value)
+    End Function
+
+    ''' <summary>The parameters of a context call of the application Lumi 1 on the Home pages.</summary>
+    Public Shared Function Context(ByVal Id As Integer, ByVal Cid As Integer, ParamArray More() As Object) As Dictionary(Of String, Object)
+        Dim ParamList As New Dictionary(Of String, Object) From {{"ID", Id}, {"CID", Cid}}
+        For i = 0 To More.Length - 1 Step 2
+            ParamList(CStr(More(i))) = More(i + 1)
+        Next
+        Return New Dictionary(Of String, Object) From {
+            {"ContextType", 0}, {"ContextName", "Home"}, {"AppName", "Lumi"}, {"AppVersion", "1"}, {"paramList", ParamList}}
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Library.Cleanup()
+        Plant.Dispose()
+    End Sub
+End Class
