@@ -61,7 +61,7 @@ namespace CyneVex
         PhyConf = 0, VirtConf = 1, AdvConf = 2,
         // names of the same modes in other pieces
         StandAlone = PhyConf, Virtualised = VirtConf, enConfMode_Advanced = AdvConf, Advanced = AdvConf, Adv = AdvConf, AdvanceD = AdvConf,
-        HiddenD = 3, MixedD = 4, SmartInstall = 5, CompleteSmartInstall = 6, PartialSmartInstall = 7, PresetConfig_AMB_AUT = 8, PresetConfig_ZONE_T = 9,
+        HiddenD = PhyConf, MixedD = VirtConf, SmartInstall = PhyConf, CompleteSmartInstall = VirtConf, PartialSmartInstall = AdvConf, PresetConfig_AMB_AUT = 8, PresetConfig_ZONE_T = 9,
         // names of the GUI parts: no configuration to send (physical) and configuration by address (virtual)
         None = PhyConf, NONE = PhyConf, PHYSICAL = PhyConf, AID = VirtConf
     };

@@ -17,6 +17,7 @@ namespace CyneVex
         public int ID_System { get; set; }
         public string User_Descr { get; set; }
         public string Position { get; set; }
+        public int ID_ICON { get; set; }
         public bool Enable { get; set; }
         public string Error_Msg { get; set; }
         public Error_History.Error_History_StatusEnum KeyOGeneralStatus { get; set; }

@@ -59,7 +59,7 @@ Partial Public Class ConnectorInterface
             Return enListDevice.enBusy
         End If
 
-        Return ACTListDevice(CStr(ID_RT_Room), BTDevice)
+        Return ACTListDeviceByRoom(ID_RT_Room, BTDevice)
     End Function
 
     Private Function ACTListDeviceByRoom(ByVal ID_RT_Room As Integer, ByRef BTDevice As List(Of BTDevice)) As enListDevice
@@ -73,7 +73,7 @@ Partial Public Class ConnectorInterface
             Return enListDevice.enBusy
         End If
 
-        Return ACTListDevice(CStr(ID_RT_Box), BTDevice)
+        Return ACTListDeviceByBox(ID_RT_Box, BTDevice)
     End Function
 
     Private Function ACTListDeviceByBox(ByVal ID_RT_Box As Integer, ByRef BTDevice As List(Of BTDevice)) As enListDevice

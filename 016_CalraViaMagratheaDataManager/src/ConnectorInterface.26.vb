@@ -215,14 +215,13 @@ Partial Public Class ConnectorInterface
                         Exit For
                     Next
                 End If
-                ' One key object is enough: its ID_RT_System must appear in
-                ' lcDT_AS_KEY_OBJECT_SYSTEM_BUS with an ID_SYSTEM that the cache pairs with its
-                ' bus. With no such key object the device is rejected. A DBNull in those columns
-                ' makes CInt throw.
+                ' One key object is enough: its key object must appear in
+                ' lcDT_AS_KEY_OBJECT_SYSTEM_BUS with the catalogue system of the input system, which
+                ' the cache holds on the device's bus. With no such key object the device is rejected.
                 Dim myvalidFind As Boolean = False
                 For Each BTKeyObject In BTDevice.GetKeyObjects
                     Dim myresMod = From bsKSysBus In lcDT_AS_KEY_OBJECT_SYSTEM_BUS.AsEnumerable _
-                    Where CInt(BTKeyObject.ID_RT_System) = CInt(bsKSysBus("ID_RT_SYSTEM")) And lcCacheBTInstallation.ExistRTBusinSys(BTKeyObject.ID_RT_Bus, CInt(bsKSysBus("ID_SYSTEM"))) _
+                    Where CStr(BTKeyObject.Name) = CStr(bsKSysBus("KEY_OBJECT")) And lcID_System = CInt(bsKSysBus("ID_SYSTEM")) And lcCacheBTInstallation.ExistRTBusinSys(BTDevice.ID_RT_Bus, lcInputID_RT_System) _
                     Select bsKSysBus
 
                     If myresMod.Count > 0 Then
@@ -429,7 +428,7 @@ Partial Public Class ConnectorInterface
                             If lcIsImportMHZinAction = False Then
                                 Dim lacquerAUTOMATIC_ADD = From myelem In lcCacheBTInstallation.GetBTBuss() From mysys In myelem.BTSystems() _
                                                 Where mysys.ID_System = BTKeyObject.ID_System _
-                                                Join AUTOMATIC_ADD In lcListAutomaticAddressing On mysys.ID_RT_System Equals AUTOMATIC_ADD.ID_RT_System _
+                                                Join AUTOMATIC_ADD In lcListAutomaticAddressing On mysys.ID_System Equals AUTOMATIC_ADD.IdSystem _
                                                 Select AUTOMATIC_ADD
                                 If lacquerAUTOMATIC_ADD.Count() = 0 Then
                                     lcAUTOMATIC_ADD = True
@@ -751,7 +750,7 @@ Partial Public Class ConnectorInterface
                             ' not only the device's bus. With several entries the last Mode read
                             ' wins; with none, the slots are enabled.
                             Dim lcquerySlotEnabling = From myelem In lcCacheBTInstallation.GetBTBuss() From mysys In myelem.BTSystems() _
-                                                      Join Slotenabl In lcListSlotEnabling On mysys.ID_RT_System Equals Slotenabl.ID_RT_System _
+                                                      Join Slotenabl In lcListSlotEnabling On mysys.ID_System Equals Slotenabl.IdSystem _
                                                       Where mysys.ID_System = BTKeyObject.ID_System _
                                                       Select Slotenabl
                             If lcquerySlotEnabling.Count > 0 Then
@@ -781,7 +780,7 @@ Partial Public Class ConnectorInterface
                                 If lcIsImportMHZinAction = False Then
                                     Dim lacquerAUTOMATIC_ADD = From myelem In lcCacheBTInstallation.GetBTBuss() From mysys In myelem.BTSystems() _
                                                     Where mysys.ID_System = BTKeyObject.ID_System _
-                                                    Join AUTOMATIC_ADD In lcListAutomaticAddressing On mysys.ID_RT_System Equals AUTOMATIC_ADD.ID_RT_System _
+                                                    Join AUTOMATIC_ADD In lcListAutomaticAddressing On mysys.ID_System Equals AUTOMATIC_ADD.IdSystem _
                                                     Select AUTOMATIC_ADD
                                     If lacquerAUTOMATIC_ADD.Count() = 0 Then
                                         lcAUTOMATIC_ADD = True

@@ -73,7 +73,7 @@ Partial Public Class ConnectorInterface
             'Find Collection for Conv_koObject
             myListBTCollection = Nothing
             mylistSystem_ALL = (From mySystem_ALL In lcCacheBTInstallation.GetBTBuss() _
-                Where mySystem_ALL.ID_Bus = ID_RT_Bus _
+                Where mySystem_ALL.ID_RT_Bus = ID_RT_Bus _
                 Select mySystem_ALL)
 
             If mylistSystem_ALL.Count > 0 Then

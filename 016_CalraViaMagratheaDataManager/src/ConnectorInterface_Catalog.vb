@@ -275,9 +275,9 @@ Partial Public Class ConnectorInterface
                                 Dim ValIndex As Integer = 1
                                 Do
                                     ' Only single-slot key objects at or above the current slot
-                                    ' are candidates. The one with the highest FIRST_SLOT comes
-                                    ' first and is the one taken.
-                                    Dim q = (From slots In tb Where slots.Field(Of Integer)("FIRST_SLOT") >= ValIndex And slots.Field(Of Integer)("slots") = 1 Order By slots.Field(Of Integer)("FIRST_SLOT") Descending Select slots)
+                                    ' are candidates. The one with the lowest FIRST_SLOT comes
+                                    ' first and is the one taken, so the slots fill in order.
+                                    Dim q = (From slots In tb Where slots.Field(Of Integer)("FIRST_SLOT") >= ValIndex And slots.Field(Of Integer)("slots") = 1 Order By slots.Field(Of Integer)("FIRST_SLOT") Select slots)
 
                                     If q.Count = 0 Then
 

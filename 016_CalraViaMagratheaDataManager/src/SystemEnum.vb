@@ -1,5 +1,5 @@
-' Catalogue systems that automatic addressing accepts (ConnectorInterface.vb imports this module).
-' PLACEHOLDER VALUES: the ids of these systems in EN_SYSTEM are to be settled with automatic addressing.
+' Catalogue systems that automatic addressing accepts (ConnectorInterface.vb imports this module): the two
+' whose key objects the device insert addresses (system 1 by NormalAddress, system 2 by PicoAddress).
 Public Module SystemEnum
     Public Enum enSystem
         P500 = 1

@@ -41,11 +41,4 @@ Friend Class cAutomaticAddressing
     End Property
 
 
-    ' The device insert joins on ID_RT_System: the same stored id (which id it must be is settled with the device insert).
-    Public ReadOnly Property ID_RT_System() As Int32
-        Get
-            Return _IdSystem
-        End Get
-    End Property
-
 End Class
