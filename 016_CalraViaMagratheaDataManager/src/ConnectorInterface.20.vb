@@ -89,7 +89,7 @@ Partial Public Class ConnectorInterface
                                     For Each BusRow In Buses
                                         Dim ID_BUS_OUT As Integer = CInt(BusRow.Item("ID_BUS_OUT"))
                                         Dim InterfacedBus = From BusIn In lcCacheBTInstallation.GetBTBuss()
-                                                            Where BusIn.ID_RT_Bus = ID_BUS_OUT
+                                                            Where BusIn.Id_Bus = ID_BUS_OUT
                                                             Select BusIn
                                         If (InterfacedBus.Count > 0) Then
                                             For Each BusIn In InterfacedBus

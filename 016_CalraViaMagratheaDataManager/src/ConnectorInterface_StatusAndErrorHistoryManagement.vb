@@ -210,7 +210,7 @@ Partial Public Class ConnectorInterface
                     ' There is no Nothing check on the device cache here. A missing cache
                     ' throws, and the Catch returns enGenericError.
                     Dim myQuery = (From Device As CyneVex.BTDevice In lcCacheBtDevice _
-                                    Where Device.ID_DEVICE = ID _
+                                    Where Device.ID_RT_Device = ID _
                                     Select Device)
 
 

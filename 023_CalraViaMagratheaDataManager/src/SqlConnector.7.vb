@@ -254,8 +254,8 @@ Partial Public Class SqlConnector
 
     Public Enum enGetReadDeviceStatus
         enNoError = 0
-        enGenericError = 1
-        enNoData
+        enGenericError = -1
+        enNoData = -2
     End Enum
 
     ''' <summary>
@@ -321,8 +321,8 @@ Partial Public Class SqlConnector
 
     Public Enum enGetReadKeyOStatus
         enNoError = 0
-        enGenericError = 1
-        enNoData
+        enGenericError = -1
+        enNoData = -2
     End Enum
 
     ''' <summary>
@@ -384,8 +384,8 @@ Partial Public Class SqlConnector
     'RT_ERROR_HISTORY
     Public Enum enGetReadStatusLog
         enNoError = 0
-        enGenericError = 1
-        enNoData
+        enGenericError = -1
+        enNoData = -2
     End Enum
 
     ''' <summary>
@@ -463,8 +463,8 @@ Partial Public Class SqlConnector
 
     Public Enum enGetListStatusLog
         enNoError = 0
-        enGenericError = 1
-        enNoData
+        enGenericError = -1
+        enNoData = -2
     End Enum
 
     ''' <summary>
@@ -524,12 +524,13 @@ Partial Public Class SqlConnector
     ''' <summary>
     ''' enNoData takes the next value after enGenericError, so it is 4.
     ''' </summary>
+    ' The values of ConnectorInterface.enResultErrorHistory, which the callers return these results as.
     Public Enum enSetUpdateStatus
         enNoError = 0
-        enDbCommandError = 1
-        enDbDataError = 2
-        enGenericError = 3
-        enNoData
+        enDbCommandError = -4
+        enDbDataError = -4
+        enGenericError = -1
+        enNoData = -2
     End Enum
 
 #Region "SetUpdateStatus + input parameters"
