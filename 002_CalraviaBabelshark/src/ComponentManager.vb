@@ -213,7 +213,7 @@ Partial Public Class ComponentManager
                                     ' Only -1 counts as success here. Any other value,
                                     ' including 0, ends the call with
                                     ' ErrorDuringSetCurrentContext.
-                                    caseResult = -(ApplyFilterOverDevice(ContextType, AppName, AppVersion, ContextName))
+                                    caseResult = ApplyFilterOverDevice(ContextType, AppName, AppVersion, ContextName)
                                     If caseResult = -1 Then
                                         caseResult = -(AlignListbyGroup())
                                         ' caseResult is an Integer used as a condition, so any
@@ -282,7 +282,7 @@ Partial Public Class ComponentManager
                             Else
                                 lcListDeviceSourcebyGroupSelected.Clear()
                             End If
-                            caseResult = -(LoadAllConfiguratorFiltered(lcListDeviceSourceSelected))
+                            caseResult = LoadAllConfiguratorFiltered(lcListDeviceSourceSelected)
                             If caseResult = -1 Then
                                 ' Only the selected sources and groups are passed, but the
                                 ' full configurator and icon lists go with them.
@@ -339,7 +339,7 @@ Partial Public Class ComponentManager
 
                                     lmCDS = lcDeviceSource
                                     Dim lRetLog As String = ""
-                                    caseResult = -(GetXmlConvert(lmCDS, ContextName, AppName, AppVersion, MySelectedDeviceSourceID, MySelectedCID, key_object, SelectedPageID, SelectedSquare, SelectedLastItemID, lRetLog))
+                                    caseResult = GetXmlConvert(lmCDS, ContextName, AppName, AppVersion, MySelectedDeviceSourceID, MySelectedCID, key_object, SelectedPageID, SelectedSquare, SelectedLastItemID, lRetLog)
                                     If caseResult = -1 Then
                                         Dim s As Object = Nothing
                                         Dim lmList As New List(Of String)

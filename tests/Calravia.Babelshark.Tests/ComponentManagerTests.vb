@@ -13,11 +13,12 @@ Public Class ComponentManagerTests
     Public Sub InitListsTheDevicesAndConfiguratorsOfThePlant()
         Using P As New Pane
             Assert.Equal(IncomingCallResult.Success, P.Init())
-            Dim Device = P.Sources.Single
-            Assert.Equal({"Actuator", "Local", "Lights", "5"}, {Device.DeviceDescription, Device.Bus, Device.System, CStr(Device.ControlledGroup)})
-            Assert.StartsWith("1 Kitchen", Device.Room)
-            Assert.True(Device.KConf.ContainsKey("MODE"))
-            Assert.Equal({"MODE"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
+            ' One row for each key object of the actuator.
+            Assert.Equal(4, P.Sources.Count)
+            Dim Device = P.Sources(0)
+            Assert.Equal({"Light", "Actuator", "Local", "Lights", "1 Kitchen Ground floor", "5", "0"},
+                         {Device.DeviceName, Device.DeviceDescription, Device.Bus, Device.System, Device.Room, CStr(Device.ControlledGroup), Device.KConf("MODE")})
+            Assert.Equal({"MODE", "POSITION"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
 
             ' A configuration folder without the filter file stops INIT with its own code.
             Dim Folder = Path.Combine(P.Plant.Folder, "config")
@@ -34,11 +35,13 @@ Public Class ComponentManagerTests
     Public Sub CurrentContextLinksTheDevicesOfTheAllowedKeyObjectsToTheirPages()
         Using P As New Pane
             P.Init()
+            P.Field("lcListConfigurator") = Nothing
             P.Call_("CURRENTCONTEXT", Pane.Context(1, 1), Nothing)
-            Dim Page = P.Sources.Single.PagesContext.Single
-            Assert.Equal({1, 1}, {Page.ID, Page.CID})
+            ' Page 1 allows key object 5, page 2 another one.
             Assert.Equal(2, CType(P.Field("lcFilters"), List(Of cFilters)).Count)
-            Assert.Equal({"MODE"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
+            Assert.All(P.Sources, Sub(Device) Assert.Equal({1, 1}, {Device.PagesContext.Single.ID, Device.PagesContext.Single.CID}))
+            ' The configurators of the rows of the page, the list the view then shows.
+            Assert.Equal({"MODE", "POSITION"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
         End Using
     End Sub
 
@@ -49,7 +52,7 @@ Public Class ComponentManagerTests
             Dim Project As New XmlDocument
             Project.LoadXml("<configuratore><gui><page><id>1</id><cid>1</cid></page></gui></configuratore>")
             P.Component.SetProjectXml(Me, Project, Nothing, Nothing)
-            Dim Device = P.Sources.Single
+            Dim Device = P.Sources(0)
             Dim Parameters = Pane.Context(1, 1, "PageId", -1, "Square", 4, "LastItemID", 41)
             Parameters("RowId") = Device.GUID
             Dim Value As Object = Nothing
@@ -72,7 +75,7 @@ Public Class ComponentManagerTests
             Project.LoadXml("<configuratore><gui><page><id>2</id><cid>1</cid></page></gui></configuratore>")
             P.Component.SetProjectXml(Me, Project, Nothing, Nothing)
             Dim Parameters = Pane.Context(2, 1, "PageId", -1, "Square", 4, "LastItemID", 41)
-            Parameters("RowId") = P.Sources.Single.GUID
+            Parameters("RowId") = P.Sources(0).GUID
             Dim Value As Object = Nothing
             Assert.Equal(IncomingCallResult.Failed, P.Call_("DRAGPOSITION", Parameters, Value))
             Assert.Equal(ComponentManager.RetValueError.ErrorDuringDragPosition, Value)
@@ -93,7 +96,7 @@ Public Class ComponentManagerTests
             Assert.Equal(IncomingCallResult.Success, P.Call_("DISPOSE", New Dictionary(Of String, Object), Value))
             Assert.Equal(IncomingCallResult.Success, P.Call_("CURRENTCONTEXT", Pane.Context(1, 1), Value))
             Assert.Null(Value)
-            Assert.Empty(P.Sources.Single.PagesContext)
+            Assert.Empty(P.Sources(0).PagesContext)
         End Using
     End Sub
 

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Runtime.Serialization
 Imports System.Xml
 Imports CalraVia.GUI.Template.v2
 Imports CalraVia.GUIMasterComponent
@@ -10,8 +11,8 @@ Imports Xunit
 ''' <summary>
 ''' The pane on a plant of one bus, system and room holding one actuator, reached through the
 ''' plant database manager as the program sets it up; the project-modified events it raises are kept.
-''' The pane's WPF view cannot be made under Mono, so the constructor stops before it makes the
-''' pane's Localize, which is made here as the constructor would.
+''' The pane's WPF view cannot be made under Mono, nor the pane by its constructor, which makes the
+''' view first: the pane is made here as the constructor makes it, less the view.
 ''' </summary>
 Public NotInheritable Class Pane
     Implements IDisposable
@@ -24,6 +25,7 @@ Public NotInheritable Class Pane
     Public ReadOnly Events As New List(Of Dictionary(Of String, Object))
 
     Public Sub New()
+        Devices.Run(Plant.Catalogue, Devices.CatalogueRows)
         Dim Db = DatabaseManager.GetInstance(DatabaseManager.Databases.VirtualConfiguration)
         Dim Err As String = Nothing
         Assert.True(Db.VCInit(Plant.Catalogue, Plant.Template, Plant.Folder, Plant.Folder, 0, Err), Err)
@@ -33,10 +35,19 @@ Public NotInheritable Class Pane
         Library.NewBus(2, "Local", IdBus)
         Library.NewSystem(IdBus, 1, "Lights", IdSys)
         Library.NewRoom("Kitchen", 1, 0, IdRoom)
-        Library.NewDevice(100, IdSys, IdRoom, Nothing, IdDevice)
+        Library.NewDevice(100, IdSys, "A1", "Lamp", IdRoom, Nothing, IdDevice)
 
-        Component = New ComponentManager("en", New BTThemeParser, AppDomain.CurrentDomain.BaseDirectory)
+        Component = CType(FormatterServices.GetUninitializedObject(GetType(ComponentManager)), ComponentManager)
+        Field("lcBasePath") = AppDomain.CurrentDomain.BaseDirectory
+        Field("lcListIcon") = New List(Of cIcon)
+        Field("lcFilters") = New List(Of cFilters)
         Field("lcLocalize") = New Localize
+        ' Mono fails to load the view's class the first time a call names it, and then lets the calls
+        ' run up to the view: a first call takes that failure.
+        Try
+            Component.IncomingCallHandler("", Nothing, Nothing)
+        Catch ex As TypeLoadException
+        End Try
         AddHandler Component.GMCEvent, Function(Key As String, EventKey As String, Parameters As Dictionary(Of String, Object), ByRef Value As Object)
                                            Events.Add(Parameters)
                                            Return EventAssignmentStatus.Assigned
