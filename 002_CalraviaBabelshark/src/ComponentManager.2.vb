@@ -305,7 +305,6 @@ Partial Public Class ComponentManager
                                 If resultsKOForChannel2.Count > 0 Then
                                     For Each res In resultsKOForChannel2
                                         deviceSource.GUID = res.GUID
-                                        deviceSource.ControlledGroup = res.GUID
                                         deviceSource.Interface_Address = res.Interface_Address
                                         deviceSource.DeviceCode = res.DeviceCode
                                         deviceSource.DeviceDescription = res.DeviceDescription
@@ -341,7 +340,6 @@ Partial Public Class ComponentManager
                             If resultsKOForChannel2.Count > 0 Then
                                 For Each res In resultsKOForChannel2
                                     deviceSource.GUID = res.GUID
-                                    deviceSource.ControlledGroup = res.GUID
                                     deviceSource.Interface_Address = res.Interface_Address
                                     deviceSource.DeviceCode = res.DeviceCode
                                     deviceSource.DeviceDescription = res.DeviceDescription

@@ -12,11 +12,19 @@ Public Class cDeviceSource
     Public Property ID_ICON As Integer
     Public Property ID_GROUP As Integer
     Public Property GroupDescri As String
+    Private lcControlledGroup As Object
     ''' <summary>
-    ''' What the filters match: the key object (as text) of a device row; the GUID of its device
-    ''' row for a row of the list by group.
+    ''' What the filters match: the key object (as text) of a device row. A row of the list by
+    ''' group sets none: it stands for the device row of its GUID.
     ''' </summary>
     Public Property ControlledGroup As Object
+        Get
+            Return If(lcControlledGroup, GUID)
+        End Get
+        Set(value As Object)
+            lcControlledGroup = value
+        End Set
+    End Property
     Public Property DeviceName As String
     Public Property DeviceCode As String
     Public Property DeviceDescription As String

@@ -21,12 +21,8 @@ Public Class ComponentManagerTests
             Assert.Equal({"MODE", "POSITION"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
 
             ' A configuration folder without the filter file stops INIT with its own code.
-            Dim Folder = Path.Combine(P.Plant.Folder, "config")
-            Directory.CreateDirectory(Folder)
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config", "BabelShark.xml"), Path.Combine(Folder, "BabelShark.xml"))
             Dim Value As Object = Nothing
-            Assert.Equal(IncomingCallResult.Error, P.Call_("INIT", New Dictionary(Of String, Object) From {
-                {"log", 0}, {"LanguageCodes", "en"}, {"btThemeParser", Nothing}, {"ConfigFilePath", Folder}, {"ProjectGuid", P.Project}}, Value))
+            Assert.Equal(IncomingCallResult.Error, P.Init(P.Config(Nothing), Value))
             Assert.Equal(ComponentManager.RetValueError.BabelSharkFilterFileNotFound, Value)
         End Using
     End Sub
@@ -42,6 +38,22 @@ Public Class ComponentManagerTests
             Assert.All(P.Sources, Sub(Device) Assert.Equal({1, 1}, {Device.PagesContext.Single.ID, Device.PagesContext.Single.CID}))
             ' The configurators of the rows of the page, the list the view then shows.
             Assert.Equal({"MODE", "POSITION"}, CType(P.Field("lcListConfigurator"), List(Of cItem)).Select(Function(i) i.Value))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ADuplicateFilterAddsACopyOfEachDeviceAndOfItsGroupRow()
+        Using P As New Pane
+            P.Init(P.Config(Function(Filter) Filter.Replace("<ko val=""5""/>", "<ko val=""5""><duplicate><keyconf>SCE_BUTT_1</keyconf><keyconf>SCE_BUTT_2</keyconf></duplicate></ko>")))
+            P.Call_("CURRENTCONTEXT", Pane.Context(1, 1), Nothing)
+            Assert.Equal(8, P.Sources.Count)
+            Dim Copy = P.Sources(7)
+            Dim Device = P.Sources.Single(Function(d) d.GUID = Copy.ParentGUID)
+            Assert.Equal({"SCE_BUTT_1", "SCE_BUTT_2", "Light"}, {Device.KeyConfDuplicate, Copy.KeyConfDuplicate, Copy.DeviceName})
+            Assert.Equal(1, Copy.PagesContext.Single.ID)
+            Dim Groups = CType(P.Field("lcListDeviceSourcebyGroup"), List(Of cDeviceSource))
+            Assert.Equal(8, Groups.Count)
+            Assert.Equal(Copy.ParentGUID, Groups.Single(Function(g) g.GUID = Copy.GUID).ParentGUID)
         End Using
     End Sub
 

@@ -73,12 +73,23 @@ Public NotInheritable Class Pane
         Return Component.IncomingCallHandler(MethodKey, Parameters, Value)
     End Function
 
-    ''' <summary>INIT with the configuration files shipped with the part.</summary>
-    Public Function Init(Optional ByVal ConfigFilePath As String = Nothing) As IncomingCallResult
-        Dim Value As Object = Nothing
+    ''' <summary>INIT with the configuration files shipped with the part, or those of ConfigFilePath.</summary>
+    Public Function Init(Optional ByVal ConfigFilePath As String = Nothing, Optional ByRef Value As Object = Nothing) As IncomingCallResult
         Return Call_("INIT", New Dictionary(Of String, Object) From {
             {"log", 0}, {"LanguageCodes", "en"}, {"btThemeParser", New BTThemeParser},
             {"ConfigFilePath", If(ConfigFilePath, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config"))}, {"ProjectGuid", Project}}, Value)
+    End Function
+
+    ''' <summary>A copy of the shipped configuration files whose filter file Filter changes (Nothing leaves it out).</summary>
+    Public Function Config(ByVal Filter As Func(Of String, String)) As String
+        Dim Folder = Path.Combine(Plant.Folder, "config")
+        Directory.CreateDirectory(Folder)
+        For Each Name In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config"))
+            File.Copy(Name, Path.Combine(Folder, Path.GetFileName(Name)))
+        Next
+        Dim FilterFile = Path.Combine(Folder, "babelshark_filter.xml")
+        If Filter Is Nothing Then File.Delete(FilterFile) Else File.WriteAllText(FilterFile, Filter(File.ReadAllText(FilterFile)))
+        Return Folder
     End Function
 
     ''' <summary>The parameters of a context call of the application Lumi 1 on the Home pages.</summary>
