@@ -17,7 +17,6 @@ namespace calravia.GUIMaster
 	using CalraVia.Core.Resources;
 	using CalraVia.Core.Utils;
 	using CalraVia.GUI.Template.v2;
-	using CalraVia.GUI.VC3S.Localization;
 	using calravia.GUIMaster.Managers;
 	using CalraVia.GUIMaster.Model;
 	using calravia.GUIMaster.Utilities;
@@ -28,7 +27,6 @@ namespace calravia.GUIMaster
 	using CalraVia.PlantDatabaseManager;
 	using CalraVia.SdcComponent.Interfaces;
 
-	using Common = CalraVia.GUI.CommonComponents.Common;
 	
 	using WpfMessageBox = System.Windows.MessageBox;
 	using WpfMessageBoxButton = System.Windows.MessageBoxButton;
@@ -433,7 +431,7 @@ namespace calravia.GUIMaster
             GenericUtilities.InitApplication(_isValidatorVisible, _visualMode, _imagePath, this._componentManager);
 			LogManager.LogTiming("--> GUIMaster Init application ok!");
 
-            ((BTResourceManager)Localizer.ResourceManager).TextID = _textID;
+            ((BTResourceManager)Localizer.ResourceManager).TextID = _textID.ToString();
             
             this.AssignEventHandlers();
 			this.AssignEventHandlersToGMCManager();

@@ -20,13 +20,13 @@ using CalraVia.PlantDatabaseManager;
 using CalraVia.GUIMaster.Interfaces;
 using calravia.GUIMaster.Localization;
 using calravia.GUIMaster.Utilities;
-using CalraVia.GUIMasterCommon.Reflection.Configuration;
 using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.DragDrop;
 using Telerik.Windows.Controls.GridView;
 using DragDropEventArgs = Telerik.Windows.Controls.DragDrop.DragDropEventArgs;
 using Component = CalraVia.GUIMasterCommon.Reflection.Component;
 using Telerik.Windows.Controls.TreeView;
+using GroupItem = CalraVia.GUI.MenuManager.GroupItem;
 
 namespace calravia.GUIMaster
 {

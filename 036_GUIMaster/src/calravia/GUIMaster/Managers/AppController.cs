@@ -1,4 +1,4 @@
-namespace calravia.GUIMaster.Managers
+namespace calravia.GUIMaster
 {
 	using Localization;
 	using calravia.GUIMaster.Views;
@@ -35,7 +35,7 @@ namespace calravia.GUIMaster.Managers
 	/// <returns>
 	/// A <see cref="bool"/>
 	/// </returns>
-	internal delegate bool GUIAskUserEventHandler(object sender, string newLanguage);
+	public delegate bool GUIAskUserEventHandler(object sender, string newLanguage);
 
 	/// <summary>
 	/// Delegate to notify the gui that Application is closing
@@ -49,7 +49,7 @@ namespace calravia.GUIMaster.Managers
 	/// <returns>
 	/// A <see cref="bool"/>
 	///</returns>
-	internal delegate bool GUIClosedEventHandler(object sender, bool isProjectSaved);
+	public delegate bool GUIClosedEventHandler(object sender, bool isProjectSaved);
 
 	/// <summary>
 	/// Delegate to notify the change of the application language
@@ -63,7 +63,7 @@ namespace calravia.GUIMaster.Managers
 	/// <returns>
 	/// A <see cref="bool"/>
 	/// </returns>
-	internal delegate bool GUILanguageChangedEventHandler(object sender, string newLanguage);
+	public delegate bool GUILanguageChangedEventHandler(object sender, string newLanguage);
 
 	/// <summary>
 	/// Delegate to handle the log of commands executed by the app controller
@@ -74,14 +74,14 @@ namespace calravia.GUIMaster.Managers
 	/// <param name="param">
 	/// A <see cref="Object"/>
 	/// </param>
-	internal delegate void GUICommandEventHandler(object sender, object param);
+	public delegate void GUICommandEventHandler(object sender, object param);
 
 	/// <summary>
 	/// Delegate to execute the check devices when import from MHZ, SDC or copy.
 	/// </summary>
 	/// <param name="devicesCodes">Codes of the devices to check</param>
 	/// <returns>True if the check succeeded, false otherwise</returns>
-	internal delegate bool CheckDevicesEventHandler(List<string> devicesCodes);
+	public delegate bool CheckDevicesEventHandler(List<string> devicesCodes);
 
 	/// <summary>
 	/// Delegate to launch Web Configurator on selected Device
@@ -89,20 +89,21 @@ namespace calravia.GUIMaster.Managers
 	/// <param name="operation">
 	/// A <see cref="System.String"/>
 	/// </param>
-	internal delegate void VC3CoreExecuteRequiredEventHandler(string operation, List<string> operationVar);
+	public delegate void VC3CoreExecuteRequiredEventHandler(string operation, List<string> operationVar);
 
 	/// <summary>
 	/// Delegate to check the external configuration software installation
 	/// </summary>
 	/// <param name="swName">External configuration software name</param>
 	/// <returns>True if installed, false otherwise</returns>
-	internal delegate bool CheckSwInstallationEventHandler(string swName);
+	public delegate bool CheckSwInstallationEventHandler(string swName);
 
 	/// <summary>
 	/// Class to manage a contrller to control the main window form (GUIMaster)
 	/// this class exposes a series of event handler to notify the GUI Main window
 	/// form or other form that need to know the operation user has requested
 	/// </summary>
+	namespace Managers {
 	internal class AppController
 	{
 		#region Constructors and Destructors
@@ -2117,4 +2118,5 @@ namespace calravia.GUIMaster.Managers
 
 		#endregion
 	}
+}
 }

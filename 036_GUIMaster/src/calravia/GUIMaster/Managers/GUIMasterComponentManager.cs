@@ -9,10 +9,8 @@ using CalraVia.GUIMasterComponent.Interfaces;
 using System.Windows.Controls;
 using CalraVia.GUIMaster.Model;
 using Telerik.Windows.Controls;
-using JP_Controls;
 using CalraVia.Core;
 using CalraVia.Core.Reflection;
-using CalraVia.GUIMasterComponent.Scs;
 using System.Windows.Forms;
 
 namespace calravia.GUIMaster.Managers
