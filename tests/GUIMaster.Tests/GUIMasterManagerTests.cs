@@ -11,8 +11,10 @@ using CalraVia.Core;
 using CalraVia.GUI.ConnectionManager;
 using CalraVia.GUI.MenuManager;
 using CalraVia.GUI.Template.v2;
+using CalraVia.GUIMaster.Common;
 using CalraVia.GUIMasterCommon;
 using CyneVex;
+using Telerik.Windows.Controls.DragDrop;
 using Xunit;
 
 namespace GUIMaster.Tests
@@ -164,6 +166,33 @@ namespace GUIMaster.Tests
             Assert.False(Enabled("configure"));
             Assert.False(Enabled("diagnosis"));
             Assert.False(Enabled("test"));
+        }
+
+        static T DragDropArgs<T>(object payload, DragStatus status)
+        {
+            var args = FormatterServices.GetUninitializedObject(typeof(T));
+            typeof(DragDropEventArgs).GetProperty("Options").SetValue(args, new DragDropOptions { Payload = payload, Status = status });
+            return (T)args;
+        }
+
+        [Fact]
+        public void DroppedCatalogueDevices_AreCheckedByTheDirector()
+        {
+            List<string> asked = null;
+            bool accept = false;
+            _manager.CheckDevicesRequested += codes => { asked = codes; return accept; };
+            var devices = new List<DeviceInfo> { new DeviceInfo { DeviceType = "A1" }, new DeviceInfo { DeviceType = "B2" } };
+            MethodInfo dropQuery = typeof(WPFMainForm).GetMethod("OnDropQuery", Any);
+
+            var refused = DragDropArgs<DragDropQueryEventArgs>(devices, DragStatus.DropDestinationQuery);
+            dropQuery.Invoke(null, new object[] { null, refused });
+            Assert.Equal(new[] { "A1", "B2" }, asked);
+            Assert.False(refused.QueryResult);
+
+            accept = true;
+            var accepted = DragDropArgs<DragDropQueryEventArgs>(devices, DragStatus.DropDestinationQuery);
+            dropQuery.Invoke(null, new object[] { null, accepted });
+            Assert.True(accepted.QueryResult);
         }
 
         [Fact]
