@@ -94,7 +94,7 @@ Partial Public Class ConnectorInterface
             End If
 
             DeviceDescrIcon = (From DTENDevice In lcDT_EN_DEVICE _
-                                       Where DTENDevice.Field(Of String)("ID_DEVICE") = BTDeviceIn.Id_Device _
+                                       Where DTENDevice.Field(Of Integer)("ID_DEVICE") = BTDeviceIn.Id_Device _
                                        Select DTENDevice)
 
             ' An ID_DEVICE not found in lcDT_EN_DEVICE is an input error.

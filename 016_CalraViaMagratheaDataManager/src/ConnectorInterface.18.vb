@@ -130,7 +130,7 @@ Partial Public Class ConnectorInterface
                                            CInt(a.ConfValue) = CInt(b.ConfValue)
                                      Select myConfSRC = a, myConfDST = b
 
-                    If fConfFound.Count > 0 Then
+                    If fConfFound.Count <> IDeviceConfSRC Then
                         ' A duplicate BTInstance on either side yields extra pairs, so the
                         ' pair count can exceed the source count and still counts as a
                         ' mismatch.
@@ -237,7 +237,7 @@ Partial Public Class ConnectorInterface
                                                  Where a.Name = b.Name AndAlso
                                                        IsNumber(a.ConfValue, 0, 0) AndAlso
                                                        IsNumber(b.ConfValue, 0, 0) AndAlso
-                                                       CInt(a.ConfValue) = CInt(b.ConfValue)
+                                                       CInt(a.ConfValue) <> CInt(b.ConfValue)
                                                  Select myKConfSRC = a, myKConfDST = b
 
                                 If fConfFound.Count > 0 Then

@@ -12,6 +12,10 @@ Partial Public Class SqlConnector
             Ins2Log("InsertNewDevice", "========= Start procedure =========")
             If Not ForcedID_RT_DEVICE AndAlso Not GetNewIndex("RT_DEVICE", "ID_RT_DEVICE", ID_RT_DEVICE) Then Return enResultInsertNewDevice.enNoData
             BTDevice.ID_RT_Device = ID_RT_DEVICE
+            ' As in UpdateDevice, the first AID configurator holds the device's AID.
+            For Each Conf In BTDevice.GetBTConfs.Where(Function(c) c.Name = "AID").Take(1)
+                If BTDevice.AID = "" Then BTDevice.AID = Conf.ConfValue Else Conf.ConfValue = BTDevice.AID
+            Next
             Dim Command As New SQLiteCommand("INSERT INTO RT_DEVICE (ID_RT_DEVICE, ID_DEVICE, AID, USER_DESCR, ID_APARTMENT, ID_BUS, ID_SYSTEM, ID_ROOM, ID_BOX, MODOBJ, CONFIG_MODE, NR_ID, ID_ICON, SLOTS) " &
                                              "VALUES (@id_rt_device, @id_device, @aid, @user_descr, @id_apartment, @id_bus, @id_system, @id_room, @id_box, @modobj, @config_mode, 0, 0, @slots)", lcSQLiteConnectionPrj)
             If lcTransactionInAction Then Command.Transaction = lcSQLiteTransaction
