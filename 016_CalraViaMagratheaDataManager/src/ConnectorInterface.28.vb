@@ -197,15 +197,15 @@ Partial Public Class ConnectorInterface
 
             filename = ""
 
-            ' Dir returns only the first match, or an empty string when none exists.
+            ' The first file whose name ends in _L3.XML in any case, or an empty string when none exists.
             ' Path.Combine(FolderOUT, "") is then the folder itself, File.Exists is False for
             ' it, and this level is skipped.
-            filename = Dir(Path.Combine(FolderOUT, "*_L3.XML"), Microsoft.VisualBasic.FileAttribute.Normal)
+            filename = Path.GetFileName(If(Directory.GetFiles(FolderOUT).FirstOrDefault(Function(f) f.ToUpper.EndsWith("_L3.XML")), ""))
             If File.Exists(Path.Combine(FolderOUT, filename)) = True Then
                 filename = Path.Combine(FolderOUT, filename)
-                ' The DTD is copied beside the XML under the XML's name with the .DTD
-                ' extension, upper-cased, e.g. PRJ_L3.XML gives PRJ_L3.DTD.
-                File.Copy(pathFileDTD, Path.Combine(FolderOUT, Replace(UCase(filename), ".XML", ".DTD")))
+                ' The DTD is copied beside the XML under the name that the DOCTYPE of MakeDoctype
+                ' gives, e.g. PRJ_L3.XML gives PRJ_L3.dtd.
+                File.Copy(pathFileDTD, Path.ChangeExtension(filename, ".dtd"))
                 retResult = MainImportSingleXML(filename, 3, PROJECT_ID)
                 Select Case retResult
                     Case enImportMHZ.enNoError, enImportMHZ.enNoErrorWithWarning
@@ -217,10 +217,10 @@ Partial Public Class ConnectorInterface
 
             filename = ""
 
-            filename = Dir(Path.Combine(FolderOUT, "*_L2.XML"), Microsoft.VisualBasic.FileAttribute.Normal)
+            filename = Path.GetFileName(If(Directory.GetFiles(FolderOUT).FirstOrDefault(Function(f) f.ToUpper.EndsWith("_L2.XML")), ""))
             If File.Exists(Path.Combine(FolderOUT, filename)) = True Then
                 filename = Path.Combine(FolderOUT, filename)
-                File.Copy(pathFileDTD, Path.Combine(FolderOUT, Replace(UCase(filename), ".XML", ".DTD")))
+                File.Copy(pathFileDTD, Path.ChangeExtension(filename, ".dtd"))
 
                 retResult = MainImportSingleXML(filename, 2, PROJECT_ID)
                 Select Case retResult

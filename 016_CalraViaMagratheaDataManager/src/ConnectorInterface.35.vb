@@ -192,7 +192,7 @@ Partial Public Class ConnectorInterface
                     If Not oElem.InnerText = "" Then oNodeROT.AppendChild(oElem)
 
                     oElem = oDoc.CreateElement("BOX_DESC")
-                    If Not IsDBNull(dr.Item("BOX_DESC")) Then oElem.InnerText = dr.Item("BOX_DESC")
+                    If Not IsDBNull(dr.Item("BOX_TYPE_DESCR")) Then oElem.InnerText = dr.Item("BOX_TYPE_DESCR")
                     If Not oElem.InnerText = "" Then oNodeROT.AppendChild(oElem)
 
                     oElem = oDoc.CreateElement("ID_ROOM")

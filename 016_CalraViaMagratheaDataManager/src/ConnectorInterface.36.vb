@@ -66,6 +66,7 @@ Partial Public Class ConnectorInterface
             ' The rewritten file carries a DOCTYPE, which the reader rejects unless DTD processing
             ' is allowed.
             lcSettings.ProhibitDtd = False
+            lcSettings.XmlResolver = New XmlUrlResolver() ' the DTD beside the file; no resolver (the default on net48 and Mono) reads none
             Dim Document As XmlReader = XmlReader.Create(FileName, lcSettings)
 
 

@@ -180,32 +180,6 @@ Partial Public Class ConnectorInterface
         Return Conf.Visible AndAlso Not Conf.Hidden
     End Function
 
-    Private Shared Function Pending(ByVal Name As String) As Exception
-        Return New NotImplementedException(Name)
-    End Function
-
-    Private Function ImportCOLLECTION_ROOMS(ByVal ParamArray Args() As Object) As Boolean
-        Throw Pending("ImportCOLLECTION_ROOMS")
-    End Function
-
-    Private Function ImportCOLLECTION_BOXES(ByVal ParamArray Args() As Object) As Boolean
-        Throw Pending("ImportCOLLECTION_BOXES")
-    End Function
-
-    Private Function ImportAPARTMENT_FUNCTIONS(ByVal ParamArray Args() As Object) As Boolean
-        Throw Pending("ImportAPARTMENT_FUNCTIONS")
-    End Function
-
-    Private Function ImportAPARTMENT_PHY(ByVal ParamArray Args() As Object) As Boolean
-        Throw Pending("ImportAPARTMENT_PHY")
-    End Function
-
-    ' ConnectorInterface.30.vb, which holds the real ImportAPARTMENT_FUNCTIONS_KO, stays out of the build until
-    ' IMPORT_KO_INFO, IMPORT_KO_INFO_SUB, FunctionnalKeyObject and BusLink.UC_Item.FunctionnalBusLink exist.
-    Private Function ImportAPARTMENT_FUNCTIONS_KO(ByVal ParamArray Args() As Object) As Boolean
-        Throw Pending("ImportAPARTMENT_FUNCTIONS_KO")
-    End Function
-
 End Class
 
 ' Structures of the MHZ import of key object configurators (ConnectorInterface.31.vb).

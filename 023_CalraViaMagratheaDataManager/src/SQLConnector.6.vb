@@ -216,7 +216,8 @@ Partial Public Class SqlConnector
                 ' stops with enDbDataError after RT_DEVICE and the earlier settings have been
                 ' written.
                 For Each BTConf In BTDevice.GetBTConfs
-                    CMD_InsertNewDevice.Parameters.AddWithValue("@item_conf", BTConf.Name)
+                    CMD_InsertNewDevice.Parameters.Clear()
+                    CMD_InsertNewDevice.Parameters.AddWithValue("@ITEM_CONF", BTConf.Name)
                     CMD_InsertNewDevice.Parameters.AddWithValue("@item_value", BTConf.ConfValue)
                     RecordCount2Check = CMD_InsertNewDevice.ExecuteNonQuery()
                     If RecordCount2Check <= 0 Then Return enResultUpdateDevice.enDbDataError

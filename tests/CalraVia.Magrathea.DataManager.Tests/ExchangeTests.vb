@@ -1,0 +1,92 @@
+Imports Xunit
+Imports CyneVex
+Imports CalraVia.Magrathea.DataManager
+
+Public Class ExchangeTests
+
+    ''' <summary>The plant as text: buses with systems and collections, devices with room, box, configurators and key objects.</summary>
+    Private Shared Function Describe(ByVal L As ConnectorInterface) As String
+        Dim Text As New Text.StringBuilder
+        For Each Bus In L.BTInstallation.GetBTBuss
+            Text.AppendLine($"bus {Bus.Id_Bus} {Bus.Desc}")
+            For Each Sys In Bus.GetBTSystems
+                Text.AppendLine($" system {Sys.ID_System} {Sys.Desc}: " & String.Join(",", Sys.GetBTCollections.Select(Function(c) c.key_conf_collection & c.key_value_collection & " " & c.Desc)))
+            Next
+        Next
+        Dim Rooms As New List(Of Room), Boxes As New List(Of Box)
+        L.ListRoom(Rooms) : L.ListBox(Boxes)
+        For Each D In L.BTFlatPlant
+            Dim Room = Rooms.FirstOrDefault(Function(r) r.ID_RT_ROOM = D.ID_RT_Room), Box = Boxes.FirstOrDefault(Function(b) b.ID_RT_BOX = D.ID_RT_Box)
+            Text.AppendLine($"device {D.Code} {D.AID} {D.User_Desc} {D.ConfigMode} in {Room?.Desc} {Box?.Name}: " &
+                            String.Join(",", D.GetBTConfs.Select(Function(c) c.Name & "=" & c.ConfValue)) & " / " & String.Join(",", D.GetKeyObjects.Select(Function(k) k.Name & "@" & k.Slot)))
+        Next
+        Return Text.ToString
+    End Function
+
+    ''' <summary>A project with a room, a box and two devices on a local bus of type 3 (whose rooms the L3 file holds); Exported gets it described.</summary>
+    Private Shared Function ExchangePlant(ByVal P As Plant, ByRef Exported As String) As ConnectorInterface
+        Dim IdSys, IdRoom, IdBox, Id As Integer
+        Dim L = WithSystem(P, IdSys, "INSERT INTO EN_BUS_TYPE VALUES (3,'Local');UPDATE EN_BUS SET ID_BUS_TYPE=3 WHERE ID_BUS=2;")
+        L.NewRoom("Hall", 1, 0, IdRoom)
+        L.NewRoom("Kitchen", 1, 1, IdRoom)
+        L.NewBox("Box A", 3, IdRoom, IdBox)
+        L.NewDevice(100, IdSys, "1234", "Lamp", IdRoom, IdBox, Id)
+        L.NewDevice(100, IdSys, "1235", "Fan", Nothing, Nothing, Id)
+        Exported = Describe(L)
+        Return L
+    End Function
+
+    <Fact>
+    Public Sub APlantExportedToMhzImportsBackEqual()
+        Using P As New Plant
+            Dim Exported As String = Nothing
+            Dim L = ExchangePlant(P, Exported)
+            Dim Mhz = IO.Path.Combine(P.Folder, "flat.mhz")
+            Assert.Equal(ConnectorInterface.enExportMHZ.enNoError, L.ExportMHZ(Mhz))
+            Dim Project As Guid
+            Assert.Equal(ConnectorInterface.enImportMHZ.enNoError, L.ImportMHZ(Mhz, Project))
+            Assert.Equal(Exported, Describe(L))
+            Assert.Equal({"Flat", Project.ToString}, {L.BTInstallation.Name, L.BTInstallation.ID_Project})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APlantExportedAndImportedInTheBackgroundAndInsertedIsEqual()
+        Using P As New Plant
+            Dim Exported As String = Nothing
+            Dim L = ExchangePlant(P, Exported)
+            Dim Done As New Threading.AutoResetEvent(False)
+            Dim Results As New List(Of String)
+            AddHandler L.AsyncResult, Sub(Action, Result, Parameter)
+                                          Results.Add(Action.ToString & Result)
+                                          Done.Set()
+                                      End Sub
+            Dim Mhz = IO.Path.Combine(P.Folder, "flat.mhz")
+            Assert.Equal(ConnectorInterface.enExportMHZAsync.enNoError, L.ExportMHZAsync(Mhz))
+            Assert.True(Done.WaitOne(60000))
+            Assert.Equal(ConnectorInterface.enImportMHZAsync.enNoError, L.ImportMHZAsync(Mhz))
+            Assert.True(Done.WaitOne(60000))
+            Assert.Equal(Exported, Describe(L))
+            L.NewProject("Other", "1", Guid.NewGuid)
+            Assert.Equal(ConnectorInterface.enInsertMHZAsync.enNoError, L.InsertMHZAsync(Mhz))
+            Assert.True(Done.WaitOne(60000))
+            Assert.Equal({"ExportMHZTrue", "ImportMHZTrue", "InsertMHZTrue"}, Results)
+            Assert.Equal(Exported, Describe(L))
+            Assert.Equal("Other", L.BTInstallation.Name)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ABrokenMhzFileIsNotValidAndLeavesAnEmptyProject()
+        Using P As New Plant
+            Dim IdSys As Integer
+            Dim L = WithSystem(P, IdSys)
+            Dim Mhz = IO.Path.Combine(P.Folder, "broken.mhz")
+            IO.File.WriteAllText(Mhz, "not a zip file")
+            Dim Project As Guid
+            Assert.Equal(ConnectorInterface.enImportMHZ.enMHZNotValid, L.ImportMHZ(Mhz, Project))
+            Assert.Equal({"No name", "0"}, {L.BTInstallation.Name, CStr(L.BTFlatPlant.Count)})
+        End Using
+    End Sub
+
+End Class
