@@ -134,7 +134,7 @@ Partial Public Class ConnectorInterface
                                                                                                 ' The cast throws if the key object is not a
                                                                                                 ' CatalogueKeyObject, which aborts the import with
                                                                                                 ' False.
-                                                                                                Dim lcConfTmp = From lcCONF In CType(lcSingleAddres, CatalogueKeyObject).GetBTKConfs Where lcCONF.Key_Conf = lcStruct_KEY_PAR.PAR_CONF Select lcCONF
+                                                                                                Dim lcConfTmp = From lcCONF In CType(lcSingleAddres, CatalogueKeyObject).GetBTKConfs Where lcCONF.Name = lcStruct_KEY_PAR.PAR_CONF Select lcCONF
 
                                                                                                 ' A PAR_CONF with no matching BTKConf is ignored.
                                                                                                 ' With several matches, only the first gets the
@@ -151,7 +151,7 @@ Partial Public Class ConnectorInterface
                                                                                     ' The key value is applied after all children are
                                                                                     ' read, so KEY_CONF and KEY_VALUE may come in either
                                                                                     ' order.
-                                                                                    Dim lcConfTmp2 = From lcCONF In CType(lcSingleAddres, CatalogueKeyObject).GetBTKConfs Where lcCONF.Key_Conf = lcStruct_CONF_OBJECT.KEY_CONF Select lcCONF
+                                                                                    Dim lcConfTmp2 = From lcCONF In CType(lcSingleAddres, CatalogueKeyObject).GetBTKConfs Where lcCONF.Name = lcStruct_CONF_OBJECT.KEY_CONF Select lcCONF
                                                                                     If lcConfTmp2.Count > 0 Then
                                                                                         For Each lcKEY_PAR As BTKConf In lcConfTmp2
                                                                                             lcKEY_PAR.ConfValue = lcValue

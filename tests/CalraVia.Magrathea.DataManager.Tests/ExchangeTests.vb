@@ -18,20 +18,24 @@ Public Class ExchangeTests
         For Each D In L.BTFlatPlant
             Dim Room = Rooms.FirstOrDefault(Function(r) r.ID_RT_ROOM = D.ID_RT_Room), Box = Boxes.FirstOrDefault(Function(b) b.ID_RT_BOX = D.ID_RT_Box)
             Text.AppendLine($"device {D.Code} {D.AID} {D.User_Desc} {D.ConfigMode} in {Room?.Desc} {Box?.Name}: " &
-                            String.Join(",", D.GetBTConfs.Select(Function(c) c.Name & "=" & c.ConfValue)) & " / " & String.Join(",", D.GetKeyObjects.Select(Function(k) k.Name & "@" & k.Slot)))
+                            String.Join(",", D.GetBTConfs.Select(Function(c) c.Name & "=" & c.ConfValue)) & " / " & String.Join(",", D.GetKeyObjects.Select(Function(k) $"{k.Name}@{k.Slot} {k.User_Descr} {k.Enable} " & String.Join(";", k.GetBTKConfs.Select(Function(c) c.Name & "=" & c.ConfValue)))))
         Next
         Return Text.ToString
     End Function
 
-    ''' <summary>A project with a room, a box and two devices on a local bus of type 3 (whose rooms the L3 file holds); Exported gets it described.</summary>
+    ''' <summary>A project with a room, a box and two devices of two key objects on a local bus of type 3 (whose rooms the L3 file holds); Exported gets it described.</summary>
     Private Shared Function ExchangePlant(ByVal P As Plant, ByRef Exported As String) As ConnectorInterface
         Dim IdSys, IdRoom, IdBox, Id As Integer
-        Dim L = WithSystem(P, IdSys, "INSERT INTO EN_BUS_TYPE VALUES (3,'Local');UPDATE EN_BUS SET ID_BUS_TYPE=3 WHERE ID_BUS=2;")
+        Dim L = WithSystem(P, IdSys, "INSERT INTO EN_BUS_TYPE VALUES (3,'Local');UPDATE EN_BUS SET ID_BUS_TYPE=3 WHERE ID_BUS=2;" &
+                                     "UPDATE EN_ITEM SET SLOTS=2;UPDATE AS_OBJECT_ITEM SET FIRST_SLOT=1;INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,2,1,0);")
         L.NewRoom("Hall", 1, 0, IdRoom)
         L.NewRoom("Kitchen", 1, 1, IdRoom)
         L.NewBox("Box A", 3, IdRoom, IdBox)
         L.NewDevice(100, IdSys, "1234", "Lamp", IdRoom, IdBox, Id)
         L.NewDevice(100, IdSys, "1235", "Fan", Nothing, Nothing, Id)
+        Dim D As BTDevice = Nothing
+        L.ReadDeviceDetail(Id, D)
+        L.UpdateKeyObject(D.GetKeyObjects(1).ID_RT_Object, "Fan light", Nothing, "3")
         Exported = Describe(L)
         Return L
     End Function
