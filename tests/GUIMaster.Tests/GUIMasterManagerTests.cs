@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Data.SQLite;
 using System.Globalization;
 using System.IO;
 using System.Reflection;
@@ -13,6 +14,7 @@ using CalraVia.GUI.MenuManager;
 using CalraVia.GUI.Template.v2;
 using CalraVia.GUIMaster.Common;
 using CalraVia.GUIMasterCommon;
+using CalraVia.PlantDatabaseManager;
 using CyneVex;
 using Telerik.Windows.Controls.DragDrop;
 using Xunit;
@@ -193,6 +195,38 @@ namespace GUIMaster.Tests
             var accepted = DragDropArgs<DragDropQueryEventArgs>(devices, DragStatus.DropDestinationQuery);
             dropQuery.Invoke(null, new object[] { null, accepted });
             Assert.True(accepted.QueryResult);
+        }
+
+        [Fact]
+        public void DroppedCatalogueDevices_AreLookedUpInTheCatalogueAndAddedWithTheirOwnPlantGuid()
+        {
+            string file = Path.Combine(_dir, "Catalogue.db3");
+            using (var connection = new SQLiteConnection("data source=" + file))
+            {
+                connection.Open();
+                new SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", "Catalogue.sql"))
+                    + "INSERT INTO en_brand VALUES (1,'Brand A',3);INSERT INTO en_line VALUES (2,1,'Line A','Line A white',0);"
+                    + "INSERT INTO en_item VALUES (10,'Relay item',4,0,'Brand A','Line A',1);INSERT INTO en_object_device_family VALUES (1,'Actuators','Relays',1);"
+                    + "INSERT INTO en_device VALUES (100,'F411','Actuator','Two relays',1,0,'ALL',3,1,1,1,2,10,NULL);", connection).ExecuteNonQuery();
+            }
+            string error;
+            Assert.True(DatabaseManager.GetInstance().SetConnection("Catalogue", "data source=" + file, "EntitySpaces.SQLiteProvider", "DataProvider",
+                CalraVia.Data.DMController.DataMangerCtrl.SqlType.All, "esDefault", "1", out error), error);
+            IList added = null;
+            _manager.AddDevicesRequested += (sender, devices) => added = (IList)devices;
+            var dropped = new List<DeviceInfo> { new DeviceInfo { DeviceType = "F411" }, new DeviceInfo { DeviceType = "F411" } };
+            try
+            {
+                typeof(WPFMainForm).GetMethod("OnDropInfo", Any).Invoke(null, new object[] { null, DragDropArgs<DragDropEventArgs>(dropped, DragStatus.DropComplete) });
+            }
+            finally
+            {
+                DatabaseManager.ReleaseInstance();
+                SQLiteConnection.ClearAllPools();
+            }
+
+            Assert.Equal(new[] { "Actuator", "Actuator" }, new[] { ((Device)added[0]).CatalogueDevice.Name, ((Device)added[1]).CatalogueDevice.Name });
+            Assert.NotEqual(((Device)added[0]).PlantGuid, ((Device)added[1]).PlantGuid);
         }
 
         [Fact]
