@@ -916,3 +916,18 @@ Partial Public Class ConnectorInterface
 #End Region
 
 End Class
+
+#If False Then
+' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
+    ''' <summary>
+    ''' Result of ACTInsertDevice. Only enNoError means the device was committed.
+    ''' </summary>
+    Private Enum enRetriveNewDevice
+        enNoError
+        enGenericError
+        enDataInputError
+        enKeyObjectMissing
+        enID_RT_SYSTEMnotValid
+    End Enum
+
+#End If

@@ -577,3 +577,19 @@ Partial Public Class ConnectorInterface
 #End Region
 
 End Class
+
+#If False Then
+' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
+    Public Function RetriveDeviceCatalogueDetail(ByVal DeviceCode As String, ByVal Id_system As Integer, ByRef Device As CatalogueBTDevice, ByRef Unique As Boolean) As enRetriveDeviceCatalogueDetail
+
+        If lcBusy Then
+            Return enRetriveDeviceCatalogueDetail.enBusy
+        End If
+
+        Dim Risultato As enRetriveDeviceCatalogueDetail = ACTRetriveDeviceCatalogueDetail(DeviceCode, Id_system, Device, Unique)
+
+        Return Risultato
+
+    End Function
+
+#End If

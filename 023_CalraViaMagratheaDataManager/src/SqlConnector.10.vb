@@ -840,3 +840,66 @@ Partial Public Class SqlConnector
 #End Region
 
 End Class
+
+#If False Then
+' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
+    Public Enum enGetReadStatusLog
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enGetListStatusLog
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enGetReadDeviceStatus
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enGetReadKeyOStatus
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enSetUpdateStatus
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enLoadInstallation
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDictionaryError = -3
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enDeleteKeyObject
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDictionaryError = -3
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enGetRT_AS_BUS_INTERFACE
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDictionaryError = -3
+        enDbDataError = -4
+    End Enum
+
+#End If
