@@ -28,6 +28,7 @@ using CalraVia.Localizer.Manager;
 using CalraVia.SdcComponent;
 using CalraVia.SdcComponent.Interfaces;
 using Parameter = CalraVia.GalviVex.Model.Parameter;
+using Category = CalraVia.GalviVex.Model.Category;
 
 namespace CalraVia.GalviVex
 {

@@ -192,7 +192,7 @@ Partial Public Class ConnectorInterface
                     If Not oElem.InnerText = "" Then oNodeROT.AppendChild(oElem)
 
                     oElem = oDoc.CreateElement("BOX_DESC")
-                    If Not IsDBNull(dr.Item("BOX_DESC")) Then oElem.InnerText = dr.Item("BOX_DESC")
+                    If Not IsDBNull(dr.Item("BOX_TYPE_DESCR")) Then oElem.InnerText = dr.Item("BOX_TYPE_DESCR")
                     If Not oElem.InnerText = "" Then oNodeROT.AppendChild(oElem)
 
                     oElem = oDoc.CreateElement("ID_ROOM")
@@ -401,7 +401,7 @@ Partial Public Class ConnectorInterface
                     ' only from the bus matched above.
                     BTBusArrayQuery = _
                         From bt In lcCacheBTInstallation.GetBTBuss _
-                        From bts In bt _
+                        From bts In bt.GetBTSystems _
                         Where bts.Type.Equals(ID_SYSTEM) _
                         Select bts
 

@@ -573,7 +573,13 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-    'Restituisce il dettaglio di un device di catalogo in termini di classe CatalogueBTDevice
+
+#End Region
+
+End Class
+
+#If False Then
+' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
     Public Function RetriveDeviceCatalogueDetail(ByVal DeviceCode As String, ByVal Id_system As Integer, ByRef Device As CatalogueBTDevice, ByRef Unique As Boolean) As enRetriveDeviceCatalogueDetail
 
         If lcBusy Then
@@ -586,6 +592,4 @@ Partial Public Class ConnectorInterface
 
     End Function
 
-#End Region
-
-End Class
+#End If

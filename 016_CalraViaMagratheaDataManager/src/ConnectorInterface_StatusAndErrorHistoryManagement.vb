@@ -29,8 +29,8 @@ Partial Public Class ConnectorInterface
             ' A missing device cache is reported as enNoData, the same as an unknown ID.
             If Not lcCacheBtDevice Is Nothing Then
 
-                Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyList _
-                                  Where KeyObject.Keyo_RT_Keyo_ID = ID_RT_KeyObject _
+                Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyObjects _
+                                  Where KeyObject.ID_RT_Object = ID_RT_KeyObject _
                                   Select KeyObject)
 
 
@@ -210,7 +210,7 @@ Partial Public Class ConnectorInterface
                     ' There is no Nothing check on the device cache here. A missing cache
                     ' throws, and the Catch returns enGenericError.
                     Dim myQuery = (From Device As CyneVex.BTDevice In lcCacheBtDevice _
-                                    Where Device.ID_DEVICE = ID _
+                                    Where Device.ID_RT_Device = ID _
                                     Select Device)
 
 
@@ -234,8 +234,8 @@ Partial Public Class ConnectorInterface
 
                 Case CyneVex.Error_History.Error_History_TypeEnum.KeyObject
 
-                    Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyList _
-                                    Where KeyObject.Keyo_RT_Keyo_ID = ID _
+                    Dim myQueryKeysO = (From Device In lcCacheBtDevice From KeyObject In Device.KeyObjects _
+                                    Where KeyObject.ID_RT_Object = ID _
                                     Select KeyObject)
 
 

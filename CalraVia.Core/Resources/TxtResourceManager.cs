@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
-using System.Resources;
 
 namespace CalraVia.Core.Resources
 {
@@ -33,6 +32,11 @@ namespace CalraVia.Core.Resources
         /// <summary>The text of the key, or null if the file lacks it.</summary>
         public override string GetString(string name)
         {
+            return Lookup(name);
+        }
+
+        string Lookup(string name)
+        {
             string value;
             return _strings.TryGetValue(name, out value) ? value : null;
         }
@@ -40,13 +44,13 @@ namespace CalraVia.Core.Resources
         /// <summary>The text of the key formatted with args, or null if the file lacks it.</summary>
         public string GetString(string name, params object[] args)
         {
-            string value = ((ResourceManager)this).GetString(name);
+            string value = Lookup(name);
             return value == null || args.Length == 0 ? value : string.Format(value, args);
         }
 
         public override string GetString(string name, CultureInfo culture)
         {
-            return ((ResourceManager)this).GetString(name);
+            return Lookup(name);
         }
     }
 }
