@@ -29,6 +29,7 @@ namespace CalraVia.GalviVex.Tests
             "<parameter id='p4' idCat='c1' leaf='total' tag='Total' computedOperator='+' computedValues='p1;p3'/>" +
             "<parameter id='p5' idCat='c1' leaf='gap' tag='Gap' computedOperator='-' computedValues='p3;p1'/>" +
             "<parameter id='p6' idCat='c1' leaf='label' tag='Label' computedOperator='concat' computedValues='p1;p3' concatenationString='/' prefix='L'/>" +
+            "<parameter id='p8' idCat='c1' type='string' leaf='tagName' tag='Tag' regExp='[A-Z][0-9]+'/>" +
             "<parameter id='p7' idCat='c1' type='plugin' leaf='pick' tag='Pick' pluginType='picker'><pluginPars><par name='choice' value='B7'/></pluginPars></parameter>" +
             "</parameters></node>" +
             "<node id='2'><style><view mode='grd'/><editing allowAddOrRemoveItem='true' maxItems='16'/></style>" +
@@ -49,7 +50,7 @@ namespace CalraVia.GalviVex.Tests
             "</event-declarations></parametersManager>";
 
         const string Project =
-            "<project><device><speed>7</speed><mode>0</mode><level>5</level><total/><gap/><label/><pick>A1</pick></device>" +
+            "<project><device><speed>7</speed><mode>0</mode><level>5</level><total/><gap/><label/><pick>A1</pick><tagName>T1</tagName></device>" +
             "<zones><item id='1001'><name>Zone A</name><addr>1</addr><on>0</on><settings><delay>4</delay></settings></item></zones>" +
             "<rooms><tabPage name='Ground'><item id='1002'><name>Hall</name></item></tabPage></rooms></project>";
 
@@ -112,7 +113,7 @@ namespace CalraVia.GalviVex.Tests
             _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", "1" } });
             var grid = All(_editor.TheControl).OfType<VisualHint.SmartPropertyGrid.PropertyGrid>().Single();
             Assert.True(grid.Visible);
-            Assert.Equal(new[] { "General", "Speed: 7", "Mode: Off", "Level: 5", "Total: 12", "Gap: -2", "Label: L7/5", "Pick: A1" }, Texts(grid));
+            Assert.Equal(new[] { "General", "Speed: 7", "Mode: Off", "Level: 5", "Total: 12", "Gap: -2", "Label: L7/5", "Tag: T1", "Pick: A1" }, Texts(grid));
 
             _editor.ManageEvent("NodeClicked", new Dictionary<string, object> { { "selectedNode", "2" } });
             var rows = All(_editor.TheControl).OfType<Janus.Windows.GridEX.GridEX>().Single().GetRows();
@@ -153,6 +154,7 @@ namespace CalraVia.GalviVex.Tests
             var grid = ShowStaticPage();
             Assert.False(grid.EditValue(Property(grid, "Speed"), "fast"));
             Assert.False(grid.EditValue(Property(grid, "Level"), "11"));
+            Assert.False(grid.EditValue(Property(grid, "Tag"), "t2"));
             Assert.True(grid.EditValue(Property(grid, "Speed"), "20"));
             Assert.Equal("20", Leaf("/project/device/speed"));
             Assert.Contains(_events, e => e.Key == "ProjectModified");
