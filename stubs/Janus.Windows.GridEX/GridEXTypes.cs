@@ -15,7 +15,7 @@ namespace Janus.Windows.GridEX
 
     public enum RowType { Record, GroupHeader, NewRecord }
 
-    public enum VisualStyle { Standard, Office2003, Office2007, Office2010, VS2005 }
+    public enum VisualStyle { Office2003, Office2007, Office2010, VS2005 }
 
     public enum Office2007ColorScheme { Default, Black, Blue, Silver, Custom }
 
