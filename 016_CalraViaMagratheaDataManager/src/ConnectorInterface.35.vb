@@ -1,3 +1,4 @@
+Imports Xml = System.Xml
 Imports CalraVia.Core
 Imports System.Data.DataTableExtensions
 Imports System.Data.EnumerableRowCollectionExtensions
