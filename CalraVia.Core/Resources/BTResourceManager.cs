@@ -8,6 +8,6 @@ namespace CalraVia.Core.Resources
     public partial class BTResourceManager : ResourceManager
     {
         /// <summary>Text variant id that the application sets on its resource managers.</summary>
-        public string TextID { get; set; }
+        public bool TextID { get; set; }
     }
 }

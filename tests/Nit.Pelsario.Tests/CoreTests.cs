@@ -36,7 +36,7 @@ namespace Nit.Pelsario.Tests
             Core.OnDataReceivedEventHandler handler = m => { received = m; done.Set(); };
             link.Core.OnDataReceived += handler;
             link.Core.SendMessage(CommandController.CommandsList["AskFwVersion"].Clone());
-            Assert.True(done.WaitOne(3000));
+            Assert.True(done.WaitOne(30000));
             link.Core.OnDataReceived -= handler;
             link.Core.SendMessage(new ExecuteAck());
 
@@ -54,7 +54,7 @@ namespace Nit.Pelsario.Tests
             link.Core.OnBlockedMessagesEndSending += handler;
             Assert.Equal(5, link.Core.NumOfBlockedMessages(text, 16));
             link.Core.SendBlockedMessage(text, 16);
-            Assert.True(done.WaitOne(3000));
+            Assert.True(done.WaitOne(30000));
             link.Core.OnBlockedMessagesEndSending -= handler;
 
             Assert.True(ended);

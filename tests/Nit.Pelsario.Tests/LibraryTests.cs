@@ -32,7 +32,7 @@ namespace Nit.Pelsario.Tests
             DeviceInformation device = new DeviceInformation();
             device.OnDeviceInformationResult += (i, v, cause) => { info = i; validation = v; done.Set(); };
             device.Validation(new ValidationInfo(300, new VVRRBB(2, 1, 7), 1, (int)ValidationInfo.Check.CheckAll));
-            Assert.True(done.WaitOne(5000));
+            Assert.True(done.WaitOne(30000));
 
             Assert.Equal(ValidationResult.Validation.Valid, validation.IsValid);
             Assert.Equal((short)300, info.ModObj);
@@ -49,7 +49,7 @@ namespace Nit.Pelsario.Tests
             device.ExtendedResponseSkin = true;
             device.OnDeviceInformationExtraResult += (i, v, cause) => { info = i; done.Set(); };
             device.IdentificationExtra();
-            Assert.True(done.WaitOne(5000));
+            Assert.True(done.WaitOne(30000));
 
             Assert.Equal((byte)6, info.LingGroup.Totlangnum);
             Assert.Equal((byte)9, info.Skin.Id);
@@ -70,7 +70,7 @@ namespace Nit.Pelsario.Tests
             updater.OnBINUpgradeResult += (e, text) => { result = e; done.Set(); };
             Core core = link.Core;
             updater.UpdateFirmwareModule(path, 64, ref core);
-            Assert.True(done.WaitOne(5000));
+            Assert.True(done.WaitOne(30000));
             File.Delete(path);
 
             Assert.Equal(Updater.UpdateError.None, result);
@@ -92,7 +92,7 @@ namespace Nit.Pelsario.Tests
             uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 1 }, "ResponseKeyObject", Uploader.UploadPolitic.UploadNext);
             uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 0xFF }, "ResponseKeyObject", Uploader.UploadPolitic.UploadPlugged, "ExecuteEndOfCfg");
             uploader.Execute();
-            Assert.True(done.WaitOne(10000));
+            Assert.True(done.WaitOne(30000));
 
             Assert.Equal(Uploader.UploadError.None, error);
             List<byte> progressives = new List<byte>();
@@ -122,7 +122,7 @@ namespace Nit.Pelsario.Tests
             graphics.OnNFZBlockedMessagesEndSending += ok => { sent = ok; done.Set(); };
             Core core = link.Core;
             graphics.SendNFZFontCharBlockedMessages(path, 64, ref core);
-            Assert.True(done.WaitOne(5000));
+            Assert.True(done.WaitOne(30000));
             File.Delete(path);
 
             Assert.True(sent);

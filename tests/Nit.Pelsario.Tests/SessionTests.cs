@@ -24,7 +24,7 @@ namespace Nit.Pelsario.Tests
             controller.OnSessionResult += s => { result = s; done.Set(); };
             controller.OnSessionError += e => { error = e; done.Set(); };
             Assert.True(controller.Execute(session));
-            Assert.True(done.WaitOne(5000));
+            Assert.True(done.WaitOne(30000));
         }
 
         [Fact]

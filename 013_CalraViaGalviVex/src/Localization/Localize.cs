@@ -44,7 +44,7 @@ namespace CalraVia.GalviVex.Localization
         internal static void SetLanguageCode(string langCode)
         {
             _galviVexResourceManager = CreateBELVENEXResourceManager(langCode);
-            _galviVexResourceManager.TextID = BELVENEXAttributes.TextId.ToString();
+            _galviVexResourceManager.TextID = BELVENEXAttributes.TextId;
         }
     }
 }

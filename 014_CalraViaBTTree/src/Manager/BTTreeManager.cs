@@ -47,7 +47,7 @@ namespace CalraVia.BTTree.Manager
 
             Localize.Master = callerResourceManager;
             Localize.CreateResourceManager(Language);
-            ((Core.Resources.BTResourceManager)Localize.BttreeResourceManager).TextID = TextId.ToString();
+            ((Core.Resources.BTResourceManager)Localize.BttreeResourceManager).TextID = TextId;
             Localize.LanguageCode = Language;
 
             String path = System.IO.Path.Combine(BasePath, Configuration.Attributes[_confFileAttributeName]);

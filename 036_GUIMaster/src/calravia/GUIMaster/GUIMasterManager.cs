@@ -431,7 +431,7 @@ namespace calravia.GUIMaster
             GenericUtilities.InitApplication(_isValidatorVisible, _visualMode, _imagePath, this._componentManager);
 			LogManager.LogTiming("--> GUIMaster Init application ok!");
 
-            ((BTResourceManager)Localizer.ResourceManager).TextID = _textID.ToString();
+            ((BTResourceManager)Localizer.ResourceManager).TextID = _textID;
             
             this.AssignEventHandlers();
 			this.AssignEventHandlersToGMCManager();
