@@ -11,7 +11,7 @@ using Telerik.Windows.Controls.GridView;
 
 namespace Telerik.Windows.Controls
 {
-    public class RadGridView : ListView
+    public class RadGridView : GridViewDataControl
     {
         public RadGridView()
         {
@@ -21,7 +21,7 @@ namespace Telerik.Windows.Controls
 
         public event EventHandler<RowLoadedEventArgs> RowLoaded;
 
-        public GridViewColumnCollection Columns { get; private set; }
+        public GridViewColumnCollection Columns { get; }
 
         public bool AutoGenerateColumns { get; set; }
 

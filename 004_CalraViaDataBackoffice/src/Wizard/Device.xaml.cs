@@ -203,7 +203,7 @@ namespace CalraVia.Data.Backoffice.Wizard {
 		private void deviceDataForm_EditEnded(object sender, EditEndedEventArgs e) {
 			_caller.IsUpdating = false;
 
-			var column = deviceDataForm.ChildrenOfType<DataFormDataField>();
+			var column = new List<DataFormDataField>(deviceDataForm.ChildrenOfType<DataFormDataField>());
 			for (int i = 0; i < column.Count; i++) {
 				if (column[i].Label.ToString() == "Id") {
 					column[i].IsEnabled = false;
@@ -241,7 +241,7 @@ namespace CalraVia.Data.Backoffice.Wizard {
 		/// </summary>
 		/// <param name="sender"></param>
 		/// <param name="e"></param>
-		private void deviceDataForm_AddingNewItem(object sender, AddingNewItemEventArgs e) {
+		private void deviceDataForm_AddingNewItem(object sender, Telerik.Windows.Controls.Data.DataForm.AddingNewItemEventArgs e) {
 			_caller.IsUpdating = true;
 		}
 
