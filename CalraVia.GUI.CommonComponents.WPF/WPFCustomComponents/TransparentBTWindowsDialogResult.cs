@@ -1,0 +1,11 @@
+namespace CalraVia.GUI.CommonComponents.WPFCustomComponents
+{
+    public enum TransparentBTWindowsDialogResult
+    {
+        None,
+        OK,
+        Cancel,
+        Yes,
+        No
+    }
+}

@@ -1,0 +1,11 @@
+namespace CalraVia.GUI.CommonComponents.WPFCustomComponents
+{
+    public enum TransparentBTWindowsIcon
+    {
+        None,
+        Information,
+        Warning,
+        Error,
+        Question
+    }
+}
