@@ -28,7 +28,7 @@ namespace CalraVia.GUIDirector.DataFlow
         public event EventHandler PlantSaved;
         public event PlantFileStatusChangedEventHandler PlantFileStatusChanged;
         public event PlantFileNameChangedEventHandler PlantFileNameChanged;
-        public event Projects.DeviceServicePackMissingEventHandler DeviceServicePackMissing;
+        public event DeviceServicePackMissingEventHandler DeviceServicePackMissing;
         public event ProjectFileStatusChangedEventHandler ProjectFileStatusChanged;
         public event ProjectFileNameChangedEventHandler ProjectFileNameChanged;
         public event ProjectXmlModifiedHandler ProjectXmlModified;

@@ -47,7 +47,7 @@ namespace CalraVia.GUIDirector.Managers
         {
             if (_locManagerV31Initialized) return;
 
-            var mainLogger = new Logger(LogHelper.GetFolder(), "LocalizerManager", LogHelper.GetLogLevel());
+            var mainLogger = new CalraVia.Core.Logging.Logger(LogHelper.GetFolder(), "LocalizerManager", LogHelper.GetLogLevel());
             _localizerDbAccessMng = new LocalizerManager(mainLogger, AppFolderManager.LocalizationPackagesFolder,
                 AppFolderManager.GetFolder(FolderTypes.AppDataFolder));
 

@@ -15,7 +15,7 @@ namespace CalraVia.GUIDirector.Utilities
 {
     class LogHelper
     {
-        internal static Logger GetLogger
+        internal static CalraVia.Core.Logging.Logger GetLogger
         {
             get
             {

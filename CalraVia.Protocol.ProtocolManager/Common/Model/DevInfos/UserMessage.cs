@@ -9,7 +9,7 @@ namespace CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos
     /// <summary>
     /// A message shown to the user before or after an operation.
     /// </summary>
-    public class UserMessage
+    public partial class UserMessage
     {
         public MsgType MsgType { get; set; }
         /// <summary>Resource key of the message.</summary>

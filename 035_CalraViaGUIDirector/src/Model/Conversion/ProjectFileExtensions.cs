@@ -1,0 +1,24 @@
+using System.Collections.Generic;
+
+namespace CalraVia.GUIDirector.Model.Conversion
+{
+    internal class ProjectFileExtensions
+    {
+        private readonly Dictionary<string, ProjectFileExtension> _extensions = new Dictionary<string, ProjectFileExtension>();
+
+        /// <summary>Adds the extension unless one of the same id is there already.</summary>
+        internal bool AddProjectFileExtension(ProjectFileExtension extension)
+        {
+            if (extension == null || extension.Id == null || _extensions.ContainsKey(extension.Id))
+                return false;
+            _extensions.Add(extension.Id, extension);
+            return true;
+        }
+
+        internal ProjectFileExtension GetExtension(string id)
+        {
+            ProjectFileExtension extension;
+            return _extensions.TryGetValue(id, out extension) ? extension : null;
+        }
+    }
+}
