@@ -7,7 +7,7 @@ namespace CalraVia.GUIDirector
     internal static class Program
     {
         /// <summary>The product DLL (appParams.xml embedded) taken when no other is named on the command line.</summary>
-        internal const string DefaultProductDll = "CalraVia.Product.dll";
+        internal const string DefaultProductDll = "CalraVia.Product.MultiDevice.dll";
 
         [STAThread]
         internal static void Main(string[] args)

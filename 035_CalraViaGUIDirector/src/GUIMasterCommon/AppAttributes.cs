@@ -88,6 +88,7 @@ namespace CalraVia.GUIMasterCommon
         internal static string DBPrjPath { get; set; }
         internal static string DBPrj2Path { get; set; }
         internal static string PathWorking { get; set; }
+        internal static string PathWorking2 { get; set; }
         internal static string LocDbName { get; set; }
         internal static string RestoreLocDbName { get; set; }
         internal static string DbLocPwd { get; set; }
