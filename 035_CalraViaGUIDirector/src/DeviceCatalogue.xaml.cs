@@ -6,8 +6,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Xml;
 using System.IO;
-using CalraVia.GUI.CommonComponents.Common;
-using CalraVia.GUI.CommonComponents.Common.Utils;
 using CalraVia.GUI.CommonComponents.WPFCustomComponents;
 using CalraVia.GUIDirector.Localization;
 using CalraVia.GUIDirector.Utilities;

@@ -3,7 +3,6 @@ using System.Windows;
 using System.Windows.Controls;
 using CalraVia.GUI.CommonComponents.WPFCustomComponents;
 using CalraVia.GUIDirector.Localization;
-using CalraVia.GUIDirector.UserControls;
 using CalraVia.GUIDirector.Utilities;
 using Telerik.Windows.Controls;
 using CalraVia.GUIMasterComponent;

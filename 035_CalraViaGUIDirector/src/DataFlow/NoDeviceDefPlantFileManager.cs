@@ -8,7 +8,6 @@ namespace CalraVia.GUIDirector.DataFlow
     using Managers;
     using CalraVia.Core.Utils;
     using Localization;
-    using XmlLib.Exceptions;
 
     using CalraVia.Core.Exceptions;
     using UpdateChecker;

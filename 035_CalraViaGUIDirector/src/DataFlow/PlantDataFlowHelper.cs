@@ -1,11 +1,9 @@
 using CalraVia.Core;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.FileManagement;
-using CalraVia.Core.Logger;
 using CalraVia.Core.Resources;
 using CalraVia.Core.Utils;
 using CalraVia.GUIDirector.Managers;
-using CalraVia.GUIDirector.Utils;
 using CalraVia.GUIMaster.Common;
 using CalraVia.GUIMasterCommon;
 using CalraVia.PlantDatabaseManager;

@@ -3,7 +3,6 @@ using System.Xml;
 using CalraVia.Core.Utils;
 using System;
 using CalraVia.GUIMasterCommon;
-using CalraVia.Core.Infos;
 
 namespace CalraVia.GUIDirector.DataFlow
 {

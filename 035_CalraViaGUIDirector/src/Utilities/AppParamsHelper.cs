@@ -6,13 +6,9 @@ using System.Reflection;
 using System.Xml;
 
 using CalraVia.Core.Utils;
-using CalraVia.GUI.CommonComponents.WPF.Resources;
-using CalraVia.GUIDirector.View;
 using CalraVia.GUIMasterCommon;
-using CalraVia.Protocol.ProtocolManager.BMManager.Common.Parameters;
 using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.GUI;
-using CalraVia.SVM.View;
 using CalraVia.UpdateChecker.Model;
 
 namespace CalraVia.GUIDirector.Utilities

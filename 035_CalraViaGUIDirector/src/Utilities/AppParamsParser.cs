@@ -8,26 +8,16 @@ using System.Linq;
 using Microsoft.Win32.SafeHandles;
 
 using CalraVia.Core;
-using CalraVia.Core.Data;
 using CalraVia.Core.Utils;
 using CalraVia.Core.Exceptions;
-using CalraVia.MVC.Common;
 
-using SVMEnt = CalraVia.SVM.Entities;
 
 using CalraVia.GUIMasterCommon;
 using CalraVia.GUIDirector.Model;
-using CalraVia.Protocol.ProtocolManager.Common.GUId;
 using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
-using CalraVia.Protocol.ProtocolManager.Common.GUIdEntities.Commands;
-using CalraVia.Protocol.ProtocolManager.Common.Model.ExtraDefinition;
-using CalraVia.Protocol.ProtocolManager.GUId.Command;
-using CalraVia.Protocol.ProtocolManager.GUId.Pelsario;
-using CalraVia.Protocol.ProtocolManager.GUId.BTesu;
 using CalraVia.Protocol.ProtocolManager.BMManager.Common;
 
-using CalraVia.GUIDirector.Commands;
 using CalraVia.GUIDirector.Protocol;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
 using CalraVia.GUIDirector.Model.Conversion;
