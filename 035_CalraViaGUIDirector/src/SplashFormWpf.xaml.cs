@@ -7,6 +7,7 @@ using CalraVia.Core.Resources;
 using CalraVia.GUIDirector.Localization;
 using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Utilities;
+using CalraVia.GUIMasterCommon;
 using CalraVia.GUIMasterComponent;
 
 namespace CalraVia.GUIDirector

@@ -9,6 +9,7 @@ using CalraVia.Core.Utils;
 using CalraVia.GUI.CommonComponents.TelerikComponentLocalization;
 using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Utilities;
+using CalraVia.GUIMasterCommon;
 using Telerik.Windows.Controls;
 
 namespace CalraVia.GUIDirector.Localization

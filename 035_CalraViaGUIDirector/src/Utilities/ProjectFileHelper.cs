@@ -75,9 +75,9 @@ namespace CalraVia.GUIDirector.Utilities
                 {
                     String conversionsFile = Path.Combine(AppFolderManager.AppDataFolder, deviceAttributes.Conf2PrjFileName);
                     Converter converter = new Converter();
-                    converter.Init(confXmlFileName, conversionsFile, null);
-
-                    List<BTFileInfo> outputFileInfos = converter.Convert();
+                    converter.Init(confXmlFileName, Path.Combine(tmpFolder, "conversion"), conversionsFile, null);
+                    converter.Convert();
+                    List<BTFileInfo> outputFileInfos = new List<BTFileInfo> { new BTFileInfo { FullPath = confXmlFileName } };
                     string projectXmlFilePath = Path.Combine(tmpFolder, "project.xml");
                     File.Copy(outputFileInfos[0].FullPath, projectXmlFilePath);
                     File.Delete(outputFileInfos[0].FullPath);

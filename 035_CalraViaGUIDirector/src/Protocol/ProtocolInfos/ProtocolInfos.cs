@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using CalraVia.Core.Utils;
+using CalraVia.GUIMasterCommon;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 
 namespace CalraVia.GUIDirector.Protocol.ProtocolInfos
