@@ -7,6 +7,8 @@ using System.Windows.Forms;
 using System.Xml;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.FileManagement;
+using CalraVia.Protocol.ProtocolManager.BMManager;
+using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
 using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.GUI.Steps;
@@ -15,9 +17,15 @@ using Xunit;
 
 namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
 {
-    public class ProtocolManagerGUITests
+    public class ProtocolManagerGUITests : IDisposable
     {
         private readonly string _folder = Path.Combine(Path.GetTempPath(), "pmgui-" + Guid.NewGuid().ToString("N"));
+
+        public void Dispose()
+        {
+            if (Directory.Exists(_folder))
+                Directory.Delete(_folder, true);
+        }
 
         /// <summary>The devices and the providers configuration, as the host hands them.</summary>
         private static MultiDeviceInfo Devices(SingleDeviceInfo device, params ProtocolOperationInfo[] ops)
@@ -52,6 +60,12 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             pm.LaunchGUI(null, null, "Test", "en", "CalraVia", _folder, mInfo, UPNPSelectionMode.NoUPNPSelectedInitially,
                 _folder, 2, "UTC", 0, false, true, out completed);
             timer.Dispose();
+            // the host's message loop goes on: the transfer thread's last updates of the closed page run
+            for (int i = 0; i < 20; i++)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(25);
+            }
             Assert.Equal(script.Length, next);
             return completed;
         }
@@ -165,22 +179,36 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             Assert.True(completed);
             Assert.True(device.IsInBootMode);
             Assert.Contains("FirmwareUpdateBootloader", FakeProvider.Last.Calls);
+            // a device that does not answer on the bootloader's ids, or a tool that can't be found, is not in boot mode
+            Assert.False(BootloadersManager.IsInBootMode("TST", "0000", "003C", device.BootloaderDeviceGuid, null, null, null, null, null, false));
+            Assert.False(BootloadersManager.IsInBootMode("NONE", "04D8", "003C", device.BootloaderDeviceGuid, null, null, null, null, null, false));
         }
 
         [Fact]
-        public void RefusedBackgroundOperationIsLoggedThroughSendErrorLogAndFails()
+        public void RefusedOperationIsReportedAndEndsKO()
         {
+            // in the wizard the refused operation ends KO in the page's log, and OK does not complete the flow
             ProtocolManagerGUI pm = new ProtocolManagerGUI();
-            pm.InitCoreParameters(Devices(new MODBUSSingleDeviceInfo()), _folder, "en", "UTC", 2, _folder, 0, "CalraVia");
-            object arg = null;
+            EntitiesBasedOperationInfo getAll = new EntitiesBasedOperationInfo(OperationType.GetAllParams);
+            PrpProtocolOperations grid = null;
+            FakeProvider.RefuseReading = true;
+            bool completed = LaunchGUI(pm, Devices(new MODBUSSingleDeviceInfo(), getAll),
+                On<StepCommunicationType>(), Check("USB"), Click("Next >"),
+                On<StepDataTransfer>(s => grid = Find<PrpProtocolOperations>(s, g => true)), Click("OK"));
+            FakeProvider.RefuseReading = false;
 
+            Assert.False(completed);
+            Assert.Equal(OperationResult.KO, getAll.OpResult);
+            Assert.Contains(grid.Operations, op => op.Icon == PrpProtocolOperations.PrpIcon.Error && op.Text == "err.ValueRefused");
+
+            // afterwards, without the wizard, the provider's refusal goes to the log through SendErrorLog and the call fails
+            object arg = null;
             BTException ex = Assert.Throws<BTException>(() =>
                 pm.LaunchInBackground(OperationType.OP_BM_SET_PARAMETERS, ref arg, new Hashtable { { "readOnly", "1" } }));
 
             Assert.Equal((int)FakeErrorCodes.ValueRefused, ex.ErrorCode);
             Assert.Equal(typeof(FakeErrorCodes), ex.ErrorEnumType);
-            string log = File.ReadAllText(ProtocolManagerContext.MyLogger.FilePath);
-            Assert.Contains("[eAlert] err.ValueRefused", log);
+            Assert.Contains("[eAlert] err.ValueRefused", File.ReadAllText(ProtocolManagerContext.MyLogger.FilePath));
             pm.Dispose();
         }
     }
