@@ -19,7 +19,7 @@ namespace CalraVia.GUIDirector
 
         /// <summary>
         /// Puts the product's appParams.xml, shipped in the product DLL, where XmlPropertiesFileParser reads it,
-        /// reads it, makes the application's folders and reads app.ini (the shipped one the first time). Returns the log level that app.ini sets.
+        /// reads it, makes the application's folders, starts the logs and reads app.ini (the shipped one the first time). Returns the log level that app.ini sets.
         /// </summary>
         internal static int PrepareApplication(string productDllPath)
         {
@@ -30,6 +30,8 @@ namespace CalraVia.GUIDirector
             AppFolderManager.Brand = AppAttributes.Brand;
             AppFolderManager.SwFriendlyNameWithVersion = string.Format("{0}_{1}.{2}", AppAttributes.SoftwareFriendlyName, version.Major, version.Minor);
             AppFolderManager.InitAppFolders();
+            LogHelper.CreateLogFile();
+            LogHelper.CreateTimingLogFile();
             string iniFile = Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "app.ini");
             if (!File.Exists(iniFile))
                 File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "app.ini"), iniFile);
@@ -44,7 +46,6 @@ namespace CalraVia.GUIDirector
             LogHelper.LogInitInFile(string.Format("{0} {1} starting", AppAttributes.SoftwareFriendlyName, AppAttributes.GetApplicationVersion()), true);
             AppAttributes.Language = IniHelper.GetLanguage();
             CultureHelper.InitCultureDictionary(AppParamsHelper.GetApplicationLanguages());
-            LogHelper.CreateLogFile();
         }
 
         /// <summary>Makes the application controller over the modules that ModuleCreator made.</summary>

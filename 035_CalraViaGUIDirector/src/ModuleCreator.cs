@@ -18,17 +18,13 @@ using CalraVia.GUIDirector.Utilities;
 using CalraVia.GUIMasterCommon;
 using CalraVia.GUIMasterComponent;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
+using BTDevice = CyneVex.BTDevice;
 using CalraVia.Localizer.Manager;
 using CalraVia.PlantDatabaseManager;
 using CalraVia.SpecificBehaviorManager;
 using CalraVia.SVM;
 using CalraVia.UpdateChecker;
 using CalraVia.VC3Util;
-using ConnectorInterface.catalog_catalog_enums;
-using ConnectorInterface.catalog_catalog_results;
-using ConnectorInterface.plant_plant_enums;
-using ConnectorInterface.plant_plant_results;
-using ConnectorInterface.plant_plant_structs;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System;
@@ -489,7 +485,7 @@ namespace CalraVia.GUIDirector
         {
             DisposeGuiMasterModule();
             LogHelper.LogTiming("Creating GuiMaster...");
-            _guiMasterModule = new GUIMasterFactory().GetModule(ThemeHelper.ThemeParser, AppParamsHelper.GetAppAttributes(), AppAttributes.TextID
+            _guiMasterModule = (GUIMasterManager)new GUIMasterFactory().GetModule(ThemeHelper.ThemeParser, AppParamsHelper.GetAppAttributes(), AppAttributes.TextID
                                                                 , AppAttributes.IsValidationBased, AppAttributes.ApplicationType, AppAttributes.VisualMode
                                                                 , string.IsNullOrEmpty(AppAttributes.ImagePath) ? AppAttributes.ImagePath : Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.ImagePath)
                                                                 , AppFolderManager.AppDataFolder, AppAttributes.GuiMasterXmlFileName, BuildContructorParams());
@@ -566,7 +562,7 @@ namespace CalraVia.GUIDirector
                     return;
                 }
                 LogHelper.LogTiming("Creating Svm module...");
-                _svmModule = new SVMFactory().GetModule(plantRulesXml, validRulesXml, 
+                _svmModule = (CalraVia.SVM.SVM)new SVMFactory().GetModule(plantRulesXml, validRulesXml, 
                     AppAttributes.GetDeviceTypeRules(), AppAttributes.GetDeviceTypeResManagers()
                     , AppAttributes.Language
                     , Localize.ApplicationResourceManager);
