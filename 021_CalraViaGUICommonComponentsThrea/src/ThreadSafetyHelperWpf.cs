@@ -6,7 +6,7 @@ namespace CalraVia.GUI.CommonComponents.ThreadSafety
     public static partial class ThreadSafetyHelperWpf
     {
         /// <summary>Runs the update at once on the control's thread, or waits for its dispatcher to run it.</summary>
-        public static void SafeUpdateUI(DispatcherObject control, SafeUpdateUICallerMultiParams caller, params object[] args)
+        public static void SafeUpdateUI(this DispatcherObject control, SafeUpdateUICallerMultiParams caller, params object[] args)
         {
             if (control.CheckAccess())
                 caller(args);

@@ -6,7 +6,8 @@ namespace CalraVia.Core.FileManagement
         public enum BTFileType
         {
             Undefined,
-            Xml
+            Xml,
+            Configuration
         }
 
         public string FullPath { get; set; }

@@ -34,16 +34,6 @@ namespace CalraVia.Core.Utils
                 source.CopyTo(target);
         }
 
-        /// <summary>Copies the folder with its subfolders into the target folder.</summary>
-        public static void CopyDirectory(string sourceFolder, string targetFolder)
-        {
-            Directory.CreateDirectory(targetFolder);
-            foreach (string file in Directory.GetFiles(sourceFolder))
-                File.Copy(file, Path.Combine(targetFolder, Path.GetFileName(file)), true);
-            foreach (string folder in Directory.GetDirectories(sourceFolder))
-                CopyDirectory(folder, Path.Combine(targetFolder, Path.GetFileName(folder)));
-        }
-
         /// <summary>Copies the files of the folder that fit the pattern into the target folder.</summary>
         public static void CopyFiles(string sourceFolder, string targetFolder, string searchPattern)
         {

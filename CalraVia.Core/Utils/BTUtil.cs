@@ -13,7 +13,9 @@ namespace CalraVia.Core.Utils
             /// <summary>Read-only files stay.</summary>
             SkipReadOnlyFiles,
             /// <summary>Read-only files are deleted too.</summary>
-            DeleteReadActiveFiles
+            DeleteReadActiveFiles,
+            /// <summary>Only the files are deleted (read-only ones too): the folder and its subfolders stay.</summary>
+            OnlyFiles
         }
 
         /// <summary>Creates the folder (and its parents) if it does not exist.</summary>
@@ -32,12 +34,14 @@ namespace CalraVia.Core.Utils
                 FileAttributes attributes = File.GetAttributes(file);
                 if ((attributes & FileAttributes.ReadOnly) != 0)
                 {
-                    if (options != DeleteOptions.DeleteReadActiveFiles)
+                    if (options == DeleteOptions.SkipReadOnlyFiles)
                         continue;
                     File.SetAttributes(file, attributes & ~FileAttributes.ReadOnly);
                 }
                 File.Delete(file);
             }
+            if (options == DeleteOptions.OnlyFiles)
+                return;
             foreach (string dir in Directory.GetDirectories(path, "*", SearchOption.AllDirectories))
                 if (Directory.Exists(dir) && Directory.GetFiles(dir, "*", SearchOption.AllDirectories).Length == 0)
                     Directory.Delete(dir, true);

@@ -390,7 +390,7 @@ namespace CalraVia.GUIDirector.DataFlow
             if (Directory.Exists(oldDirectory))
             {
                 BTUtil.SafeDeleteDirectory(newDirectory);
-                BTUtil.CopyDirectory(oldDirectory, newDirectory);
+                BTUtil.CopyFolder(oldDirectory, newDirectory);
             }
 
             AddDataFlowHelper(newGuid, newDdfh);

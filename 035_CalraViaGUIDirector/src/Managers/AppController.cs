@@ -2123,7 +2123,7 @@ namespace CalraVia.GUIDirector.Managers
 
         internal void UploadConfiguration()
         {
-            Window w = _guiMasterModule.GetGuiMasterForm();
+            Window w = Window.GetWindow(_guiMasterModule.GetGuiMasterForm());
             if (SpecificBehaviorsManager.GetInstance().CustomUpload())
                 return;
             List<Device> devices;

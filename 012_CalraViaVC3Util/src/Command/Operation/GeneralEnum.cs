@@ -6,6 +6,12 @@ namespace CalraVia.VC3Util.Command.Operation
         CloseSession,
         GetUpnpDevices,
         AbortSession,
-        TestChannel
+        TestChannel,
+
+        // names used by callers (the GUIDirector's plant engine commands)
+        CONNECT = OpenSession,
+        DISCONNECT = CloseSession,
+        ABORT = AbortSession,
+        TEST_CHANNEL = TestChannel
     }
 }

@@ -19,6 +19,20 @@ namespace CalraVia.VC3Util.Command.Operation
         ScanByAID,
         ScanByLocalButton,
         ScanPoint2PointByAddress,
-        ScanPoint2PointWithID
+        ScanPoint2PointWithID,
+
+        // names used by callers (the GUIDirector's plant engine commands)
+        SEND_CONFIG = ConfPoint2PointByAddress,
+        SEND_CONFIG_MAGICO = ConfPoint2PointWithID,
+        SEND_CONFIG_BY_BUTTON = ConfLocalButton,
+        DIAGNOSIS = DiagPoint2PointByAddress,
+        DIAGNOSIS_MAGICO = DiagPoint2PointWithID,
+        DIAGNOSIS_BY_BUTTON = DiagLocalButton,
+        SCAN_WHOLE_PLANT = ScanPlant,
+        SCAN_SINGLE_AID = ScanByAID,
+        SCAN_POINT_TO_POINT = ScanPoint2PointByAddress,
+        TEST_ACTUATOR = TestDevice,
+        SCAN_UNKNOW,
+        SCAN_ENV_AND_INT
     }
 }

@@ -6,7 +6,7 @@ namespace CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos
     /// <summary>
     /// One device and the operations requested on it.
     /// </summary>
-    public class SingleDeviceInfo
+    public partial class SingleDeviceInfo
     {
         public SingleDeviceInfo()
         {
