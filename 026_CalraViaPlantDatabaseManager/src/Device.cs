@@ -3,7 +3,7 @@ using CyneVex;
 namespace CalraVia.PlantDatabaseManager
 {
     /// <summary>A device of the catalogue: its list entry and its full catalogue detail.</summary>
-    public class Device
+    public partial class Device
     {
         public Device(CatalogueDeviceMC catalogueDevice, CatalogueBTDevice catalogueDetail)
         {
@@ -11,8 +11,8 @@ namespace CalraVia.PlantDatabaseManager
             CatalogueDetail = catalogueDetail;
         }
 
-        public CatalogueDeviceMC CatalogueDevice { get; }
-        public CatalogueBTDevice CatalogueDetail { get; }
+        public CatalogueDeviceMC CatalogueDevice { get; private set; }
+        public CatalogueBTDevice CatalogueDetail { get; private set; }
         public string Code { get { return CatalogueDevice.Code; } }
         public int IdItem { get { return CatalogueDevice.IdItem; } }
     }

@@ -6,7 +6,6 @@ using CalraVia.GUIDirector.Localization;
 using CalraVia.GUIDirector.Utilities;
 using Telerik.Windows.Controls;
 using CalraVia.GUIMasterComponent;
-using CalraVia.GUIMasterComponent.UserCommunication;
 
 namespace CalraVia.GUIDirector
 {

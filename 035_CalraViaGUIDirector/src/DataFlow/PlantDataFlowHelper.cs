@@ -773,6 +773,34 @@ namespace CalraVia.GUIDirector.DataFlow
             CreatePlantDataFolder();
         }
 
+        /// <summary>The secondary plant database is the no-device-definition plant's: a plant of files has none.</summary>
+        public void NewPlantSecondary()
+        {
+        }
+
+        /// <summary>.mhz files are the plant database's exchange form: a plant of files neither reads nor writes them.</summary>
+        public bool ImportMhz(Control sender, out bool dialogResponseIsCancel)
+        {
+            return ImportMhzAsynch(out dialogResponseIsCancel);
+        }
+
+        public bool ExportMhz(string fileName, Control sender, out bool dialogResponseIsCancel)
+        {
+            return ExportMhzAsynch(fileName, out dialogResponseIsCancel);
+        }
+
+        public bool ImportMhzAsynch(out bool dialogResponseIsCancel)
+        {
+            dialogResponseIsCancel = false;
+            return false;
+        }
+
+        public bool ExportMhzAsynch(string fileName, out bool dialogResponseIsCancel)
+        {
+            dialogResponseIsCancel = false;
+            return false;
+        }
+
         public List<PlantDevice> GetDevices()
         {
             return _plantFileManager.GetDevices();

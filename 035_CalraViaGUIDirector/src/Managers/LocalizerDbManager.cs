@@ -6,8 +6,6 @@ using CyneVex;
 using CalraVia.Core.Logging;
 using CalraVia.GUIDirector.Utilities;
 using CalraVia.Localizer.Manager;
-using CalraVia.Localizer.Manager.Common;
-using CalraVia.Localizer.Manager.Common.Constants;
 using CalraVia.GUIMasterCommon;
 
 
@@ -36,7 +34,7 @@ namespace CalraVia.GUIDirector.Managers
         #region FIELDS
 
         private static LocalizerDbManager _instance;
-        private LocalizerManager _localizerDbAccessMng;
+        private CalraVia.Localizer.Manager.LocalizerManager _localizerDbAccessMng;
 
         private bool _locManagerV31Initialized;
         #endregion
@@ -48,7 +46,7 @@ namespace CalraVia.GUIDirector.Managers
             if (_locManagerV31Initialized) return;
 
             var mainLogger = new CalraVia.Core.Logging.Logger(LogHelper.GetFolder(), "LocalizerManager", LogHelper.GetLogLevel());
-            _localizerDbAccessMng = new LocalizerManager(mainLogger, AppFolderManager.LocalizationPackagesFolder,
+            _localizerDbAccessMng = new CalraVia.Localizer.Manager.LocalizerManager(mainLogger, AppFolderManager.LocalizationPackagesFolder,
                 AppFolderManager.GetFolder(FolderTypes.AppDataFolder));
 
             _locManagerV31Initialized = true;

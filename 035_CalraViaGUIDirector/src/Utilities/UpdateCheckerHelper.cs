@@ -2,7 +2,6 @@ using System.Windows.Forms;
 
 using CalraVia.GUI.CommonComponents.WPFCustomComponents;
 using CalraVia.UpdateChecker;
-using CalraVia.GUIMasterCommon.UpdateCheck;
 
 namespace CalraVia.GUIDirector.Utilities
 {

@@ -922,7 +922,7 @@ namespace calravia.GUIMaster
                         Device device = new Device(receivedDevice);
 
                         device.RepairData(DatabaseManager.GetInstance()
-                            .GetDeviceInfoByCode(device.DeviceType, ref dummy));
+                            .GetDeviceInfoByCode(device.DeviceType, out dummy));
 
                         plantDevices.Add(device);
                     }

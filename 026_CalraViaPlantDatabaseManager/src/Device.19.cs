@@ -1,0 +1,76 @@
+using System;
+using CalraVia.GUIMaster.Common;
+
+namespace CalraVia.PlantDatabaseManager
+{
+    /// <summary>The device as the plant holds it: where it sits in the plant and what the user gave it.</summary>
+    public partial class Device
+    {
+        /// <summary>A device dropped from the device list: its catalogue data come later (<see cref="RepairData"/>).</summary>
+        public Device(DeviceInfo deviceInfo)
+        {
+            ProjectName = deviceInfo.ProjectName;
+            DeviceType = deviceInfo.DeviceType;
+            MacAddress = deviceInfo.MacAddress;
+            IPAddress = deviceInfo.IPAddress;
+            DragAndDropSender = deviceInfo.DragAndDropSender;
+        }
+
+        /// <summary>A device of the plant known by its guid alone.</summary>
+        public Device(Guid plantGuid)
+        {
+            PlantGuid = plantGuid;
+        }
+
+        /// <summary>A new device of the plant of this catalogue device.</summary>
+        public Device(CyneVex.CatalogueDeviceMC catalogueDevice)
+        {
+            CatalogueDevice = catalogueDevice;
+            DeviceType = catalogueDevice.Code;
+        }
+
+        /// <summary>The device's guid in the plant (its data flow, folder and project are found by it).</summary>
+        public Guid PlantGuid { get; set; }
+        public Guid Guid { get { return PlantGuid; } set { PlantGuid = value; } }
+        /// <summary>The id of the catalogue device.</summary>
+        public string Id { get { return CatalogueDevice == null ? null : CatalogueDevice.IDDevice; } }
+        public string Description { get; set; }
+        public string PasswordOpen { get; set; }
+        public string ServicePack { get; set; }
+        public string PEEnabled { get; set; }
+        public string PEBaseAddress { get; set; }
+        public string PELowAddress { get; set; }
+        public string PEHighAddress { get; set; }
+        public string PIEnabled { get; set; }
+        public string PIBaseAddress { get; set; }
+        public string PILowAddress { get; set; }
+        public string PIHighAddress { get; set; }
+        public string DeviceType { get; set; }
+        public string ProjectName { get; set; }
+        public string MacAddress { get; set; }
+        public string IPAddress { get; set; }
+        public DragAndDropSender DragAndDropSender { get; set; }
+
+        /// <summary>The configuration software of another maker that manages this device, if any.</summary>
+        public string ExternalConfigurationSw { get; set; }
+        public bool IsManagedByExternalSw { get { return !string.IsNullOrEmpty(ExternalConfigurationSw); } }
+
+        /// <summary>A copy of the device that is a new device of the plant: same data, new guid.</summary>
+        public Device Clone()
+        {
+            var clone = (Device)MemberwiseClone();
+            clone.PlantGuid = Guid.NewGuid();
+            return clone;
+        }
+
+        /// <summary>Takes the catalogue data of the device of the same type.</summary>
+        public void RepairData(Device catalogueDevice)
+        {
+            if (catalogueDevice == null)
+                return;
+            CatalogueDevice = catalogueDevice.CatalogueDevice;
+            CatalogueDetail = catalogueDevice.CatalogueDetail;
+            ExternalConfigurationSw = catalogueDevice.ExternalConfigurationSw;
+        }
+    }
+}
