@@ -8,6 +8,15 @@ using CalraVia.GUIDirector.Protocol.ProtocolInfos;
 using CalraVia.GUIDirector.Reflection;
 using CalraVia.GUIDirector.Utilities;
 using CalraVia.GUIMasterCommon;
+using System.Reflection;
+using System.Runtime.Serialization;
+using System.Threading;
+using calravia.GUIMaster;
+using CalraVia.Core.Validation.ProjectsValidity;
+using CalraVia.GUI.CommonComponents.WPFCustomComponents;
+using CalraVia.GUI.Template.v2;
+using CalraVia.GUIDirector.DataFlow;
+using CalraVia.GUIDirector.Managers;
 using Xunit;
 
 namespace CalraVia.GUIDirector.Tests
@@ -60,6 +69,9 @@ namespace CalraVia.GUIDirector.Tests
                     values["xx"] = Localize.TryInitResManager("xx").ToString() + " " + AppAttributes.Language;
                     values["it"] = Localize.TryInitResManager("it").ToString() + " " + AppAttributes.Language + " " + Localize.GetString("plantNotSaved");
                     break;
+                case "validate":
+                    Validate(values);
+                    break;
                 case "plugin":
                     SpecificBehaviorsManager manager = SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
                     values["plugin"] = manager.GetFirstSpecificBehavior().GetType().FullName;
@@ -67,6 +79,64 @@ namespace CalraVia.GUIDirector.Tests
                     break;
             }
             return values;
+        }
+
+        const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
+
+        // ModuleCreator's SVM from the product's rules and AppHelper.InitManagers' controller, with the main window standing
+        // without its WPF controls (Mono has no WPF): an empty pane configuration, no status bar, no blinking pane.
+        private static void Validate(Dictionary<string, string> values)
+        {
+            string data = AppFolderManager.AppDataFolder;
+            File.WriteAllText(Path.Combine(data, AppAttributes.PlantRulesXml), "<rules><rule name='macaddress'><leaf dataSource='plant' itemLeaf='device' leaf='macAddress'/></rule></rules>");
+            File.WriteAllText(Path.Combine(data, AppAttributes.MultiProjectValidationXml), "<rules/>");
+            foreach (string rules in AppAttributes.GetDeviceTypeRules().Values)
+            {
+                Directory.CreateDirectory(Path.GetDirectoryName(rules));
+                File.WriteAllText(rules, "<rules/>");
+            }
+            File.WriteAllText(Path.Combine(data, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
+            Localize.InitResManager();
+
+            var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
+            typeof(ModuleCreator).GetMethod("CreateSVMModule", Any).Invoke(creator, null);
+            typeof(ModuleCreator).GetMethod("AssignSvmEvents", Any).Invoke(creator, null);
+            var svm = (SVM.SVM)typeof(ModuleCreator).GetField("_svmModule", Any).GetValue(creator);
+
+            var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
+                AppAttributes.VisualMode, null, data, "GUIMaster.xml", new Dictionary<string, object>(), false);
+            Assembly module = typeof(GUIMasterManager).Assembly;
+            var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
+            var docking = FormatterServices.GetUninitializedObject(typeof(WpfDockingControl));
+            foreach (string field in new[] { "_panes", "_blinkingEnabled" })
+            {
+                FieldInfo info = typeof(WpfDockingControl).GetField(field, Any);
+                info.SetValue(docking, Activator.CreateInstance(info.FieldType));
+            }
+            typeof(WPFMainForm).GetField("_wpfDockingControl", Any).SetValue(form, docking);
+            Type helper = module.GetType("calravia.GUIMaster.Utilities.AppHelper");
+            helper.GetProperty("AppMainForm", Any).SetValue(null, form);
+            object statusBar = Activator.CreateInstance(module.GetType("calravia.GUIMaster.Managers.StatusBarManager"), Any, null, new object[] { form }, null);
+            helper.GetProperty("Controller", Any).SetValue(null, module.GetType("calravia.GUIMaster.Managers.AppController").GetMethod("GetInstance", Any)
+                .Invoke(null, new[] { form, statusBar, AppAttributes.VisualMode, null, typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(guiMaster) }));
+
+            PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
+            AppHelper.InitManagers(creator, guiMaster, flow, svm);
+            flow.NewPlant();
+            var device = new PlantDatabaseManager.Device(new CyneVex.CatalogueDeviceMC { Code = "2001", IdItem = 2001 }) { PlantGuid = Guid.NewGuid(), MacAddress = "00:11:22" };
+            flow.AddDevice(device, null, AddDeviceMode.CopyAndPaste);
+
+            FieldInfo result = typeof(AppController).GetField("_projectValidityGroup", Any);
+            object before = result.GetValue(AppHelper.Controller);
+            AppHelper.Controller.Validate();
+            var group = (ProjectValidityGroup)result.GetValue(AppHelper.Controller);
+            for (int i = 0; i < 200 && group == before; i++)
+            {
+                Thread.Sleep(100);
+                group = (ProjectValidityGroup)result.GetValue(AppHelper.Controller);
+            }
+            List<ValidityItem> items = group.GetValidityItemsByOwnerIdsAndGuid(new List<int> { -101 }, device.Guid);
+            values["plantItems"] = string.Join("|", items.ConvertAll(item => item.ItemValidityDescription));
         }
 
         private static void ReadSections(Dictionary<string, string> values)
@@ -146,6 +216,14 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("New plant", values["en"]);
             Assert.Equal("False en", values["xx"]);
             Assert.Equal("True it Nuovo impianto", values["it"]);
+        }
+
+        [Fact]
+        public void ValidateHandsThePlantToTheSvmAndTheControllerGetsItsResult()
+        {
+            string plantItems = ProductStart.Run("MultiDevice", "validate")["plantItems"];
+
+            Assert.Contains("00:11:22 is not a valid", plantItems);
         }
 
         [Fact]
