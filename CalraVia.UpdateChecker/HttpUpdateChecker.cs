@@ -83,17 +83,22 @@ namespace CalraVia.UpdateChecker
         {
             string swName = _softwareInfo.SwFriendlyName;
             CheckUpdateStarted?.Invoke(this, EventArgs.Empty);
-            Version lastVersion;
-            string fileName;
+            Version lastVersion = null;
+            XmlNode fileNode = null;
             try
             {
                 var doc = new XmlDocument();
                 using (var webClient = new WebClient())
                     doc.LoadXml(webClient.DownloadString(GetServerUri(_xmlName)));
-                lastVersion = new Version(doc.SelectSingleNode("lastVersion/version").InnerText.Trim());
-                fileName = doc.SelectSingleNode("lastVersion/file").InnerText.Trim();
+                XmlNode versionNode = doc.SelectSingleNode("lastVersion/version");
+                fileNode = doc.SelectSingleNode("lastVersion/file");
+                if (versionNode != null)
+                    Version.TryParse(versionNode.InnerText.Trim(), out lastVersion);
             }
-            catch (Exception exc) when (exc is WebException || exc is XmlException || exc is NullReferenceException || exc is FormatException)
+            catch (Exception exc) when (exc is WebException || exc is XmlException)
+            {
+            }
+            if (lastVersion == null || fileNode == null)
             {
                 CheckUpdateCompleted?.Invoke(this, EventArgs.Empty);
                 if (!appStartup)
@@ -128,6 +133,7 @@ namespace CalraVia.UpdateChecker
                 return;
             }
             Directory.CreateDirectory(_downloadFolder);
+            string fileName = fileNode.InnerText.Trim();
             _downloadedFile = Path.Combine(_downloadFolder, fileName);
             DownloadStarted?.Invoke(this, 0);
             _client.DownloadFileAsync(GetServerUri(fileName), _downloadedFile);
