@@ -11,6 +11,10 @@ namespace CalraVia.PlantDatabaseManager
         public Device(DeviceInfo deviceInfo)
             : this(new CatalogueDeviceMC { Code = deviceInfo.DeviceType }, null)
         {
+            ProjectName = deviceInfo.ProjectName;
+            MacAddress = deviceInfo.MacAddress;
+            IPAddress = deviceInfo.IPAddress;
+            DragAndDropSender = deviceInfo.DragAndDropSender;
         }
 
         public Guid PlantGuid { get; set; }

@@ -7,8 +7,6 @@ using CalraVia.Core.Utils;
 using CalraVia.Core.Validation.ProjectsValidity;
 using CalraVia.Data.DMController;
 using CalraVia.GUI.CommonComponents.ThreadSafety;
-using CalraVia.GUI.CommonComponents.Wpf.PlantManager;
-using CalraVia.GUI.CommonComponents.Wpf.WPM;
 using CalraVia.GUIDirector.DataFlow;
 using CalraVia.GUIDirector.Factories;
 using CalraVia.GUIDirector.Localization;
@@ -19,28 +17,20 @@ using CalraVia.GUIDirector.Reflection;
 using CalraVia.GUIDirector.Utilities;
 using CalraVia.GUIMasterCommon;
 using CalraVia.GUIMasterComponent;
+using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
+using BTDevice = CyneVex.BTDevice;
+using CatalogueBTFile = CyneVex.CatalogueBTFile;
+using CatalogueBTFirmware = CyneVex.CatalogueBTFirmware;
+using CatalogueBTPackage = CyneVex.CatalogueBTPackage;
+using CatalogueBTUnicodeSet = CyneVex.CatalogueBTUnicodeSet;
 using CalraVia.Localizer.Manager;
 using CalraVia.PlantDatabaseManager;
-using CalraVia.Protocol.BMChainProtocol.BMProtocol;
-using CalraVia.Protocol.OWNManager;
-using CalraVia.ProtocolEngineering;
-using CalraVia.ProtocolManager.GuiToProtocolMessages;
-using CalraVia.ProtocolTestsLibrary;
 using CalraVia.SpecificBehaviorManager;
 using CalraVia.SVM;
 using CalraVia.UpdateChecker;
 using CalraVia.VC3Util;
-using ConnectorInterface.catalog_catalog_enums;
-using ConnectorInterface.catalog_catalog_results;
-using ConnectorInterface.plant_plant_enums;
-using ConnectorInterface.plant_plant_results;
-using ConnectorInterface.plant_plant_structs;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
-using ProtocolManager;
-using ProtocolManager.Common;
-using ProtocolManager.GuiToProtocolMessages;
-using ProtocolManager.ProtocolMessages;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -499,7 +489,7 @@ namespace CalraVia.GUIDirector
         {
             DisposeGuiMasterModule();
             LogHelper.LogTiming("Creating GuiMaster...");
-            _guiMasterModule = new GUIMasterFactory().GetModule(ThemeHelper.ThemeParser, AppParamsHelper.GetAppAttributes(), AppAttributes.TextID
+            _guiMasterModule = (GUIMasterManager)new GUIMasterFactory().GetModule(ThemeHelper.ThemeParser, AppParamsHelper.GetAppAttributes(), AppAttributes.TextID
                                                                 , AppAttributes.IsValidationBased, AppAttributes.ApplicationType, AppAttributes.VisualMode
                                                                 , string.IsNullOrEmpty(AppAttributes.ImagePath) ? AppAttributes.ImagePath : Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.ImagePath)
                                                                 , AppFolderManager.AppDataFolder, AppAttributes.GuiMasterXmlFileName, BuildContructorParams());
@@ -576,7 +566,7 @@ namespace CalraVia.GUIDirector
                     return;
                 }
                 LogHelper.LogTiming("Creating Svm module...");
-                _svmModule = new SVMFactory().GetModule(plantRulesXml, validRulesXml, 
+                _svmModule = (CalraVia.SVM.SVM)new SVMFactory().GetModule(plantRulesXml, validRulesXml, 
                     AppAttributes.GetDeviceTypeRules(), AppAttributes.GetDeviceTypeResManagers()
                     , AppAttributes.Language
                     , Localize.ApplicationResourceManager);

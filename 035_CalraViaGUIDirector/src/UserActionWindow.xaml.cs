@@ -3,11 +3,9 @@ using System.Windows;
 using System.Windows.Controls;
 using CalraVia.GUI.CommonComponents.WPFCustomComponents;
 using CalraVia.GUIDirector.Localization;
-using CalraVia.GUIDirector.UserControls;
 using CalraVia.GUIDirector.Utilities;
 using Telerik.Windows.Controls;
 using CalraVia.GUIMasterComponent;
-using CalraVia.GUIMasterComponent.UserCommunication;
 
 namespace CalraVia.GUIDirector
 {

@@ -1,11 +1,9 @@
 using CalraVia.Core;
 using CalraVia.Core.Exceptions;
 using CalraVia.Core.FileManagement;
-using CalraVia.Core.Logger;
 using CalraVia.Core.Resources;
 using CalraVia.Core.Utils;
 using CalraVia.GUIDirector.Managers;
-using CalraVia.GUIDirector.Utils;
 using CalraVia.GUIMaster.Common;
 using CalraVia.GUIMasterCommon;
 using CalraVia.PlantDatabaseManager;
@@ -28,7 +26,7 @@ namespace CalraVia.GUIDirector.DataFlow
         public event EventHandler PlantSaved;
         public event PlantFileStatusChangedEventHandler PlantFileStatusChanged;
         public event PlantFileNameChangedEventHandler PlantFileNameChanged;
-        public event Projects.DeviceServicePackMissingEventHandler DeviceServicePackMissing;
+        public event DeviceServicePackMissingEventHandler DeviceServicePackMissing;
         public event ProjectFileStatusChangedEventHandler ProjectFileStatusChanged;
         public event ProjectFileNameChangedEventHandler ProjectFileNameChanged;
         public event ProjectXmlModifiedHandler ProjectXmlModified;
@@ -392,7 +390,7 @@ namespace CalraVia.GUIDirector.DataFlow
             if (Directory.Exists(oldDirectory))
             {
                 BTUtil.SafeDeleteDirectory(newDirectory);
-                BTUtil.CopyDirectory(oldDirectory, newDirectory);
+                BTUtil.CopyFolder(oldDirectory, newDirectory);
             }
 
             AddDataFlowHelper(newGuid, newDdfh);
@@ -773,6 +771,34 @@ namespace CalraVia.GUIDirector.DataFlow
             ClearEnvironment(true);
             _plantFileManager.NewPlant();
             CreatePlantDataFolder();
+        }
+
+        /// <summary>The secondary plant database is the no-device-definition plant's: a plant of files has none.</summary>
+        public void NewPlantSecondary()
+        {
+        }
+
+        /// <summary>.mhz files are the plant database's exchange form: a plant of files neither reads nor writes them.</summary>
+        public bool ImportMhz(Control sender, out bool dialogResponseIsCancel)
+        {
+            return ImportMhzAsynch(out dialogResponseIsCancel);
+        }
+
+        public bool ExportMhz(string fileName, Control sender, out bool dialogResponseIsCancel)
+        {
+            return ExportMhzAsynch(fileName, out dialogResponseIsCancel);
+        }
+
+        public bool ImportMhzAsynch(out bool dialogResponseIsCancel)
+        {
+            dialogResponseIsCancel = false;
+            return false;
+        }
+
+        public bool ExportMhzAsynch(string fileName, out bool dialogResponseIsCancel)
+        {
+            dialogResponseIsCancel = false;
+            return false;
         }
 
         public List<PlantDevice> GetDevices()

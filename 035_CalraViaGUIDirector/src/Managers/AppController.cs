@@ -1,6 +1,3 @@
-using CalraVia.Controls.UpnpExplorer.ViewModel;
-using CalraVia.GUI.CommonComponents.WPF.Theming;
-using CalraVia.GUI.Homepages;
 using CalraVia.GUIDirector.DataFlow;
 using CalraVia.GUIDirector.Localization;
 using CalraVia.GUIDirector.Model;
@@ -21,8 +18,6 @@ using System.Threading;
 using System.Windows;
 using System.Windows.Controls;
 using System.Xml;
-using CalraVia.Controls.UpnpExplorer.View;
-using CalraVia.Controls.UpnpExplorer.Xml;
 using CalraVia.Core;
 using CalraVia.Core.Asynch;
 using CalraVia.Core.Validation.ProjectsValidity;
@@ -31,9 +26,7 @@ using CalraVia.GUIMasterCommon;
 using CalraVia.GUIMasterComponent;
 using CalraVia.PlantDatabaseManager;
 using calravia.GUIMaster;
-using Telerik.Windows.Controls.Docking;
 using Telerik.Windows.Controls.GridView;
-using Telerik.Windows.Controls.Navigation;
 using System.Windows.Input;
 using CyneVex;
 using CalraVia.Core.Exceptions;
@@ -44,10 +37,7 @@ using CalraVia.Core.SDCCore;
 using CalraVia.Core.Utils;
 using CalraVia.GUI.CommonComponents.Misc;
 using CalraVia.GUI.CommonComponents.ParamSelection;
-using CalraVia.GUI.CommonComponents.Plugin;
 using CalraVia.GUI.CommonComponents.Tests;
-using CalraVia.GUI.CommonComponents.Themes;
-using CalraVia.GUI.CommonComponents.WPF.Theming;
 using CalraVia.GUI.CommonComponents.WPFCustomComponents;
 using CalraVia.GUIMasterCommon;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
@@ -59,7 +49,6 @@ using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.SpecificBehaviorManager;
 using CalraVia.UpdateChecker;
 using CalraVia.VC3Util;
-using Flag = CalraVia.Core.UpdateManagement.Flag;
 using TreeNode = System.Windows.Forms.TreeNode;
 
 namespace CalraVia.GUIDirector.Managers
@@ -2134,7 +2123,7 @@ namespace CalraVia.GUIDirector.Managers
 
         internal void UploadConfiguration()
         {
-            Window w = _guiMasterModule.GetGuiMasterForm();
+            Window w = Window.GetWindow(_guiMasterModule.GetGuiMasterForm());
             if (SpecificBehaviorsManager.GetInstance().CustomUpload())
                 return;
             List<Device> devices;

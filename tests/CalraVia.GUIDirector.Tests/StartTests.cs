@@ -1,0 +1,238 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using CalraVia.Core;
+using CalraVia.GUIDirector;
+using CalraVia.GUIDirector.Localization;
+using CalraVia.GUIDirector.Protocol.ProtocolInfos;
+using CalraVia.GUIDirector.Reflection;
+using CalraVia.GUIDirector.Utilities;
+using CalraVia.GUIMasterCommon;
+using System.Reflection;
+using System.Runtime.Serialization;
+using System.Threading;
+using calravia.GUIMaster;
+using CalraVia.Core.Validation.ProjectsValidity;
+using CalraVia.GUI.CommonComponents.WPFCustomComponents;
+using CalraVia.GUI.Template.v2;
+using CalraVia.GUIDirector.DataFlow;
+using CalraVia.GUIDirector.Managers;
+using Xunit;
+
+namespace CalraVia.GUIDirector.Tests
+{
+    /// <summary>
+    /// Runs the program's start (what Main and AppHelper.InitApplication do before the first window) for one
+    /// product in its own application domain: the start keeps its state in static classes, as the program does.
+    /// </summary>
+    public class ProductStart : MarshalByRefObject
+    {
+        public static Dictionary<string, string> Run(string product, string action)
+        {
+            AppDomain domain = AppDomain.CreateDomain(product, null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                var start = (ProductStart)domain.CreateInstanceAndUnwrap(typeof(ProductStart).Assembly.FullName, typeof(ProductStart).FullName);
+                return start.Start(product, action);
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+            }
+        }
+
+        public Dictionary<string, string> Start(string product, string action)
+        {
+            var values = new Dictionary<string, string>();
+            string productDll = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product." + product + ".dll");
+            values["logLevel"] = AppHelper.PrepareApplication(productDll).ToString();
+            AppHelper.InitApplication();
+            values["type"] = ((int)AppAttributes.ApplicationType).ToString();
+            values["visual"] = ((int)AppAttributes.VisualMode).ToString();
+            values["db"] = AppAttributes.IsDbBasedApplication.ToString();
+            values["language"] = AppAttributes.Language;
+            values["appParams"] = File.Exists(Path.Combine(Path.GetTempPath(), "appParams.xml")).ToString();
+            values["ini"] = File.ReadAllText(Path.Combine(AppFolderManager.GetFolder(FolderTypes.DataFolder), "app.ini"));
+            values["logger"] = (LogManager.MyLogger != null && Directory.Exists(AppFolderManager.GetFolder(FolderTypes.LogFolder))).ToString();
+            switch (action)
+            {
+                case "sections":
+                    ReadSections(values);
+                    break;
+                case "unhandled":
+                    LogHelper.LogNotHandledErrorInFile(new InvalidOperationException("outer", new ArgumentException("inner")));
+                    values["report"] = File.ReadAllText(Path.Combine(AppFolderManager.GetFolder(FolderTypes.LogFolder), "NotHandledError.txt"));
+                    break;
+                case "language":
+                    Localize.InitResManager();
+                    values["en"] = Localize.GetString("plantNotSaved");
+                    values["xx"] = Localize.TryInitResManager("xx").ToString() + " " + AppAttributes.Language;
+                    values["it"] = Localize.TryInitResManager("it").ToString() + " " + AppAttributes.Language + " " + Localize.GetString("plantNotSaved");
+                    break;
+                case "validate":
+                    Validate(values);
+                    break;
+                case "plugin":
+                    SpecificBehaviorsManager manager = SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
+                    values["plugin"] = manager.GetFirstSpecificBehavior().GetType().FullName;
+                    values["confFile"] = manager.GetFirstSpecificBehavior().ConfFileFullPath;
+                    break;
+            }
+            return values;
+        }
+
+        const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
+
+        // ModuleCreator's SVM from the product's rules and AppHelper.InitManagers' controller, with the main window standing
+        // without its WPF controls (Mono has no WPF): an empty pane configuration, no status bar, no blinking pane.
+        private static void Validate(Dictionary<string, string> values)
+        {
+            string data = AppFolderManager.AppDataFolder;
+            File.WriteAllText(Path.Combine(data, AppAttributes.PlantRulesXml), "<rules><rule name='macaddress'><leaf dataSource='plant' itemLeaf='device' leaf='macAddress'/></rule></rules>");
+            File.WriteAllText(Path.Combine(data, AppAttributes.MultiProjectValidationXml), "<rules/>");
+            foreach (string rules in AppAttributes.GetDeviceTypeRules().Values)
+            {
+                Directory.CreateDirectory(Path.GetDirectoryName(rules));
+                File.WriteAllText(rules, "<rules/>");
+            }
+            File.WriteAllText(Path.Combine(data, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
+            Localize.InitResManager();
+
+            var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
+            typeof(ModuleCreator).GetMethod("CreateSVMModule", Any).Invoke(creator, null);
+            typeof(ModuleCreator).GetMethod("AssignSvmEvents", Any).Invoke(creator, null);
+            var svm = (SVM.SVM)typeof(ModuleCreator).GetField("_svmModule", Any).GetValue(creator);
+
+            var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
+                AppAttributes.VisualMode, null, data, "GUIMaster.xml", new Dictionary<string, object>(), false);
+            Assembly module = typeof(GUIMasterManager).Assembly;
+            var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
+            var docking = FormatterServices.GetUninitializedObject(typeof(WpfDockingControl));
+            foreach (string field in new[] { "_panes", "_blinkingEnabled" })
+            {
+                FieldInfo info = typeof(WpfDockingControl).GetField(field, Any);
+                info.SetValue(docking, Activator.CreateInstance(info.FieldType));
+            }
+            typeof(WPFMainForm).GetField("_wpfDockingControl", Any).SetValue(form, docking);
+            Type helper = module.GetType("calravia.GUIMaster.Utilities.AppHelper");
+            helper.GetProperty("AppMainForm", Any).SetValue(null, form);
+            object statusBar = Activator.CreateInstance(module.GetType("calravia.GUIMaster.Managers.StatusBarManager"), Any, null, new object[] { form }, null);
+            helper.GetProperty("Controller", Any).SetValue(null, module.GetType("calravia.GUIMaster.Managers.AppController").GetMethod("GetInstance", Any)
+                .Invoke(null, new[] { form, statusBar, AppAttributes.VisualMode, null, typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(guiMaster) }));
+
+            PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
+            AppHelper.InitManagers(creator, guiMaster, flow, svm);
+            flow.NewPlant();
+            var device = new PlantDatabaseManager.Device(new CyneVex.CatalogueDeviceMC { Code = "2001", IdItem = 2001 }) { PlantGuid = Guid.NewGuid(), MacAddress = "00:11:22" };
+            flow.AddDevice(device, null, AddDeviceMode.CopyAndPaste);
+
+            FieldInfo result = typeof(AppController).GetField("_projectValidityGroup", Any);
+            object before = result.GetValue(AppHelper.Controller);
+            AppHelper.Controller.Validate();
+            var group = (ProjectValidityGroup)result.GetValue(AppHelper.Controller);
+            for (int i = 0; i < 200 && group == before; i++)
+            {
+                Thread.Sleep(100);
+                group = (ProjectValidityGroup)result.GetValue(AppHelper.Controller);
+            }
+            List<ValidityItem> items = group.GetValidityItemsByOwnerIdsAndGuid(new List<int> { -101 }, device.Guid);
+            values["plantItems"] = string.Join("|", items.ConvertAll(item => item.ItemValidityDescription));
+        }
+
+        private static void ReadSections(Dictionary<string, string> values)
+        {
+            values["brand"] = AppAttributes.Brand + " " + AppAttributes.GetApplicationVersion() + " " + AppParamsHelper.GetSoftwareFriendlyName();
+            values["localizerDb"] = AppAttributes.LocDbName + " " + AppAttributes.DbLocPwd;
+            values["modules"] = string.Join(",", AppAttributes.DependentModulesLocation);
+            values["protocol"] = (string)AppParamsHelper.GetAppAttributes()["watershedVer"];
+            values["director"] = AppAttributes.CreatorSwNamePath;
+            values["guiMaster"] = AppAttributes.MenuKey + " " + AppAttributes.ConfigurationMenuKey + " " + AppAttributes.ConnectionManager + " " + AppAttributes.ValidityManagerPresent;
+            values["update"] = AppAttributes.UpdateServerPath + AppAttributes.UpdateCheckXmlFileName;
+            values["svm"] = AppAttributes.PlantRulesXml + " " + AppAttributes.PlantManagerXmlFileName;
+            DeviceAttributes pelsario = AppAttributes.GetDeviceAttribute("2001_2_1");
+            var pelsarioInfos = (PELSARIOProtocolInfos)pelsario.ProtocolInformations;
+            values["pelsario"] = pelsarioInfos.BootloaderToolId + " " + pelsarioInfos.DeviceCodeEthOpen + " " + pelsarioInfos.DeviceIdList.Count + " " + pelsario.UplRange;
+            values["extras"] = pelsario.ExtrasDefinition.ProjectDefinition.ProjectXmlDir + " " + pelsario.ExtrasDefinition.GetRulesForDownload()[0].Dependencies[0];
+            values["conversions"] = pelsario.ConversionManager.ManagedExtension.GetExtension("old").Password + " " + pelsario.OldProjectFormats.Count;
+            var btesu = (BTEsuProtocolInfos)AppAttributes.GetDeviceAttributesByIdItem(3001).ProtocolInformations;
+            values["btesu"] = btesu.Ftp_user_updateFw + " " + btesu.RetryDelayOnReboot + " " + btesu.RebootMinDelay + " " + btesu.CustomChecksParameters.Count;
+        }
+    }
+
+    public class StartTests
+    {
+        [Theory]
+        [InlineData("MonoDevice", AppType.MonoConfigurator, GuiMasterVisualMode.ConfigurationMode, "False")]
+        [InlineData("MultiDevice", AppType.MultiConfigurator, GuiMasterVisualMode.PlantManagement, "False")]
+        [InlineData("NoDeviceDef", AppType.MultiConfiguratorNoDeviceDef, GuiMasterVisualMode.PPNDD, "True")]
+        public void StartPlacesAppParamsReadsIniMakesFoldersAndStartsLogs(string product, AppType type, GuiMasterVisualMode visualMode, string db)
+        {
+            Dictionary<string, string> values = ProductStart.Run(product, null);
+
+            Assert.Equal("True", values["appParams"]);
+            Assert.Equal(((int)type).ToString(), values["type"]);
+            Assert.Equal(((int)visualMode).ToString(), values["visual"]);
+            Assert.Equal(db, values["db"]);
+            Assert.Equal("en", values["language"]);
+            Assert.Equal("0", values["logLevel"]);
+            Assert.Contains("Language=en", values["ini"]);
+            Assert.Equal("True", values["logger"]);
+        }
+
+        [Fact]
+        public void AppParamsSectionsAreReadIntoTheApplicationAttributes()
+        {
+            Dictionary<string, string> values = ProductStart.Run("MultiDevice", "sections");
+
+            Assert.Equal("CalraVia 2.1.7 Plant_Configurator", values["brand"]);
+            Assert.Equal("PlantDevices.db3 plant-localizer", values["localizerDb"]);
+            Assert.Equal("modules", values["modules"]);
+            Assert.Equal("2.0", values["protocol"]);
+            Assert.Equal("configurator/creator_sw/name", values["director"]);
+            Assert.Equal("plantMenu configurationMenu 1 True", values["guiMaster"]);
+            Assert.Equal("http://127.0.0.1:8088/updates/check.xml", values["update"]);
+            Assert.Equal("plantRules.xml plantManager.xml", values["svm"]);
+            Assert.Equal("HID 0x2001 2 1.0-2.9", values["pelsario"]);
+            Assert.Equal("0 5", values["extras"]);
+            Assert.Equal("old-project 1", values["conversions"]);
+            Assert.Equal("firmware 20000 180000 3", values["btesu"]);
+        }
+
+        [Fact]
+        public void UnhandledErrorIsReportedInNotHandledErrorTxt()
+        {
+            string report = ProductStart.Run("MonoDevice", "unhandled")["report"];
+
+            Assert.Contains("outer", report);
+            Assert.Contains("System.InvalidOperationException", report);
+            Assert.Contains("inner", report);
+        }
+
+        [Fact]
+        public void LanguageChangeReloadsTheTextsAndKeepsTheLanguageWithoutThem()
+        {
+            Dictionary<string, string> values = ProductStart.Run("MultiDevice", "language");
+
+            Assert.Equal("New plant", values["en"]);
+            Assert.Equal("False en", values["xx"]);
+            Assert.Equal("True it Nuovo impianto", values["it"]);
+        }
+
+        [Fact]
+        public void ValidateHandsThePlantToTheSvmAndTheControllerGetsItsResult()
+        {
+            string plantItems = ProductStart.Run("MultiDevice", "validate")["plantItems"];
+
+            Assert.Contains("00:11:22 is not a valid", plantItems);
+        }
+
+        [Fact]
+        public void SpecificBehaviorPlugInIsLoadedAsTheProductNamesIt()
+        {
+            Dictionary<string, string> values = ProductStart.Run("MonoDevice", "plugin");
+
+            Assert.Equal("CalraVia.ModbusBehavior.ModbusBehavior", values["plugin"]);
+            Assert.EndsWith("ModbusGraphic.xml", values["confFile"]);
+        }
+    }
+}
