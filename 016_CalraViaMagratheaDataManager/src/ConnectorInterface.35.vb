@@ -18,15 +18,15 @@ Partial Public Class ConnectorInterface
     ''' KEY_OBJECT, KEY_CONF and KEY_VALUE. On False, KEY_PAR nodes already appended stay under
     ''' oNodeParent.
     ''' </summary>
-    Private Function MAKEXML_KPAR_CONFOBJECT(ByRef oDoc As System.Xml.XmlDocument, ByRef oNodeParent As System.Xml.XmlNode, ByVal ID_RT_OBJECT As Integer, ByVal KEY_OBJECT As Integer, ByVal KEY_CONF As String, ByVal KEY_VALUE As String) As Boolean
+    Private Function MAKEXML_KPAR_CONFOBJECT(ByRef oDoc As Xml.XmlDocument, ByRef oNodeParent As Xml.XmlNode, ByVal ID_RT_OBJECT As Integer, ByVal KEY_OBJECT As Integer, ByVal KEY_CONF As String, ByVal KEY_VALUE As String) As Boolean
         Try
             Dim rVal As Integer
             Dim ds As DataSet = Nothing
             Dim dsConf As DataSet = Nothing
             Dim dt, dtConf As DataTable
             Dim dr, drConf As DataRow
-            Dim oNode, oNodeConf As System.Xml.XmlNode
-            Dim oElem As System.Xml.XmlNode
+            Dim oNode, oNodeConf As Xml.XmlNode
+            Dim oElem As Xml.XmlNode
             Dim WhichKEY_CONF As Object
             Ins2Log("MAKEXML_KPAR_CONFOBJECT", "========= Start procedure =========")
 
@@ -76,14 +76,14 @@ Partial Public Class ConnectorInterface
     ''' Appends COLLECTION_GROUP before querying, so the element exists even when no group is
     ''' exported or a query fails.
     ''' </summary>
-    Private Function MAKEXML_GROUP_AUTOM(ByRef oDoc As System.Xml.XmlDocument, ByRef oNode As System.Xml.XmlNode, ByVal ID_BUS As Integer) As Boolean
+    Private Function MAKEXML_GROUP_AUTOM(ByRef oDoc As Xml.XmlDocument, ByRef oNode As Xml.XmlNode, ByVal ID_BUS As Integer) As Boolean
         Try
             Dim rVal As Integer
             Dim ds As DataSet = Nothing
             Dim dt As DataTable
             Dim dr As DataRow
-            Dim oNodeC, oNodeROT As System.Xml.XmlNode
-            Dim oElem As System.Xml.XmlNode
+            Dim oNodeC, oNodeROT As Xml.XmlNode
+            Dim oElem As Xml.XmlNode
             Dim WhichGroup As Integer
             Dim GroupPresent As Boolean
             Dim WhichIndex As Integer
@@ -153,14 +153,14 @@ Partial Public Class ConnectorInterface
 #End Region
 
 #Region "MAKEXML_BOX"
-    Private Function MAKEXML_BOX(ByRef oDoc As System.Xml.XmlDocument, ByRef oNode As System.Xml.XmlNode, ByVal WhichType As SqlConnector.enXMLType) As Boolean
+    Private Function MAKEXML_BOX(ByRef oDoc As Xml.XmlDocument, ByRef oNode As Xml.XmlNode, ByVal WhichType As SqlConnector.enXMLType) As Boolean
         Try
             Dim rVal As Integer
             Dim ds As DataSet
             Dim dt As DataTable
             Dim dr As DataRow
-            Dim oNodeC, oNodeROT As System.Xml.XmlNode
-            Dim oElem As System.Xml.XmlNode
+            Dim oNodeC, oNodeROT As Xml.XmlNode
+            Dim oElem As Xml.XmlNode
             Ins2Log("MAKEXML_BOX", "========= Start procedure =========")
 
             ' XML25 reports the L3 boxes step; every other type reports the L2 step.
@@ -220,7 +220,7 @@ Partial Public Class ConnectorInterface
     ''' Writes one ITEM per device returned for WhichType. Any failed lookup returns False and
     ''' leaves the items already written, including a partial current ITEM, in the document.
     ''' </summary>
-    Private Function MAKEXML_ITEMS(ByRef oDoc As System.Xml.XmlDocument, ByRef oNode As System.Xml.XmlNode, ByVal WhichType As SqlConnector.enXMLType) As Boolean
+    Private Function MAKEXML_ITEMS(ByRef oDoc As Xml.XmlDocument, ByRef oNode As Xml.XmlNode, ByVal WhichType As SqlConnector.enXMLType) As Boolean
         Try
             Dim rVal As Integer
             Dim ds As DataSet
@@ -228,8 +228,8 @@ Partial Public Class ConnectorInterface
 
             Dim dt, dtKO, dtConf As DataTable
             Dim dr, drKO, drConf As DataRow
-            Dim oNodeC, oNodeROT, oNodeRC, oNodeSO, oXmlNode As System.Xml.XmlNode
-            Dim oElem As System.Xml.XmlNode
+            Dim oNodeC, oNodeROT, oNodeRC, oNodeSO, oXmlNode As Xml.XmlNode
+            Dim oElem As Xml.XmlNode
             Dim WhichCode As String
             Dim WhichName As String
             Dim WhichKO As String

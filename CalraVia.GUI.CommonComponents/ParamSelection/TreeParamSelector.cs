@@ -14,7 +14,7 @@ namespace CalraVia.GUI.CommonComponents.ParamSelection
         private readonly TxtResourceManager _deviceRM;
         private List<GenericTreeItem> _items;
 
-        public TreeParamSelector(string language, string textId, TxtResourceManager deviceRM)
+        public TreeParamSelector(string language, bool textId, TxtResourceManager deviceRM)
         {
             _deviceRM = deviceRM;
             var ok = new Button { Text = "OK", DialogResult = DialogResult.OK, Dock = DockStyle.Bottom };
