@@ -28,10 +28,10 @@ namespace CalraVia.Data.Backoffice.Tests
             Directory.Delete(_folder, true);
         }
 
-        /// <summary>Points the program at a database file of the test folder, in the form that the program gives, with no password: the SQLite library served here has no encryption.</summary>
-        private void UseDatabase(string name)
+        /// <summary>Points the program at a database file of the test folder, in the form that the program gives, with a password.</summary>
+        private void UseDatabase(string name, string password = "test-password")
         {
-            DbSettings.MagratheaConnectionString = "data source=" + Path.Combine(_folder, name) + ";password=";
+            DbSettings.MagratheaConnectionString = "data source=" + Path.Combine(_folder, name) + ";password=" + password;
         }
 
         private static T Add<T>(Db db, TypedTable<T> table, params object[] values) where T : System.Data.DataRow
@@ -90,6 +90,24 @@ namespace CalraVia.Data.Backoffice.Tests
             Assert.Empty(reloaded.GetFirmwareTiedToDevice(deviceId));
             Assert.Equal(-1, reloaded.Catalog.Single().DeviceId);
             Assert.False(reloaded.DeleteDevice(deviceId));
+        }
+
+        [Fact]
+        public void DatabaseIsMadeAndReopenedWithItsPasswordAndRefusedWithAnother()
+        {
+            Db db = new Db();
+            db.FillDb();
+            AddDeviceWithPackage(db);
+            Assert.True(db.UpdateDb(false));
+            byte[] header = System.IO.File.ReadAllBytes(Path.Combine(_folder, "CalberixGroupDevices.db3")).Take(15).ToArray();
+            Assert.NotEqual("SQLite format 3", System.Text.Encoding.ASCII.GetString(header));
+
+            Db reopened = new Db();
+            reopened.FillDb();
+            Assert.Equal("Keypad", reopened.Device.Single().DeviceName);
+
+            UseDatabase("CalberixGroupDevices.db3", "wrong-password");
+            Assert.ThrowsAny<System.Data.Common.DbException>(() => new Db().FillDb());
         }
 
         [Fact]
