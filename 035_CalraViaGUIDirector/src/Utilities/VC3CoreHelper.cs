@@ -834,7 +834,7 @@ namespace CalraVia.GUIDirector.Utilities
         }
 
         private bool _isTestConnection = false; //utilizzato per decidere se presondere l'IP o il PORT dal dispositivo selezionato o invece prenderlo dalle costanti _testIP e _testPORT
-        private const string _testIP = @"203.0.113.81";
+        private readonly string _testIP = AppParamsHelper.GetProperty("appParams/vc3Core/testIP");
         private const string _testPort = @"20004";
 
         /// <summary>
