@@ -75,11 +75,7 @@ namespace CalraVia.VC3Core
                 case ScenarioEnum.DIAGNOSIS_MAGICO:
                 case ScenarioEnum.TEST_ACTUATOR:
                     BTDevice device = ReadDevice(id);
-                    if (device == null)
-                        Notify(new JSonVC3Object(id, Error, "Device " + id + " does not answer") { Operation = scenario.ToString() });
-                    else
-                        Notify(Operate(scenario, device));
-                    End(id);
+                    End(device == null ? new JSonVC3Object(JSonValues.NoID, Error, "Device " + id + " does not answer") { Operation = scenario.ToString() } : Operate(scenario, device));
                     break;
                 case ScenarioEnum.SEND_CONFIG_BY_BUTTON:
                 case ScenarioEnum.DIAGNOSIS_BY_BUTTON:
@@ -112,20 +108,19 @@ namespace CalraVia.VC3Core
                     _channelTest = false;
                     _actuatorsOn.Clear();
                     Notify(new JSonVC3Object(gateway, Ok, "Session closed") { Operation = JSonValues.OpDisconnect });
-                    End(gateway);
+                    End(new JSonVC3Object(gateway, Ok));
                     return null;
                 case GeneralEnum.ABORT:
                     if (_waitingOperation == null)
                         return "No operation to abort";
-                    Notify(new JSonVC3Object(_waitingDevice, Ok, _waitingOperation + " aborted") { Action = JSonValues.EndExecute, Operation = _waitingOperation });
+                    End(new JSonVC3Object(_waitingDevice, Ok, _waitingOperation + " aborted") { Operation = _waitingOperation });
                     _waitingOperation = null;
                     return null;
                 case GeneralEnum.TEST_CHANNEL:
                     if (_gateway < 0)
                         return "Plant not connected";
                     _channelTest = !_channelTest;
-                    Notify(new JSonVC3Object(_gateway.ToString(), Ok, _channelTest ? "Channel test on" : "Channel test off") { Operation = JSonValues.OpTestChannel });
-                    End(_gateway.ToString());
+                    End(new JSonVC3Object(_gateway.ToString(), Ok, _channelTest ? "Channel test on" : "Channel test off") { Operation = JSonValues.OpTestChannel });
                     return null;
                 default:
                     return "Unknown command '" + command + "'";
@@ -151,7 +146,7 @@ namespace CalraVia.VC3Core
                 _waitingOperation = null;
                 Notify(new JSonVC3Object(_gateway.ToString(), Ok, "Session opened") { Operation = JSonValues.OpConnect });
             }
-            End(_gateway.ToString());
+            End(new JSonVC3Object(_gateway.ToString(), Ok));
             return null;
         }
 
@@ -179,7 +174,7 @@ namespace CalraVia.VC3Core
             }
         }
 
-        /// <summary>Finds the devices on the gateway's bus (one AID, or all) and enters them in DataSource, with the progress events.</summary>
+        /// <summary>Finds the devices on the gateway's bus (one AID, or all) and enters them, not yet placed, in DataSource, with the progress events.</summary>
         private void Scan(ScenarioEnum scenario, Dictionary<string, string> tags)
         {
             var devices = new List<BTDevice>();
@@ -190,10 +185,10 @@ namespace CalraVia.VC3Core
             for (int i = 0; i < found.Count; i++)
             {
                 int newId = 0;
-                bool entered = DataSource != null && DataSource.NewDevice(found[i].ID_Device, found[i].ID_RT_System, found[i].AID, found[i].User_Desc, null, null, ref newId) == ConnectorInterface.enRetriveNewDevice.enNoError;
+                bool entered = DataSource != null && DataSource.NewDevice(found[i].ID_Device, null, found[i].AID, found[i].User_Desc, null, null, ref newId) == ConnectorInterface.enRetriveNewDevice.enNoError;
                 Notify(new JSonVC3Object(entered ? newId.ToString() : JSonValues.NoID, entered ? Ok : Warning, found[i].Code) { ContextCode = JSonValues.DN, ContextValue = (i + 1).ToString(), ID_Hex = found[i].AID });
             }
-            End(_gateway.ToString());
+            End(new JSonVC3Object(_gateway.ToString(), Ok));
         }
 
         private BTDevice ReadDevice(string id)
@@ -223,9 +218,11 @@ namespace CalraVia.VC3Core
             return tags.TryGetValue(key, out value) ? value : null;
         }
 
-        private void End(string id)
+        /// <summary>The last event of an operation, with its outcome.</summary>
+        private void End(JSonVC3Object message)
         {
-            Notify(new JSonVC3Object(id, Ok) { Action = JSonValues.EndExecute });
+            message.Action = JSonValues.EndExecute;
+            Notify(message);
         }
 
         /// <summary>Raises the event as the JSON the GUIDirector reads: the VC3Util keys, only those that are set.</summary>
