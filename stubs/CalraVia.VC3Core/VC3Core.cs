@@ -2,11 +2,12 @@
 // devices. It talks to no machine: the gateway and the devices on its bus are those of the plant database
 // (DataSource) that it finds at connect; what the commands change (session, configuration each device holds,
 // actuators switched on, the operation waiting for a local button) is kept here. Execute answers at once
-// (STATUS ok, or error with DESC when it refuses the command); the operation's progress and end come as JSON
-// events through notifyEvent, with the keys and values of the VC3Util JSON types.
+// (STATUS ok, or error with DESC when it refuses the command); the operation's progress and end come after it,
+// in order on a worker thread, as JSON events through notifyEvent, with the keys and values of the VC3Util JSON types.
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using System.Threading.Tasks;
 using CalraVia.Magrathea.DataManager;
 using CalraVia.VC3Util.Command.Operation;
 using CalraVia.VC3Util.JSon;
@@ -34,6 +35,7 @@ namespace CalraVia.VC3Core
         private string _waitingOperation;
         private string _waitingDevice;
         private bool _channelTest;
+        private Task _events = Task.FromResult(0);
 
         private VC3Core() { }
 
@@ -83,7 +85,7 @@ namespace CalraVia.VC3Core
                         return "Device " + id + " not in the plant";
                     _waitingOperation = scenario.ToString();
                     _waitingDevice = id;
-                    Notify(new JSonVC3Object(id, Ok, "Press the local button of device " + id) { Action = JSonValues.WaitForButtonPress, Operation = _waitingOperation });
+                    Notify(new JSonVC3Object(id, Ok, "Press the local button of the device") { Action = JSonValues.WaitForButtonPress, Operation = _waitingOperation });
                     break;
                 default:
                     Scan(scenario, tags);
@@ -225,7 +227,7 @@ namespace CalraVia.VC3Core
             Notify(message);
         }
 
-        /// <summary>Raises the event as the JSON the GUIDirector reads: the VC3Util keys, only those that are set.</summary>
+        /// <summary>Raises the event, after the events before it, as the JSON the GUIDirector reads: the VC3Util keys, only those that are set.</summary>
         private void Notify(JSonVC3Object message)
         {
             var tags = new Dictionary<string, string>
@@ -237,8 +239,12 @@ namespace CalraVia.VC3Core
                 new[] { JSonConstants.ContextCode, message.ContextCode }, new[] { JSonConstants.ContextValue, message.ContextValue }, new[] { JSonConstants.Aid, message.ID_Hex } })
                 if (tag[1] != null)
                     tags[tag[0]] = tag[1];
-            if (notifyEvent != null)
-                notifyEvent(JsonConvert.SerializeObject(tags));
+            string json = JsonConvert.SerializeObject(tags);
+            _events = _events.ContinueWith(previous =>
+            {
+                if (notifyEvent != null)
+                    notifyEvent(json);
+            });
         }
     }
 }

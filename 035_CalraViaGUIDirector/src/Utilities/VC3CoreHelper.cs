@@ -75,6 +75,7 @@ namespace CalraVia.GUIDirector.Utilities
 
         private VC3CoreHelper()
         {
+            LogHelper.CreateVC3CoreLogFile();
             _tmr.Tick += new EventHandler(_tmr_Tick);
 
             string assemblyPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location) + @"\";
