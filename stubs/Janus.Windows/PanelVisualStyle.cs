@@ -4,6 +4,7 @@ namespace Janus.Windows.UI.Dock
     public enum PanelVisualStyle
     {
         Standard,
-        Office2003
+        Office2003,
+        Office2007
     }
 }

@@ -5,5 +5,10 @@ namespace Janus.Windows.EditControls
 {
     public class UIButton : Button
     {
+        public bool ShowFocusRectangle { get; set; }
+
+        public Janus.Windows.UI.Office2007ColorScheme Office2007ColorScheme { get; set; }
+
+        public Janus.Windows.UI.VisualStyle VisualStyle { get; set; }
     }
 }

@@ -9,6 +9,8 @@ namespace Janus.Windows.EditControls
     {
         public PanelVisualStyle VisualStyle { get; set; }
 
+        public Janus.Windows.UI.Office2007ColorScheme Office2007ColorScheme { get; set; }
+
         public void BeginInit()
         {
         }
