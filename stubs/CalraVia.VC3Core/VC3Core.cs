@@ -108,7 +108,6 @@ namespace CalraVia.VC3Core
                     _plant = null;
                     _waitingOperation = null;
                     _channelTest = false;
-                    _actuatorsOn.Clear();
                     Notify(new JSonVC3Object(gateway, Ok, "Session closed") { Operation = JSonValues.OpDisconnect });
                     End(new JSonVC3Object(gateway, Ok));
                     return null;
