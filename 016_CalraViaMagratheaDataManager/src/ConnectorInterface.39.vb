@@ -135,6 +135,7 @@ Partial Public Class ConnectorInterface
                 Device.Desc = CStr(RowValue(CatalogueDevice, "DESCR"))
                 Device.Brand = CStr(RowValue(CatalogueDevice, "BRAND_NAME"))
                 Device.Line = CStr(RowValue(CatalogueDevice, "LINE_NAME"))
+                Device.Model = CInt(RowValue(CatalogueDevice, "ID_ITEM"))
             Next
             For Each ConfRow In InstallationRows(DS, "RT_DEVICE_CONF").Where(Function(r) CInt(r("ID_RT_DEVICE")) = Device.ID_RT_Device)
                 Dim Conf As New BTConf

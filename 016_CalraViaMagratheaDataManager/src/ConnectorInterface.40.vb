@@ -25,6 +25,7 @@ Partial Public Class ConnectorInterface
                     Field.SetValue(Device, Field.GetValue(Catalogue))
                 Next
             Next
+            Device.Model = (From Row In lcDT_EN_DEVICE.AsEnumerable Where CInt(Row("ID_DEVICE")) = ID_Device Select CInt(Row("ID_ITEM"))).FirstOrDefault
             Device.ID_RT_System = ID_RT_SYSTEM.GetValueOrDefault
             Device.AID = If(AID, "")
             Device.User_Desc = If(User_Descr, "")

@@ -19,6 +19,10 @@ Public Class ConversionTests
             Assert.Equal({"1:5", "2:5"}, Adv.GetKeyObjects.Select(Function(k) k.Slot & ":" & k.ID_Object))
             Assert.Equal(ConnectorInterface.enEvaluateKeyObjectToHiddenConf.enNoError, L.EvaluateKeyObjectToHiddenConf(Adv, Hidden))
             Assert.Equal(2, Hidden.GetKeyObjects.Count)
+            Dim Again As BTDevice = Nothing
+            Adv.ConfigMode = ConfigModeEnum.AdvConf
+            Assert.Equal(ConnectorInterface.enEvaluateDeviceAdvToAdvConf.enNoError, L.EvaluateDeviceAdvToAdvConf(Adv, Again))
+            Assert.Equal({"1:5", "2:5"}, Again.GetKeyObjects.Select(Function(k) k.Slot & ":" & k.ID_Object))
             Adv.ConfigMode = ConfigModeEnum.PHYSICAL
             Assert.Equal(ConnectorInterface.enEvaluateDeviceAdvToAdvConf.enDeviceNotInAdvConf, L.EvaluateDeviceAdvToAdvConf(Adv, Hidden))
 
