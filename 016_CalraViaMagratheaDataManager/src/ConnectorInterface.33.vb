@@ -102,7 +102,7 @@ Partial Public Class ConnectorInterface
                                     Return False
                                 End If
                                 'Interfacce
-                                dtable = MyDatasetBus.Tables("BUS4INTERFACE")
+                                dtable = MyDatasetBus.Tables("RT_AS_BUS_INTERFACE")
                                 If dtable.Rows.Count > 0 Then
                                     For Each drowinterface As DataRow In dtable.Rows
                                         'CREA NODO INTERFACCIA

@@ -54,6 +54,25 @@ Public Class ExchangeTests
         End Using
     End Sub
 
+    ''' <summary>The file of level 2 holds the riser and the interface of the gateway to it; its import (the last) leaves the riser with its system.</summary>
+    <Fact>
+    Public Sub APlantWithAGatewayToTheRiserExportsAndImportsItsLevel2()
+        Using P As New Plant
+            Dim IdSys, IdRiser, IdAudio, IdGw As Integer
+            Dim L = WithSystem(P, IdSys, GatewayTests.GatewayRows)
+            L.NewBus(1, "Riser", IdRiser)
+            L.NewSystem(IdRiser, 2, "Audio", IdAudio)
+            L.NewDevice(101, IdSys, Nothing, Nothing, IdGw)
+            Dim Gw As BTDevice = Nothing
+            L.ReadDeviceDetail(IdGw, Gw)
+            L.UpdateInterface(Gw.GetKeyObjects.Single.ID_RT_Object, IdRiser)
+            Dim Mhz = IO.Path.Combine(P.Folder, "flat.mhz")
+            Assert.Equal(ConnectorInterface.enExportMHZ.enNoError, L.ExportMHZ(Mhz))
+            Assert.Equal(ConnectorInterface.enImportMHZ.enNoError, L.ImportMHZ(Mhz, Nothing))
+            Assert.Contains("bus 1 Riser" & Environment.NewLine & " system 2 Audio", Describe(L))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub APlantExportedAndImportedInTheBackgroundAndInsertedIsEqual()
         Using P As New Plant

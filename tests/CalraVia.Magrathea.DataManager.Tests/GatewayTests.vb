@@ -5,7 +5,7 @@ Imports CalraVia.Magrathea.DataManager
 Public Class GatewayTests
 
     ''' <summary>Gateway F412 (item 11) with interface key object 74, which may link the local bus (in) to the riser (out); the audio system on the riser.</summary>
-    Private Const GatewayRows As String =
+    Friend Const GatewayRows As String =
         "UPDATE EN_DEVICE SET ID_ITEM=11 WHERE ID_DEVICE=101;INSERT INTO EN_ITEM VALUES (11,1);INSERT INTO AS_ITEM_CONFIG_MODE VALUES (11,1);" &
         "INSERT INTO EN_KEY_OBJECT (KEY_OBJECT,ID_EN,ID_KEY_OBJECT,DESCR,ID_FAMILY,SLOTS,VISIBLE,ID_MOD_OBJ,KO_CPL_SLOT,IS_INTERFACE,ID_ITEM,IDVAL) VALUES (74,74,74,'Interface',1,1,1,1,1,1,74,74);INSERT INTO AS_OBJECT_ITEM VALUES (11,74,NULL,0,0,1,1,0);" &
         "INSERT INTO AS_OBJECT_SYSTEM VALUES (74,1);INSERT INTO AS_OBJECT_COLLECTION VALUES (74,1,1);INSERT INTO AS_BUS_INTERFACE VALUES (74,74,2,1);" &
