@@ -13,8 +13,8 @@ namespace Nit.Pelsario.Tests
     /// </summary>
     public class LinkFixture : IDisposable
     {
-        public readonly string HostPort = Environment.GetEnvironmentVariable("PELSARIO_HOST_PORT") ?? Path.Combine(Path.GetTempPath(), "pelsario-host");
-        public readonly string DevicePort = Environment.GetEnvironmentVariable("PELSARIO_DEVICE_PORT") ?? Path.Combine(Path.GetTempPath(), "pelsario-device");
+        public readonly string HostPort = Environment.GetEnvironmentVariable("PELSARIO_HOST_PORT") ?? Path.Combine(Path.GetTempPath(), "pelsario-host-" + Process.GetCurrentProcess().Id);
+        public readonly string DevicePort = Environment.GetEnvironmentVariable("PELSARIO_DEVICE_PORT") ?? Path.Combine(Path.GetTempPath(), "pelsario-device-" + Process.GetCurrentProcess().Id);
         public readonly PelsarioDevice.PelsarioDevice Device = new PelsarioDevice.PelsarioDevice();
         public readonly Core Core = CoreFactory.GetCore();
         private readonly Process socat;
