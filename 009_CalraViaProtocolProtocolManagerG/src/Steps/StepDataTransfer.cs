@@ -434,8 +434,8 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Steps
                                     {
                                         Type te = typeof(ProtocolManagerErrorCodes);
                                         te = ex.ErrorEnumType;
-                                        Enum en = (Enum)Enum.Parse(te, ex.ErrorCode.ToString(), true);
-                                        string errorCode = "err." + en;                                    
+                                        // an error that names no enum of codes is shown with its message
+                                        string errorCode = te == null ? ex.Message : "err." + (Enum)Enum.Parse(te, ex.ErrorCode.ToString(), true);
                                         DefaultEndOperation(OperationResult.KO, errorCode, Array.ConvertAll(ex.Args, Convert.ToString));
                                         operationFailed = true;
                                     }

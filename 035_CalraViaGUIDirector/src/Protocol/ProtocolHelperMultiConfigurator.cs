@@ -420,6 +420,7 @@ namespace CalraVia.GUIDirector.Protocol
                     return deviceAttributes.ExtrasDefinition.GetBTFileInfoListForUpload();
 
                 case OperationType.None:
+                case OperationType.GetInfo:
                     return null;
 
                 case OperationType.Download:
@@ -497,6 +498,7 @@ namespace CalraVia.GUIDirector.Protocol
                     break;
 
                 case OperationType.None:
+                case OperationType.GetInfo:
                     break;
 
                 default:
@@ -571,11 +573,13 @@ namespace CalraVia.GUIDirector.Protocol
                 confFilePath,
                 _multiDeviceInfo,
                 GetUPNPSelectionMode(),
-                AppFolderManager.GetFolder(FolderTypes.FcrTemplate),
+                AppFolderManager.GetFolder(FolderTypes.LogFolder),
                 (short)LogHelper.GetLogLevel(), AppAttributes.TimeZone, GlobalProperties.GetCheckMode(),
                 false, true, out outIsForklift);
 
-            _protocolManager.PresetComPort = (ProtocolManagerContext.CurrentDeviceInfo as MODBUSSingleDeviceInfo).ChannelInfo.ComPortNum;
+            var modbusDevice = ProtocolManagerContext.CurrentDeviceInfo as MODBUSSingleDeviceInfo;
+            if (modbusDevice != null)
+                _protocolManager.PresetComPort = modbusDevice.ChannelInfo.ComPortNum;
             return outIsForklift;
 
         }

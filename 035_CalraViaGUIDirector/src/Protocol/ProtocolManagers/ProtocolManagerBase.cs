@@ -32,12 +32,17 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 
         /// <summary>
         /// The operation with its files: an upload receives the files, the other operations send them, the extras
-        /// that a rule leaves out (Ignore, DontSend) aside.
+        /// that a rule leaves out (Ignore, DontSend) aside. Reading the parameters gathers them in entities, the
+        /// device information has no files, a firmware update runs in working mode.
         /// </summary>
         internal virtual List<ProtocolOperationInfo> CreateProtocolOperationInfos(OperationType operationType,
             List<BTFileInfo> files, List<ExtraFileRule> extraFileRules)
         {
-            var operation = new FileBasedOperationInfo(operationType);
+            if (operationType == OperationType.GetAllParams)
+                return new List<ProtocolOperationInfo> { new EntitiesBasedOperationInfo(operationType) };
+            if (operationType == OperationType.GetInfo)
+                return new List<ProtocolOperationInfo> { new ProtocolOperationInfo(operationType) };
+            var operation = new FileBasedOperationInfo(operationType == OperationType.WriteMultiDeviceInfo ? OperationType.FirmwareUpdateWM : operationType);
             if (files != null)
             {
                 List<BTFileInfo> selected = files.FindAll(f => IsTransferred(f, extraFileRules));

@@ -2,7 +2,8 @@ namespace CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos
 {
     /// <summary>
     /// Operations that the protocol manager runs. The host (GUIDirector) and the wizard name
-    /// some of them differently: those names share one value.
+    /// some of them differently: those names share one value (the wizard's DownloadConfiguration reads the
+    /// configuration of the device, which the host calls an upload).
     /// </summary>
     public enum OperationType
     {
@@ -17,14 +18,7 @@ namespace CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos
         SetResources,
         ResetResources,
         GetAllParams,
-        Upload,
-        Download,
         WriteMultiDeviceInfo,
-        OP_UPLOAD,
-        OP_DOWNLOAD,
-        OP_FWUPD,
-        OP_DEVINFO,
-        OP_KEYOCONFIG,
         MONITORSTART,
         MONITORSTOP,
         CLOSE_COMM_SESSION,
@@ -42,6 +36,13 @@ namespace CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos
         GET_PROSET_PARAMS,
 
         FirmwareUpdate = UpdateFirmware,
+        Upload = DownloadConfiguration,
+        Download = DownloadExtraConfiguration,
+        OP_UPLOAD = Upload,
+        OP_DOWNLOAD = Download,
+        OP_FWUPD = WriteMultiDeviceInfo,
+        OP_DEVINFO = GetInfo,
+        OP_KEYOCONFIG = GetAllParams,
         OP_START_MONITORING = MONITORSTART,
         OP_STOP_MONITORING = MONITORSTOP,
         CloseConnection = CLOSE_COMM_SESSION,

@@ -1,0 +1,178 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Windows.Forms;
+using Calravia.ModBusLibrary;
+using CalraVia.GUIDirector.Protocol;
+using CalraVia.GUIDirector.Protocol.ProtocolInfos;
+using CalraVia.GUIDirector.Utilities;
+using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
+using CalraVia.GUIMasterCommon;
+using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
+using CalraVia.Protocol.ProtocolManager.GUI.Steps;
+using CalraVia.Protocol.ProtocolManager.GUI.UI;
+using Xunit;
+
+namespace CalraVia.GUIDirector.Tests
+{
+    /// <summary>
+    /// Runs device operations of the Modbus product as AppController hands them to ProtocolHelperMultiConfigurator,
+    /// against the simulated Modbus device, in an application domain of its own (the start and the helper are static).
+    /// The wizard of the protocol manager is driven as a user would: USB link, then OK at the end of the transfer.
+    /// Gives one line per operation.
+    /// </summary>
+    public class DeviceOperationRun : MarshalByRefObject
+    {
+        public static List<string> Run(params string[] operations)
+        {
+            AppDomain domain = AppDomain.CreateDomain("device", null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                return ((DeviceOperationRun)domain.CreateInstanceAndUnwrap(typeof(DeviceOperationRun).Assembly.FullName, typeof(DeviceOperationRun).FullName)).Operate(operations);
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+            }
+        }
+
+        public List<string> Operate(string[] operations)
+        {
+            AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MonoDevice.dll"));
+            AppHelper.InitApplication();
+            string providers = Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.ProtocolManagerConfPath);
+            Directory.CreateDirectory(Path.GetDirectoryName(providers));
+            File.WriteAllText(providers, "<components><component id='modbus' name='ModBusProtocol'><namespace>CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM</namespace>" +
+                "<path>CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.dll</path></component></components>");
+            SimulatedDevice.Current = new SimulatedDevice { ObjectCode = 1001 };
+            SimulatedDevice.Current.Passwords[1] = "1111";
+            Library.DataCycleMilliseconds = 20;
+            // what the device catalogue of the PowerControl station sets for the chosen device, the working session that
+            // the plug-in asks for (SetInitLibrary) and the start's update of the protocol information
+            AppAttributes.ID_HWs = new List<int> { 1001 };
+            AppAttributes.InitLibrary = 1;
+            AppAttributes.UpdateProtocolInformationsOnDeviceAttributes();
+            DeviceAttributes device = AppAttributes.FirstDeviceAttributes;
+            string confFile = Path.Combine(AppFolderManager.AppDataFolder, ((ModbusProtocolInfos)device.ProtocolInformations).ConfFilePath);
+
+            var lines = new List<string>();
+            ProtocolHelperMultiConfigurator helper = ProtocolHelperMultiConfigurator.GetInstance();
+            foreach (string operation in operations)
+            {
+                object result = null;
+                switch (operation)
+                {
+                    case "silent":
+                        SimulatedDevice.Current.UsbConnected = false;
+                        continue;
+                    case "answering":
+                        SimulatedDevice.Current.UsbConnected = true;
+                        continue;
+                    case "connect":
+                        helper.InitializeMultiDeviceInfo(OperationType.OP_KEYOCONFIG, device);
+                        string error = null;
+                        bool completed = Wizard(() => helper.ExecGuiOperation(null, confFile), e => error = e);
+                        var read = (EntitiesBasedOperationInfo)helper.MultiDeviceInfo.DeviceInfos[0].Operations[0];
+                        lines.Add("connect " + completed + " " + read.OpResult + " " + read.Entities.Count + (error == null ? "" : " " + error));
+                        if (!completed)
+                            helper.CloseSession();
+                        continue;
+                    case "monitor":
+                        lines.Add("monitor " + helper.ExecBackgroundOperation(OperationType.OP_START_MONITORING) + " " + helper.ExecBackgroundOperation(OperationType.OP_STOP_MONITORING));
+                        continue;
+                    case "logging":
+                        result = true;
+                        lines.Add("logging " + helper.ExecBackgroundOperation(OperationType.OP_ACTIVATE_LOGGING, ref result));
+                        continue;
+                    case "print":
+                        helper.ExecBackgroundOperation(OperationType.OP_PRINT_PARAMETERS, ref result, false);
+                        lines.Add("print " + (result as string == AppFolderManager.GetFolder(FolderTypes.LogFolder)) + " " + File.Exists(Path.Combine((string)result, "parameters.csv")));
+                        continue;
+                }
+            }
+            ProtocolHelperMultiConfigurator.ReleaseInstance();
+            return lines;
+        }
+
+        /// <summary>
+        /// Runs the operation while a user chooses the USB link and ends the transfer with OK, or with Cancel when
+        /// the transfer shows an error, which is handed on.
+        /// </summary>
+        private static bool Wizard(Func<bool> operation, Action<string> error)
+        {
+            int next = 0;
+            var script = new Func<MainForm, bool>[]
+            {
+                f => Find<StepCommunicationType>(f, s => s.Visible) != null,
+                f => { Find<RadioButton>(f, r => r.Text == "USB").Checked = true; return true; },
+                f => Click(f, "Next >"),
+                f => Find<StepDataTransfer>(f, s => s.Visible) != null,
+                f =>
+                {
+                    PrpProtocolOperations.PrpOperation failed = Find<PrpProtocolOperations>(f, g => true).Operations.FirstOrDefault(o => o.Icon == PrpProtocolOperations.PrpIcon.Error);
+                    if (failed != null)
+                        error(failed.Text);
+                    return failed != null ? Click(f, "Cancel") : Click(f, "OK");
+                }
+            };
+            DateTime deadline = DateTime.Now.AddSeconds(15);
+            var timer = new Timer { Interval = 50 };
+            timer.Tick += delegate
+            {
+                MainForm form = Application.OpenForms.OfType<MainForm>().FirstOrDefault();
+                if (form == null || !form.Visible)
+                    return;
+                if (DateTime.Now > deadline)
+                    form.Close();
+                else if (next < script.Length && script[next](form))
+                    next++;
+            };
+            timer.Start();
+            bool completed = operation();
+            timer.Dispose();
+            Assert.Equal(script.Length, next);
+            return completed;
+        }
+
+        private static bool Click(Control form, string text)
+        {
+            Button button = Find<Button>(form, b => b.Text == text && b.Enabled);
+            if (button != null)
+                button.PerformClick();
+            return button != null;
+        }
+
+        private static T Find<T>(Control parent, Func<T, bool> match) where T : Control
+        {
+            foreach (Control c in parent.Controls)
+            {
+                if (c is T && match((T)c))
+                    return (T)c;
+                T found = Find(c, match);
+                if (found != null)
+                    return found;
+            }
+            return null;
+        }
+    }
+
+    public class DeviceOperationTests
+    {
+        [Fact]
+        public void ChangeDeviceReadsTheParametersThenMonitorsLogsAndPrintsThem()
+        {
+            List<string> lines = DeviceOperationRun.Run("connect", "monitor", "logging", "print");
+
+            Assert.Equal(new[] { "connect True OK 1", "monitor True True", "logging True", "print True True" }, lines);
+        }
+
+        [Fact]
+        public void DeviceThatDoesNotAnswerEndsWithItsErrorAndTheNextOperationRuns()
+        {
+            List<string> lines = DeviceOperationRun.Run("silent", "connect", "answering", "connect");
+
+            Assert.Equal(new[] { "connect False KO 0 No device answers on the port (Error_No_disp)", "connect True OK 1" }, lines);
+        }
+    }
+}
