@@ -2,12 +2,21 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Windows.Forms;
 using Calravia.ModBusLibrary;
 using CalraVia.GUIDirector.Protocol;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
 using CalraVia.GUIDirector.Utilities;
+using CalraVia.Core.ParametersManagement;
 using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
+using CalraVia.GUI.CommonComponents.ParamSelection;
+using CalraVia.GUI.CommonComponents.Tests;
+using CalraVia.GUIDirector.Localization;
+using CalraVia.GUIDirector.Managers;
+using CalraVia.GUIDirector.Reflection;
+using CalraVia.ModbusTests;
 using CalraVia.GUIMasterCommon;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.GUI.Steps;
@@ -56,6 +65,10 @@ namespace CalraVia.GUIDirector.Tests
             DeviceAttributes device = AppAttributes.FirstDeviceAttributes;
             string confFile = Path.Combine(AppFolderManager.AppDataFolder, ((ModbusProtocolInfos)device.ProtocolInformations).ConfFilePath);
 
+            Localize.InitResManager();
+            // the controller's dialogs of device operations use none of what its constructor builds
+            var controller = (AppController)FormatterServices.GetUninitializedObject(typeof(AppController));
+            SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
             var lines = new List<string>();
             ProtocolHelperMultiConfigurator helper = ProtocolHelperMultiConfigurator.GetInstance();
             foreach (string operation in operations)
@@ -85,6 +98,30 @@ namespace CalraVia.GUIDirector.Tests
                         result = true;
                         lines.Add("logging " + helper.ExecBackgroundOperation(OperationType.OP_ACTIVATE_LOGGING, ref result));
                         continue;
+                    case "tests":
+                        Dialog<TestForm>(controller.ExecuteTests,
+                            f =>
+                            {
+                                var test = (ModbusTest)Find<ListBox>(f, l => true).Items[0];
+                                test.Dato_2_MSB.SetValue("50");
+                                test.Dato_2_LSB.SetValue(((cItemList)test.Dato_2_LSB.AdmittedVal.CollectionValue[1]).Description);
+                                Find<ListBox>(f, l => true).SelectedIndex = 0;
+                                return Click(f, "Run");
+                            },
+                            f => { lines.Add("tests " + Find<Label>(f, l => true).Text + " " + SimulatedDevice.Current.LastTestMsb + " " + SimulatedDevice.Current.LastTestLsb); f.Close(); return true; });
+                        continue;
+                    case "nodes":
+                        var parameters = (ParametersTree)((EntitiesBasedOperationInfo)helper.MultiDeviceInfo.DeviceInfos[0].Operations[0]).Entities[0].Infos[0];
+                        VisibleNodesManager.GetInstance().SetVisibleNodes(parameters.NodesTreeWithCategoriesAndParameters);
+                        Dialog<TreeParamSelector>(controller.NodesVisibilitySelection,
+                            f => { Find<TreeView>(f, t => true).Nodes[0].Checked = false; return Click(f, "OK"); });
+                        lines.Add("nodes " + string.Join(",", VisibleNodesManager.GetInstance().GetVisibleNodes().Select(n => n.Desc + " " + n.IsChecked)));
+                        continue;
+                    case "versions":
+                        typeof(AppController).GetField("_deviceAttributes", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(controller, device);
+                        Dialog<SupportedVersionsForm>(controller.ShowSupportedVersions,
+                            f => { lines.Add("versions " + string.Join(" ", f.Controls[0].Controls.Cast<Control>().Select(c => c.Text))); return Click(f, "OK"); });
+                        continue;
                     case "print":
                         helper.ExecBackgroundOperation(OperationType.OP_PRINT_PARAMETERS, ref result, false);
                         lines.Add("print " + (result as string == AppFolderManager.GetFolder(FolderTypes.LogFolder)) + " " + File.Exists(Path.Combine((string)result, "parameters.csv")));
@@ -101,9 +138,8 @@ namespace CalraVia.GUIDirector.Tests
         /// </summary>
         private static bool Wizard(Func<bool> operation, Action<string> error)
         {
-            int next = 0;
-            var script = new Func<MainForm, bool>[]
-            {
+            bool completed = false;
+            Dialog<MainForm>(() => completed = operation(),
                 f => Find<StepCommunicationType>(f, s => s.Visible) != null,
                 f => { Find<RadioButton>(f, r => r.Text == "USB").Checked = true; return true; },
                 f => Click(f, "Next >"),
@@ -114,13 +150,19 @@ namespace CalraVia.GUIDirector.Tests
                     if (failed != null)
                         error(failed.Text);
                     return failed != null ? Click(f, "Cancel") : Click(f, "OK");
-                }
-            };
+                });
+            return completed;
+        }
+
+        /// <summary>Runs the operation while a user goes through the steps of its modal dialog.</summary>
+        private static void Dialog<TForm>(Action operation, params Func<TForm, bool>[] script) where TForm : Form
+        {
+            int next = 0;
             DateTime deadline = DateTime.Now.AddSeconds(15);
             var timer = new Timer { Interval = 50 };
             timer.Tick += delegate
             {
-                MainForm form = Application.OpenForms.OfType<MainForm>().FirstOrDefault();
+                TForm form = Application.OpenForms.OfType<TForm>().FirstOrDefault();
                 if (form == null || !form.Visible)
                     return;
                 if (DateTime.Now > deadline)
@@ -129,10 +171,9 @@ namespace CalraVia.GUIDirector.Tests
                     next++;
             };
             timer.Start();
-            bool completed = operation();
+            operation();
             timer.Dispose();
             Assert.Equal(script.Length, next);
-            return completed;
         }
 
         private static bool Click(Control form, string text)
@@ -160,11 +201,12 @@ namespace CalraVia.GUIDirector.Tests
     public class DeviceOperationTests
     {
         [Fact]
-        public void ChangeDeviceReadsTheParametersThenMonitorsLogsAndPrintsThem()
+        public void ChangeDeviceReadsTheParametersThenTestsMonitorsLogsPrintsAndShowsThem()
         {
-            List<string> lines = DeviceOperationRun.Run("connect", "monitor", "logging", "print");
+            List<string> lines = DeviceOperationRun.Run("connect", "tests", "monitor", "logging", "print", "nodes", "versions");
 
-            Assert.Equal(new[] { "connect True OK 1", "monitor True True", "logging True", "print True True" }, lines);
+            Assert.Equal(new[] { "connect True OK 1", "tests 10: OK 50 1", "monitor True True", "logging True", "print True True", "nodes Measures False",
+                "versions Model Modbus controller Upload all Download all Firmware update all OK" }, lines);
         }
 
         [Fact]
