@@ -10,6 +10,7 @@ using CalraVia.GUIDirector.Protocol;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
 using CalraVia.GUIDirector.Utilities;
 using CalraVia.Core.ParametersManagement;
+using CalraVia.Core.Validation.ProjectsValidity;
 using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
 using CalraVia.GUI.CommonComponents.ParamSelection;
 using CalraVia.GUI.CommonComponents.Tests;
@@ -68,7 +69,10 @@ namespace CalraVia.GUIDirector.Tests
             Localize.InitResManager();
             // the controller's dialogs of device operations use none of what its constructor builds
             var controller = (AppController)FormatterServices.GetUninitializedObject(typeof(AppController));
-            SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
+            SpecificBehaviorsManager plugIns = SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
+            EventInfo plugInEvent = typeof(SpecificBehaviorsManager).GetEvent("SpecificBehaviorEvent", Any);
+            plugInEvent.AddMethod.Invoke(plugIns, new object[] { Delegate.CreateDelegate(plugInEvent.EventHandlerType, controller, "_currentSpecificBehavior_SpecificBehaviorEvent") });
+            plugIns.Init();
             var lines = new List<string>();
             ProtocolHelperMultiConfigurator helper = ProtocolHelperMultiConfigurator.GetInstance();
             foreach (string operation in operations)
@@ -118,9 +122,26 @@ namespace CalraVia.GUIDirector.Tests
                         lines.Add("nodes " + string.Join(",", VisibleNodesManager.GetInstance().GetVisibleNodes().Select(n => n.Desc + " " + n.IsChecked)));
                         continue;
                     case "versions":
-                        typeof(AppController).GetField("_deviceAttributes", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(controller, device);
+                        typeof(AppController).GetField("_deviceAttributes", Any).SetValue(controller, device);
                         Dialog<SupportedVersionsForm>(controller.ShowSupportedVersions,
                             f => { lines.Add("versions " + string.Join(" ", f.Controls[0].Controls.Cast<Control>().Select(c => c.Text))); return Click(f, "OK"); });
+                        continue;
+                    case "invalid":
+                    case "valid":
+                        var validity = new ProjectValidityGroup();
+                        var projectValidity = new ProjectValidity(ProjectValidityGroup.ProjectOwnerId);
+                        if (operation == "invalid")
+                            projectValidity.AddError(new ValidityItem());
+                        validity.SetProjectValidity(projectValidity);
+                        typeof(AppController).GetField("_projectValidityGroup", Any).SetValue(controller, validity);
+                        // the user confirms the messages of the download: what it tells, then what it asks and tells after
+                        Func<Form, bool> confirm = f =>
+                        {
+                            lines.Add(operation + " download " + f.GetType().GetField("msgbox_text", Any).GetValue(f));
+                            f.Controls.OfType<Button>().First().PerformClick();
+                            return true;
+                        };
+                        Dialog(controller.DownloadConfiguration, operation == "invalid" ? new[] { confirm } : new[] { confirm, confirm });
                         continue;
                     case "print":
                         helper.ExecBackgroundOperation(OperationType.OP_PRINT_PARAMETERS, ref result, false);
@@ -154,6 +175,8 @@ namespace CalraVia.GUIDirector.Tests
             return completed;
         }
 
+        private const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance;
+
         /// <summary>Runs the operation while a user goes through the steps of its modal dialog.</summary>
         private static void Dialog<TForm>(Action operation, params Func<TForm, bool>[] script) where TForm : Form
         {
@@ -162,8 +185,8 @@ namespace CalraVia.GUIDirector.Tests
             var timer = new Timer { Interval = 50 };
             timer.Tick += delegate
             {
-                TForm form = Application.OpenForms.OfType<TForm>().FirstOrDefault();
-                if (form == null || !form.Visible)
+                TForm form = Application.OpenForms.OfType<TForm>().FirstOrDefault(f => f.Visible);
+                if (form == null)
                     return;
                 if (DateTime.Now > deadline)
                     form.Close();
@@ -173,7 +196,8 @@ namespace CalraVia.GUIDirector.Tests
             timer.Start();
             operation();
             timer.Dispose();
-            Assert.Equal(script.Length, next);
+            if (next != script.Length)
+                throw new Exception(typeof(TForm).Name + " stopped at step " + next);
         }
 
         private static bool Click(Control form, string text)
@@ -207,6 +231,15 @@ namespace CalraVia.GUIDirector.Tests
 
             Assert.Equal(new[] { "connect True OK 1", "tests 10: OK 50 1", "monitor True True", "logging True", "print True True", "nodes Measures False",
                 "versions Model Modbus controller Upload all Download all Firmware update all OK" }, lines);
+        }
+
+        [Fact]
+        public void DownloadIsRefusedWhileTheConfigurationHasErrorsAndOtherwiseGoesToThePlugIn()
+        {
+            List<string> lines = DeviceOperationRun.Run("connect", "invalid", "valid");
+
+            Assert.Equal(new[] { "connect True OK 1", "invalid download The configuration has errors: it cannot be sent to the device",
+                "valid download messages.download.areYouSure", "valid download messages.downloadSuccessful" }, lines);
         }
 
         [Fact]
