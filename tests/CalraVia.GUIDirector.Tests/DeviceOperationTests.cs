@@ -65,6 +65,7 @@ namespace CalraVia.GUIDirector.Tests
             AppAttributes.UpdateProtocolInformationsOnDeviceAttributes();
             DeviceAttributes device = AppAttributes.FirstDeviceAttributes;
             string confFile = Path.Combine(AppFolderManager.AppDataFolder, ((ModbusProtocolInfos)device.ProtocolInformations).ConfFilePath);
+            Directory.CreateDirectory(confFile);
 
             Localize.InitResManager();
             // the controller's dialogs of device operations use none of what its constructor builds
@@ -87,9 +88,10 @@ namespace CalraVia.GUIDirector.Tests
                         SimulatedDevice.Current.UsbConnected = true;
                         continue;
                     case "connect":
+                    case "serial":
                         helper.InitializeMultiDeviceInfo(OperationType.OP_KEYOCONFIG, device);
                         string error = null;
-                        bool completed = Wizard(() => helper.ExecGuiOperation(null, confFile), e => error = e);
+                        bool completed = Wizard(() => helper.ExecGuiOperation(null, confFile), operation == "serial", e => error = e);
                         var read = (EntitiesBasedOperationInfo)helper.MultiDeviceInfo.DeviceInfos[0].Operations[0];
                         lines.Add("connect " + completed + " " + read.OpResult + " " + read.Entities.Count + (error == null ? "" : " " + error));
                         if (!completed)
@@ -143,6 +145,12 @@ namespace CalraVia.GUIDirector.Tests
                         };
                         Dialog(controller.DownloadConfiguration, operation == "invalid" ? new[] { confirm } : new[] { confirm, confirm });
                         continue;
+                    case "firmware":
+                        // the firmware that the device description of the product names, as the stand-in of the update tool reads it
+                        File.WriteAllText(Path.Combine(confFile, "DeviceDescription.xml"), "<device><firmware version='2.0'/></device>");
+                        controller.UpdateFirmware();
+                        lines.Add("firmware " + SimulatedDevice.Current.FirmwareVersion);
+                        continue;
                     case "print":
                         helper.ExecBackgroundOperation(OperationType.OP_PRINT_PARAMETERS, ref result, false);
                         lines.Add("print " + (result as string == AppFolderManager.GetFolder(FolderTypes.LogFolder)) + " " + File.Exists(Path.Combine((string)result, "parameters.csv")));
@@ -154,16 +162,18 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         /// <summary>
-        /// Runs the operation while a user chooses the USB link and ends the transfer with OK, or with Cancel when
-        /// the transfer shows an error, which is handed on.
+        /// Runs the operation while a user chooses the USB link, or the serial port where the device is, and ends the
+        /// transfer with OK, or with Cancel when the transfer shows an error, which is handed on.
         /// </summary>
-        private static bool Wizard(Func<bool> operation, Action<string> error)
+        private static bool Wizard(Func<bool> operation, bool serial, Action<string> error)
         {
             bool completed = false;
             Dialog<MainForm>(() => completed = operation(),
                 f => Find<StepCommunicationType>(f, s => s.Visible) != null,
-                f => { Find<RadioButton>(f, r => r.Text == "USB").Checked = true; return true; },
+                f => { Find<RadioButton>(f, r => r.Text == (serial ? "Serial port" : "USB")).Checked = true; return true; },
                 f => Click(f, "Next >"),
+                f => !serial || Find<StepModbusSerial>(f, s => s.Visible) != null,
+                f => { if (serial) Find<ComboBox>(f, c => c.Visible).Text = "/dev/ttyS" + SimulatedDevice.Current.ComPort; return !serial || Click(f, "Next >"); },
                 f => Find<StepDataTransfer>(f, s => s.Visible) != null,
                 f =>
                 {
@@ -227,10 +237,10 @@ namespace CalraVia.GUIDirector.Tests
         [Fact]
         public void ChangeDeviceReadsTheParametersThenTestsMonitorsLogsPrintsAndShowsThem()
         {
-            List<string> lines = DeviceOperationRun.Run("connect", "tests", "monitor", "logging", "print", "nodes", "versions");
+            List<string> lines = DeviceOperationRun.Run("serial", "tests", "monitor", "logging", "print", "nodes", "versions", "firmware");
 
             Assert.Equal(new[] { "connect True OK 1", "tests 10: OK 50 1", "monitor True True", "logging True", "print True True", "nodes Measures False",
-                "versions Model Modbus controller Upload all Download all Firmware update all OK" }, lines);
+                "versions Model Modbus controller Upload all Download all Firmware update all OK", "firmware 2.0" }, lines);
         }
 
         [Fact]
