@@ -26,14 +26,14 @@ namespace AFDIM
         public string PathMyDocument { get; set; }
         public int CommPort { get; set; }
 
-        /// <summary>Reads the device description (&lt;device&gt;&lt;firmware version="…"/&gt;&lt;/device&gt;); reply is "TRUE" or "FALSE".</summary>
+        /// <summary>Reads the device description (a &lt;firmware version="…"/&gt; element in it); reply is "TRUE" or "FALSE".</summary>
         public void Init(string deviceDescriptionPath, ref string reply)
         {
             try
             {
                 XmlDocument description = new XmlDocument();
                 description.Load(deviceDescriptionPath);
-                XmlElement firmware = description.SelectSingleNode("/device/firmware") as XmlElement;
+                XmlElement firmware = description.SelectSingleNode("//firmware") as XmlElement;
                 _firmwareVersion = firmware == null ? null : firmware.GetAttribute("version");
             }
             catch (System.Exception)

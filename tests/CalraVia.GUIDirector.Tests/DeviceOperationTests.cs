@@ -146,8 +146,8 @@ namespace CalraVia.GUIDirector.Tests
                         Dialog(controller.DownloadConfiguration, operation == "invalid" ? new[] { confirm } : new[] { confirm, confirm });
                         continue;
                     case "firmware":
-                        // the firmware that the device description of the product names, as the stand-in of the update tool reads it
-                        File.WriteAllText(Path.Combine(confFile, "DeviceDescription.xml"), "<device><firmware version='2.0'/></device>");
+                        // the device description that the product's set-up places in the application data
+                        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "maps", "DeviceDescription.xml"), Path.Combine(confFile, "DeviceDescription.xml"), true);
                         controller.UpdateFirmware();
                         lines.Add("firmware " + SimulatedDevice.Current.FirmwareVersion);
                         continue;
