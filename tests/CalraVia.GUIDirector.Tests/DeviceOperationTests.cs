@@ -18,6 +18,7 @@ using CalraVia.GUIDirector.Localization;
 using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Reflection;
 using CalraVia.ModbusTests;
+using CalraVia.SpecificBehaviorManager;
 using CalraVia.GUIMasterCommon;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.GUI.Steps;
@@ -58,9 +59,10 @@ namespace CalraVia.GUIDirector.Tests
             SimulatedDevice.Current = new SimulatedDevice { ObjectCode = 1001 };
             SimulatedDevice.Current.Passwords[1] = "1111";
             Library.DataCycleMilliseconds = 20;
-            // what the device catalogue of the PowerControl station sets for the chosen device, the working session that
-            // the plug-in asks for (SetInitLibrary) and the start's update of the protocol information
+            // what the device catalogue of the PowerControl station sets for the chosen device and login level, the working
+            // session that the plug-in asks for (SetInitLibrary) and the start's update of the protocol information
             AppAttributes.ID_HWs = new List<int> { 1001 };
+            AppAttributes.Login = 1;
             AppAttributes.InitLibrary = 1;
             AppAttributes.UpdateProtocolInformationsOnDeviceAttributes();
             DeviceAttributes device = AppAttributes.FirstDeviceAttributes;
@@ -68,12 +70,24 @@ namespace CalraVia.GUIDirector.Tests
             Directory.CreateDirectory(confFile);
 
             Localize.InitResManager();
-            // the controller's dialogs of device operations use none of what its constructor builds
+            // the controller without the main window: its constructor's plug-in and handler of the plug-in's events
             var controller = (AppController)FormatterServices.GetUninitializedObject(typeof(AppController));
+            // the plug-in's screen configuration, which the product's set-up places in the application data
+            string graphic = Path.Combine(AppFolderManager.AppDataFolder, "MODBUS_1001", "ModbusGraphic.xml");
+            Directory.CreateDirectory(Path.GetDirectoryName(graphic));
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ModbusGraphic.xml"), graphic, true);
             SpecificBehaviorsManager plugIns = SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
+            // what the plug-in asks of the menus, seen before the controller answers it
+            plugIns.SpecificBehaviorEvent += (SpecificBehavior sender, string key, Dictionary<string, object> parameters, out object value) =>
+            {
+                value = null;
+                if (key == "enableMenuItems" && (bool)parameters["enabled"])
+                    _enabledMenuItems = (List<string>)parameters["menuItemKeys"];
+            };
             EventInfo plugInEvent = typeof(SpecificBehaviorsManager).GetEvent("SpecificBehaviorEvent", Any);
             plugInEvent.AddMethod.Invoke(plugIns, new object[] { Delegate.CreateDelegate(plugInEvent.EventHandlerType, controller, "_currentSpecificBehavior_SpecificBehaviorEvent") });
             plugIns.Init();
+            typeof(AppController).GetField("_currentSpecificBehavior", Any).SetValue(controller, plugIns.GetFirstSpecificBehavior());
             var lines = new List<string>();
             ProtocolHelperMultiConfigurator helper = ProtocolHelperMultiConfigurator.GetInstance();
             foreach (string operation in operations)
@@ -151,6 +165,18 @@ namespace CalraVia.GUIDirector.Tests
                         controller.UpdateFirmware();
                         lines.Add("firmware " + SimulatedDevice.Current.FirmwareVersion);
                         continue;
+                    case "login":
+                        // the login level that the user chose in the device catalogue of the PowerControl station
+                        AppAttributes.Login = 0;
+                        controller.PcsChangeLogin();
+                        AppAttributes.UpdateProtocolInformationsOnDeviceAttributes();
+                        lines.Add("login session " + ((ModbusProtocolInfos)device.ProtocolInformations).WorkingSession);
+                        continue;
+                    case "upgrade":
+                        AppAttributes.ForceDisabledUpdFRW = 0;
+                        controller.PcsEnabledUpdFrw();
+                        lines.Add("upgrade " + _enabledMenuItems.Contains("fwUpdate"));
+                        continue;
                     case "print":
                         helper.ExecBackgroundOperation(OperationType.OP_PRINT_PARAMETERS, ref result, false);
                         lines.Add("print " + (result as string == AppFolderManager.GetFolder(FolderTypes.LogFolder)) + " " + File.Exists(Path.Combine((string)result, "parameters.csv")));
@@ -184,6 +210,8 @@ namespace CalraVia.GUIDirector.Tests
                 });
             return completed;
         }
+
+        private List<string> _enabledMenuItems;
 
         private const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance;
 
@@ -235,12 +263,13 @@ namespace CalraVia.GUIDirector.Tests
     public class DeviceOperationTests
     {
         [Fact]
-        public void ChangeDeviceReadsTheParametersThenTestsMonitorsLogsPrintsAndShowsThem()
+        public void ChangeDeviceReadsTheParametersThenTestsMonitorsPrintsShowsUpdatesAndChangesLogin()
         {
-            List<string> lines = DeviceOperationRun.Run("serial", "tests", "monitor", "logging", "print", "nodes", "versions", "firmware");
+            List<string> lines = DeviceOperationRun.Run("serial", "tests", "monitor", "logging", "print", "nodes", "versions", "upgrade", "firmware", "login");
 
             Assert.Equal(new[] { "connect True OK 1", "tests 10: OK 50 1", "monitor True True", "logging True", "print True True", "nodes Measures False",
-                "versions Model Modbus controller Upload all Download all Firmware update all OK", "firmware 2.0" }, lines);
+                "versions Model Modbus controller Upload all Download all Firmware update all OK", "upgrade True",
+                "firmware 2.0", "login session 0" }, lines);
         }
 
         [Fact]
