@@ -142,6 +142,15 @@ namespace CalraVia.GUIDirector.Tests
                         Dialog<SupportedVersionsForm>(controller.ShowSupportedVersions,
                             f => { lines.Add("versions " + string.Join(" ", f.Controls[0].Controls.Cast<Control>().Select(c => c.Text))); return Click(f, "OK"); });
                         continue;
+                    case "upload":
+                        // AppController.UploadConfiguration hands the upload of this product to its plug-in
+                        SimulatedDevice.Current.Write(1, 1, 2, 1, 20.5);
+                        ParametersTree uploaded = null;
+                        ProtocolEventRaisedHandler received = (id, pars) => uploaded = pars["Pars"] as ParametersTree ?? uploaded;
+                        ProtocolHelperMultiConfigurator.ProtocolEventRaised += received;
+                        lines.Add("upload " + plugIns.CustomUpload() + " " + uploaded.Categories.SelectMany(c => c.Parameters).Single(p => p.Description == "NominalCurrent").Value);
+                        ProtocolHelperMultiConfigurator.ProtocolEventRaised -= received;
+                        continue;
                     case "invalid":
                     case "valid":
                         var validity = new ProjectValidityGroup();
@@ -273,11 +282,11 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
-        public void DownloadIsRefusedWhileTheConfigurationHasErrorsAndOtherwiseGoesToThePlugIn()
+        public void UploadReadsTheDeviceAndDownloadIsRefusedWhileTheConfigurationHasErrors()
         {
-            List<string> lines = DeviceOperationRun.Run("connect", "invalid", "valid");
+            List<string> lines = DeviceOperationRun.Run("connect", "upload", "invalid", "valid");
 
-            Assert.Equal(new[] { "connect True OK 1", "invalid download The configuration has errors: it cannot be sent to the device",
+            Assert.Equal(new[] { "connect True OK 1", "upload True 20.5", "invalid download The configuration has errors: it cannot be sent to the device",
                 "valid download messages.download.areYouSure", "valid download messages.downloadSuccessful" }, lines);
         }
 
