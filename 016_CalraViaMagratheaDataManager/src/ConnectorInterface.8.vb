@@ -32,11 +32,10 @@ Partial Public Class ConnectorInterface
                 Return enListKeyObjectByCollection.enProjectNotinitialise
             End If
 
-            ' Devices match on their own collection ID. All key objects of each matching
-            ' device are taken.
+            ' Key objects match on the collection that they sit in.
             Dim k2 = From device In lcCacheBtDevice
                      From keyObj In device.KeyObjects
-                     Where device.ID_RT_Collection = CInt(ID_RT_Collection)
+                     Where keyObj.ID_RT_Collection = CInt(ID_RT_Collection)
                      Select keyObj
 
             ' Count runs the query. On enNodata ListKeyObject keeps whatever the caller passed

@@ -15,11 +15,16 @@ namespace CalraVia.PlantDatabaseManager.Tests
             "INSERT INTO EN_BRAND VALUES (1,'Brand A');INSERT INTO EN_LINE VALUES (1,1,'Line A');INSERT INTO EN_ITEM VALUES (10,4);" +
             "INSERT INTO EN_SYSTEM VALUES (1,'Automation','Lights and shutters',0,1,'AUTOM','1');" +
             "INSERT INTO EN_OBJECT_DEVICE_FAMILY VALUES (1,'Actuators','Relay actuators',1);" +
-            "INSERT INTO EN_DEVICE VALUES (100,'F411','Actuator','Two relay actuator',1,1,1,1,1,1,1,10,0,0,0);" +
-            "INSERT INTO AS_DEVICE_SYSTEM VALUES (100,1,1);INSERT INTO AS_ITEM_CONFIG_MODE VALUES (10,1);" +
+            "INSERT INTO EN_DEVICE VALUES (100,'F411','Actuator','Two relay actuator',1,1,1,1,1,1,1,10,0,0,0),(101,'F412','Gateway','Bus gateway',1,1,1,1,2,1,1,10,0,0,1);" +
+            "INSERT INTO AS_DEVICE_SYSTEM VALUES (100,1,1),(101,1,1);INSERT INTO AS_ITEM_CONFIG_MODE VALUES (10,1);" +
             "INSERT INTO EN_BUS_TYPE VALUES (1,'SCS');INSERT INTO EN_BUS VALUES (1,'Riser',1,2,'Level 2'),(2,'Local bus',1,3,'Level 3');" +
             "INSERT INTO AS_BUS_SYSTEM VALUES (2,1);" +
-            "INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (1,1,1,1,'A','1','Lights',0);";
+            "INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (1,1,1,1,'A','1','Lights',0);" +
+            // key object 5 of the item in collection "A 1" of the automation system with its position configurator; the item's AID configurator
+            "INSERT INTO EN_KEY_OBJECT VALUES (5,5,5,'Light',1,1,1,1,1,0);INSERT INTO AS_OBJECT_SYSTEM VALUES (5,1);INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,4,1,0);" +
+            "INSERT INTO EN_COLLECTION_TYPE VALUES (1,'1');INSERT INTO EN_COLLECTION VALUES (1,1,1,'Lights','A','1');INSERT INTO AS_OBJECT_COLLECTION VALUES (5,1,1);INSERT INTO AS_GROUP_MAX_DEVICE VALUES (1,1,99);" +
+            "INSERT INTO AS_ITEM_CONF VALUES (10,'AID',9,2,1,'AID','Position in the box',2,'TEXT','','','',0);" +
+            "INSERT INTO AS_OBJECT_CONF VALUES (5,'POSITION',8,2,2,1,0,'POSITION','Position',2,'INT','0','0','99',0);";
 
         /// <summary>The library set on a catalogue and a project template, with a new project named Flat.</summary>
         private static DatabaseManager Start(Databases dbs)
@@ -33,8 +38,23 @@ namespace CalraVia.PlantDatabaseManager.Tests
             return m;
         }
 
+        /// <summary>The project with a local bus, a lights system, an actuator and a gateway that the library adds, saved and loaded back.</summary>
+        private static DatabaseManager LoadedWithDevices(Databases dbs, out int actuator, out int gateway)
+        {
+            DatabaseManager m = Start(dbs);
+            string error;
+            m.VCNewSystem(m.VCNewBus(1, 3, "Local", out error), 1, "Lights", out error);
+            actuator = m.VCNewDeviceByIdDevice(100, out error);
+            Assert.True(actuator > 0, error);
+            gateway = m.VCNewDeviceByIdDevice(101, out error);
+            string saved = Path.Combine(dbs.Folder, "saved.db");
+            Assert.True(m.VCCloseProject(saved, out error), error);
+            Assert.True(m.VCLoadProject(saved, out error), error);
+            return m;
+        }
+
         [Fact]
-        public void PlantProjectsStructureAndMhzExport()
+        public void PlantProjectsStructureAndMhzExportAndImport()
         {
             using (var dbs = new Databases())
             {
@@ -72,10 +92,16 @@ namespace CalraVia.PlantDatabaseManager.Tests
                 Assert.True(File.Exists(mhz));
                 var results = new List<string>();
                 var returned = new ManualResetEvent(false);
-                m.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(action + " " + ok); returned.Set(); };
+                m.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(string.Join(" ", new object[] { action, ok }.Concat(parameters))); returned.Set(); };
                 m.VCExportMhzAsynch(Path.Combine(dbs.Folder, "plant2.mhz"));
-                Assert.True(returned.WaitOne(10000));
-                Assert.Equal(new[] { (int)Magrathea.DataManager.ConnectorInterface.enAsyncResultAction.ExportMHZ + " True" }, results);
+                Assert.True(returned.WaitOne(60000));
+                returned.Reset();
+                Guid imported;
+                Assert.True(m.VCImportMhz(mhz, out imported, out error), error);
+                Assert.Equal(new[] { "Flat", imported.ToString(), "Local 1" }, new[] { m.VCBTInstallation.Name, m.VCBTInstallation.ID_Project, m.VCGetListBus(out error).Single().Desc });
+                m.VCImportMhzAsynch(mhz);
+                Assert.True(returned.WaitOne(60000));
+                Assert.Equal(new[] { (int)Magrathea.DataManager.ConnectorInterface.enAsyncResultAction.ExportMHZ + " True", (int)Magrathea.DataManager.ConnectorInterface.enAsyncResultAction.ImportMHZ + " True " + m.VCBTInstallation.ID_Project }, results);
 
                 m.VCDeleteRoom(room, out error);
                 m.VCDeleteSystem(system, out error);
@@ -108,6 +134,72 @@ namespace CalraVia.PlantDatabaseManager.Tests
                 Assert.Empty(m.VCBTFlatPlant);
                 Assert.Null(m.VCReadDeviceByIdRTDevice(7, out error));
                 Assert.Equal("enNodata", error);
+            }
+        }
+
+        [Fact]
+        public void DevicesOfALoadedProjectAreAddedUpdatedListedAndCompared()
+        {
+            using (var dbs = new Databases())
+            {
+                int id, gw;
+                string error;
+                DatabaseManager m = LoadedWithDevices(dbs, out id, out gw);
+                Assert.Equal(-1, m.VCNewDeviceByIdDevice(999, out error));
+                Assert.Equal("enNodata", error);
+
+                var ended = new List<object>();
+                m.VCUpdateDeviceEnded += (sender, e) => ended.Add(sender);
+                BTDevice device = m.VCReadDeviceDetails(id, out error);
+                device.AID = "12";
+                device.User_Desc = "Lamp";
+                Assert.True(m.VCUpdateDeviceWithContext(device, true, out error), error);
+                device.User_Desc = "Hall lamp";
+                Assert.True(m.VCUpdateDeviceWithoutContext(device, false, out error), error);
+                BTDevice reported = m.VCReadDeviceDetails(id, out error);
+                m.VCCompareProjects(DatabaseManager.Databases.VirtualConfiguration, reported, id, out error);
+                Assert.Equal("", error);
+                reported.AID = "13";
+                m.VCCompareProjects(DatabaseManager.Databases.VirtualConfiguration, reported, id, out error);
+                Assert.Equal("enIDNoMatch", error);
+                Assert.True(m.VCUpdateDeviceByConfigMode(device, ConfigModeEnum.AdvConf, false, out error), error);
+                device = m.VCReadDeviceDetails(id, out error);
+                Assert.Equal(new object[] { "12", "Hall lamp", ConfigModeEnum.AdvConf }, new object[] { device.AID, device.User_Desc, device.ConfigMode });
+                Assert.Equal(new object[] { true, false, false }, ended);
+
+                BTDevice gateway = m.VCReadDeviceDetails(gw, out error);
+                gateway.Password = "secret";
+                m.VCSavePasswordForGateway(gateway, out error);
+                Assert.Equal("secret", m.VCReadDeviceDetails(gw, out error).Password);
+
+                Assert.Equal(new[] { id, gw }, m.VCGetProjectDevices(out error).Select(d => d.ID_RT_Device));
+                Assert.Equal(2, m.VCGetListDeviceForRoom(device.ID_RT_Room, out error).Count);
+                Assert.Empty(m.VCGetListDeviceForRoom(99, out error));
+                Assert.Equal("enNodata", error);
+            }
+        }
+
+        [Fact]
+        public void KeyObjectsOfALoadedProjectAreReadUpdatedAndListedByCollection()
+        {
+            using (var dbs = new Databases())
+            {
+                int id, gw;
+                string error;
+                DatabaseManager m = LoadedWithDevices(dbs, out id, out gw);
+                KeyObject keyObject = m.VCReadDeviceDetails(id, out error).GetKeyObjects()[0];
+                keyObject.Enable = !keyObject.Enable;
+                m.VCUpdateKeyObject(keyObject, out error);
+                Assert.Equal("", error);
+                Assert.Equal(keyObject.Enable, m.VCReadKeyObjectDetails(keyObject.ID_RT_Object, out error).Enable);
+                Assert.Null(m.VCReadKeyObjectDetails(999, out error));
+                Assert.Equal("enNodata", error);
+
+                m.ConnectorInterface.UpdateStatus(keyObject.ID_RT_Object, Error_History.Error_History_TypeEnum.KeyObject, 2, "Wrong mode", 1700000000);
+                Assert.Equal(2, (int)m.VCReadKeyOStatus(keyObject, out error));
+                var inCollection = m.VCGetListKeyObjectForCollection(keyObject.ID_RT_Collection, out error);
+                Assert.True(error == "", error);
+                Assert.Equal(m.VCBTFlatPlant.Sum(d => d.GetKeyObjects().Count), inCollection.Count);
             }
         }
     }
