@@ -21,7 +21,7 @@ namespace CalraVia.PlantDatabaseManager.Tests
             "INSERT INTO AS_BUS_SYSTEM VALUES (2,1);" +
             "INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (1,1,1,1,'A','1','Lights',0);" +
             // key object 5 of the item in collection "A 1" of the automation system with its position configurator; the item's AID configurator
-            "INSERT INTO EN_KEY_OBJECT VALUES (5,5,5,'Light',1,1,1,1,1,0);INSERT INTO AS_OBJECT_SYSTEM VALUES (5,1);INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,4,1,0);" +
+            "INSERT INTO EN_KEY_OBJECT (KEY_OBJECT,ID_EN,ID_KEY_OBJECT,DESCR,ID_FAMILY,SLOTS,VISIBLE,ID_MOD_OBJ,KO_CPL_SLOT,IS_INTERFACE) VALUES (5,5,5,'Light',1,1,1,1,1,0);INSERT INTO AS_OBJECT_SYSTEM VALUES (5,1);INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,4,1,0);" +
             "INSERT INTO EN_COLLECTION_TYPE VALUES (1,'1');INSERT INTO EN_COLLECTION VALUES (1,1,1,'Lights','A','1');INSERT INTO AS_OBJECT_COLLECTION VALUES (5,1,1);INSERT INTO AS_GROUP_MAX_DEVICE VALUES (1,1,99);" +
             "INSERT INTO AS_ITEM_CONF VALUES (10,'AID',9,2,1,'AID','Position in the box',2,'TEXT','','','',0);" +
             "INSERT INTO AS_OBJECT_CONF VALUES (5,'POSITION',8,2,2,1,0,'POSITION','Position',2,'INT','0','0','99',0);";
