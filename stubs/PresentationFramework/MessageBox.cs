@@ -15,5 +15,10 @@ namespace System.Windows
             Console.Error.WriteLine(caption + ": " + messageBoxText);
             return MessageBoxResult.OK;
         }
+
+        public static MessageBoxResult Show(Window owner, string messageBoxText, string caption, MessageBoxButton button, MessageBoxImage icon)
+        {
+            return Show(messageBoxText, caption, button, icon);
+        }
     }
 }

@@ -2182,6 +2182,8 @@ namespace CalraVia.GUIDirector.Managers
                                              TransparentBTWindowsButton.OK);
                 return;
             }
+            if (appStartup && !IniHelper.GetShowUpdatesOnStartup())
+                return;
             if (_updateChecker != null)
             {
                 EnableCheckForUpdatesMenuItem(false);
