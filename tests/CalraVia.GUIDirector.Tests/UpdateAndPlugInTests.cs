@@ -66,6 +66,8 @@ namespace CalraVia.GUIDirector.Tests
             var values = new Dictionary<string, string>();
             if (action == "plugin")
                 RaisePlugInEvents(values);
+            else if (action == "language")
+                ReadLanguagePacks(values);
             else
                 CheckUpdates(action, values);
             values["messages"] = messages.ToString();
@@ -97,6 +99,59 @@ namespace CalraVia.GUIDirector.Tests
             values["downloaded"] = File.Exists(downloaded) ? File.ReadAllText(downloaded) : "";
             values["showOnStartup"] = IniHelper.GetShowUpdatesOnStartup().ToString();
             Directory.Delete(folder, true);
+        }
+
+        // Item 2001, firmware 2.1 (localisation level 1): package 30 (group 1, Latin and à) for it, 31 (group 2) for en and de.
+        private const string LanguageRows =
+            "INSERT INTO en_firmware VALUES (20,2001,2,1,0,1),(21,2001,3,0,0,2);INSERT INTO as_firmware_package VALUES (20,30),(20,31),(21,32);" +
+            "INSERT INTO en_package VALUES (30,'GL1',1,0,4,1,40),(31,'GL2',1,0,0,2,41),(32,'GL3',1,0,0,3,41);" +
+            "INSERT INTO en_language VALUES ('it','Italiano',30,NULL),('en','English',31,NULL),('de','Deutsch',31,NULL);" +
+            "INSERT INTO as_language_package VALUES ('it',30,1,0),('en',31,1,0),('de',31,2,0);" +
+            "INSERT INTO en_unicode_set VALUES (40,'Latin');INSERT INTO en_unicode_range VALUES (50,'0020','007E'),(51,'\\u00E0','\\u00E0');" +
+            "INSERT INTO as_unicode_set_range VALUES (40,50),(40,51);INSERT INTO en_file VALUES (60,30,'it.loc',1,0,0,NULL);";
+
+        // The language packs of a device read from the localisation database, which is opened with the password that appParams.xml gives.
+        private static void ReadLanguagePacks(Dictionary<string, string> values)
+        {
+            Directory.CreateDirectory(AppFolderManager.LocalizationDbFolder);
+            string connection = "data source=" + Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName) + ";password=" + AppAttributes.DbLocPwd;
+            File.Delete(Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName));
+            using (var db = new System.Data.SQLite.SQLiteConnection(connection))
+            {
+                db.Open();
+                using (var command = new System.Data.SQLite.SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", "Catalogue.sql")) + LanguageRows, db))
+                    command.ExecuteNonQuery();
+            }
+            System.Data.SQLite.SQLiteConnection.ClearAllPools();
+            string error;
+            PlantDatabaseManager.DatabaseManager.GetInstance().SetConnection("Catalogue", connection, "EntitySpaces.SQLiteProvider", "DataProvider",
+                CalraVia.Data.DMController.DataMangerCtrl.SqlType.All, "esDefault", "1", out error);
+
+            LocalizerDbManager localizer = LocalizerDbManager.GetInstance();
+            DeviceAttributes device = AppAttributes.GetDeviceAttribute("2001_2_1");
+            values["languages"] = string.Join(",", localizer.GetPossibleLangsForDevice(device).Select(l => l.Code));
+            values["packages"] = string.Join(",", localizer.GetPackagesByLanguage(device, "de").Select(p => p.IdPackage));
+            values["monoLanguage"] = localizer.AskIsDeviceMonoLang(device) + " " + localizer.GetMonoLanguageDefaultPackage(device, "en").IdPackage;
+            values["packageId"] = localizer.GetLanguagePackageIdByGl(device, 1) + " " + localizer.GetLangPackGlByIdPackage(31) + " " + localizer.GetLanguagePackageIdByGl(device, 3);
+            values["regExpr"] = LocalizerDbManager.ConvertUniRangesToRegExpr(localizer.GetUnicodeSetByPackageId(30).UnicodeRanges);
+            values["files"] = string.Join(",", localizer.GetFilesByIdPackage(30).Select(f => f.FileName)) + " " + localizer.GetPossibleLangsByPackage(31).Count;
+
+            // the sdc's changeLocalizationEvent on a device of the plant: the package's file goes to the device's exchange folder
+            string packFolder = LocalizerDbManager.GetExtraFilesPathByPackId(2001, 2, 1, "30");
+            Directory.CreateDirectory(packFolder);
+            File.WriteAllText(Path.Combine(packFolder, "it.loc"), "pack 30");
+            PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
+            flow.NewPlant();
+            Guid guid = Guid.NewGuid();
+            flow.CreateDeviceDataFlowHelper(guid, "2001_2_1");
+            flow.SetCurrentGuid(guid);
+            var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
+            typeof(ModuleCreator).GetField("_multiProjectDataFlow", Any).SetValue(creator, flow);
+            typeof(ModuleCreator).GetMethod("ChangeLocalization", Any).Invoke(creator, new object[] { 30 });
+            values["localization"] = string.Join(" ", AppAttributes.LanguageGroup, AppAttributes.LanguagePackageId, AppAttributes.LangGroupVV, AppAttributes.LangGroupRR,
+                AppAttributes.LangGroupBB, AppAttributes.LanguageNum, AppAttributes.LocalizatorRegExps.Single());
+            string exchange = (string)typeof(DeviceDataFlowHelper).GetField("_exchangeFolder", Any).GetValue(flow.CurrentDeviceDataFlowHelper);
+            values["exchange"] = File.ReadAllText(Path.Combine(exchange, "it.loc"));
         }
 
         // The events that the Modbus plug-in (part 025) raises, each through its own raising method.
@@ -143,6 +198,21 @@ namespace CalraVia.GUIDirector.Tests
 
             Assert.Equal(new[] { "True", "True" }, new[] { values["finished"], values["checkUpdates"] });
             Assert.Contains("The update server could not be reached.", values["messages"]);
+        }
+
+        [Fact]
+        public void DeviceLanguagePacksAreReadFromTheLocalisationDatabase()
+        {
+            Dictionary<string, string> values = ControllerRun.Run("MultiDevice", "language");
+
+            Assert.Equal("it,en,de", values["languages"]);
+            Assert.Equal("31", values["packages"]);
+            Assert.Equal("True 31", values["monoLanguage"]);
+            Assert.Equal("30 2 -1", values["packageId"]);
+            Assert.Equal(@"[\u0020-\u007E \u00E0]", values["regExpr"]);
+            Assert.Equal("it.loc 2", values["files"]);
+            Assert.Equal(@"GL1 30 1 0 4 1 [\u0020-\u007E \u00E0]", values["localization"]);
+            Assert.Equal("pack 30", values["exchange"]);
         }
 
         // LockGui, UnlockGui and SetSelectedTabOnMenu reach WPF (cursors, the ribbon), closeSession the protocol manager: not here

@@ -265,7 +265,7 @@ namespace CalraVia.GUIDirector.DataFlow
         internal void SaveExtraToExchangeFolder(string xtrPath, string xtrFileName)
         {
             BTUtil.CreateFolder(_exchangeFolder);
-            File.Copy(xtrPath, Path.Combine(_exchangeFolder, xtrFileName), true);
+            File.Copy(Path.Combine(xtrPath, xtrFileName), Path.Combine(_exchangeFolder, xtrFileName), true);
         }
 
         internal void RemoveFilesFromExchangeFolder()
