@@ -94,7 +94,6 @@ namespace CalraVia.GUIDirector.Tests
             {
                 AppHelper.Controller.ExecuteUpdateCheck(action == "startup" || action == "dontAskAgain");
                 values["finished"] = finished.WaitOne(action == "dontAskAgain" ? 2000 : 10000).ToString();
-                Thread.Sleep(200);
             }
             values["downloaded"] = File.Exists(downloaded) ? File.ReadAllText(downloaded) : "";
             values["showOnStartup"] = IniHelper.GetShowUpdatesOnStartup().ToString();
