@@ -1,0 +1,229 @@
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.Runtime.Serialization;
+using System.Threading;
+using calravia.GUIMaster;
+using CalraVia.GUI.MenuManager;
+using CalraVia.GUI.Template.v2;
+using CalraVia.GUIDirector.DataFlow;
+using CalraVia.GUIDirector.Localization;
+using CalraVia.GUIDirector.Managers;
+using CalraVia.GUIDirector.Reflection;
+using CalraVia.GUIDirector.Utilities;
+using CalraVia.GUIMasterCommon;
+using Xunit;
+
+namespace CalraVia.GUIDirector.Tests
+{
+    /// <summary>
+    /// Starts a product and builds its AppController as AppHelper.InitManagers does, over a main window that stands
+    /// without its WPF controls (Mono has no WPF), in an application domain of its own; the stand-in message box
+    /// writes what it shows to the error output, which the run keeps.
+    /// </summary>
+    public class ControllerRun : MarshalByRefObject
+    {
+        const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
+
+        public static Dictionary<string, string> Run(string product, string action)
+        {
+            AppDomain domain = AppDomain.CreateDomain(product, null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                return ((ControllerRun)domain.CreateInstanceAndUnwrap(typeof(ControllerRun).Assembly.FullName, typeof(ControllerRun).FullName)).Start(product, action);
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+            }
+        }
+
+        public Dictionary<string, string> Start(string product, string action)
+        {
+            var messages = new StringWriter();
+            Console.SetError(TextWriter.Synchronized(messages));
+            AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product." + product + ".dll"));
+            AppHelper.InitApplication();
+            LogHelper.ActivateLogs(1);
+            Localize.InitResManager();
+            string data = AppFolderManager.AppDataFolder;
+            File.WriteAllText(Path.Combine(data, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
+            var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
+                AppAttributes.VisualMode, null, data, "GUIMaster.xml", new Dictionary<string, object>(), false);
+            Assembly module = typeof(GUIMasterManager).Assembly;
+            var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
+            typeof(WPFMainForm).GetField("_menuManager", Any).SetValue(form, BTMenuManager.GetInstance("en", new List<CultureInfo>(), new List<ViewItem>(), new List<GroupItem>()));
+            Type helper = module.GetType("calravia.GUIMaster.Utilities.AppHelper");
+            helper.GetProperty("AppMainForm", Any).SetValue(null, form);
+            object statusBar = Activator.CreateInstance(module.GetType("calravia.GUIMaster.Managers.StatusBarManager"), Any, null, new object[] { form }, null);
+            helper.GetProperty("Controller", Any).SetValue(null, module.GetType("calravia.GUIMaster.Managers.AppController").GetMethod("GetInstance", Any)
+                .Invoke(null, new[] { form, statusBar, AppAttributes.VisualMode, null, typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(guiMaster) }));
+            AppHelper.InitManagers((ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator)), guiMaster, PlantDataFlowHelper.GetInstance(), null);
+
+            var values = new Dictionary<string, string>();
+            if (action == "plugin")
+                RaisePlugInEvents(values);
+            else if (action == "language")
+                ReadLanguagePacks(values);
+            else
+                CheckUpdates(action, values);
+            values["messages"] = messages.ToString();
+            var enabled = (Dictionary<string, bool>)typeof(BTMenuManager).GetField("_enabled", Any).GetValue(typeof(WPFMainForm).GetField("_menuManager", Any).GetValue(form));
+            foreach (string key in new[] { "checkUpdates", "upload" })
+                values[key] = enabled.ContainsKey(key) ? enabled[key].ToString() : "";
+            return values;
+        }
+
+        // The server stand-in serves check.xml and the set-up file at the address that appParams.xml gives.
+        private static void CheckUpdates(string action, Dictionary<string, string> values)
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "updates" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            File.WriteAllText(Path.Combine(folder, "check.xml"), "<lastVersion><version>" + (action == "none" ? "1.0.0" : "9.1.2") + "</version><file>setup-9.1.2.zip</file></lastVersion>");
+            File.WriteAllText(Path.Combine(folder, "setup-9.1.2.zip"), "set-up");
+            string downloaded = Path.Combine(AppFolderManager.MyDocumentsFolder, "setup-9.1.2.zip");
+            File.Delete(downloaded);
+            IniHelper.SetShowUpdatesOnStartup(action != "dontAskAgain");
+            var finished = new AutoResetEvent(false);
+            typeof(CalraVia.UpdateChecker.HttpUpdateChecker).GetEvent("CheckUpdatesProcessFinished").AddEventHandler(
+                typeof(AppController).GetField("_updateChecker", Any).GetValue(AppHelper.Controller), new EventHandler((s, e) => finished.Set()));
+            using (action == "unreachable" ? null : new UpdateServer.UpdateServer(AppAttributes.UpdateServerPath, folder))
+            {
+                AppHelper.Controller.ExecuteUpdateCheck(action == "startup" || action == "dontAskAgain");
+                values["finished"] = finished.WaitOne(action == "dontAskAgain" ? 2000 : 10000).ToString();
+            }
+            values["downloaded"] = File.Exists(downloaded) ? File.ReadAllText(downloaded) : "";
+            values["showOnStartup"] = IniHelper.GetShowUpdatesOnStartup().ToString();
+            Directory.Delete(folder, true);
+        }
+
+        // Item 2001, firmware 2.1 (localisation level 1): package 30 (group 1, Latin and à) for it, 31 (group 2) for en and de.
+        private const string LanguageRows =
+            "INSERT INTO en_firmware VALUES (20,2001,2,1,0,1),(21,2001,3,0,0,2);INSERT INTO as_firmware_package VALUES (20,30),(20,31),(21,32);" +
+            "INSERT INTO en_package VALUES (30,'GL1',1,0,4,1,40),(31,'GL2',1,0,0,2,41),(32,'GL3',1,0,0,3,41);" +
+            "INSERT INTO en_language VALUES ('it','Italiano',30,NULL),('en','English',31,NULL),('de','Deutsch',31,NULL);" +
+            "INSERT INTO as_language_package VALUES ('it',30,1,0),('en',31,1,0),('de',31,2,0);" +
+            "INSERT INTO en_unicode_set VALUES (40,'Latin');INSERT INTO en_unicode_range VALUES (50,'0020','007E'),(51,'\\u00E0','\\u00E0');" +
+            "INSERT INTO as_unicode_set_range VALUES (40,50),(40,51);INSERT INTO en_file VALUES (60,30,'it.loc',1,0,0,NULL);";
+
+        // The language packs of a device read from the localisation database, which is opened with the password that appParams.xml gives.
+        private static void ReadLanguagePacks(Dictionary<string, string> values)
+        {
+            Directory.CreateDirectory(AppFolderManager.LocalizationDbFolder);
+            string connection = "data source=" + Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName) + ";password=" + AppAttributes.DbLocPwd;
+            File.Delete(Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName));
+            using (var db = new System.Data.SQLite.SQLiteConnection(connection))
+            {
+                db.Open();
+                using (var command = new System.Data.SQLite.SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", "Catalogue.sql")) + LanguageRows, db))
+                    command.ExecuteNonQuery();
+            }
+            System.Data.SQLite.SQLiteConnection.ClearAllPools();
+            string error;
+            PlantDatabaseManager.DatabaseManager.GetInstance().SetConnection("Catalogue", connection, "EntitySpaces.SQLiteProvider", "DataProvider",
+                CalraVia.Data.DMController.DataMangerCtrl.SqlType.All, "esDefault", "1", out error);
+
+            LocalizerDbManager localizer = LocalizerDbManager.GetInstance();
+            DeviceAttributes device = AppAttributes.GetDeviceAttribute("2001_2_1");
+            values["languages"] = string.Join(",", localizer.GetPossibleLangsForDevice(device).Select(l => l.Code));
+            values["packages"] = string.Join(",", localizer.GetPackagesByLanguage(device, "de").Select(p => p.IdPackage));
+            values["monoLanguage"] = localizer.AskIsDeviceMonoLang(device) + " " + localizer.GetMonoLanguageDefaultPackage(device, "en").IdPackage;
+            values["packageId"] = localizer.GetLanguagePackageIdByGl(device, 1) + " " + localizer.GetLangPackGlByIdPackage(31) + " " + localizer.GetLanguagePackageIdByGl(device, 3);
+            values["regExpr"] = LocalizerDbManager.ConvertUniRangesToRegExpr(localizer.GetUnicodeSetByPackageId(30).UnicodeRanges);
+            values["files"] = string.Join(",", localizer.GetFilesByIdPackage(30).Select(f => f.FileName)) + " " + localizer.GetPossibleLangsByPackage(31).Count;
+
+            // the sdc's changeLocalizationEvent on a device of the plant: the package's file goes to the device's exchange folder
+            string packFolder = LocalizerDbManager.GetExtraFilesPathByPackId(2001, 2, 1, "30");
+            Directory.CreateDirectory(packFolder);
+            File.WriteAllText(Path.Combine(packFolder, "it.loc"), "pack 30");
+            PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
+            flow.NewPlant();
+            Guid guid = Guid.NewGuid();
+            flow.CreateDeviceDataFlowHelper(guid, "2001_2_1");
+            flow.SetCurrentGuid(guid);
+            var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
+            typeof(ModuleCreator).GetField("_multiProjectDataFlow", Any).SetValue(creator, flow);
+            typeof(ModuleCreator).GetMethod("ChangeLocalization", Any).Invoke(creator, new object[] { 30 });
+            values["localization"] = string.Join(" ", AppAttributes.LanguageGroup, AppAttributes.LanguagePackageId, AppAttributes.LangGroupVV, AppAttributes.LangGroupRR,
+                AppAttributes.LangGroupBB, AppAttributes.LanguageNum, AppAttributes.LocalizatorRegExps.Single());
+            string exchange = (string)typeof(DeviceDataFlowHelper).GetField("_exchangeFolder", Any).GetValue(flow.CurrentDeviceDataFlowHelper);
+            values["exchange"] = File.ReadAllText(Path.Combine(exchange, "it.loc"));
+        }
+
+        // The events that the Modbus plug-in (part 025) raises, each through its own raising method.
+        private static void RaisePlugInEvents(Dictionary<string, string> values)
+        {
+            string logFolder = AppFolderManager.GetFolder(FolderTypes.LogFolder);
+            foreach (string file in Directory.GetFiles(logFolder))
+                File.Delete(file);
+            object plugIn = SpecificBehaviorsManager.GetInstance().GetFirstSpecificBehavior();
+            Action<string, object[]> raise = (name, args) => plugIn.GetType().GetMethod(name, Any).Invoke(plugIn, args);
+            raise("RaiseSetInitLibrary", new object[] { 3 });
+            raise("RaiseEnableMenuItemsEvent", new object[] { new List<string> { "upload" }, false });
+            raise("RaiseShowMenuItemsEvent", new object[] { new List<string> { "upload" }, true });
+            raise("RaiseStartProgressBarWaitEvent", null);
+            raise("RaiseStopProgressBarWaitEvent", null);
+            raise("RaiseStopPollingEvent", null);
+            raise("RaiseStopUpdatedOnSdc", null);
+            values["initLibrary"] = AppAttributes.InitLibrary.ToString();
+            values["log"] = string.Join("\n", Directory.GetFiles(logFolder).Select(File.ReadAllText));
+        }
+    }
+
+    public class UpdateAndPlugInTests
+    {
+        [Fact]
+        public void UpdateCheckDownloadsANewerVersionFindsNoneOrKeepsDontAskAgain()
+        {
+            Dictionary<string, string> newer = ControllerRun.Run("MonoDevice", "startup");
+            Dictionary<string, string> none = ControllerRun.Run("MonoDevice", "none");
+            Dictionary<string, string> notAsked = ControllerRun.Run("MonoDevice", "dontAskAgain");
+
+            Assert.Equal(new[] { "True", "set-up", "True", "True" }, new[] { newer["finished"], newer["downloaded"], newer["showOnStartup"], newer["checkUpdates"] });
+            Assert.Contains("The version 9.1.2 of Modbus_Configurator is available. Download it?", newer["messages"]);
+            Assert.Contains("[ ] Don't ask again", newer["messages"]);
+            Assert.Equal(new[] { "True", "" }, new[] { none["finished"], none["downloaded"] });
+            Assert.Contains("No newer version", none["messages"]);
+            Assert.Equal(new[] { "False", "", "False" }, new[] { notAsked["finished"], notAsked["downloaded"], notAsked["showOnStartup"] });
+        }
+
+        [Fact]
+        public void UnreachableUpdateServerIsReportedAndTheProgramGoesOn()
+        {
+            Dictionary<string, string> values = ControllerRun.Run("MonoDevice", "unreachable");
+
+            Assert.Equal(new[] { "True", "True" }, new[] { values["finished"], values["checkUpdates"] });
+            Assert.Contains("The update server could not be reached.", values["messages"]);
+        }
+
+        [Fact]
+        public void DeviceLanguagePacksAreReadFromTheLocalisationDatabase()
+        {
+            Dictionary<string, string> values = ControllerRun.Run("MultiDevice", "language");
+
+            Assert.Equal("it,en,de", values["languages"]);
+            Assert.Equal("31", values["packages"]);
+            Assert.Equal("True 31", values["monoLanguage"]);
+            Assert.Equal("30 2 -1", values["packageId"]);
+            Assert.Equal(@"[\u0020-\u007E \u00E0]", values["regExpr"]);
+            Assert.Equal("it.loc 2", values["files"]);
+            Assert.Equal(@"GL1 30 1 0 4 1 [\u0020-\u007E \u00E0]", values["localization"]);
+            Assert.Equal("pack 30", values["exchange"]);
+        }
+
+        // LockGui, UnlockGui and SetSelectedTabOnMenu reach WPF (cursors, the ribbon), closeSession the protocol manager: not here
+        [Fact]
+        public void EachEventOfThePlugInReachesTheControllersHandler()
+        {
+            Dictionary<string, string> values = ControllerRun.Run("MonoDevice", "plugin");
+
+            Assert.Equal(new[] { "3", "False" }, new[] { values["initLibrary"], values["upload"] });
+            foreach (string key in new[] { "setInitLibrary", "enableMenuItems", "showMenuItems", "StartProgressBarWait", "StopProgressBarWait", "StopPolling", "StopUpdatedOnSdc" })
+                Assert.Contains(key + " event raised by", values["log"]);
+            Assert.DoesNotContain("unable to manage the event", values["log"]);
+        }
+    }
+}
