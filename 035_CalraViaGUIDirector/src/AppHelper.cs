@@ -1,10 +1,12 @@
 using System;
 using System.IO;
 using CalraVia.Core.Utils;
+using CalraVia.Data.DMController;
 using CalraVia.GUIDirector.DataFlow;
 using CalraVia.GUIDirector.Managers;
 using CalraVia.GUIDirector.Utilities;
 using CalraVia.GUIMasterCommon;
+using CalraVia.PlantDatabaseManager;
 using calravia.GUIMaster;
 
 namespace CalraVia.GUIDirector
@@ -48,9 +50,16 @@ namespace CalraVia.GUIDirector
             CultureHelper.InitCultureDictionary(AppParamsHelper.GetApplicationLanguages());
         }
 
-        /// <summary>Makes the application controller over the modules that ModuleCreator made.</summary>
+        /// <summary>
+        /// Makes the application controller over the modules that ModuleCreator made. A product without appParams/db
+        /// (which ModuleCreator.ConnectDB leaves alone) reads its devices and their language packs on the localisation database that appParams names.
+        /// </summary>
         internal static void InitManagers(ModuleCreator moduleCreator, GUIMasterManager guiMaster, IPlantDataFlowHelper dataFlow, SVM.SVM svm)
         {
+            string error;
+            if (!AppAttributes.IsDbBasedApplication)
+                DatabaseManager.GetInstance().SetConnection(AppAttributes.LocDbName, "data source=" + Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName)
+                    + ";password=" + AppAttributes.DbLocPwd, "EntitySpaces.SQLiteProvider", "DataProvider", DataMangerCtrl.SqlType.All, "esDefault", "1", out error);
             Controller = AppController.GetInstance(moduleCreator, guiMaster, dataFlow, svm);
         }
     }

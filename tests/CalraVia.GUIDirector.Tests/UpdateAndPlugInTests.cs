@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.Serialization;
+using System.Text.RegularExpressions;
 using System.Threading;
 using calravia.GUIMaster;
 using CalraVia.GUI.MenuManager;
@@ -109,7 +110,8 @@ namespace CalraVia.GUIDirector.Tests
             "INSERT INTO en_unicode_set VALUES (40,'Latin');INSERT INTO en_unicode_range VALUES (50,'0020','007E'),(51,'\\u00E0','\\u00E0');" +
             "INSERT INTO as_unicode_set_range VALUES (40,50),(40,51);INSERT INTO en_file VALUES (60,30,'it.loc',1,0,0,NULL);";
 
-        // The language packs of a device read from the localisation database, which is opened with the password that appParams.xml gives.
+        // The language packs of a device read from the localisation database, which the program's start (AppHelper.InitManagers)
+        // connects with the name and password that appParams.xml gives; the product's set-up would place the database.
         private static void ReadLanguagePacks(Dictionary<string, string> values)
         {
             Directory.CreateDirectory(AppFolderManager.LocalizationDbFolder);
@@ -122,9 +124,6 @@ namespace CalraVia.GUIDirector.Tests
                     command.ExecuteNonQuery();
             }
             System.Data.SQLite.SQLiteConnection.ClearAllPools();
-            string error;
-            PlantDatabaseManager.DatabaseManager.GetInstance().SetConnection("Catalogue", connection, "EntitySpaces.SQLiteProvider", "DataProvider",
-                CalraVia.Data.DMController.DataMangerCtrl.SqlType.All, "esDefault", "1", out error);
 
             LocalizerDbManager localizer = LocalizerDbManager.GetInstance();
             DeviceAttributes device = AppAttributes.GetDeviceAttribute("2001_2_1");
@@ -160,7 +159,7 @@ namespace CalraVia.GUIDirector.Tests
             foreach (string file in Directory.GetFiles(logFolder))
                 File.Delete(file);
             object plugIn = SpecificBehaviorsManager.GetInstance().GetFirstSpecificBehavior();
-            Action<string, object[]> raise = (name, args) => plugIn.GetType().GetMethod(name, Any).Invoke(plugIn, args);
+            Func<string, object[], object> raise = (name, args) => plugIn.GetType().GetMethod(name, Any).Invoke(plugIn, args);
             raise("RaiseSetInitLibrary", new object[] { 3 });
             raise("RaiseEnableMenuItemsEvent", new object[] { new List<string> { "upload" }, false });
             raise("RaiseShowMenuItemsEvent", new object[] { new List<string> { "upload" }, true });
@@ -168,6 +167,23 @@ namespace CalraVia.GUIDirector.Tests
             raise("RaiseStopProgressBarWaitEvent", null);
             raise("RaiseStopPollingEvent", null);
             raise("RaiseStopUpdatedOnSdc", null);
+            raise("RaiseSetSelectedTabOnMenu", new object[] { "tools" });
+            raise("LockGui", null);
+            raise("UnlockGui", null);
+            raise("CloseSession", null);
+            // the plug-in's question (ShowMessage), answered No in its message box
+            var timer = new System.Windows.Forms.Timer { Interval = 50 };
+            timer.Tick += (s, e) =>
+            {
+                var box = System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>().FirstOrDefault(f => f.Modal);
+                if (box == null) return;
+                timer.Stop();
+                values["box"] = box.Text;
+                box.DialogResult = System.Windows.Forms.DialogResult.No;
+            };
+            timer.Start();
+            values["answer"] = raise("RaiseAskQuestion", new object[] { "Keep the device's settings?", false, 4, 3 }) + " " + values["box"];
+            raise("RaiseCloseApplication", null);
             values["initLibrary"] = AppAttributes.InitLibrary.ToString();
             values["log"] = string.Join("\n", Directory.GetFiles(logFolder).Select(File.ReadAllText));
         }
@@ -214,16 +230,19 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("pack 30", values["exchange"]);
         }
 
-        // LockGui, UnlockGui and SetSelectedTabOnMenu reach WPF (cursors, the ribbon), closeSession the protocol manager: not here
         [Fact]
         public void EachEventOfThePlugInReachesTheControllersHandler()
         {
             Dictionary<string, string> values = ControllerRun.Run("MonoDevice", "plugin");
 
-            Assert.Equal(new[] { "3", "False" }, new[] { values["initLibrary"], values["upload"] });
-            foreach (string key in new[] { "setInitLibrary", "enableMenuItems", "showMenuItems", "StartProgressBarWait", "StopProgressBarWait", "StopPolling", "StopUpdatedOnSdc" })
+            Assert.Equal(new[] { "3", "False", "False Modbus_Configurator" }, new[] { values["initLibrary"], values["upload"], values["answer"] });
+            foreach (string key in new[] { "setInitLibrary", "enableMenuItems", "showMenuItems", "StartProgressBarWait", "StopProgressBarWait", "StopPolling", "StopUpdatedOnSdc",
+                "SetSelectedTabOnMenu", "LockGui", "UnlockGui", "closeSession", "ShowMessage", "CloseApplication" })
                 Assert.Contains(key + " event raised by", values["log"]);
-            Assert.DoesNotContain("unable to manage the event", values["log"]);
+            // these reach the handler and stop at WPF, which Mono lacks: the ribbon's tabs, the window's docking control
+            // and cursor, the WPF Application that CloseApplication shuts down; the others run through
+            Assert.Equal(new[] { "SetSelectedTabOnMenu", "LockGui", "UnlockGui", "CloseApplication" },
+                Regex.Matches(values["log"], "unable to manage the event (\\w+)").Cast<Match>().Select(m => m.Groups[1].Value));
         }
     }
 }
