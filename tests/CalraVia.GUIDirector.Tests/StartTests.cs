@@ -72,6 +72,19 @@ namespace CalraVia.GUIDirector.Tests
                 case "validate":
                     Validate(values);
                     break;
+                case "modules":
+                    // the product with a database: ModuleCreator's connection step alone, as the rest of its start sets the main window's width
+                    if (product == "NoDeviceDef")
+                        typeof(ModuleCreator).GetMethod("ConnectDB", Any).Invoke(FormatterServices.GetUninitializedObject(typeof(ModuleCreator)), new object[1]);
+                    else
+                    {
+                        ModuleCreator creator = ModuleCreator.GetInstance();
+                        values["modules"] = string.Join(" ", Array.ConvertAll(new[] { "_multiProjectDataFlow", "_guiMasterModule" },
+                            field => typeof(ModuleCreator).GetField(field, Any).GetValue(creator).GetType().Name));
+                    }
+                    var database = (PlantDatabaseManager.DatabaseManager)typeof(PlantDatabaseManager.DatabaseManager).GetField("_instance", Any).GetValue(null);
+                    values["database"] = database == null ? "none" : database.ConnectorInterface.DBPathMHCatalogue;
+                    break;
                 case "plugin":
                     SpecificBehaviorsManager manager = SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
                     values["plugin"] = manager.GetFirstSpecificBehavior().GetType().FullName;
@@ -216,6 +229,16 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("New plant", values["en"]);
             Assert.Equal("False en", values["xx"]);
             Assert.Equal("True it Nuovo impianto", values["it"]);
+        }
+
+        [Fact]
+        public void ProductWithoutDbMakesItsModulesWithoutOpeningADatabaseAndOneWithDbOpensItsCatalogue()
+        {
+            Dictionary<string, string> values = ProductStart.Run("MonoDevice", "modules");
+
+            Assert.Equal("none", values["database"]);
+            Assert.Equal("PlantDataFlowHelper GUIMasterManager", values["modules"]);
+            Assert.EndsWith("catalogue.db", ProductStart.Run("NoDeviceDef", "modules")["database"]);
         }
 
         [Fact]
