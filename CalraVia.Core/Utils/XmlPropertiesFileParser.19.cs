@@ -39,13 +39,6 @@ namespace CalraVia.Core.Utils
             }
         }
 
-        /// <summary>Forgets the parsers read so far, so that the next request reads the file again.</summary>
-        public static void ReleaseInstances()
-        {
-            lock (_lock)
-                _instances.Clear();
-        }
-
         public bool ExistNode(string xPath)
         {
             return XmlDocument.SelectSingleNode(xPath) != null;
