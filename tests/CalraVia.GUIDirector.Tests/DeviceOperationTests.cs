@@ -225,7 +225,7 @@ namespace CalraVia.GUIDirector.Tests
         private const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance;
 
         /// <summary>Runs the operation while a user goes through the steps of its modal dialog.</summary>
-        private static void Dialog<TForm>(Action operation, params Func<TForm, bool>[] script) where TForm : Form
+        internal static void Dialog<TForm>(Action operation, params Func<TForm, bool>[] script) where TForm : Form
         {
             int next = 0;
             DateTime deadline = DateTime.Now.AddSeconds(15);
@@ -247,7 +247,7 @@ namespace CalraVia.GUIDirector.Tests
                 throw new Exception(typeof(TForm).Name + " stopped at step " + next);
         }
 
-        private static bool Click(Control form, string text)
+        internal static bool Click(Control form, string text)
         {
             Button button = Find<Button>(form, b => b.Text == text && b.Enabled);
             if (button != null)
@@ -255,7 +255,7 @@ namespace CalraVia.GUIDirector.Tests
             return button != null;
         }
 
-        private static T Find<T>(Control parent, Func<T, bool> match) where T : Control
+        internal static T Find<T>(Control parent, Func<T, bool> match) where T : Control
         {
             foreach (Control c in parent.Controls)
             {
