@@ -89,8 +89,8 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
         }
 
         /// <summary>
-        /// Packs the device's project for a download into the folder; the caller sends it in place of the
-        /// configuration extra.
+        /// Packs the device's project, converted by the device's rules for a download (prj2conf), into the folder; the
+        /// caller sends it in place of the configuration extra.
         /// </summary>
         internal virtual void ExecPrjConversionForDownload(DeviceDataFlowHelper deviceDataFlowHelper, string tmpFolder,
             out BTFileInfo projectFileInfo)
@@ -98,7 +98,9 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
             string projectFolder = Path.Combine(tmpFolder, deviceDataFlowHelper.GetGuid().ToString());
             string projectExtraFolder = Path.Combine(projectFolder, deviceDataFlowHelper.GetProjectExtraDir);
             BTUtil.CreateFolder(projectExtraFolder);
-            deviceDataFlowHelper.GetProjectXml().Save(Path.Combine(projectExtraFolder, "project.xml"));
+            XmlDocument conf;
+            ConversionsRunner.ExecXmlConversion(DeviceAttributes, ConversionsRunner.ConversionType.Download, deviceDataFlowHelper.GetProjectXml(), out conf);
+            conf.Save(Path.Combine(projectExtraFolder, "project.xml"));
             ExtraFileManager.BuildExtraFile(projectExtraFolder, projectFolder, AppAttributes.ExtraPassword, deviceDataFlowHelper.GetProjectExtraDir);
             projectFileInfo = new BTFileInfo(Path.Combine(projectFolder, deviceDataFlowHelper.GetProjectExtraDir + "." + AppAttributes.Extension),
                 AppAttributes.ExtraPassword);

@@ -1,0 +1,141 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using System.Xml;
+using CalraVia.Core;
+using CalraVia.Core.FileManagement;
+using CalraVia.GUIDirector.DataFlow;
+using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
+using CalraVia.GUIDirector.Protocol;
+using CalraVia.GUIDirector.Utilities;
+using CalraVia.GUIMasterCommon;
+using CalraVia.PlantDatabaseManager;
+using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
+using CalraVia.Protocol.ProtocolManager.GUI.Steps;
+using CalraVia.Protocol.ProtocolManager.GUI.UI;
+using Xunit;
+
+namespace CalraVia.GUIDirector.Tests
+{
+    /// <summary>Operations on the Pelsario panel of the multi-device product, each in an application domain of its own.</summary>
+    public class PelsarioPanelRun : MarshalByRefObject
+    {
+        /// <summary>
+        /// Reads the device information as AppController.RequestDeviceInfo hands it to ProtocolHelperMultiConfigurator in a
+        /// mono-device configurator of the panel (no product ships one); the user picks the serial port where the device
+        /// is and ends the transfer with OK. Gives the wizard's result and its list of messages.
+        /// </summary>
+        public string Read(string port)
+        {
+            AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
+            AppHelper.InitApplication();
+            AppAttributes.ApplicationType = AppType.MonoConfigurator;
+            string providers = Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.ProtocolManagerConfPath);
+            Directory.CreateDirectory(Path.GetDirectoryName(providers));
+            File.WriteAllText(providers, "<components><component id='1' name='PelsarioProtocol'><namespace>CalraVia.Protocol.ProtocolManager.Providers.Pelsario</namespace>" +
+                "<path>CalraVia.Protocol.ProtocolManager.Providers.Pelsario.dll</path></component></components>");
+            ProtocolHelperMultiConfigurator helper = ProtocolHelperMultiConfigurator.GetInstance();
+            helper.InitializeMultiDeviceInfo(new List<Device> { new Device(Guid.NewGuid()) }, OperationType.OP_DEVINFO, AppAttributes.FirstDeviceAttributes, null);
+            bool completed = false;
+            string text = null;
+            DeviceOperationRun.Dialog<MainForm>(() => helper.RequestDeviceInfos(null, out completed),
+                f => DeviceOperationRun.Find<StepCommunicationType>(f, s => s.Visible) != null,
+                f => { DeviceOperationRun.Find<RadioButton>(f, r => r.Text == "Serial port").Checked = true; return DeviceOperationRun.Click(f, "Next >"); },
+                f => DeviceOperationRun.Find<StepSerialPort>(f, s => s.Visible) != null,
+                f => { DeviceOperationRun.Find<ComboBox>(f, c => c.Visible).Text = port; return DeviceOperationRun.Click(f, "Next >"); },
+                f => DeviceOperationRun.Find<StepDataTransfer>(f, s => s.Visible) != null,
+                f =>
+                {
+                    text = string.Join("|", DeviceOperationRun.Find<PrpProtocolOperations>(f, g => true).Operations.Select(o => o.Text));
+                    return DeviceOperationRun.Click(f, "OK");
+                });
+            ProtocolHelperMultiConfigurator.ReleaseInstance();
+            return completed + " " + text;
+        }
+
+        /// <summary>
+        /// What AppController.DownloadConfiguration hands to the protocol manager for the panel of a plant, whose product
+        /// has no plug-in for it: the files of the download and the configuration in the first, read back.
+        /// </summary>
+        public string PrepareDownload()
+        {
+            AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
+            AppHelper.InitApplication();
+            PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
+            flow.NewPlant();
+            Guid guid = Guid.NewGuid();
+            flow.CreateDeviceDataFlowHelper(guid, "2001_2_1");
+            var project = new XmlDocument();
+            project.LoadXml("<configurator><device>2001</device></configurator>");
+            flow.GetDeviceDataFlowHelper(guid).SetProjectXml(project);
+            string logo = Path.Combine(flow.GetDeviceDataFlowHelper(guid).GetWorkingFolder, "5");
+            Directory.CreateDirectory(logo);
+            File.WriteAllText(Path.Combine(logo, "logo.txt"), "logo");
+            // the device's rules for a download, which the product's set-up places in the device's folder
+            Directory.CreateDirectory(AppAttributes.FirstDeviceAttributes.DeviceFolder);
+            File.WriteAllText(Path.Combine(AppAttributes.FirstDeviceAttributes.DeviceFolder, "prj2conf.xml"),
+                "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:template match='/configurator'><conf><xsl:copy-of select='device'/></conf></xsl:template></xsl:stylesheet>");
+            var devices = new List<Device> { new Device(guid) };
+            string folder = AppFolderManager.CreateMyTempFolderName();
+            Directory.CreateDirectory(folder);
+            ProtocolHelperMultiConfigurator helper = ProtocolHelperMultiConfigurator.GetInstance();
+            Dictionary<Guid, BTFileInfo> projects;
+            helper.SetupExtraForDownloadOperation(devices, flow, folder, out projects);
+            helper.InitializeMultiDeviceInfoForDownload(devices, projects, flow);
+            var download = (FileBasedOperationInfo)helper.MultiDeviceInfo.DeviceInfos[0].Operations[0];
+            string content = AppFolderManager.CreateMyTempFolderName();
+            Directory.CreateDirectory(content);
+            ExtraFileManager.GetExtraContent(download.FileListTx[0], content, AppAttributes.ExtraPassword);
+            project.Load(Path.Combine(content, "project.xml"));
+            return download.OpCode + " " + string.Join(",", download.FileListTx.Select(f => f.ExtraXmlInfo.Dir + " " + Path.GetFileName(f.FullPath)))
+                + " " + project.DocumentElement.OuterXml;
+        }
+    }
+
+    public class PelsarioPanelTests
+    {
+        [Fact]
+        public void DownloadSendsTheProjectAsTheConfigurationExtraBeforeTheDeviceExtras()
+        {
+            AppDomain domain = AppDomain.CreateDomain("download", null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                Assert.Equal("OP_DOWNLOAD 0 0.xtz,5 5.xtz <conf><device>2001</device></conf>", ((PelsarioPanelRun)domain.CreateInstanceAndUnwrap(typeof(PelsarioPanelRun).Assembly.FullName, typeof(PelsarioPanelRun).FullName)).PrepareDownload());
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+            }
+        }
+
+        [Fact]
+        public void ReadDeviceInformationOfAPelsarioDeviceOnItsSerialPort()
+        {
+            string host = Path.Combine(Path.GetTempPath(), "pelsario-info-host-" + Process.GetCurrentProcess().Id);
+            string devicePort = Path.Combine(Path.GetTempPath(), "pelsario-info-device-" + Process.GetCurrentProcess().Id);
+            Process socat = Process.Start(new ProcessStartInfo("socat", string.Format("pty,raw,echo=0,vmin=0,vtime=1,link={0} pty,raw,echo=0,vmin=0,vtime=1,link={1}", host, devicePort)) { UseShellExecute = false });
+            for (int i = 0; i < 50 && !(File.Exists(host) && File.Exists(devicePort)); i++)
+                Thread.Sleep(100);
+            var device = new PelsarioDevice.PelsarioDevice();
+            AppDomain domain = AppDomain.CreateDomain("device information", null, AppDomain.CurrentDomain.SetupInformation);
+            try
+            {
+                device.Start(devicePort);
+                string result = ((PelsarioPanelRun)domain.CreateInstanceAndUnwrap(typeof(PelsarioPanelRun).Assembly.FullName, typeof(PelsarioPanelRun).FullName)).Read(host);
+
+                Assert.Equal("True Read device information...|Object model 300, firmware 2.1.7, hardware 1.0.3, state 1, buffer 64 bytes|Operation completed", result);
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+                device.Stop();
+                socat.Kill();
+                socat.WaitForExit();
+            }
+        }
+    }
+}
