@@ -27,7 +27,7 @@ namespace CalraVia.GUIDirector.Tests
         /// <summary>
         /// Reads the device information as AppController.RequestDeviceInfo hands it to ProtocolHelperMultiConfigurator in a
         /// mono-device configurator of the panel (no product ships one); the user picks the serial port where the device
-        /// is and ends the transfer with OK. Gives the wizard's result and its list of messages.
+        /// is and ends the transfer with OK, or with Cancel after an error. Gives the wizard's result and its list of messages.
         /// </summary>
         public string Read(string port)
         {
@@ -50,8 +50,9 @@ namespace CalraVia.GUIDirector.Tests
                 f => DeviceOperationRun.Find<StepDataTransfer>(f, s => s.Visible) != null,
                 f =>
                 {
-                    text = string.Join("|", DeviceOperationRun.Find<PrpProtocolOperations>(f, g => true).Operations.Select(o => o.Text));
-                    return DeviceOperationRun.Click(f, "OK");
+                    IList<PrpProtocolOperations.PrpOperation> operations = DeviceOperationRun.Find<PrpProtocolOperations>(f, g => true).Operations;
+                    text = string.Join("|", operations.Select(o => o.Text));
+                    return DeviceOperationRun.Click(f, operations.Any(o => o.Icon == PrpProtocolOperations.PrpIcon.Error) ? "Cancel" : "OK");
                 });
             ProtocolHelperMultiConfigurator.ReleaseInstance();
             return completed + " " + text;
@@ -98,13 +99,12 @@ namespace CalraVia.GUIDirector.Tests
 
     public class PelsarioPanelTests
     {
-        [Fact]
-        public void DownloadSendsTheProjectAsTheConfigurationExtraBeforeTheDeviceExtras()
+        private static string Run(Func<PelsarioPanelRun, string> operation)
         {
-            AppDomain domain = AppDomain.CreateDomain("download", null, AppDomain.CurrentDomain.SetupInformation);
+            AppDomain domain = AppDomain.CreateDomain("Pelsario panel", null, AppDomain.CurrentDomain.SetupInformation);
             try
             {
-                Assert.Equal("OP_DOWNLOAD 0 0.xtz,5 5.xtz <conf><device>2001</device></conf>", ((PelsarioPanelRun)domain.CreateInstanceAndUnwrap(typeof(PelsarioPanelRun).Assembly.FullName, typeof(PelsarioPanelRun).FullName)).PrepareDownload());
+                return operation((PelsarioPanelRun)domain.CreateInstanceAndUnwrap(typeof(PelsarioPanelRun).Assembly.FullName, typeof(PelsarioPanelRun).FullName));
             }
             finally
             {
@@ -113,7 +113,13 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
-        public void ReadDeviceInformationOfAPelsarioDeviceOnItsSerialPort()
+        public void DownloadSendsTheProjectAsTheConfigurationExtraBeforeTheDeviceExtras()
+        {
+            Assert.Equal("OP_DOWNLOAD 0 0.xtz,5 5.xtz <conf><device>2001</device></conf>", Run(r => r.PrepareDownload()));
+        }
+
+        [Fact]
+        public void ReadDeviceInformationOfAPelsarioDeviceOnItsSerialPortThenOfADeviceThatDoesNotAnswer()
         {
             string host = Path.Combine(Path.GetTempPath(), "pelsario-info-host-" + Process.GetCurrentProcess().Id);
             string devicePort = Path.Combine(Path.GetTempPath(), "pelsario-info-device-" + Process.GetCurrentProcess().Id);
@@ -121,17 +127,15 @@ namespace CalraVia.GUIDirector.Tests
             for (int i = 0; i < 50 && !(File.Exists(host) && File.Exists(devicePort)); i++)
                 Thread.Sleep(100);
             var device = new PelsarioDevice.PelsarioDevice();
-            AppDomain domain = AppDomain.CreateDomain("device information", null, AppDomain.CurrentDomain.SetupInformation);
             try
             {
                 device.Start(devicePort);
-                string result = ((PelsarioPanelRun)domain.CreateInstanceAndUnwrap(typeof(PelsarioPanelRun).Assembly.FullName, typeof(PelsarioPanelRun).FullName)).Read(host);
-
-                Assert.Equal("True Read device information...|Object model 300, firmware 2.1.7, hardware 1.0.3, state 1, buffer 64 bytes|Operation completed", result);
+                Assert.Equal("True Read device information...|Object model 300, firmware 2.1.7, hardware 1.0.3, state 1, buffer 64 bytes|Operation completed", Run(r => r.Read(host)));
+                device.Responding = false;
+                Assert.Equal("False Read device information...|The device does not answer: GenericError RXTimeout", Run(r => r.Read(host)));
             }
             finally
             {
-                AppDomain.Unload(domain);
                 device.Stop();
                 socat.Kill();
                 socat.WaitForExit();
