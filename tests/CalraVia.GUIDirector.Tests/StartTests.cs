@@ -1,4 +1,5 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.IO;
 using CalraVia.Core;
@@ -78,9 +79,15 @@ namespace CalraVia.GUIDirector.Tests
                         typeof(ModuleCreator).GetMethod("ConnectDB", Any).Invoke(FormatterServices.GetUninitializedObject(typeof(ModuleCreator)), new object[1]);
                     else
                     {
+                        InstallShippedData(product);
+                        Thread.CurrentThread.CurrentUICulture = new System.Globalization.CultureInfo("en"); // the system's language, that GUIMaster takes
                         ModuleCreator creator = ModuleCreator.GetInstance();
-                        values["modules"] = string.Join(" ", Array.ConvertAll(new[] { "_multiProjectDataFlow", "_guiMasterModule" },
-                            field => typeof(ModuleCreator).GetField(field, Any).GetValue(creator).GetType().Name));
+                        values["modules"] = string.Join(" ", Array.ConvertAll(new[] { "_multiProjectDataFlow", "_guiMasterModule", "_svmModule" },
+                            field => typeof(ModuleCreator).GetField(field, Any).GetValue(creator)?.GetType().Name ?? "none"));
+                        // the panes of GUIMaster.xml, listed once the start has found those that it requires
+                        var panes = (IList)typeof(GUIMasterManager).GetField("_guiMasterControlModels", Any).GetValue(typeof(ModuleCreator).GetField("_guiMasterModule", Any).GetValue(creator));
+                        foreach (object pane in panes)
+                            values["modules"] += " " + pane.GetType().GetProperty("Name", Any).GetValue(pane);
                     }
                     var database = (PlantDatabaseManager.DatabaseManager)typeof(PlantDatabaseManager.DatabaseManager).GetField("_instance", Any).GetValue(null);
                     values["database"] = database == null ? "none" : database.ConnectorInterface.DBPathMHCatalogue;
@@ -94,21 +101,32 @@ namespace CalraVia.GUIDirector.Tests
             return values;
         }
 
+        // What a product's set-up does: the data files that the start reads from the data folder are those that ship in the product's folder beside the program.
+        private static void InstallShippedData(string product)
+        {
+            string data = AppFolderManager.AppDataFolder;
+            var read = new List<string>(AppAttributes.GetDeviceTypeRules().Values) { AppAttributes.GuiMasterXmlFileName, AppAttributes.PlantRulesXml, AppAttributes.MultiProjectValidationXml };
+            foreach (string file in read)
+                if (file != null && File.Exists(Path.Combine(data, file)))
+                    File.Delete(Path.Combine(data, file));
+            string shipped = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, product);
+            foreach (string file in Directory.GetFiles(shipped, "*", SearchOption.AllDirectories))
+            {
+                string target = Path.Combine(data, file.Substring(shipped.Length + 1));
+                Directory.CreateDirectory(Path.GetDirectoryName(target));
+                File.Copy(file, target, true);
+            }
+        }
+
         const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
 
-        // ModuleCreator's SVM from the product's rules and AppHelper.InitManagers' controller, with the main window standing
-        // without its WPF controls (Mono has no WPF): an empty pane configuration, no status bar, no blinking pane.
+        // ModuleCreator's SVM from the product's shipped data with a plant rule and AppHelper.InitManagers' controller, with the main window standing
+        // without its WPF controls (Mono has no WPF): the pane configuration without panes loaded, no status bar, no blinking pane.
         private static void Validate(Dictionary<string, string> values)
         {
             string data = AppFolderManager.AppDataFolder;
+            InstallShippedData("MultiDevice");
             File.WriteAllText(Path.Combine(data, AppAttributes.PlantRulesXml), "<rules><rule name='macaddress'><leaf dataSource='plant' itemLeaf='device' leaf='macAddress'/></rule></rules>");
-            File.WriteAllText(Path.Combine(data, AppAttributes.MultiProjectValidationXml), "<rules/>");
-            foreach (string rules in AppAttributes.GetDeviceTypeRules().Values)
-            {
-                Directory.CreateDirectory(Path.GetDirectoryName(rules));
-                File.WriteAllText(rules, "<rules/>");
-            }
-            File.WriteAllText(Path.Combine(data, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             Localize.InitResManager();
 
             var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
@@ -232,12 +250,14 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
-        public void ProductWithoutDbMakesItsModulesWithoutOpeningADatabaseAndOneWithDbOpensItsCatalogue()
+        public void ProductsWithoutDbMakeTheirModulesFromTheShippedDataAndOneWithDbOpensItsCatalogue()
         {
             Dictionary<string, string> values = ProductStart.Run("MonoDevice", "modules");
 
             Assert.Equal("none", values["database"]);
-            Assert.Equal("PlantDataFlowHelper GUIMasterManager", values["modules"]);
+            Assert.Equal("PlantDataFlowHelper GUIMasterManager none sdc", values["modules"]);
+            Assert.Equal("PlantDataFlowHelper GUIMasterManager SVM sdc validityManager BackOffice deviceSelector upnpSearcher plantManager",
+                ProductStart.Run("MultiDevice", "modules")["modules"]);
             Assert.EndsWith("catalogue.db", ProductStart.Run("NoDeviceDef", "modules")["database"]);
         }
 
