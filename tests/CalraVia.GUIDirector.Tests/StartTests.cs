@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Data.SQLite;
 using System.IO;
 using CalraVia.Core;
 using CalraVia.GUIDirector;
@@ -74,21 +75,38 @@ namespace CalraVia.GUIDirector.Tests
                     Validate(values);
                     break;
                 case "modules":
-                    // the product with a database: ModuleCreator's connection step alone, as the rest of its start sets the main window's width
+                    InstallShippedData(product);
+                    Thread.CurrentThread.CurrentUICulture = new System.Globalization.CultureInfo("en"); // the system's language, that GUIMaster takes
+                    ModuleCreator creator;
                     if (product == "NoDeviceDef")
-                        typeof(ModuleCreator).GetMethod("ConnectDB", Any).Invoke(FormatterServices.GetUninitializedObject(typeof(ModuleCreator)), new object[1]);
-                    else
                     {
-                        InstallShippedData(product);
-                        Thread.CurrentThread.CurrentUICulture = new System.Globalization.CultureInfo("en"); // the system's language, that GUIMaster takes
-                        ModuleCreator creator = ModuleCreator.GetInstance();
-                        values["modules"] = string.Join(" ", Array.ConvertAll(new[] { "_multiProjectDataFlow", "_guiMasterModule", "_svmModule" },
-                            field => typeof(ModuleCreator).GetField(field, Any).GetValue(creator)?.GetType().Name ?? "none"));
-                        // the panes of GUIMaster.xml, listed once the start has found those that it requires
-                        var panes = (IList)typeof(GUIMasterManager).GetField("_guiMasterControlModels", Any).GetValue(typeof(ModuleCreator).GetField("_guiMasterModule", Any).GetValue(creator));
-                        foreach (object pane in panes)
-                            values["modules"] += " " + pane.GetType().GetProperty("Name", Any).GetValue(pane);
+                        // its set-up's databases, made from the schemas that ship beside the program
+                        foreach (string[] db in new[] { new[] { AppAttributes.DBCataloguePath, "MHCatalogue" }, new[] { AppAttributes.DBPrjPath, "MHPrj" }, new[] { AppAttributes.DBPrj2Path, "MHPrj" } })
+                        {
+                            string file = string.Format(db[0], AppFolderManager.AppDataFolder);
+                            File.Delete(file);
+                            using (var connection = new SQLiteConnection("data source=" + file))
+                            {
+                                connection.Open();
+                                new SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", db[1] + ".sql")), connection).ExecuteNonQuery();
+                            }
+                        }
+                        // ModuleCreator's steps that need no WPF: the connection and GUIMaster, up to the main window's width that it sets
+                        creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
+                        var error = new object[1];
+                        typeof(ModuleCreator).GetMethod("ConnectDB", Any).Invoke(creator, error);
+                        values["error"] = (string)error[0];
+                        try { typeof(ModuleCreator).GetMethod("CreateGuiMasterModule", Any).Invoke(creator, null); }
+                        catch (TargetInvocationException e) when (e.InnerException is NullReferenceException) { } // no window without WPF
                     }
+                    else
+                        creator = ModuleCreator.GetInstance();
+                    values["modules"] = string.Join(" ", Array.ConvertAll(new[] { "_multiProjectDataFlow", "_guiMasterModule", "_svmModule" },
+                        field => typeof(ModuleCreator).GetField(field, Any).GetValue(creator)?.GetType().Name ?? "none"));
+                    // the panes of GUIMaster.xml, listed once the start has found those that it requires
+                    var panes = (IList)typeof(GUIMasterManager).GetField("_guiMasterControlModels", Any).GetValue(typeof(ModuleCreator).GetField("_guiMasterModule", Any).GetValue(creator));
+                    foreach (object pane in panes)
+                        values["modules"] += " " + pane.GetType().GetProperty("Name", Any).GetValue(pane);
                     var database = (PlantDatabaseManager.DatabaseManager)typeof(PlantDatabaseManager.DatabaseManager).GetField("_instance", Any).GetValue(null);
                     values["database"] = database == null ? "none" : database.ConnectorInterface.DBPathMHCatalogue;
                     break;
@@ -250,7 +268,7 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
-        public void ProductsWithoutDbMakeTheirModulesFromTheShippedDataAndOneWithDbOpensItsCatalogue()
+        public void EachProductMakesItsModulesFromTheShippedDataAndOneWithDbOpensTheDatabasesOfItsSetUp()
         {
             Dictionary<string, string> values = ProductStart.Run("MonoDevice", "modules");
 
@@ -258,7 +276,10 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("PlantDataFlowHelper GUIMasterManager none sdc", values["modules"]);
             Assert.Equal("PlantDataFlowHelper GUIMasterManager SVM sdc validityManager BackOffice deviceSelector upnpSearcher plantManager",
                 ProductStart.Run("MultiDevice", "modules")["modules"]);
-            Assert.EndsWith("catalogue.db", ProductStart.Run("NoDeviceDef", "modules")["database"]);
+            values = ProductStart.Run("NoDeviceDef", "modules");
+            Assert.EndsWith("catalogue.db", values["database"]);
+            Assert.Equal("", values["error"]);
+            Assert.Equal("none GUIMasterManager none deviceSelector upnpSearcher plantManager3", values["modules"]);
         }
 
         [Fact]
