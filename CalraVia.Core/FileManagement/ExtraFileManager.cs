@@ -1,12 +1,13 @@
 using System.IO;
-using System.IO.Compression;
+using System.Collections.Generic;
+using CalraVia.Core.Utils;
 using System.Xml;
 
 namespace CalraVia.Core.FileManagement
 {
     /// <summary>
     /// Extra archives (.xtz): the files of one dir of a project or device, packed with extra.xml that names the
-    /// dir. Like BTUtil's archives they are plain zip files.
+    /// dir. Like BTUtil's archives they are protected by the password that the caller passes.
     /// </summary>
     public static partial class ExtraFileManager
     {
@@ -20,31 +21,23 @@ namespace CalraVia.Core.FileManagement
             if (File.Exists(extraFile))
                 File.Delete(extraFile);
             string root = Path.GetFullPath(extraFolder).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
-            using (ZipArchive archive = ZipFile.Open(extraFile, ZipArchiveMode.Create))
-            {
-                foreach (string file in Directory.GetFiles(root, "*", SearchOption.AllDirectories))
-                    archive.CreateEntryFromFile(file, file.Substring(root.Length).Replace(Path.DirectorySeparatorChar, '/'));
-                var extraXml = new XmlDocument();
-                XmlElement extraElement = extraXml.CreateElement("extra");
-                extraElement.SetAttribute("dir", dir);
-                extraXml.AppendChild(extraElement);
-                using (Stream stream = archive.CreateEntry(ExtraXmlName).Open())
-                    extraXml.Save(stream);
-            }
+            var files = new List<KeyValuePair<string, string>>();
+            foreach (string file in Directory.GetFiles(root, "*", SearchOption.AllDirectories))
+                files.Add(new KeyValuePair<string, string>(file.Substring(root.Length).Replace(Path.DirectorySeparatorChar, '/'), file));
+            var extraXml = new XmlDocument();
+            XmlElement extraElement = extraXml.CreateElement("extra");
+            extraElement.SetAttribute("dir", dir);
+            extraXml.AppendChild(extraElement);
+            BTUtil.WriteZip(extraFile, password, files, ExtraXmlName, extraXml.Save);
         }
 
         public static ExtraXmlInfo GetExtraXmlInfo(string password, string extraFile)
         {
-            using (ZipArchive archive = ZipFile.OpenRead(extraFile))
-            {
-                ZipArchiveEntry entry = archive.GetEntry(ExtraXmlName);
-                if (entry == null)
-                    throw new InvalidDataException("No " + ExtraXmlName + " in " + extraFile);
-                var doc = new XmlDocument();
-                using (Stream stream = entry.Open())
-                    doc.Load(stream);
-                return new ExtraXmlInfo { Dir = doc.DocumentElement.GetAttribute("dir") };
-            }
+            var doc = new XmlDocument();
+            BTUtil.ReadZip(extraFile, password, (entry, stream) => { if (entry.Name == ExtraXmlName) doc.Load(stream); });
+            if (doc.DocumentElement == null)
+                throw new InvalidDataException("No " + ExtraXmlName + " in " + extraFile);
+            return new ExtraXmlInfo { Dir = doc.DocumentElement.GetAttribute("dir") };
         }
 
         public static void GetExtraContent(BTFileInfo extra, string folder, string password)
@@ -56,19 +49,12 @@ namespace CalraVia.Core.FileManagement
         public static void GetExtraContent(BTFileInfo extra, string folder, string password, bool overwrite)
         {
             Directory.CreateDirectory(folder);
-            using (ZipArchive archive = ZipFile.OpenRead(extra.FullPath))
+            BTUtil.ReadZip(extra.FullPath, password, (entry, stream) =>
             {
-                foreach (ZipArchiveEntry entry in archive.Entries)
-                {
-                    if (entry.FullName == ExtraXmlName || string.IsNullOrEmpty(entry.Name))
-                        continue;
-                    string target = Path.Combine(folder, entry.FullName.Replace('/', Path.DirectorySeparatorChar));
-                    if (!overwrite && File.Exists(target))
-                        continue;
-                    Directory.CreateDirectory(Path.GetDirectoryName(target));
-                    entry.ExtractToFile(target, true);
-                }
-            }
+                string target = Path.Combine(folder, entry.Name.Replace('/', Path.DirectorySeparatorChar));
+                if (entry.Name != ExtraXmlName && (overwrite || !File.Exists(target)))
+                    BTUtil.ExtractZipEntry(stream, target);
+            });
         }
     }
 }

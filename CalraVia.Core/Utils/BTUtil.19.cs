@@ -47,11 +47,10 @@ namespace CalraVia.Core.Utils
         {
             SafeDeleteFile(zipFile);
             string root = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
-            using (ZipArchive archive = ZipFile.Open(zipFile, ZipArchiveMode.Create))
-            {
-                foreach (string file in Directory.GetFiles(root, searchPattern, SearchOption.AllDirectories))
-                    archive.CreateEntryFromFile(file, Path.GetFullPath(file).Substring(root.Length).Replace(Path.DirectorySeparatorChar, '/'));
-            }
+            var files = new List<KeyValuePair<string, string>>();
+            foreach (string file in Directory.GetFiles(root, searchPattern, SearchOption.AllDirectories))
+                files.Add(new KeyValuePair<string, string>(Path.GetFullPath(file).Substring(root.Length).Replace(Path.DirectorySeparatorChar, '/'), file));
+            WriteZip(zipFile, password, files);
         }
 
         /// <summary>Marks the project XML valid or not, on its root element.</summary>
