@@ -19,7 +19,7 @@ namespace CalraVia.GUIDirector.Tests
     public class PlantEngineRun : MarshalByRefObject
     {
         /// <summary>Actuator F411 and gateway F412 of one item, whose LAN_IP_ADDRESS and CMD_PORT default to 127.0.0.1 and 20004.</summary>
-        private const string CatalogueRows =
+        internal const string CatalogueRows =
             "INSERT INTO EN_BRAND VALUES (1,'Brand A');INSERT INTO EN_LINE VALUES (1,1,'Line A');INSERT INTO EN_ITEM VALUES (10,4);" +
             "INSERT INTO EN_SYSTEM VALUES (1,'Automation','Lights and shutters',0,1,'AUTOM','1');" +
             "INSERT INTO EN_OBJECT_DEVICE_FAMILY VALUES (1,'Actuators','Relay actuators',1);" +
@@ -108,7 +108,7 @@ namespace CalraVia.GUIDirector.Tests
             return lines;
         }
 
-        private static string Make(string folder, string name, string rows)
+        internal static string Make(string folder, string name, string rows)
         {
             string path = Path.Combine(folder, name + ".db");
             using (var connection = new SQLiteConnection("data source=" + path))

@@ -16,6 +16,7 @@ using CalraVia.GUIDirector.Utilities;
 using CalraVia.GUIMasterCommon;
 using CalraVia.PlantDatabaseManager;
 using calravia.GUIMaster;
+using CyneVex;
 using Xunit;
 
 namespace CalraVia.GUIDirector.Tests
@@ -46,6 +47,8 @@ namespace CalraVia.GUIDirector.Tests
 
         public Dictionary<string, string> Start(string job)
         {
+            if (job == "database")
+                return Database();
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
             AppHelper.InitApplication();
             string data = AppFolderManager.AppDataFolder;
@@ -125,6 +128,73 @@ namespace CalraVia.GUIDirector.Tests
             return values;
         }
 
+        /// <summary>
+        /// The no-device-definition product's plant, in the plant database that ModuleCreator.ConnectDB opens: saved and
+        /// opened as a plant file, exported and imported as .mhz (asynchronous, with its result event), and the secondary plant reset.
+        /// </summary>
+        private Dictionary<string, string> Database()
+        {
+            AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.NoDeviceDef.dll"));
+            AppHelper.InitApplication();
+            string data = AppFolderManager.AppDataFolder;
+            _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(_folder);
+            Directory.CreateDirectory(Path.Combine(data, "working2")); // the secondary plant's working folder, as the product's data folder holds it
+            string catalogue = PlantEngineRun.Make(_folder, "MHCatalogue", PlantEngineRun.CatalogueRows), error = null;
+            DatabaseManager db = DatabaseManager.GetInstance(DatabaseManager.Databases.LIBRARY_DATABASE);
+            db.VCInit(catalogue, PlantEngineRun.Make(_folder, "MHPrj", ""), Path.Combine(data, "working"), data, 0, ref error);
+            db.VCInit(DatabaseManager.Databases.CONFIGURATOR_DATABASE, catalogue, PlantEngineRun.Make(Directory.CreateDirectory(Path.Combine(_folder, "secondary")).FullName, "MHPrj", ""), Path.Combine(data, "working2"), data, 0, ref error);
+            var results = new List<string>();
+            var returned = new System.Threading.AutoResetEvent(false);
+            db.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(action + " " + ok); returned.Set(); };
+
+            NoDeviceDefPlantDataFlowHelper flow = NoDeviceDefPlantDataFlowHelper.GetInstance();
+            flow.NewPlant();
+            flow.NewPlantSecondary();
+            int bus = 0, system = 0, device = 0;
+            db.ConnectorInterface.NewBus(2, "Local", ref bus);
+            db.ConnectorInterface.NewSystem(bus, 1, "Lights", ref system);
+            db.ConnectorInterface.NewDevice(100, system, "12", "Lamp", null, null, ref device);
+            db.ConnectorInterface2.NewBus(2, "Scanned", ref bus);
+            db.ConnectorInterface2.NewSystem(bus, 1, "Lights", ref system);
+            db.ConnectorInterface2.NewDevice(100, system, "13", "Scanned", null, null, ref device);
+            string plantFile = Path.Combine(_folder, "plant.mhz"), exchange = Path.Combine(_folder, "exchange.mhz");
+            bool cancel, no;
+            var values = new Dictionary<string, string>();
+            values["saved"] = Answer(plantFile, () => flow.SavePlant("plant", new System.Windows.Controls.Control(), false, false, out cancel, out no)) + " " + flow.IsPlantModified();
+            values["exported"] = Answer(exchange, () => flow.ExportMhzAsynch("plant", out cancel)) + " " + Wait(returned);
+            flow.NewPlant();
+            values["new"] = Devices(db.ConnectorInterface);
+            values["opened"] = Answer(plantFile, () => flow.OpenPlant(null, null, out cancel)) + " " + Devices(db.ConnectorInterface);
+            flow.NewPlant();
+            values["imported"] = Answer(exchange, () => flow.ImportMhzAsynch(out cancel)) + " " + Wait(returned) + " " + string.Join(",", results);
+            string scanned = Devices(db.ConnectorInterface2);
+            flow.NewPlantSecondary();
+            values["secondary"] = scanned + "|" + Devices(db.ConnectorInterface2);
+            DatabaseManager.ReleaseInstance();
+            System.Data.SQLite.SQLiteConnection.ClearAllPools();
+            return values;
+        }
+
+        /// <summary>Waits for the result event, pumping the window messages as the program's UI thread does (the worker reports through them).</summary>
+        private static bool Wait(System.Threading.WaitHandle returned)
+        {
+            for (int i = 0; i < 200; i++)
+            {
+                Application.DoEvents();
+                if (returned.WaitOne(100))
+                    return true;
+            }
+            return false;
+        }
+
+        private static string Devices(CalraVia.Magrathea.DataManager.ConnectorInterface connector)
+        {
+            var devices = new List<BTDevice>();
+            connector.ListDevice(ref devices);
+            return string.Join(",", devices.ConvertAll(d => d.Code + " " + d.AID));
+        }
+
         private static Device NewDevice()
         {
             return new Device(new CyneVex.CatalogueDeviceMC { Code = "2001", IdItem = 2001 }) { PlantGuid = Guid.NewGuid() };
@@ -200,6 +270,19 @@ namespace CalraVia.GUIDirector.Tests
 
     public class PlantJobsTests
     {
+        [Fact]
+        public void DatabasePlantIsSavedOpenedExportedAndImportedAndTheSecondaryPlantIsReset()
+        {
+            Dictionary<string, string> values = PlantJobsRun.Run("database");
+
+            Assert.Equal("True False", values["saved"]);
+            Assert.Equal("True True", values["exported"]);
+            Assert.Equal("", values["new"]);
+            Assert.Equal("True F411 12", values["opened"]);
+            Assert.Equal("True True 2 True,1 True", values["imported"]);
+            Assert.Equal("F411 13|", values["secondary"]);
+        }
+
         [Fact]
         public void DevicesAreAddedImportedRenamedCopiedAndRemoved()
         {
