@@ -123,6 +123,15 @@ namespace CalraVia.GUIDirector.Tests
                     Device reopened = NewDevice();
                     controller.AddDevice(reopened, saved, AddDeviceMode.Import, false);
                     values["reopened"] = Name(flow, reopened.Guid);
+                    DeviceAttributes pelsario = AppAttributes.GetDeviceAttribute("2001_2_1");
+                    File.WriteAllText(Path.Combine(pelsario.DeviceFolder, "conf2prj.xml"), "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:template match='/'>"
+                        + "<configurator><device><xsl:value-of select='configurator/device'/></device><setup><projectName><xsl:value-of select='configurator/name'/></projectName></setup></configurator></xsl:template></xsl:stylesheet>");
+                    Directory.CreateDirectory(Path.Combine(pelsario.DeviceFolder, "defaultExtras"));
+                    File.WriteAllText(Path.Combine(pelsario.DeviceFolder, "defaultExtras", "logo.txt"), "logo");
+                    Device old = NewDevice();
+                    values["converted"] = controller.AddDevice(old, MakeOldProject("2001"), AddDeviceMode.Import, false) + " " + Name(flow, old.Guid) + " "
+                        + File.Exists(Path.Combine(flow.GetDeviceDataFlowHelper(old.Guid).GetWorkingFolder, "5", "logo.txt"));
+                    values["otherDevice"] = controller.AddDevice(NewDevice(), MakeOldProject("2002"), AddDeviceMode.Import, false).ToString();
                     break;
             }
             return values;
@@ -234,6 +243,16 @@ namespace CalraVia.GUIDirector.Tests
             return prj;
         }
 
+        /// <summary>A project of the device's old format (.cfg): conf.xml in an archive protected by the format's password.</summary>
+        private string MakeOldProject(string deviceType)
+        {
+            string source = Path.Combine(_folder, Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(source);
+            File.WriteAllText(Path.Combine(source, "conf.xml"), "<configurator><device>" + deviceType + "</device><name>Old</name></configurator>");
+            BTUtil.Zip(source + ".cfg", "old-project", source, "*.*");
+            return source + ".cfg";
+        }
+
         /// <summary>Answers the next file dialog with the file given, as the user picks it and presses the dialog's button.</summary>
         private static T Answer<T>(string fileName, Func<T> job)
         {
@@ -308,7 +327,7 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
-        public void ProjectIsOpenedSavedAsAndAProjectOfAnotherDeviceIsRefused()
+        public void ProjectIsOpenedSavedAsAndConvertedFromTheOldFormatAndAProjectOfAnotherDeviceIsRefused()
         {
             Dictionary<string, string> values = PlantJobsRun.Run("project");
 
@@ -316,6 +335,8 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("False", values["refused"]);
             Assert.Equal("True False", values["saved"]);
             Assert.Equal("Saved", values["reopened"]);
+            Assert.Equal("True Old True", values["converted"]);
+            Assert.Equal("False", values["otherDevice"]);
         }
     }
 }

@@ -17,7 +17,7 @@ namespace CalraVia.GUIDirector.DataFlow
     /// the extras are kept unpacked in the device's working folder (plantData/guid/dir), the project XML in the
     /// project extra's dir. The exchange folder holds the extras packed for a download.
     /// </summary>
-    internal class DeviceDataFlowHelper
+    internal partial class DeviceDataFlowHelper
     {
         private const string ProjectXmlFileName = "project.xml";
 
@@ -123,9 +123,17 @@ namespace CalraVia.GUIDirector.DataFlow
             try
             {
                 BTUtil.CreateFolder(tmpFolder);
-                BTUtil.UnzipAll(fileName, AppAttributes.ProjectPassword, tmpFolder);
-                if (!FillDataFlowFoldersFromProjectExtras(tmpFolder))
-                    return false;
+                if (!AppAttributes.IsClassicProjectExtension(fileName))
+                {
+                    if (!TryConvertProjectFile(fileName, tmpFolder))
+                        return false;
+                }
+                else
+                {
+                    BTUtil.UnzipAll(fileName, AppAttributes.ProjectPassword, tmpFolder);
+                    if (!FillDataFlowFoldersFromProjectExtras(tmpFolder))
+                        return false;
+                }
                 SetFileName(fileName);
                 SetSavedProjectStatus();
                 if (projectName != null)

@@ -15,6 +15,17 @@ namespace CalraVia.GUIDirector.Model.Conversion
             return true;
         }
 
+        /// <summary>The ids of the extensions whose name is the file's extension.</summary>
+        internal List<string> GetExtensionIdsByFileName(string fileName)
+        {
+            string name = System.IO.Path.GetExtension(fileName).TrimStart('.');
+            var ids = new List<string>();
+            foreach (ProjectFileExtension extension in _extensions.Values)
+                if (string.Equals(extension.Name, name, System.StringComparison.OrdinalIgnoreCase))
+                    ids.Add(extension.Id);
+            return ids;
+        }
+
         internal ProjectFileExtension GetExtension(string id)
         {
             ProjectFileExtension extension;

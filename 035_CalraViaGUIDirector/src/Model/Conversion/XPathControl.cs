@@ -5,5 +5,11 @@ namespace CalraVia.GUIDirector.Model.Conversion
     {
         internal string Key { get; set; }
         internal string Value { get; set; }
+
+        internal bool Check(System.Xml.XmlDocument xml)
+        {
+            System.Xml.XmlNode node = xml.SelectSingleNode(Key);
+            return node != null && node.InnerText == Value;
+        }
     }
 }
