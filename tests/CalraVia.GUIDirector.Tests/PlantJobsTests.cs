@@ -54,35 +54,16 @@ namespace CalraVia.GUIDirector.Tests
             string data = AppFolderManager.AppDataFolder;
             _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
-            File.WriteAllText(Path.Combine(data, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             Localize.InitResManager();
             DeviceAttributes attributes = AppAttributes.GetDeviceAttribute("2001_2_1");
             Directory.CreateDirectory(attributes.DefaultProjectFolder);
             File.Copy(MakePrj("2001", "Default"), attributes.DefaultProjectFullPath, true);
 
-            var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
-                AppAttributes.VisualMode, null, data, "GUIMaster.xml", new Dictionary<string, object>(), false);
-            Assembly module = typeof(GUIMasterManager).Assembly;
-            var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
-            var docking = FormatterServices.GetUninitializedObject(typeof(WpfDockingControl));
-            foreach (string field in new[] { "_panes", "_blinkingEnabled" })
-            {
-                FieldInfo info = typeof(WpfDockingControl).GetField(field, Any);
-                info.SetValue(docking, Activator.CreateInstance(info.FieldType));
-            }
-            typeof(WPFMainForm).GetField("_wpfDockingControl", Any).SetValue(form, docking);
-            Type helper = module.GetType("calravia.GUIMaster.Utilities.AppHelper");
-            helper.GetProperty("AppMainForm", Any).SetValue(null, form);
-            object statusBar = Activator.CreateInstance(module.GetType("calravia.GUIMaster.Managers.StatusBarManager"), Any, null, new object[] { form }, null);
-            helper.GetProperty("Controller", Any).SetValue(null, module.GetType("calravia.GUIMaster.Managers.AppController").GetMethod("GetInstance", Any)
-                .Invoke(null, new[] { form, statusBar, AppAttributes.VisualMode, null, typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(guiMaster) }));
-            var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
-            AppHelper.InitManagers(creator, guiMaster, flow, null);
+            AppController controller = StartController(flow);
             flow.NewPlant();
 
             var values = new Dictionary<string, string>();
-            AppController controller = AppHelper.Controller;
             switch (job)
             {
                 case "devices":
@@ -158,6 +139,7 @@ namespace CalraVia.GUIDirector.Tests
             db.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(action + " " + ok); returned.Set(); };
 
             NoDeviceDefPlantDataFlowHelper flow = NoDeviceDefPlantDataFlowHelper.GetInstance();
+            AppController controller = StartController(flow);
             flow.NewPlant();
             flow.NewPlantSecondary();
             int bus = 0, system = 0, device = 0;
@@ -178,11 +160,36 @@ namespace CalraVia.GUIDirector.Tests
             flow.NewPlant();
             values["imported"] = Answer(exchange, () => flow.ImportMhzAsynch(out cancel)) + " " + Wait(returned) + " " + string.Join(",", results);
             string scanned = Devices(db.ConnectorInterface2);
-            flow.NewPlantSecondary();
+            controller.ResetSecondaryPlant();
             values["secondary"] = scanned + "|" + Devices(db.ConnectorInterface2);
             DatabaseManager.ReleaseInstance();
             System.Data.SQLite.SQLiteConnection.ClearAllPools();
             return values;
+        }
+
+        /// <summary>AppHelper.InitManagers' controller on the data flow, with the main window standing without its WPF controls (as in the validation test).</summary>
+        private static AppController StartController(IPlantDataFlowHelper flow)
+        {
+            File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
+            var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
+                AppAttributes.VisualMode, null, AppFolderManager.AppDataFolder, "GUIMaster.xml", new Dictionary<string, object>(), false);
+            Assembly module = typeof(GUIMasterManager).Assembly;
+            var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
+            var docking = FormatterServices.GetUninitializedObject(typeof(WpfDockingControl));
+            foreach (string field in new[] { "_panes", "_blinkingEnabled" })
+            {
+                FieldInfo info = typeof(WpfDockingControl).GetField(field, Any);
+                info.SetValue(docking, Activator.CreateInstance(info.FieldType));
+            }
+            typeof(WPFMainForm).GetField("_wpfDockingControl", Any).SetValue(form, docking);
+            Type helper = module.GetType("calravia.GUIMaster.Utilities.AppHelper");
+            helper.GetProperty("AppMainForm", Any).SetValue(null, form);
+            object statusBar = Activator.CreateInstance(module.GetType("calravia.GUIMaster.Managers.StatusBarManager"), Any, null, new object[] { form }, null);
+            helper.GetProperty("Controller", Any).SetValue(null, module.GetType("calravia.GUIMaster.Managers.AppController").GetMethod("GetInstance", Any)
+                .Invoke(null, new[] { form, statusBar, AppAttributes.VisualMode, null, typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(guiMaster) }));
+            var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
+            AppHelper.InitManagers(creator, guiMaster, flow, null);
+            return AppHelper.Controller;
         }
 
         /// <summary>Waits for the result event, pumping the window messages as the program's UI thread does (the worker reports through them).</summary>
