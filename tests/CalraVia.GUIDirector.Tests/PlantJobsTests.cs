@@ -72,9 +72,9 @@ namespace CalraVia.GUIDirector.Tests
                     values["imported"] = controller.AddDevice(second, MakePrj("2001", "Hall"), AddDeviceMode.Import, false) + " " + Name(flow, second.Guid);
                     controller.SetProjectName(first.Guid, "Kitchen", true);
                     values["renamed"] = Name(flow, first.Guid) + " " + flow.IsPlantModified();
-                    DeviceDataFlowHelper copy = flow.CloneDataFlowHelper(second.Guid, Guid.NewGuid());
-                    values["copied"] = Name(flow, copy.GetGuid());
-                    flow.RemoveDevice(first.Guid);
+                    controller.PasteDevices(new List<Guid> { second.Guid });
+                    values["copied"] = string.Join(",", flow.GetDevices().ConvertAll(d => Name(flow, d.Guid)));
+                    controller.RemoveDevices(new List<Guid> { first.Guid }, true);
                     values["left"] = flow.GetGuids().Count + " " + flow.GetDevices().Count;
                     break;
                 case "plant":
@@ -317,8 +317,8 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("True Default", values["added"]);
             Assert.Equal("True Hall", values["imported"]);
             Assert.Equal("Kitchen True", values["renamed"]);
-            Assert.Equal("Hall", values["copied"]);
-            Assert.Equal("2 1", values["left"]);
+            Assert.Equal("Kitchen,Hall,Hall", values["copied"]);
+            Assert.Equal("2 2", values["left"]);
         }
 
         [Fact]
