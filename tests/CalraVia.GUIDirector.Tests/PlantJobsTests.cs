@@ -51,7 +51,6 @@ namespace CalraVia.GUIDirector.Tests
                 return Database();
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
             AppHelper.InitApplication();
-            string data = AppFolderManager.AppDataFolder;
             _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
             Localize.InitResManager();
@@ -95,8 +94,8 @@ namespace CalraVia.GUIDirector.Tests
                     Device single = NewDevice();
                     controller.AddDevice(single, prj, AddDeviceMode.Import, false);
                     flow.SetCurrentGuid(single.Guid);
-                    values["related"] = ProjectFileHelper.IsPrjFileRelatedToDevice(prj, AppAttributes.GetDeviceAttribute("2001_2_1")) + " "
-                        + ProjectFileHelper.IsPrjFileRelatedToDevice(MakePrj("3001", "Other"), AppAttributes.GetDeviceAttribute("2001_2_1"));
+                    values["related"] = ProjectFileHelper.IsPrjFileRelatedToDevice(prj, attributes) + " "
+                        + ProjectFileHelper.IsPrjFileRelatedToDevice(MakePrj("3001", "Other"), attributes);
                     values["refused"] = controller.AddDevice(NewDevice(), Path.Combine(_folder, "missing.prj"), AddDeviceMode.Import, false).ToString();
                     flow.SetProjectName(single.Guid, "Saved");
                     Answer(saved, () => flow.SaveProject(null, single.Guid, false, true));
@@ -104,11 +103,10 @@ namespace CalraVia.GUIDirector.Tests
                     Device reopened = NewDevice();
                     controller.AddDevice(reopened, saved, AddDeviceMode.Import, false);
                     values["reopened"] = Name(flow, reopened.Guid);
-                    DeviceAttributes pelsario = AppAttributes.GetDeviceAttribute("2001_2_1");
-                    File.WriteAllText(Path.Combine(pelsario.DeviceFolder, "conf2prj.xml"), "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:template match='/'>"
+                    File.WriteAllText(Path.Combine(attributes.DeviceFolder, "conf2prj.xml"), "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:template match='/'>"
                         + "<configurator><device><xsl:value-of select='configurator/device'/></device><setup><projectName><xsl:value-of select='configurator/name'/></projectName></setup></configurator></xsl:template></xsl:stylesheet>");
-                    Directory.CreateDirectory(Path.Combine(pelsario.DeviceFolder, "defaultExtras"));
-                    File.WriteAllText(Path.Combine(pelsario.DeviceFolder, "defaultExtras", "logo.txt"), "logo");
+                    Directory.CreateDirectory(Path.Combine(attributes.DeviceFolder, "defaultExtras"));
+                    File.WriteAllText(Path.Combine(attributes.DeviceFolder, "defaultExtras", "logo.txt"), "logo");
                     Device old = NewDevice();
                     values["converted"] = controller.AddDevice(old, MakeOldProject("2001"), AddDeviceMode.Import, false) + " " + Name(flow, old.Guid) + " "
                         + File.Exists(Path.Combine(flow.GetDeviceDataFlowHelper(old.Guid).GetWorkingFolder, "5", "logo.txt"));
