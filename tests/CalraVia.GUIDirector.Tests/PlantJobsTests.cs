@@ -261,6 +261,8 @@ namespace CalraVia.GUIDirector.Tests
         /// <summary>Answers the next file dialog with the file given, as the user picks it and presses the dialog's button.</summary>
         private static T Answer<T>(string fileName, Func<T> job)
         {
+            // Mono's dialog opens in the folder it used last, or else on the desktop, and refuses the answer while that folder is missing
+            Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Path.GetDirectoryName(fileName));
             var timer = new Timer { Interval = 200 };
             timer.Tick += (sender, e) =>
             {
