@@ -76,6 +76,17 @@ namespace CalraVia.GUIDirector.Tests
                     controller.RemoveDevices(new List<Guid> { first.Guid }, true);
                     values["left"] = flow.GetGuids().Count + " " + flow.GetDevices().Count;
                     break;
+                case "configure":
+                    // DoConfigureDevice's environment and EndConfigureDevice's reset: the SDC pane itself is made by GUIMasterManager.CreateSdcModule,
+                    // which first takes the old pane out of the window's WPF docking panes, which Mono cannot load
+                    Device configured = NewDevice();
+                    controller.AddDevice(configured, MakePrj("2001", "Hall"), AddDeviceMode.Import, false);
+                    var current = (DeviceAttributes)typeof(AppController).GetMethod("SetEnvironment", Any).Invoke(controller, new object[] { configured.Guid });
+                    values["configured"] = Path.GetFileName(current.DeviceFolder) + " " + current.SdcXmlFileName + " " + Name(flow, flow.CurrentDeviceDataFlowHelper.GetGuid())
+                        + " " + Directory.Exists(flow.CurrentDeviceDataFlowHelper.GetWorkingFolder);
+                    typeof(AppController).GetMethod("ResetEnvironment", Any).Invoke(controller, null);
+                    values["ended"] = (flow.CurrentDeviceDataFlowHelper == null).ToString();
+                    break;
                 case "plant":
                     Device device = NewDevice();
                     controller.AddDevice(device, MakePrj("2001", "Hall"), AddDeviceMode.Import, false);
@@ -296,6 +307,15 @@ namespace CalraVia.GUIDirector.Tests
 
     public class PlantJobsTests
     {
+        [Fact]
+        public void DeviceIsConfiguredWithItsFolderAndSdcXmlAndClosingEndsTheConfiguration()
+        {
+            Dictionary<string, string> values = PlantJobsRun.Run("configure");
+
+            Assert.Equal("PELSARIO_2001 sdc.xml Hall True", values["configured"]);
+            Assert.Equal("True", values["ended"]);
+        }
+
         [Fact]
         public void DatabasePlantIsSavedOpenedExportedAndImportedAndTheSecondaryPlantIsReset()
         {
