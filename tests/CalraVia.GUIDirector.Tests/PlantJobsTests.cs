@@ -169,6 +169,15 @@ namespace CalraVia.GUIDirector.Tests
             flow.NewPlant();
             values["imported"] = Answer(exchange, () => flow.ImportMhzAsynch(out cancel)) + " " + Wait(returned) + " " + string.Join(",", results);
             string scanned = Devices(db.ConnectorInterface2);
+            // the SCS scanner's import event, as ModuleCreator gets it from the main window: the controller hands the scanned devices to the plant pane
+            var scannedDevices = new List<BTDevice>();
+            db.ConnectorInterface2.ListDevice(ref scannedDevices);
+            object components = typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(typeof(AppController).GetField("_guiMasterModule", Any).GetValue(controller));
+            components.GetType().GetMethod("Add", Any).Invoke(components, new[] { new PlantPane { GMCKey = "plantManager3" },
+                Activator.CreateInstance(typeof(GUIMasterManager).Assembly.GetType("CalraVia.GUIMaster.Model.GUIMasterControlModel"), Any, null, new object[] { "plantManager3", null }, null) });
+            object[] scan = { "scsScanner", "SCSScannerImportDevices", new Dictionary<string, object> { { "devices", scannedDevices } }, null };
+            values["scanImported"] = typeof(ModuleCreator).GetMethod("_guiMasterModule_GMCEventRaised", Any).Invoke(FormatterServices.GetUninitializedObject(typeof(ModuleCreator)), scan)
+                + " " + PlantPane.Added;
             controller.ResetSecondaryPlant();
             values["secondary"] = scanned + "|" + Devices(db.ConnectorInterface2);
             DatabaseManager.ReleaseInstance();
@@ -305,6 +314,23 @@ namespace CalraVia.GUIDirector.Tests
         }
     }
 
+    /// <summary>The KeyO plant pane, as the main window holds it among its panes: records the devices that it is asked to add.</summary>
+    public class PlantPane : CalraVia.GUIMasterComponent.GUIMasterComponent
+    {
+        public static string Added;
+
+        public override CalraVia.GUIMasterComponent.IncomingCallResult IncomingCallHandler(string methodKey, Dictionary<string, object> parameters, out object returnValue)
+        {
+            returnValue = null;
+            Added = methodKey + " " + string.Join(",", ((List<BTDevice>)parameters["devices"]).ConvertAll(d => d.Code + " " + d.AID));
+            return CalraVia.GUIMasterComponent.IncomingCallResult.OK;
+        }
+
+        public override System.Windows.Controls.UserControl GetWpfControlGUI() { return null; }
+
+        public override object GetWFormsControlGUI() { return null; }
+    }
+
     public class PlantJobsTests
     {
         [Fact]
@@ -317,7 +343,7 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
-        public void DatabasePlantIsSavedOpenedExportedAndImportedAndTheSecondaryPlantIsReset()
+        public void DatabasePlantIsSavedOpenedExportedAndImportedAndTheSecondaryPlantIsImportedAndReset()
         {
             Dictionary<string, string> values = PlantJobsRun.Run("database");
 
@@ -326,6 +352,7 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("", values["new"]);
             Assert.Equal("True F411 12", values["opened"]);
             Assert.Equal("True True 2 True,1 True", values["imported"]);
+            Assert.Equal("OK AddDevices F411 13", values["scanImported"]);
             Assert.Equal("F411 13|", values["secondary"]);
         }
 
