@@ -138,7 +138,7 @@ namespace CalraVia.GUIDirector.Tests
             string data = AppFolderManager.AppDataFolder;
             _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
-            Directory.CreateDirectory(Path.Combine(data, "working2")); // the secondary plant's working folder, as the product's data folder holds it
+            BTUtil.SafeDeleteDirectory(Path.Combine(data, "working2")); // the secondary plant's working folder, which the data flow makes
             string catalogue = PlantEngineRun.Make(_folder, "MHCatalogue", PlantEngineRun.CatalogueRows), error = null;
             DatabaseManager db = DatabaseManager.GetInstance(DatabaseManager.Databases.LIBRARY_DATABASE);
             db.VCInit(catalogue, PlantEngineRun.Make(_folder, "MHPrj", ""), Path.Combine(data, "working"), data, 0, ref error);

@@ -70,6 +70,7 @@ namespace CalraVia.GUIDirector.DataFlow
                 LogManager.Log("[NoDeviceDefPlantDataFlowHelper]" + "[NoDeviceDefPlantDataFlowHelper] pathWorking does not exist!");
                 throw new CalraVia.Core.Exceptions.BTException();
             }
+            BTUtil.CreateFolder(string.Format(AppAttributes.PathWorking2, AppFolderManager.AppDataFolder)); // where the secondary plant's database is made
 
             ResetCurrentGuid();
             _plantFileManager = new NoDeviceDefPlantFileManager(pathWorking);
