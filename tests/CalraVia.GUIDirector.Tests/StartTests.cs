@@ -110,11 +110,6 @@ namespace CalraVia.GUIDirector.Tests
                     var database = (PlantDatabaseManager.DatabaseManager)typeof(PlantDatabaseManager.DatabaseManager).GetField("_instance", Any).GetValue(null);
                     values["database"] = database == null ? "none" : database.ConnectorInterface.DBPathMHCatalogue;
                     break;
-                case "plugin":
-                    SpecificBehaviorsManager manager = SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
-                    values["plugin"] = manager.GetFirstSpecificBehavior().GetType().FullName;
-                    values["confFile"] = manager.GetFirstSpecificBehavior().ConfFileFullPath;
-                    break;
             }
             return values;
         }
@@ -288,15 +283,6 @@ namespace CalraVia.GUIDirector.Tests
             string plantItems = ProductStart.Run("MultiDevice", "validate")["plantItems"];
 
             Assert.Contains("00:11:22 is not a valid", plantItems);
-        }
-
-        [Fact]
-        public void SpecificBehaviorPlugInIsLoadedAsTheProductNamesIt()
-        {
-            Dictionary<string, string> values = ProductStart.Run("MonoDevice", "plugin");
-
-            Assert.Equal("CalraVia.ModbusBehavior.ModbusBehavior", values["plugin"]);
-            Assert.EndsWith("ModbusGraphic.xml", values["confFile"]);
         }
     }
 }

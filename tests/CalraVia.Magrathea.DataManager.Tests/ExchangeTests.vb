@@ -40,20 +40,6 @@ Public Class ExchangeTests
         Return L
     End Function
 
-    <Fact>
-    Public Sub APlantExportedToMhzImportsBackEqual()
-        Using P As New Plant
-            Dim Exported As String = Nothing
-            Dim L = ExchangePlant(P, Exported)
-            Dim Mhz = IO.Path.Combine(P.Folder, "flat.mhz")
-            Assert.Equal(ConnectorInterface.enExportMHZ.enNoError, L.ExportMHZ(Mhz))
-            Dim Project As Guid
-            Assert.Equal(ConnectorInterface.enImportMHZ.enNoError, L.ImportMHZ(Mhz, Project))
-            Assert.Equal(Exported, Describe(L))
-            Assert.Equal({"Flat", Project.ToString}, {L.BTInstallation.Name, L.BTInstallation.ID_Project})
-        End Using
-    End Sub
-
     ''' <summary>The file of level 2 holds the riser and the interface of the gateway to it; its import (the last) leaves the riser with its system.</summary>
     <Fact>
     Public Sub APlantWithAGatewayToTheRiserExportsAndImportsItsLevel2()

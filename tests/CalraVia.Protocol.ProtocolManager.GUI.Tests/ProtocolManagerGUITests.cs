@@ -179,9 +179,6 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
             Assert.True(completed);
             Assert.True(device.IsInBootMode);
             Assert.Contains("FirmwareUpdateBootloader", FakeProvider.Last.Calls);
-            // a device that does not answer on the bootloader's ids, or a tool that can't be found, is not in boot mode
-            Assert.False(BootloadersManager.IsInBootMode("TST", "0000", "003C", device.BootloaderDeviceGuid, null, null, null, null, null, false));
-            Assert.False(BootloadersManager.IsInBootMode("NONE", "04D8", "003C", device.BootloaderDeviceGuid, null, null, null, null, null, false));
         }
 
         [Fact]

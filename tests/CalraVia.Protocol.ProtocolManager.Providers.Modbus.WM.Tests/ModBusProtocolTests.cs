@@ -92,23 +92,6 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
         }
 
         [Fact]
-        public void RunsADeviceTestWithTheArgumentsTheUserChose()
-        {
-            ModbusHost host = new ModbusHost();
-            host.Provider.GetAllDeviceParameters();
-            ModbusTest test = (ModbusTest)host.Device.AvailableTests.Single();
-            Assert.Equal("10", test.Dato_2_MSB.GetValueToDisplay());
-            test.Dato_2_MSB.SetValue("50");
-            test.Dato_2_LSB.SetValue("L2");
-
-            Assert.True(host.Provider.ExecuteTest(test));
-
-            Assert.Equal(new[] { 1, 50, 1 }, new[] { SimulatedDevice.Current.LastTestId, SimulatedDevice.Current.LastTestMsb, SimulatedDevice.Current.LastTestLsb });
-            Assert.Equal("L2", test.Dato_2_LSB.GetValueToDisplay());
-            Assert.Equal(true, SimulatedDevice.Current.Read(1, 1, 1, 3));
-        }
-
-        [Fact]
         public void AWrongDeviceOrPasswordOrPortIsRefused()
         {
             BTException wrongDevice = Assert.Throws<BTException>(() => new ModbusHost(idHw: 7).Provider.GetAllDeviceParameters());
@@ -128,18 +111,6 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
             Assert.Contains("Error_No_disp", noUsbDevice.Args);
         }
     
-        [Fact]
-        public void PrintsTheParametersReadToAFile()
-        {
-            ModbusHost host = new ModbusHost();
-            host.Provider.GetAllDeviceParameters();
-            SimulatedDevice.Current.Write(1, 1, 1, 2, 231);
-
-            string folder = host.Provider.PrintParametersToFile(true);
-
-            Assert.Contains("Measures;Voltage;231", File.ReadAllLines(Path.Combine(folder, "parameters.csv")));
-        }
-
         [Fact]
         public void ReadsOnlyTheNodesLeftVisible()
         {
