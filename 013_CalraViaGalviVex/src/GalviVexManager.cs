@@ -44,7 +44,8 @@ namespace CalraVia.GalviVex
                                               IUpdatableWithStartAndStop,
                                               IUpdatable,
                                               IManageScTemplates,
-                                              IStartStop
+                                              IStartStop,
+                                              IExportCsv
     {
         #region constants
         const string _componentName = "GalviVex";
@@ -243,6 +244,22 @@ namespace CalraVia.GalviVex
                 hashParams.Add(wPar.Pid, (wPar.Modified ? String.Format("{0}|*", wPar.Value) : wPar.Value));
             }
             return hashParams;
+        }
+
+        /// <summary>
+        /// Writes the visible parameters, a line each (category;parameter;value as shown), to the CSV file that the user chooses, from the default path.
+        /// </summary>
+        public void ExportCSV(string defaultPath)
+        {
+            using (SaveFileDialog dialog = new SaveFileDialog { InitialDirectory = defaultPath, Filter = "CSV (*.csv)|*.csv" })
+            {
+                if (dialog.ShowDialog() != DialogResult.OK)
+                    return;
+                using (StreamWriter writer = new StreamWriter(dialog.FileName))
+                    foreach (Parameter parameter in _modelInstance.GetAllParameters())
+                        if (parameter.Visible)
+                            writer.WriteLine("{0};{1};{2}", _modelInstance.GetCategory(parameter.Cid).GetDescription(), parameter.GetDescription(), parameter.GetContentDisplayedText());
+            }
         }
 
         #region SDCComponent Methods

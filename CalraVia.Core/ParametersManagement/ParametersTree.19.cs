@@ -1,5 +1,7 @@
+using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Globalization;
 
 namespace CalraVia.Core.ParametersManagement
 {
@@ -22,13 +24,13 @@ namespace CalraVia.Core.ParametersManagement
             }
         }
 
-        /// <summary>The value of each parameter by its id.</summary>
+        /// <summary>The value of each parameter by its id, as text, the form that the SDC components read (a yes/no value 1 or 0, as the screen's list).</summary>
         public Hashtable ToKeyParametersHashtable()
         {
             var values = new Hashtable();
             foreach (Category category in Categories)
                 foreach (Parameter parameter in category.Parameters)
-                    values[parameter.Id] = parameter.Value;
+                    values[parameter.Id] = parameter.Value is bool ? ((bool)parameter.Value ? "1" : "0") : Convert.ToString(parameter.Value, CultureInfo.InvariantCulture);
             return values;
         }
     }

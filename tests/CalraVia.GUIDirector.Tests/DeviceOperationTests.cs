@@ -186,6 +186,9 @@ namespace CalraVia.GUIDirector.Tests
                         controller.PcsEnabledUpdFrw();
                         lines.Add("upgrade " + _enabledMenuItems.Contains("fwUpdate"));
                         continue;
+                    case "csv":
+                        lines.Add(CsvExportRun.Export(controller, device));
+                        continue;
                     case "print":
                         helper.ExecBackgroundOperation(OperationType.OP_PRINT_PARAMETERS, ref result, false);
                         lines.Add("print " + (result as string == AppFolderManager.GetFolder(FolderTypes.LogFolder)) + " " + File.Exists(Path.Combine((string)result, "parameters.csv")));

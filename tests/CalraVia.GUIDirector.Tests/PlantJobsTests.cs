@@ -308,7 +308,7 @@ namespace CalraVia.GUIDirector.Tests
             }
         }
 
-        private static bool Answer(string fileName, Action job)
+        internal static bool Answer(string fileName, Action job)
         {
             return Answer(fileName, () => { job(); return true; });
         }
