@@ -44,8 +44,8 @@ namespace CalraVia.GalviVex
                                               IUpdatableWithStartAndStop,
                                               IUpdatable,
                                               IManageScTemplates,
-                                              IStartStop,
-                                              IExportCsv
+                                              IExportCsv,
+                                              IStartStop
     {
         #region constants
         const string _componentName = "GalviVex";
