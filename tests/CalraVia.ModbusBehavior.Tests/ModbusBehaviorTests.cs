@@ -100,6 +100,9 @@ namespace CalraVia.ModbusBehavior.Tests
         public void CurveComponentsPollTheDeviceCurvesThroughTheBehaviour()
         {
             XmlDocument sdc = Screen();
+            SimulatedDevice.Current.Write(1, 1, 2, 1, 20.0);
+            SimulatedDevice.Current.Write(2, 1, 3, 1, 0.4);
+            SimulatedDevice.Current.Write(2, 1, 3, 2, 0.05);
             List<CurveRenderingManager> curves = sdc.SelectNodes("/sdc/items/*/CurveRenderer").Cast<XmlNode>().Select(node =>
                 new CurveRenderingManager("test", new SDCComponentConfiguration(node), "en", "", "", false, null, new Logger(), null)).ToList();
             foreach (CurveRenderingManager curve in curves)
@@ -114,14 +117,14 @@ namespace CalraVia.ModbusBehavior.Tests
 
             BTCurveRendering[] controls = curves.Select(c => (BTCurveRendering)c.TheControl).ToArray();
             Assert.Equal(new[] { "IT", "IG", "IDn" }, controls.Select(c => c.CurveName));
-            Assert.Equal(new[] { 16.0, 0.5, 0.03 }, controls.Select(c => c.Nominal));
-            Assert.Equal(1.1 * 16.0, (double)controls[0].Curve.Rows[0]["Current"]);
+            Assert.Equal(new[] { 20.0, 0.4, 0.05 }, controls.Select(c => c.Nominal));
+            Assert.Equal(1.1 * 20.0, (double)controls[0].Curve.Rows[0]["Current"]);
         }
 
         [Fact]
         public void UpdatesTheFirmwareOfAnAdmittedDeviceOnly()
         {
-            SimulatedDevice.Current = new SimulatedDevice();
+            SimulatedDevice.Current = new SimulatedDevice { FirmwareVersion = "1.5" };
             string appData = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(Path.Combine(appData, "maps"));
             File.WriteAllText(Path.Combine(appData, "maps", "DeviceDescription.xml"), "<device><firmware version='2.0'/></device>");
@@ -132,8 +135,8 @@ namespace CalraVia.ModbusBehavior.Tests
             });
 
             Assert.Equal(false, update(7));
-            Assert.Equal("1.0", SimulatedDevice.Current.FirmwareVersion);
-            Assert.Equal(true, update(101));
+            Assert.Equal("1.5", SimulatedDevice.Current.FirmwareVersion);
+            Assert.Equal(true, update(SimulatedDevice.Current.ObjectCode));
             Assert.Equal("2.0", SimulatedDevice.Current.FirmwareVersion);
             Assert.Equal("closeSession", _events.First().Key);
         }

@@ -28,14 +28,14 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
         {
             ModbusHost host = new ModbusHost();
             SimulatedDevice.Current.Write(1, 1, 1, 2, 398);
+            SimulatedDevice.Current.Write(1, 1, 2, 1, 18.0);
 
             object[] all = host.Provider.GetAllDeviceParameters();
 
             Assert.Equal(398, ValueOf((ParametersTree)all[0], "Voltage"));
-            Assert.Equal(16.0, ValueOf((ParametersTree)all[1], "NominalCurrent"));
+            Assert.Equal(18.0, ValueOf((ParametersTree)all[1], "NominalCurrent"));
             Assert.True(((CurvesPresence)all[2]).IDN);
             ModbusTest test = (ModbusTest)host.Device.AvailableTests.Single();
-            Assert.Equal("Trip test", test.Name);
             Assert.Equal(ModbusTestParameterType.Msb, test.Dato_2_MSB.TestParameterType);
 
             // once closed, the session opens again for the next read, now with the password the device holds

@@ -20,7 +20,7 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
         internal readonly MODBUSSingleDeviceInfo Device;
         internal readonly List<KeyValuePair<string, Dictionary<string, object>>> Events = new List<KeyValuePair<string, Dictionary<string, object>>>();
 
-        internal ModbusHost(string password = "service", int idHw = 101)
+        internal ModbusHost(string password = null, int? idHw = null)
         {
             SimulatedDevice.Current = new SimulatedDevice();
             Library.DataCycleMilliseconds = 20;
@@ -28,10 +28,10 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
             providers.LoadXml("<components><component id='modbus' name='ModBusProtocol'><namespace>CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM</namespace>" +
                 "<path>CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.dll</path></component></components>");
             MultiDeviceInfo devices = new MultiDeviceInfo { ManagedProtocolProviderId = "modbus", ProvidersConfiguration = providers.DocumentElement };
-            Device = new MODBUSSingleDeviceInfo { WorkingSessionType = 1, WorkingSessionPassword = password };
+            Device = new MODBUSSingleDeviceInfo { WorkingSessionType = 1, WorkingSessionPassword = password ?? SimulatedDevice.Current.Passwords[1] };
             Device.ChannelInfo.ComPortNum = 1;
             devices.AddDevice(Device);
-            ProtocolManagerContext.ID_HWs = new List<int> { idHw };
+            ProtocolManagerContext.ID_HWs = new List<int> { idHw ?? SimulatedDevice.Current.ObjectCode };
             ProtocolManagerContext.CurrentChannel = SupportedProtocol.Modbus;
             Manager.NotifyToVC3 += (id, pars) => { lock (Events) Events.Add(new KeyValuePair<string, Dictionary<string, object>>(id, pars)); };
             Manager.InitCoreParameters(devices, Path.GetTempPath(), "en", "UTC", 0, Path.Combine(Path.GetTempPath(), System.Guid.NewGuid().ToString("N")), 0, "CalraVia");

@@ -27,17 +27,21 @@ namespace Nit.Pelsario.Tests
         public void IdentifyAndValidateTheDevice()
         {
             link.Device.State = 1;
+            link.Device.ObjectModel = new byte[] { 0x01, 0x90, 0x02 };
+            link.Device.FwVersion = new byte[] { 3, 2, 5 };
+            link.Device.HwVersion = new byte[] { 1, 4, 3 };
+            link.Device.BufferSize = 128;
             DevInfoData info = null;
             ValidationResult validation = null;
             DeviceInformation device = new DeviceInformation();
             device.OnDeviceInformationResult += (i, v, cause) => { info = i; validation = v; done.Set(); };
-            device.Validation(new ValidationInfo(300, new VVRRBB(2, 1, 7), 1, (int)ValidationInfo.Check.CheckAll));
+            device.Validation(new ValidationInfo(400, new VVRRBB(3, 2, 5), 1, (int)ValidationInfo.Check.CheckAll));
             Assert.True(done.WaitOne(30000));
 
             Assert.Equal(ValidationResult.Validation.Valid, validation.IsValid);
-            Assert.Equal((short)300, info.ModObj);
-            Assert.Equal((byte)0, info.HwVersion.Release);
-            Assert.Equal((short)64, info.BufferSize);
+            Assert.Equal((short)400, info.ModObj);
+            Assert.Equal((byte)4, info.HwVersion.Release);
+            Assert.Equal((short)128, info.BufferSize);
         }
 
         [Fact]
