@@ -8,12 +8,12 @@ namespace AMS.Profile
 {
     public class Ini
     {
+        private readonly string _name;
+
         public Ini(string fileName)
         {
-            Name = fileName;
+            _name = fileName;
         }
-
-        public string Name { get; private set; }
 
         /// <summary>The value of the entry, or null if the section or entry is missing.</summary>
         public object GetValue(string section, string entry)
@@ -66,12 +66,12 @@ namespace AMS.Profile
                     lines.Insert(end, line);
                 }
             }
-            File.WriteAllLines(Name, lines);
+            File.WriteAllLines(_name, lines);
         }
 
         List<string> ReadLines()
         {
-            return File.Exists(Name) ? new List<string>(File.ReadAllLines(Name)) : new List<string>();
+            return File.Exists(_name) ? new List<string>(File.ReadAllLines(_name)) : new List<string>();
         }
 
         static bool IsSection(string line, string section)

@@ -16,7 +16,7 @@ namespace Calravia.ModBusLibrary
         public string FirmwareVersion = "1.0";
         /// <summary>The working-session password of each session type.</summary>
         public Dictionary<int, string> Passwords = new Dictionary<int, string> { { 0, "user" }, { 1, "service" } };
-        public int LastTestId = -1, LastTestMsb, LastTestLsb;
+        public int LastTestMsb, LastTestLsb;
 
         internal readonly object Sync = new object();
         private readonly Dictionary<string, object> _registers = new Dictionary<string, object>();
@@ -65,7 +65,6 @@ namespace Calravia.ModBusLibrary
                 return false;
             lock (Sync)
             {
-                LastTestId = id;
                 LastTestMsb = msb;
                 LastTestLsb = lsb;
                 Write(1, 1, 1, 3, true);

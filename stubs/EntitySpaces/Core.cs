@@ -10,7 +10,7 @@ using EntitySpaces.Interfaces;
 namespace EntitySpaces.Core
 {
     /// <summary>Runs a query on the connection in use and gives each row as its columns by name.</summary>
-    public static class esDataProvider
+    internal static class esDataProvider
     {
         public static List<Dictionary<string, object>> Fill(string sql, IList<object> args)
         {

@@ -156,7 +156,7 @@ namespace Janus.Windows.GridEX
         }
 
         /// <summary>Makes the cell the current one, as a click on it does.</summary>
-        public void SetCurrent(GridEXRow row, GridEXColumn column)
+        private void SetCurrent(GridEXRow row, GridEXColumn column)
         {
             if (!column.Visible || row.Position >= _view.Rows.Count)
                 return;

@@ -2,7 +2,6 @@
 // event arguments of the grid, with only the members the project calls.
 using System;
 using System.Collections.Generic;
-using System.Drawing;
 using System.Linq;
 
 namespace Janus.Windows.GridEX
@@ -11,9 +10,9 @@ namespace Janus.Windows.GridEX
 
     public enum ButtonStyle { NoButton, EllipsisButton }
 
-    public enum CellButtonDisplayMode { Always, MouseOver }
+    public enum CellButtonDisplayMode { MouseOver }
 
-    public enum RowType { Record, GroupHeader, NewRecord }
+    public enum RowType { Record }
 
     public enum VisualStyle { Office2003, Office2007, Office2010, VS2005 }
 
@@ -21,28 +20,16 @@ namespace Janus.Windows.GridEX
 
     public class GridEXValueListItem
     {
-        public GridEXValueListItem(object value, string text, Image image)
-        {
-            Value = value;
-            Text = text;
-            Image = image;
-        }
-
         /// <summary>The item with the key of its image in the grid's image list.</summary>
         public GridEXValueListItem(object value, string text, string imageKey)
         {
             Value = value;
             Text = text;
-            ImageKey = imageKey;
         }
 
         public object Value { get; private set; }
 
         public string Text { get; private set; }
-
-        public Image Image { get; private set; }
-
-        public string ImageKey { get; private set; }
     }
 
     public class GridEXValueListItemCollection : List<GridEXValueListItem>
@@ -191,8 +178,5 @@ namespace Janus.Windows.GridEX
 
     public class RowLoadEventArgs : EventArgs
     {
-        public RowLoadEventArgs(GridEXRow row) { Row = row; }
-
-        public GridEXRow Row { get; private set; }
     }
 }

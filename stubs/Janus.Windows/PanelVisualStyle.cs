@@ -3,7 +3,6 @@ namespace Janus.Windows.UI.Dock
 {
     public enum PanelVisualStyle
     {
-        Standard,
         Office2003,
         Office2007
     }

@@ -1,16 +1,9 @@
-// Stand-in for Telerik UI for WPF: a host of content that shows it busy: while IsBusy its content is disabled.
+// Stand-in for Telerik UI for WPF: a host of content that can show it busy; nothing sets it busy, so it only shows its content.
 using System.Windows.Controls;
 
 namespace Telerik.Windows.Controls
 {
     public class RadBusyIndicator : ContentControl
     {
-        private bool _isBusy;
-
-        public bool IsBusy
-        {
-            get { return _isBusy; }
-            set { _isBusy = value; IsEnabled = !value; }
-        }
     }
 }

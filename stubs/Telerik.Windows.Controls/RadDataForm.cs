@@ -104,7 +104,7 @@ namespace Telerik.Windows.Controls
             }
         }
 
-        public void BeginEdit()
+        private void BeginEdit()
         {
             CancelEventArgs e = new CancelEventArgs();
             if (BeginningEdit != null)
@@ -130,7 +130,7 @@ namespace Telerik.Windows.Controls
             }
         }
 
-        public void CancelEdit()
+        private void CancelEdit()
         {
             if (Editable == null || !(Editable.IsAddingNew || Editable.IsEditingItem) || !EndEdit(EditAction.Cancel))
                 return;
@@ -141,7 +141,7 @@ namespace Telerik.Windows.Controls
             Ended(EditAction.Cancel);
         }
 
-        public void DeleteItem()
+        private void DeleteItem()
         {
             object item = CurrentItem;
             CancelEventArgs e = new CancelEventArgs();

@@ -90,17 +90,11 @@ namespace VisualHint.SmartPropertyGrid
         }
     }
 
-    /// <summary>Edits the value through a mask (9 a digit) with a prompt character.</summary>
+    /// <summary>The look of a value edited through a mask (9 a digit) with a prompt character; the stand-in applies neither.</summary>
     public class PropertyMaskedEditLook : PropertyLook
     {
         public PropertyMaskedEditLook(string mask, char promptChar)
         {
-            Mask = mask;
-            PromptChar = promptChar;
         }
-
-        public string Mask { get; private set; }
-
-        public char PromptChar { get; private set; }
     }
 }

@@ -10,15 +10,11 @@ namespace VisualHint.SmartPropertyGrid
     {
         public enum ReadOnlyVisuals
         {
-            ReadOnlyFeel,
             JustTextGrayed
         }
 
         public enum ToolTipModes
         {
-            None,
-            ToolTipsOnLabels,
-            ToolTipsOnValues,
             Both
         }
 

@@ -7,7 +7,7 @@ namespace Telerik.Windows.Controls.DragDrop
     {
         public FrameworkElement Source { get; set; }
 
-        public FrameworkElement Destination { get; set; }
+        internal FrameworkElement Destination { get; set; }
 
         public object Payload { get; set; }
 

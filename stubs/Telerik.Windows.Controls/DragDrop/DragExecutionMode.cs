@@ -3,7 +3,6 @@ namespace Telerik.Windows.Controls.DragDrop
 {
     public enum DragExecutionMode
     {
-        Legacy,
         Delay
     }
 }

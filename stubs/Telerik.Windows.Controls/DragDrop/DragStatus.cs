@@ -3,7 +3,6 @@ namespace Telerik.Windows.Controls.DragDrop
 {
     public enum DragStatus
     {
-        None,
         DragQuery,
         DragInProgress,
         DragComplete,
@@ -12,7 +11,6 @@ namespace Telerik.Windows.Controls.DragDrop
         DropDestinationQuery,
         DropPossible,
         DropImpossible,
-        DropComplete,
-        DropCancel
+        DropComplete
     }
 }

@@ -19,7 +19,7 @@ namespace Telerik.Windows.Controls.GridView
             base.SelectionChanged += (sender, e) =>
             {
                 if (SelectionChanged != null && e.OriginalSource == this)
-                    SelectionChanged(this, new SelectionChangeEventArgs { AddedItems = e.AddedItems, RemovedItems = e.RemovedItems });
+                    SelectionChanged(this, new SelectionChangeEventArgs());
             };
         }
 
