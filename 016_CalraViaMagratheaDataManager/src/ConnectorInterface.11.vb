@@ -138,6 +138,19 @@ Partial Public Class ConnectorInterface
     End Function
 
 
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.37.vb
+    ''' <summary>
+    ''' Zero is success, 1 is nothing found, and negative values are failures.
+    ''' </summary>
+    Public Enum enListDeviceByGateway
+        enNoError = 0 ' elenco di dispositivo trovati 
+        enNoData = 1 ' nessun dispositivo trovato
+        enGenericError = -1  'errore generico
+        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
+        enProjectNotinitialise = -3  ' project non inizializzato
+        enBusy = -4
+    End Enum
+#End If
 
 
     ''' <summary>
@@ -259,6 +272,16 @@ Partial Public Class ConnectorInterface
     End Function
 
 
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.37.vb
+    Public Enum enListBusByGateway
+        enNoError = 0 ' elenco di trovati 
+        enNoData = 1 ' nessuno trovato
+        enGenericError = -1  'errore generico
+        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
+        enProjectNotinitialise = -3  ' project non inizializzato
+        enBusy = -4
+    End Enum
+#End If
 
 
     ''' <summary>
@@ -374,6 +397,21 @@ Partial Public Class ConnectorInterface
     End Function
 
 
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.37.vb
+    ''' <summary>
+    ''' enBusNottrovati is the only positive code besides enNodata, so callers cannot treat every
+    ''' positive value as no data.
+    ''' </summary>
+    Public Enum enListBusByBus
+        enNoError = 0
+        enNodata = 1
+        enGenericError = -1  'errore generico
+        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
+        enProjectNotinitialise = -3  ' project non inizializzato
+        enBusy = -4
+        enBusNottrovati = 2
+    End Enum
+#End If
 
     ''' <summary>
     ''' Per ricavare i Bus collegati 
@@ -553,42 +591,3 @@ Partial Public Class ConnectorInterface
 
 
 End Class
-
-#If False Then
-' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
-    ''' <summary>
-    ''' Zero is success, 1 is nothing found, and negative values are failures.
-    ''' </summary>
-    Public Enum enListDeviceByGateway
-        enNoError = 0 ' elenco di dispositivo trovati 
-        enNoData = 1 ' nessun dispositivo trovato
-        enGenericError = -1  'errore generico
-        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
-        enProjectNotinitialise = -3  ' project non inizializzato
-        enBusy = -4
-    End Enum
-
-    Public Enum enListBusByGateway
-        enNoError = 0 ' elenco di trovati 
-        enNoData = 1 ' nessuno trovato
-        enGenericError = -1  'errore generico
-        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
-        enProjectNotinitialise = -3  ' project non inizializzato
-        enBusy = -4
-    End Enum
-
-    ''' <summary>
-    ''' enBusNottrovati is the only positive code besides enNodata, so callers cannot treat every
-    ''' positive value as no data.
-    ''' </summary>
-    Public Enum enListBusByBus
-        enNoError = 0
-        enNodata = 1
-        enGenericError = -1  'errore generico
-        enLibNotInit = -2  'La lib non è stata inizializzata correttamente
-        enProjectNotinitialise = -3  ' project non inizializzato
-        enBusy = -4
-        enBusNottrovati = 2
-    End Enum
-
-#End If

@@ -6,6 +6,18 @@ Imports FWBL
 Partial Public Class ConnectorInterface
 
 #Region "Action"
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.38.vb
+    ''' <summary>
+    ''' Result of ACTInsertDevice. Only enNoError means the device was committed.
+    ''' </summary>
+    Private Enum enRetriveNewDevice
+        enNoError
+        enGenericError
+        enDataInputError
+        enKeyObjectMissing
+        enID_RT_SYSTEMnotValid
+    End Enum
+#End If
 
     ''' <summary>
     ''' Adds BTDevice to the project, filling in its bus, system, key objects and conf values in
@@ -916,18 +928,3 @@ Partial Public Class ConnectorInterface
 #End Region
 
 End Class
-
-#If False Then
-' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
-    ''' <summary>
-    ''' Result of ACTInsertDevice. Only enNoError means the device was committed.
-    ''' </summary>
-    Private Enum enRetriveNewDevice
-        enNoError
-        enGenericError
-        enDataInputError
-        enKeyObjectMissing
-        enID_RT_SYSTEMnotValid
-    End Enum
-
-#End If

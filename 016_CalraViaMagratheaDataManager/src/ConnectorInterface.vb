@@ -573,13 +573,8 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-
-#End Region
-
-End Class
-
-#If False Then
-' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
+#If False Then ' a repeat: the build takes the one of ConnectorInterface.2.vb
+    'Restituisce il dettaglio di un device di catalogo in termini di classe CatalogueBTDevice
     Public Function RetriveDeviceCatalogueDetail(ByVal DeviceCode As String, ByVal Id_system As Integer, ByRef Device As CatalogueBTDevice, ByRef Unique As Boolean) As enRetriveDeviceCatalogueDetail
 
         If lcBusy Then
@@ -591,5 +586,8 @@ End Class
         Return Risultato
 
     End Function
-
 #End If
+
+#End Region
+
+End Class

@@ -631,10 +631,46 @@ Partial Public Class SqlConnector
     End Enum
 
 
+#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+    Public Enum enGetReadStatusLog
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+
+    Public Enum enGetListStatusLog
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+#End If
 
 
+#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+    Public Enum enGetReadDeviceStatus
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+    Public Enum enGetReadKeyOStatus
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+#End If
 
-
+#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+    Public Enum enSetUpdateStatus
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDbDataError = -4
+    End Enum
+#End If
     Public Enum enGetFamily
         enNoError = 0
         enGenericError = -1
@@ -645,6 +681,15 @@ Partial Public Class SqlConnector
 #End Region
 
 #Region " Enumerators "
+#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+    Public Enum enLoadInstallation
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDictionaryError = -3
+        enDbDataError = -4
+    End Enum
+#End If
 
     Public Enum enGetAllowedVirginKeyObject4Device
         enNoError = 0
@@ -662,6 +707,15 @@ Partial Public Class SqlConnector
         enDbDataError = -4
         Success = enNoError
     End Enum
+#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+    Public Enum enDeleteKeyObject
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDictionaryError = -3
+        enDbDataError = -4
+    End Enum
+#End If
 
     Public Enum enGetCatalogueKeyObjectGeneralData
         enNoError = 0
@@ -699,6 +753,15 @@ Partial Public Class SqlConnector
         enDbDataError = -4
     End Enum
 
+#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+    Public Enum enGetRT_AS_BUS_INTERFACE
+        enNoError = 0
+        enGenericError = -1
+        enNoData = -2
+        enDictionaryError = -3
+        enDbDataError = -4
+    End Enum
+#End If
 
     Public Enum enResultUpdateBusInterface_Address
         enNoError = 0
@@ -840,66 +903,3 @@ Partial Public Class SqlConnector
 #End Region
 
 End Class
-
-#If False Then
-' Repeats of definitions that stand elsewhere in the assembly; the fuller ones are built.
-    Public Enum enGetReadStatusLog
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enGetListStatusLog
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enGetReadDeviceStatus
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enGetReadKeyOStatus
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enSetUpdateStatus
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enLoadInstallation
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDictionaryError = -3
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enDeleteKeyObject
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDictionaryError = -3
-        enDbDataError = -4
-    End Enum
-
-    Public Enum enGetRT_AS_BUS_INTERFACE
-        enNoError = 0
-        enGenericError = -1
-        enNoData = -2
-        enDictionaryError = -3
-        enDbDataError = -4
-    End Enum
-
-#End If
