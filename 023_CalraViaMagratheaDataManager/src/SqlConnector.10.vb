@@ -631,7 +631,6 @@ Partial Public Class SqlConnector
     End Enum
 
 
-#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
     Public Enum enGetReadStatusLog
         enNoError = 0
         enGenericError = -1
@@ -645,10 +644,8 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDbDataError = -4
     End Enum
-#End If
 
 
-#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
     Public Enum enGetReadDeviceStatus
         enNoError = 0
         enGenericError = -1
@@ -661,16 +658,13 @@ Partial Public Class SqlConnector
         enNoData = -2
         enDbDataError = -4
     End Enum
-#End If
 
-#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
     Public Enum enSetUpdateStatus
         enNoError = 0
         enGenericError = -1
         enNoData = -2
         enDbDataError = -4
     End Enum
-#End If
     Public Enum enGetFamily
         enNoError = 0
         enGenericError = -1
@@ -681,7 +675,7 @@ Partial Public Class SqlConnector
 #End Region
 
 #Region " Enumerators "
-#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+#If False Then ' a repeat: the build takes the enum of SqlConnector.7.vb or SqlConnector.8.vb
     Public Enum enLoadInstallation
         enNoError = 0
         enGenericError = -1
@@ -707,7 +701,7 @@ Partial Public Class SqlConnector
         enDbDataError = -4
         Success = enNoError
     End Enum
-#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+#If False Then ' a repeat: the build takes the enum of SqlConnector.7.vb or SqlConnector.8.vb
     Public Enum enDeleteKeyObject
         enNoError = 0
         enGenericError = -1
@@ -753,7 +747,7 @@ Partial Public Class SqlConnector
         enDbDataError = -4
     End Enum
 
-#If False Then ' repeats: the build takes the enums of SqlConnector.7.vb and SqlConnector.8.vb
+#If False Then ' a repeat: the build takes the enum of SqlConnector.7.vb or SqlConnector.8.vb
     Public Enum enGetRT_AS_BUS_INTERFACE
         enNoError = 0
         enGenericError = -1

@@ -252,11 +252,13 @@ Partial Public Class SqlConnector
 
 #Region "Status manager"
 
+#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
     Public Enum enGetReadDeviceStatus
         enNoError = 0
-        enGenericError = -1
-        enNoData = -2
+        enGenericError = 1
+        enNoData
     End Enum
+#End If
 
     ''' <summary>
     ''' Reads DEVICE_STATUS for one device. Status is set only on enNoError; on enNoData (no
@@ -319,11 +321,13 @@ Partial Public Class SqlConnector
 
     'RT_OBJECT_STATE
 
+#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
     Public Enum enGetReadKeyOStatus
         enNoError = 0
-        enGenericError = -1
-        enNoData = -2
+        enGenericError = 1
+        enNoData
     End Enum
+#End If
 
     ''' <summary>
     ''' Same rules as GetReadDeviceStatus, applied to OBJECT_STATUS in RT_OBJECT_STATE for one
@@ -382,11 +386,13 @@ Partial Public Class SqlConnector
     End Function
 
     'RT_ERROR_HISTORY
+#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
     Public Enum enGetReadStatusLog
         enNoError = 0
-        enGenericError = -1
-        enNoData = -2
+        enGenericError = 1
+        enNoData
     End Enum
+#End If
 
     ''' <summary>
     ''' Type decides whether ID is matched against ID_RT_DEVICE or ID_RT_OBJECT; any other Type
@@ -461,11 +467,13 @@ Partial Public Class SqlConnector
         End Try
     End Function
 
+#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
     Public Enum enGetListStatusLog
         enNoError = 0
-        enGenericError = -1
-        enNoData = -2
+        enGenericError = 1
+        enNoData
     End Enum
+#End If
 
     ''' <summary>
     ''' Returns the whole error history, oldest DATE_TIME first, as a table named
@@ -524,14 +532,15 @@ Partial Public Class SqlConnector
     ''' <summary>
     ''' enNoData takes the next value after enGenericError, so it is 4.
     ''' </summary>
-    ' The values of ConnectorInterface.enResultErrorHistory, which the callers return these results as.
+#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
     Public Enum enSetUpdateStatus
         enNoError = 0
-        enDbCommandError = -4
-        enDbDataError = -4
-        enGenericError = -1
-        enNoData = -2
+        enDbCommandError = 1
+        enDbDataError = 2
+        enGenericError = 3
+        enNoData
     End Enum
+#End If
 
 #Region "SetUpdateStatus + input parameters"
 
