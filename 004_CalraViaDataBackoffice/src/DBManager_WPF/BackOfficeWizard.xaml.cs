@@ -16,6 +16,10 @@ namespace CalraVia.Data.Backoffice.DBManager_WPF
 {
     using System.Windows.Navigation;
 
+#if false // repeat of stopDeviceWizard of startStopDevWizard.cs, which the build takes
+    public delegate void stopDeviceWizard(bool doSave);
+#endif
+
     /// <summary>
     /// Logica di interazione per BackOfficeWizard.xaml
     /// </summary>
