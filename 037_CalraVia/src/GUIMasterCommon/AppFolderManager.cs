@@ -59,6 +59,7 @@ namespace CalraVia.GUIMasterCommon
 
     #endregion
 #endif
+
     #endregion
 
     public class AppFolderManager
