@@ -2,6 +2,7 @@
 
 using System.Windows;
 using System.Windows.Threading;
+using Telerik.Windows.Data;
 
 using System.Data.SqlClient;
 using Telerik.Windows.Controls;

@@ -7,6 +7,7 @@ using System.Windows.Data;
 
 using System.Data;
 using Telerik.Windows.Controls;
+using Telerik.Windows.Data;
 using Telerik.Windows.Controls.Data.DataForm;
 using CalraVia.Data.Backoffice.DBManager_WPF;
 using Microsoft.Win32;
