@@ -20,6 +20,8 @@ namespace CalraVia.VC3Util.Command.Operation
         ScanByLocalButton,
         ScanPoint2PointByAddress,
         ScanPoint2PointWithID,
+        SCAN_UNKNOW,
+        SCAN_ENV_AND_INT,
 
         // names used by callers (the GUIDirector's plant engine commands)
         SEND_CONFIG = ConfPoint2PointByAddress,
@@ -31,8 +33,6 @@ namespace CalraVia.VC3Util.Command.Operation
         SCAN_WHOLE_PLANT = ScanPlant,
         SCAN_SINGLE_AID = ScanByAID,
         SCAN_POINT_TO_POINT = ScanPoint2PointByAddress,
-        TEST_ACTUATOR = TestDevice,
-        SCAN_UNKNOW,
-        SCAN_ENV_AND_INT
+        TEST_ACTUATOR = TestDevice
     }
 }
