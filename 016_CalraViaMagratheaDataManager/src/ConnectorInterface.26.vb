@@ -230,6 +230,7 @@ Partial Public Class ConnectorInterface
                 ' One key object is enough: its key object must appear in
                 ' lcDT_AS_KEY_OBJECT_SYSTEM_BUS with the catalogue system of the input system, which
                 ' the cache holds on the device's bus. With no such key object the device is rejected.
+                ' A DBNull in those columns makes CInt throw.
                 Dim myvalidFind As Boolean = False
                 For Each BTKeyObject In BTDevice.GetKeyObjects
                     Dim myresMod = From bsKSysBus In lcDT_AS_KEY_OBJECT_SYSTEM_BUS.AsEnumerable _
