@@ -211,7 +211,6 @@ namespace CalraVia.GUIMasterCommon
                     new Folder(FolderTypes.AppDataFolder, AppDataFolder, FolderAttributes.Permanent),
                     new Folder(FolderTypes.StaticResources, Path.Combine(AppDataFolder, "resources"), FolderAttributes.Permanent),
                     new Folder(FolderTypes.Commands, Path.Combine(AppDataFolder, "commands"), FolderAttributes.Permanent),
-                    new Folder(FolderTypes.FcrTemplate, Path.Combine(AppDataFolder, "fcrTemplate"), FolderAttributes.Permanent),
                     new Folder(FolderTypes.Update, Path.Combine(UserTemporaryFolder, "Update"), FolderAttributes.Temporary) })
                     _foldersDB.Add(appDataFolder.FolderType, appDataFolder);
 

@@ -41,7 +41,6 @@ namespace CalraVia.GUIMasterCommon
         AppDataFolder = (1 << 18),
         Commands = (1 << 19),
         Update = (1 << 20),
-        FcrTemplate = (1 << 21),
 
         // names used by callers for the folders above
         Temp = TemporaryFolder,
