@@ -52,10 +52,9 @@ namespace CalraVia.GUIDirector.Tests
         {
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MonoDevice.dll"));
             AppHelper.InitApplication();
-            string providers = Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.ProtocolManagerConfPath);
-            Directory.CreateDirectory(Path.GetDirectoryName(providers));
-            File.WriteAllText(providers, "<components><component id='modbus' name='ModBusProtocol'><namespace>CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM</namespace>" +
-                "<path>CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.dll</path></component></components>");
+            // the product's data that its set-up places in the application data: the protocol providers, the plug-in's screen
+            // configuration and the device catalogue in the device's confFilePath
+            ProductStart.InstallShippedData("MonoDevice");
             SimulatedDevice.Current = new SimulatedDevice { ObjectCode = 1001 };
             SimulatedDevice.Current.Passwords[1] = "1111";
             Library.DataCycleMilliseconds = 20;
@@ -67,15 +66,10 @@ namespace CalraVia.GUIDirector.Tests
             AppAttributes.UpdateProtocolInformationsOnDeviceAttributes();
             DeviceAttributes device = AppAttributes.FirstDeviceAttributes;
             string confFile = Path.Combine(AppFolderManager.AppDataFolder, ((ModbusProtocolInfos)device.ProtocolInformations).ConfFilePath);
-            Directory.CreateDirectory(confFile);
 
             Localize.InitResManager();
             // the controller without the main window: its constructor's plug-in and handler of the plug-in's events
             var controller = (AppController)FormatterServices.GetUninitializedObject(typeof(AppController));
-            // the plug-in's screen configuration, which the product's set-up places in the application data
-            string graphic = Path.Combine(AppFolderManager.AppDataFolder, "MODBUS_1001", "ModbusGraphic.xml");
-            Directory.CreateDirectory(Path.GetDirectoryName(graphic));
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ModbusGraphic.xml"), graphic, true);
             SpecificBehaviorsManager plugIns = SpecificBehaviorsManager.CreateInstance(AppParamsHelper.GetSpecificBehaviorsNode(), AppFolderManager.AppDataFolder);
             // what the plug-in asks of the menus, seen before the controller answers it
             plugIns.SpecificBehaviorEvent += (SpecificBehavior sender, string key, Dictionary<string, object> parameters, out object value) =>
@@ -169,8 +163,6 @@ namespace CalraVia.GUIDirector.Tests
                         Dialog(controller.DownloadConfiguration, operation == "invalid" ? new[] { confirm } : new[] { confirm, confirm });
                         continue;
                     case "firmware":
-                        // the device description that the product's set-up places in the application data
-                        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "maps", "DeviceDescription.xml"), Path.Combine(confFile, "DeviceDescription.xml"), true);
                         controller.UpdateFirmware();
                         lines.Add("firmware " + SimulatedDevice.Current.FirmwareVersion);
                         continue;

@@ -34,10 +34,7 @@ namespace CalraVia.GUIDirector.Tests
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
             AppHelper.InitApplication();
             AppAttributes.ApplicationType = AppType.MonoConfigurator;
-            string providers = Path.Combine(AppFolderManager.AppDataFolder, AppAttributes.ProtocolManagerConfPath);
-            Directory.CreateDirectory(Path.GetDirectoryName(providers));
-            File.WriteAllText(providers, "<components><component id='1' name='PelsarioProtocol'><namespace>CalraVia.Protocol.ProtocolManager.Providers.Pelsario</namespace>" +
-                "<path>CalraVia.Protocol.ProtocolManager.Providers.Pelsario.dll</path></component></components>");
+            ProductStart.InstallShippedData("MultiDevice");
             ProtocolHelperMultiConfigurator helper = ProtocolHelperMultiConfigurator.GetInstance();
             helper.InitializeMultiDeviceInfo(new List<Device> { new Device(Guid.NewGuid()) }, OperationType.OP_DEVINFO, AppAttributes.FirstDeviceAttributes, null);
             bool completed = false;
@@ -66,6 +63,7 @@ namespace CalraVia.GUIDirector.Tests
         {
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
             AppHelper.InitApplication();
+            ProductStart.InstallShippedData("MultiDevice");
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
             flow.NewPlant();
             Guid guid = Guid.NewGuid();

@@ -114,11 +114,11 @@ namespace CalraVia.GUIDirector.Tests
             return values;
         }
 
-        // What a product's set-up does: the data files that the start reads from the data folder are those that ship in the product's folder beside the program.
-        private static void InstallShippedData(string product)
+        // What a product's set-up does: the data files that the start and the jobs read from the data folder are those that ship in the product's folder beside the program.
+        internal static void InstallShippedData(string product)
         {
             string data = AppFolderManager.AppDataFolder;
-            var read = new List<string>(AppAttributes.GetDeviceTypeRules().Values) { AppAttributes.GuiMasterXmlFileName, AppAttributes.PlantRulesXml, AppAttributes.MultiProjectValidationXml };
+            var read = new List<string>(AppAttributes.GetDeviceTypeRules().Values) { AppAttributes.GuiMasterXmlFileName, AppAttributes.PlantRulesXml, AppAttributes.MultiProjectValidationXml, AppAttributes.ProtocolManagerConfPath };
             foreach (string file in read)
                 if (file != null && File.Exists(Path.Combine(data, file)))
                     File.Delete(Path.Combine(data, file));
