@@ -122,14 +122,7 @@ namespace Calravia.ModBusLibrary
             if (_device == null)
                 return enErrorGetDeviceService.InitLibraryNotYetPerformed;
             data.Tests.Clear();
-            cTestParam phase = new cTestParam { Description = "Phase", Description_IDS = 12, TypeParam = 1 };
-            phase.Good_Value.CollectionValue.AddRange(new[] { new cItemList { Value = 0, Description = "L1", Description_IDS = 13 }, new cItemList { Value = 1, Description = "L2", Description_IDS = 14 } });
-            data.Tests.Add(new cTest
-            {
-                Id_Test = 1, Name = "Trip test", Name_IDS = 10, Description = "Trips the breaker", Description_IDS = 11, Type = 0,
-                Dato2_MSB = new cTestParam { Description = "Current %", Description_IDS = 15, TypeParam = 0, Unit = "%", Good_Value = new cGoodValue { Min_Range = 10, Max_Range = 200 } },
-                Dato2_LSB = phase
-            });
+            data.Tests.AddRange(_device.Tests());
             data.CurveIT_Available = data.CurveIG_Available = data.CurveIDn_Available = true;
             return enErrorGetDeviceService.NoError;
         }

@@ -59,6 +59,19 @@ namespace Calravia.ModBusLibrary
                 _registers[Key(group, function, item, parameter)] = value;
         }
 
+        /// <summary>The tests that the device offers: the trip test that RunTest runs.</summary>
+        internal cTest[] Tests()
+        {
+            cTestParam phase = new cTestParam { Description = "Phase", Description_IDS = 12, TypeParam = 1 };
+            phase.Good_Value.CollectionValue.AddRange(new[] { new cItemList { Value = 0, Description = "L1", Description_IDS = 13 }, new cItemList { Value = 1, Description = "L2", Description_IDS = 14 } });
+            return new[] { new cTest
+            {
+                Id_Test = 1, Name = "Trip test", Name_IDS = 10, Description = "Trips the breaker", Description_IDS = 11, Type = 0,
+                Dato2_MSB = new cTestParam { Description = "Current %", Description_IDS = 15, TypeParam = 0, Unit = "%", Good_Value = new cGoodValue { Min_Range = 10, Max_Range = 200 } },
+                Dato2_LSB = phase
+            } };
+        }
+
         internal bool RunTest(int id, byte msb, byte lsb)
         {
             if (id != 1)

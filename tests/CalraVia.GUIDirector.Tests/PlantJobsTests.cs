@@ -59,6 +59,7 @@ namespace CalraVia.GUIDirector.Tests
             File.Copy(MakePrj("2001", "Default"), attributes.DefaultProjectFullPath, true);
 
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
+            File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             AppController controller = StartController(flow);
             flow.NewPlant();
 
@@ -148,6 +149,7 @@ namespace CalraVia.GUIDirector.Tests
             db.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(action + " " + ok); returned.Set(); };
 
             NoDeviceDefPlantDataFlowHelper flow = NoDeviceDefPlantDataFlowHelper.GetInstance();
+            File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             AppController controller = StartController(flow);
             flow.NewPlant();
             flow.NewPlantSecondary();
@@ -185,10 +187,10 @@ namespace CalraVia.GUIDirector.Tests
             return values;
         }
 
-        /// <summary>AppHelper.InitManagers' controller on the data flow, with the main window standing without its WPF controls (as in the validation test).</summary>
-        private static AppController StartController(IPlantDataFlowHelper flow)
+        /// <summary>AppHelper.InitManagers' controller on the data flow, with the main window standing without its WPF controls (Mono has no WPF):
+        /// the pane configuration without panes loaded, no status bar, no blinking pane.</summary>
+        internal static AppController StartController(IPlantDataFlowHelper flow, ModuleCreator creator = null, CalraVia.SVM.SVM svm = null)
         {
-            File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
                 AppAttributes.VisualMode, null, AppFolderManager.AppDataFolder, "GUIMaster.xml", new Dictionary<string, object>(), false);
             Assembly module = typeof(GUIMasterManager).Assembly;
@@ -205,8 +207,7 @@ namespace CalraVia.GUIDirector.Tests
             object statusBar = Activator.CreateInstance(module.GetType("calravia.GUIMaster.Managers.StatusBarManager"), Any, null, new object[] { form }, null);
             helper.GetProperty("Controller", Any).SetValue(null, module.GetType("calravia.GUIMaster.Managers.AppController").GetMethod("GetInstance", Any)
                 .Invoke(null, new[] { form, statusBar, AppAttributes.VisualMode, null, typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(guiMaster) }));
-            var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
-            AppHelper.InitManagers(creator, guiMaster, flow, null);
+            AppHelper.InitManagers(creator ?? (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator)), guiMaster, flow, svm);
             return AppHelper.Controller;
         }
 

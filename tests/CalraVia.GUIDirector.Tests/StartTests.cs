@@ -133,8 +133,7 @@ namespace CalraVia.GUIDirector.Tests
 
         const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
 
-        // ModuleCreator's SVM from the product's shipped data with a plant rule and AppHelper.InitManagers' controller, with the main window standing
-        // without its WPF controls (Mono has no WPF): the pane configuration without panes loaded, no status bar, no blinking pane.
+        // ModuleCreator's SVM from the product's shipped data with a plant rule and AppHelper.InitManagers' controller (PlantJobsRun.StartController).
         private static void Validate(Dictionary<string, string> values)
         {
             string data = AppFolderManager.AppDataFolder;
@@ -147,25 +146,8 @@ namespace CalraVia.GUIDirector.Tests
             typeof(ModuleCreator).GetMethod("AssignSvmEvents", Any).Invoke(creator, null);
             var svm = (SVM.SVM)typeof(ModuleCreator).GetField("_svmModule", Any).GetValue(creator);
 
-            var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
-                AppAttributes.VisualMode, null, data, "GUIMaster.xml", new Dictionary<string, object>(), false);
-            Assembly module = typeof(GUIMasterManager).Assembly;
-            var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
-            var docking = FormatterServices.GetUninitializedObject(typeof(WpfDockingControl));
-            foreach (string field in new[] { "_panes", "_blinkingEnabled" })
-            {
-                FieldInfo info = typeof(WpfDockingControl).GetField(field, Any);
-                info.SetValue(docking, Activator.CreateInstance(info.FieldType));
-            }
-            typeof(WPFMainForm).GetField("_wpfDockingControl", Any).SetValue(form, docking);
-            Type helper = module.GetType("calravia.GUIMaster.Utilities.AppHelper");
-            helper.GetProperty("AppMainForm", Any).SetValue(null, form);
-            object statusBar = Activator.CreateInstance(module.GetType("calravia.GUIMaster.Managers.StatusBarManager"), Any, null, new object[] { form }, null);
-            helper.GetProperty("Controller", Any).SetValue(null, module.GetType("calravia.GUIMaster.Managers.AppController").GetMethod("GetInstance", Any)
-                .Invoke(null, new[] { form, statusBar, AppAttributes.VisualMode, null, typeof(GUIMasterManager).GetField("_componentManager", Any).GetValue(guiMaster) }));
-
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
-            AppHelper.InitManagers(creator, guiMaster, flow, svm);
+            PlantJobsRun.StartController(flow, creator, svm);
             flow.NewPlant();
             var device = new PlantDatabaseManager.Device(new CyneVex.CatalogueDeviceMC { Code = "2001", IdItem = 2001 }) { PlantGuid = Guid.NewGuid(), MacAddress = "00:11:22" };
             flow.AddDevice(device, null, AddDeviceMode.CopyAndPaste);
