@@ -282,7 +282,7 @@ namespace CalraVia.GUIDirector.Tests
             List<string> lines = DeviceOperationRun.Run("connect", "upload", "invalid", "valid");
 
             Assert.Equal(new[] { "connect True OK 1", "upload True 20.5", "invalid download The configuration has errors: it cannot be sent to the device",
-                "valid download messages.download.areYouSure", "valid download messages.downloadSuccessful" }, lines);
+                "valid download Send the configuration to the device?", "valid download The configuration was sent to the device" }, lines);
         }
 
         [Fact]

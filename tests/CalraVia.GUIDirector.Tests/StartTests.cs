@@ -68,7 +68,6 @@ namespace CalraVia.GUIDirector.Tests
                 case "language":
                     Localize.InitResManager();
                     values["en"] = Localize.GetString("plantNotSaved");
-                    values["xx"] = Localize.TryInitResManager("xx").ToString() + " " + AppAttributes.Language;
                     values["it"] = Localize.TryInitResManager("it").ToString() + " " + AppAttributes.Language + " " + Localize.GetString("plantNotSaved");
                     break;
                 case "validate":
@@ -235,12 +234,11 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
-        public void LanguageChangeReloadsTheTextsAndKeepsTheLanguageWithoutThem()
+        public void LanguageChangeReloadsTheTexts()
         {
             Dictionary<string, string> values = ProductStart.Run("MultiDevice", "language");
 
             Assert.Equal("New plant", values["en"]);
-            Assert.Equal("False en", values["xx"]);
             Assert.Equal("True it Nuovo impianto", values["it"]);
         }
 

@@ -70,6 +70,30 @@ public class SvmTests
     }
 
     [Fact]
+    public void ALanguageWithoutItsTextsValidatesWithTheEnglishOnes()
+    {
+        Write("rules.xml", "<rules><rule name='inclusion'><lower>1</lower><upper>10</upper><leaf leaf='project/maxUsers'/></rule></rules>");
+        var svm = new SVM(_dir, "rules.xml", "en", null);
+
+        svm.ChangeLanguage("it", null);
+
+        Assert.Equal("project/maxUsers: the value 12 must be between 1 and 10.",
+            Assert.Single(ValidateOne(svm, "<project><maxUsers>12</maxUsers></project>")).ItemValidityDescription);
+    }
+
+    [Fact]
+    public void TheMessageNamesTheDescriptionsOfTheLeafThatTheEditorsHandOver()
+    {
+        Write("rules.xml", "<rules><rule name='inclusion'><lower>1</lower><upper>10</upper><leaf leaf='project/maxUsers'/></rule></rules>");
+        var svm = new SVM(_dir, "rules.xml", "en", null);
+        // the SDC's table: each leaf with the descriptions of its parameters, merged over the steps
+        svm.HtLeafDescription = new Hashtable { { "project/maxUsers", new List<string> { "Maximum users", "Maximum users", "Users" } } };
+
+        Assert.Equal("Maximum users;Users: the value 12 must be between 1 and 10.",
+            Assert.Single(ValidateOne(svm, "<project><maxUsers>12</maxUsers></project>")).ItemValidityDescription);
+    }
+
+    [Fact]
     public void UnknownRuleNameGivesTheEnginesError()
     {
         Write("bad.xml", "<rules><rule name='nosuchrule'/></rules>");

@@ -83,10 +83,14 @@ namespace CalraVia.SVM.Model.RulesImplementation
             return (WrongLeaf ?? nid).Leaf;
         }
 
-        /// <summary>The description of the leaf from the caller's table, else the leaf itself.</summary>
+        /// <summary>The description of the leaf from the caller's table (the descriptions of its
+        /// parameters, joined), else the leaf itself.</summary>
         internal static string GetLeafDescription(Hashtable htLeafDescription, string leaf)
         {
             object description = htLeafDescription == null || leaf == null ? null : htLeafDescription[leaf];
+            List<string> descriptions = description as List<string>;
+            if (descriptions != null)
+                return descriptions.Count == 0 ? leaf : SVMUtility.GetListDescription(descriptions.Distinct().ToList());
             return description == null ? leaf : description.ToString();
         }
 
