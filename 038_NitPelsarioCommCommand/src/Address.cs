@@ -26,15 +26,15 @@ namespace Nit.Pelsario.Comm.Command
         }
         //address takes 2 bytes, high byte first
         [DispId(41)]
-        public new byte[] INFO 
+        public override byte[] FieldINFO
         {
             get
             {
-                return base.INFO;
+                return base.FieldINFO;
             }
             set
             {
-                base.INFO = value;
+                base.FieldINFO = value;
                 if (value!=null && value.Length >= 3)
                 {
                     byte[] tmpbuf = new byte[2];

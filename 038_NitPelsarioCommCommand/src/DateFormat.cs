@@ -17,15 +17,15 @@ namespace Nit.Pelsario.Comm.Command
         }
 
         [DispId(41)]
-        public new byte[] INFO 
+        public override byte[] FieldINFO
         {
             get
             {
-                return base.INFO;
+                return base.FieldINFO;
             }
             set
             {
-                base.INFO = value;
+                base.FieldINFO = value;
                 if (value != null && value.Length > 0)
                 {
                     DefaultDateFormat = INFO[0];

@@ -32,15 +32,15 @@ namespace Nit.Pelsario.Comm.Command
         }
 
         [DispId(43)]
-        public new byte[] INFO 
+        public override byte[] FieldINFO
         {
             get
             {
-                return base.INFO;
+                return base.FieldINFO;
             }
             set
             {
-                base.INFO = value;
+                base.FieldINFO = value;
                 if (value != null && value.Length >=3)
                 {
                     Progr = INFO[0];
@@ -288,15 +288,15 @@ namespace Nit.Pelsario.Comm.Command
         }
 
         [DispId(51)]
-        public new byte[] INFO 
+        public override byte[] FieldINFO
         {
             get
             {
-                return base.INFO;
+                return base.FieldINFO;
             }
             set
             {
-                base.INFO = value;
+                base.FieldINFO = value;
                 if (value != null && value.Length >= 5)
                 {
                     Device = INFO[0];
@@ -466,15 +466,15 @@ namespace Nit.Pelsario.Comm.Command
         }
 
         [DispId(51)]
-        public new byte[] INFO 
+        public override byte[] FieldINFO
         {
             get
             {
-                return base.INFO;
+                return base.FieldINFO;
             }
             set
             {
-                base.INFO = value;
+                base.FieldINFO = value;
                 if (value != null && value.Length >= 5)
                 {
                     Device = INFO[0];

@@ -4,7 +4,8 @@
 //  - Execute (7D): ACK (7D 01 00) or NACK (7D 00 00). Fragments (PD 0x15/0x17) are ACKed and joined; the whole
 //    message is handled when the last one (remaining 0) arrives. Go2Cfg (02) enters and EndOfCfg (04) leaves the
 //    configuration mode, which sections (Go2CfgEx), erasing (09) and firmware blocks (7B) need; TryConnection (08)
-//    is ACKed; a firmware block [module, ver, rel, build, base32, data] sets that module's version and image;
+//    is ACKed; LingGroup (62) and Skin (64) set the language group and the skin; a firmware block
+//    [module, ver, rel, build, base32, data] sets that module's version and image;
 //    any other Execute with INFO stores the INFO as a record of its FC, replacing the record with the same index
 //    (the first byte, or the first two bytes of an INFO longer than 4 bytes).
 //  - Ask (7E): Response (7F, same FC) with the object model (80), firmware (81) and hardware (82) versions, state (79),
@@ -215,6 +216,12 @@ namespace PelsarioDevice
                     }
                     return true;
                 case 0x08:
+                    return true;
+                case 0x62:
+                    LanguageGroup = info;
+                    return true;
+                case 0x64:
+                    Skin = info;
                     return true;
                 case 0x09:
                     if (!ConfigMode)

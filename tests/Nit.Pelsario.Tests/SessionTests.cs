@@ -1,3 +1,4 @@
+using System.Collections.Generic;
 using System.Threading;
 using Nit.Pelsario.Comm.Command;
 using Nit.Pelsario.Comm.Core;
@@ -57,6 +58,41 @@ namespace Nit.Pelsario.Tests
             Assert.Equal("skin", session.Name);
             Assert.True(result.ExecuteOk);
             Assert.Equal((byte)12, ((Skin)result.CommandsQueue.ToArray()[2].Message).BTSkinCode);
+        }
+
+        [Fact]
+        public void AKeyObjectReadInASessionHasItsTypedFields()
+        {
+            link.Device.Records[0x8B] = new List<byte[]> { new byte[] { 5, 0x12, 0x34 } };
+            SessionController controller = new SessionController();
+            Session session = controller.CreateSession("key object");
+            session.AddCommand(new AskKeyObjectEx(0), SessionItem.DirectionType.Output);
+            session.AddCommandFromType("ResponseKeyObject", SessionItem.DirectionType.Input);
+            Execute(controller, session);
+
+            KeyObject read = (KeyObject)result.CommandsQueue.ToArray()[1].Message;
+            Assert.Equal((byte)5, read.Progr);
+            Assert.Equal((short)0x1234, read.KOCode);
+        }
+
+        [Fact]
+        public void ALanguageGroupAndASkinSetInASessionAreReadBack()
+        {
+            SessionController controller = new SessionController();
+            Session session = controller.CreateSession("language");
+            // the number of languages stays the device's 6, which another test reads
+            session.AddCommand(new ExecuteLingGroup(7, 2, 0, 1, 6), SessionItem.DirectionType.Output, true);
+            session.AddCommand(new ExecuteSkin(11, 1, 2, 3), SessionItem.DirectionType.Output, true);
+            session.AddCommandFromType("AskLingGroup", SessionItem.DirectionType.Output);
+            session.AddCommandFromType("ResponseLingGroup", SessionItem.DirectionType.Input);
+            session.AddCommandFromType("AskSkin", SessionItem.DirectionType.Output);
+            session.AddCommandFromType("ResponseSkin", SessionItem.DirectionType.Input);
+            Execute(controller, session);
+
+            SessionItem[] items = result.CommandsQueue.ToArray();
+            Assert.True(result.ExecuteOk);
+            Assert.Equal((byte)7, ((LingGroup)items[3].Message).BtLinguisticGroupCode);
+            Assert.Equal((byte)11, ((Skin)items[5].Message).BTSkinCode);
         }
 
         [Fact]
