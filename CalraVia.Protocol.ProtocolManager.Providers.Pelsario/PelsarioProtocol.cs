@@ -1,6 +1,12 @@
 using System.Collections.Generic;
+using System.IO;
 using System.Threading;
 using CalraVia.Core.Exceptions;
+using CalraVia.Core.FileManagement;
+using CalraVia.Protocol.ProtocolManager.BMManager;
+using CalraVia.Protocol.ProtocolManager.BMManager.Common;
+using CalraVia.Protocol.ProtocolManager.Common;
+using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.Common.Model.Providers;
 using Nit.Pelsario.Comm.Core;
 using Nit.Pelsario.UpdateLib;
@@ -9,9 +15,9 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Pelsario
 {
     /// <summary>
     /// Provider of the Pelsario devices, over their serial link (parts 033, 030, 039): reads the device information
-    /// on the port that the wizard's serial page sets.
+    /// on the port that the wizard's serial page sets. A device in boot mode is flashed through the tool of its bootloader.
     /// </summary>
-    public class PelsarioProtocol : ProtocolProvider, IRS232Working
+    public class PelsarioProtocol : ProtocolProvider, IRS232Working, IFirmwareUpdaterBM
     {
         private const int AnswerTimeout = 30000;
 
@@ -47,6 +53,49 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Pelsario
             {
                 { "ModObj", info.ModObj }, { "FwVersion", fw }, { "HwVersion", hw }, { "State", info.DeviceState }, { "BufferSize", info.BufferSize }
             };
+        }
+
+        /// <summary>
+        /// Flashes the operation's files (those in its extras, unpacked) with the tool of the device's bootloader:
+        /// Init on the bootloader's USB ids, ExecuteUpdate of each file, Close. A phase of the tool shows in the list.
+        /// </summary>
+        public void FirmwareUpdateBootloader()
+        {
+            var device = (PELSARIOSingleDeviceInfo)DeviceInfo;
+            BootloaderTool tool = BootloadersManager.GetBootloaderTool(device.BootloaderToolId, ProtocolManagerContext.MyLogger, ProtocolManagerContext.RM);
+            tool.ProgressChanged = (phase, percent) => RaiseOperationStatusChangedEvent(string.IsNullOrEmpty(phase)
+                ? CoreGUINotificationType.Continue : CoreGUINotificationType.OperationProgressChanged, percent, phase);
+            try
+            {
+                if (tool.Init(device.BootloaderVid, device.BootloaderPid, device.BootloaderDeviceGuid, null) == tool.GetNotConnectedIntCode())
+                    throw new BTException("No device in boot mode answers to the bootloader " + device.BootloaderToolId);
+                foreach (string file in FirmwareFiles((FileBasedOperationInfo)ProtocolManagerContext.CurrentOperation))
+                {
+                    int result = tool.ExecuteUpdate(new Dictionary<string, object> { { "FileName", file } });
+                    if (result != 0)
+                        throw new BTException(string.Format("The bootloader {0} refused {1}: error {2}", device.BootloaderToolId, Path.GetFileName(file), result));
+                }
+            }
+            finally
+            {
+                tool.Close();
+            }
+        }
+
+        private static IEnumerable<string> FirmwareFiles(FileBasedOperationInfo operation)
+        {
+            foreach (BTFileInfo file in operation.FileListTx)
+            {
+                if (file.ExtraXmlInfo == null)
+                {
+                    yield return file.FullPath;
+                    continue;
+                }
+                string folder = Path.Combine(ProtocolManagerContext.ProjectTmpFrwFolder, file.ExtraXmlInfo.Dir);
+                ExtraFileManager.GetExtraContent(file, folder, file.Password);
+                foreach (string content in Directory.GetFiles(folder))
+                    yield return content;
+            }
         }
     }
 }

@@ -3,12 +3,15 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using System.Xml;
 using CalraVia.Core;
 using CalraVia.Core.FileManagement;
 using CalraVia.GUIDirector.DataFlow;
+using CalraVia.GUIDirector.Localization;
+using CalraVia.GUIDirector.Managers;
 using CalraVia.GUI.CommonComponents.Grids.PropertyGrids;
 using CalraVia.GUIDirector.Protocol;
 using CalraVia.GUIDirector.Utilities;
@@ -17,6 +20,7 @@ using CalraVia.PlantDatabaseManager;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 using CalraVia.Protocol.ProtocolManager.GUI.Steps;
 using CalraVia.Protocol.ProtocolManager.GUI.UI;
+using HIDBootLoader;
 using Xunit;
 
 namespace CalraVia.GUIDirector.Tests
@@ -53,6 +57,45 @@ namespace CalraVia.GUIDirector.Tests
                 });
             ProtocolHelperMultiConfigurator.ReleaseInstance();
             return completed + " " + text;
+        }
+
+        /// <summary>
+        /// AppController.UpdateFirmware of the panel in a mono-device configurator, while the device waits in boot mode on the
+        /// USB ids of its bootloader (HID, in appParams); the user picks USB and ends the transfer with OK. Gives the wizard's
+        /// list of messages and the device's memory.
+        /// </summary>
+        public string Flash()
+        {
+            AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
+            AppHelper.InitApplication();
+            AppAttributes.ApplicationType = AppType.MonoConfigurator;
+            ProductStart.InstallShippedData("MultiDevice");
+            // the firmware extra (dir 9) that the device's installation places in its folder, read as the start reads it
+            DeviceAttributes attributes = AppAttributes.FirstDeviceAttributes;
+            string firmware = AppFolderManager.CreateMyTempFolderName();
+            Directory.CreateDirectory(firmware);
+            File.WriteAllLines(Path.Combine(firmware, "panel.hex"), new[] { ":020000040001F9", ":04000000DEADBEEFC4", ":00000001FF" });
+            ExtraFileManager.BuildExtraFile(firmware, attributes.CfgRestoreFolder, "EXTRAS_PASSWORD_PLACEHOLDER", "9");
+            attributes.InitDefaultExtras();
+            var device = new BootDevice("04D8", "003C", new Guid("4d1e55b2-f16f-11cf-88cb-001111000030"));
+            BootDevice.Bus.Add(device);
+
+            Localize.InitResManager();
+            AppController controller = PlantJobsRun.StartController(PlantDataFlowHelper.GetInstance());
+            typeof(AppController).GetMethod("InitMonoConfigApplicationCommon", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(controller, null);
+            string text = null;
+            DeviceOperationRun.Dialog<MainForm>(controller.UpdateFirmware,
+                f => DeviceOperationRun.Find<StepCommunicationType>(f, s => s.Visible) != null,
+                f => { DeviceOperationRun.Find<RadioButton>(f, r => r.Text == "USB").Checked = true; return DeviceOperationRun.Click(f, "Next >"); },
+                f => DeviceOperationRun.Find<StepDataTransfer>(f, s => s.Visible) != null,
+                f =>
+                {
+                    IList<PrpProtocolOperations.PrpOperation> operations = DeviceOperationRun.Find<PrpProtocolOperations>(f, g => true).Operations;
+                    text = string.Join("|", operations.Select(o => o.Text));
+                    return DeviceOperationRun.Click(f, operations.Any(o => o.Icon == PrpProtocolOperations.PrpIcon.Error) ? "Cancel" : "OK");
+                });
+            ProtocolHelperMultiConfigurator.ReleaseInstance();
+            return text + " " + string.Join(",", device.Memory.Select(cell => cell.Key.ToString("X") + "=" + cell.Value.ToString("X2")));
         }
 
         /// <summary>
@@ -114,6 +157,12 @@ namespace CalraVia.GUIDirector.Tests
         public void DownloadSendsTheProjectAsTheConfigurationExtraBeforeTheDeviceExtras()
         {
             Assert.Equal("OP_DOWNLOAD 0 0.xtz,5 5.xtz <conf><device>2001</device></conf>", Run(r => r.PrepareDownload()));
+        }
+
+        [Fact]
+        public void FirmwareUpdateFlashesTheDeviceFoundInBootModeThroughItsBootloader()
+        {
+            Assert.Equal("Firmware update...|Downloading|Verifying|Operation completed 10000=DE,10001=AD,10002=BE,10003=EF", Run(r => r.Flash()));
         }
 
         [Fact]

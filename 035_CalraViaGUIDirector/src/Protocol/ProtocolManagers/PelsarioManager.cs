@@ -1,9 +1,12 @@
+using System.Collections.Generic;
+using CalraVia.Core.FileManagement;
 using CalraVia.GUIDirector.Protocol.ProtocolInfos;
+using CalraVia.Protocol.ProtocolManager.Common;
 using CalraVia.Protocol.ProtocolManager.Common.Model.DevInfos;
 
 namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
 {
-    /// <summary>The Pelsario devices: the device information names the bootloader that updates them.</summary>
+    /// <summary>The Pelsario devices: the device information names the bootloader that updates their firmware.</summary>
     internal class PelsarioManager : ProtocolManagerBase
     {
         internal PelsarioManager(DeviceAttributes deviceAttributes)
@@ -27,6 +30,16 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolManagers
                 }
             }
             return device;
+        }
+
+        /// <summary>A firmware update runs through the device's bootloader.</summary>
+        internal override List<ProtocolOperationInfo> CreateProtocolOperationInfos(OperationType operationType,
+            List<BTFileInfo> files, List<ExtraFileRule> extraFileRules)
+        {
+            List<ProtocolOperationInfo> operations = base.CreateProtocolOperationInfos(operationType, files, extraFileRules);
+            if (operationType == OperationType.WriteMultiDeviceInfo)
+                operations[0].OpCode = OperationType.FirmwareUpdateBM;
+            return operations;
         }
     }
 }
