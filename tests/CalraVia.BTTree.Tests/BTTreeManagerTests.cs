@@ -105,6 +105,16 @@ namespace CalraVia.BTTree.Tests
         }
 
         [Fact]
+        public void RedrawAroundAProjectUpdateKeepsTheSelectedPage()
+        {
+            _tree.SetSelectedObject("2");
+            _tree.ManageEvent("DisableGraphicUpd", null);
+            _tree.ManageEvent("EnableGraphicUpd", null);
+            Assert.Same(Find("2"), _view.SelectedNode);
+            Assert.DoesNotContain(_events, e => e.Key == "NodeClicked");
+        }
+
+        [Fact]
         public void AddingUnderANodeThatAllowsNoAdditionIsCollectedAsError()
         {
             _tree.ManageEvent("AddNode", new Dictionary<string, object>

@@ -1245,10 +1245,12 @@ namespace CalraVia.BTTree.Manager
 
             _bttreeInst.BeginUpdate();
             this._bttreeInst.SetImageList(this.NodeCollection.ImageList);
+            _muteSelecting = true;
             this.NodeCollection.ClearAllNodes();
             _bttreeInst.ClearNodes();
             this._bttreeInst.AddNodesToTreeView(this.NodeCollection);
             this._bttreeInst.ExpandAll(); // must be after AddNodesToTreeView because now is vertical, can be improved in this method
+            _muteSelecting = false;
 
             if (this._selectedNode != null)
             {
