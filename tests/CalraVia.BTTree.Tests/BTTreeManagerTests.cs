@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -39,7 +40,7 @@ namespace CalraVia.BTTree.Tests
             var item = new XmlDocument();
             item.LoadXml("<BTTree id='1' xmlfilename='tree.xml' linkedTo='2'/>");
             _tree = new BTTreeManager("app", new SDCComponentConfiguration(item.DocumentElement), "en", _dir, _dir, false,
-                                      new BTThemeParser(), null, Master("en", "Device", "Zones", "Name", "Alarms", "Zone"));
+                                      Theme(), null, Master("en", "Device", "Zones", "Name", "Alarms", "Zone"));
             _tree.Id = 1;
             _tree.SdcEvent += (type, publisher, parameters) => { _events.Add(new KeyValuePair<string, Dictionary<string, object>>(type, parameters)); return null; };
             _tree.Init();
@@ -56,6 +57,12 @@ namespace CalraVia.BTTree.Tests
             string path = Path.Combine(_dir, "master." + lang);
             File.WriteAllLines(path, keys.Select((k, i) => k + "=" + texts[i]));
             return new TxtResourceManager(path, lang);
+        }
+
+        // The program's shipped theme, loaded as the program loads it from its folder.
+        BTThemeParser Theme()
+        {
+            return BTThemeParser.CreateInstance("app", _dir, "theme.zip", AppDomain.CurrentDomain.BaseDirectory, _dir, 0, LogComponentLevels.None);
         }
 
         TreeNode Find(string id)
@@ -156,11 +163,15 @@ namespace CalraVia.BTTree.Tests
             Assert.Equal("NodeNotValid", ((BTTreeNode)Find("2")).NodeClass);
             Assert.Equal("NodeWarning", ((BTTreeNode)Find("3")).NodeClass);
             Assert.Equal("NodeValid", ((BTTreeNode)Find("4")).NodeClass);
+            Assert.Equal(Color.Red, Find("2").ForeColor);
+            Assert.Equal(Color.DarkOrange, Find("3").ForeColor);
 
             _tree.ResetStyleToDefault();
             _tree.ManageEvent("PropertyModified", new Dictionary<string, object> { { "nodeId", "4" }, { "linkedToNode", null }, { "nodeValue", "x" } });
             Assert.Equal("NodeModified", ((BTTreeNode)Find("4")).NodeClass);
             Assert.Equal("Default", ((BTTreeNode)Find("2")).NodeClass);
+            Assert.Equal(Color.Blue, Find("4").ForeColor);
+            Assert.Equal(Color.Black, Find("2").ForeColor);
         }
 
         [Fact]
