@@ -40,7 +40,7 @@ static class Program
                 return rids.GetNextId();
             if (type == "ProjectModified")
             {
-                // SDC redraws the tree around the project that the host sets again after each change, then validates
+                // as SDC redraws the tree around the project that the host sets again after each change; the host then validates
                 tree.ManageEvent("DisableGraphicUpd", null);
                 tree.ManageEvent("EnableGraphicUpd", null);
                 editor.Redraw(); // as the host does after each change of the project
