@@ -159,6 +159,7 @@ namespace CalraVia.GUIDirector.Managers
                 return;
             AppAttributes.VisualMode = GuiMasterVisualMode.BackOffice;
             _guiMasterModule.SaveLayout();
+            _guiMasterModule.AddBackOfficeToGraphics();
 
             _guiMasterModule.RemoveSearcher();
             _guiMasterModule.RemoveSelector();

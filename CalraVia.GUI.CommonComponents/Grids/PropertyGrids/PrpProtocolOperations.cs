@@ -44,6 +44,8 @@ namespace CalraVia.GUI.CommonComponents.Grids.PropertyGrids
             _list.Dock = DockStyle.Fill;
             _list.IntegralHeight = false;
             Controls.Add(_list);
+            // in front of the grid's own controls: docked last, it fills what their bottom bars leave
+            _list.BringToFront();
         }
 
         /// <summary>Whether rows added as categorized are put under the current group.</summary>
