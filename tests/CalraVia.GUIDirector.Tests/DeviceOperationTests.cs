@@ -77,6 +77,8 @@ namespace CalraVia.GUIDirector.Tests
                 value = null;
                 if (key == "enableMenuItems" && (bool)parameters["enabled"])
                     _enabledMenuItems = (List<string>)parameters["menuItemKeys"];
+                if (key == "WriteWriteableParameters")
+                    _writeRequests++;
             };
             EventInfo plugInEvent = typeof(SpecificBehaviorsManager).GetEvent("SpecificBehaviorEvent", Any);
             plugInEvent.AddMethod.Invoke(plugIns, new object[] { Delegate.CreateDelegate(plugInEvent.EventHandlerType, controller, "_currentSpecificBehavior_SpecificBehaviorEvent") });
@@ -147,12 +149,20 @@ namespace CalraVia.GUIDirector.Tests
                         continue;
                     case "invalid":
                     case "valid":
+                    case "declined":
                         var validity = new ProjectValidityGroup();
                         var projectValidity = new ProjectValidity(ProjectValidityGroup.ProjectOwnerId);
                         if (operation == "invalid")
                             projectValidity.AddError(new ValidityItem());
                         validity.SetProjectValidity(projectValidity);
                         typeof(AppController).GetField("_projectValidityGroup", Any).SetValue(controller, validity);
+                        if (operation == "declined")
+                        {
+                            // the user answers No to the question, whose box offers Yes and No; the plug-in asks for no write
+                            Dialog<Form>(controller.DownloadConfiguration, f => Click(f, "No"));
+                            lines.Add("declined writes " + _writeRequests);
+                            continue;
+                        }
                         // the user confirms the messages of the download: what it tells, then what it asks and tells after
                         Func<Form, bool> confirm = f =>
                         {
@@ -216,6 +226,7 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         private List<string> _enabledMenuItems;
+        private int _writeRequests;
 
         private const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance;
 
@@ -283,6 +294,14 @@ namespace CalraVia.GUIDirector.Tests
 
             Assert.Equal(new[] { "connect True OK 1", "upload True 20.5", "invalid download The configuration has errors: it cannot be sent to the device",
                 "valid download messages.download.areYouSure", "valid download messages.downloadSuccessful" }, lines);
+        }
+
+        [Fact]
+        public void DownloadDeclinedWithNoWritesNothing()
+        {
+            List<string> lines = DeviceOperationRun.Run("connect", "declined");
+
+            Assert.Equal(new[] { "connect True OK 1", "declined writes 0" }, lines);
         }
 
         [Fact]
