@@ -89,8 +89,21 @@ namespace CalraVia.GUIDirector.Tests
             File.Delete(downloaded);
             IniHelper.SetShowUpdatesOnStartup(action != "dontAskAgain");
             var finished = new AutoResetEvent(false);
-            typeof(CalraVia.UpdateChecker.HttpUpdateChecker).GetEvent("CheckUpdatesProcessFinished").AddEventHandler(
-                typeof(AppController).GetField("_updateChecker", Any).GetValue(AppHelper.Controller), new EventHandler((s, e) => finished.Set()));
+            var checker = (CalraVia.UpdateChecker.HttpUpdateChecker)typeof(AppController).GetField("_updateChecker", Any).GetValue(AppHelper.Controller);
+            checker.CheckUpdatesProcessFinished += (s, e) => finished.Set();
+            // the boxes with a check or a link are WPF windows, which Mono lacks: the user answers OK in their place, the check left as it is
+            checker.UserMessageWithCheckRequested -= (CalraVia.UpdateChecker.UserMessageWithCheckRequestedEventHandler)Delegate.CreateDelegate(
+                typeof(CalraVia.UpdateChecker.UserMessageWithCheckRequestedEventHandler), AppHelper.Controller, "_updateChecker_UserMessageWithCheckRequested");
+            checker.UserMessageWithCheckRequested += (string name, CalraVia.UpdateChecker.MessageCode code, string msg, CalraVia.UpdateChecker.MsgBoxButtons buttons,
+                CalraVia.UpdateChecker.MsgBoxIcon icon, string checkText, out bool isChecked) =>
+            {
+                Console.Error.WriteLine(name + ": " + msg + " [ ] " + checkText);
+                isChecked = false;
+                return CalraVia.UpdateChecker.MsgBoxResult.Ok;
+            };
+            checker.UserMessageWithHyperlinkRequested -= (CalraVia.UpdateChecker.UserMessageWithHyperlinkRequestedEventHandler)Delegate.CreateDelegate(
+                typeof(CalraVia.UpdateChecker.UserMessageWithHyperlinkRequestedEventHandler), AppHelper.Controller, "_updateChecker_UserMessageWithHyperlinkRequested");
+            checker.UserMessageWithHyperlinkRequested += (code, close, caption, before, linkText, link, after, buttons, icon) => CalraVia.UpdateChecker.MsgBoxResult.Ok;
             using (action == "unreachable" ? null : new UpdateServer.UpdateServer(AppAttributes.UpdateServerPath, folder))
             {
                 AppHelper.Controller.ExecuteUpdateCheck(action == "startup" || action == "dontAskAgain");
