@@ -69,15 +69,11 @@ namespace CalraVia.GUIDirector.Tests
             Guid guid = Guid.NewGuid();
             flow.CreateDeviceDataFlowHelper(guid, "2001_2_1");
             var project = new XmlDocument();
-            project.LoadXml("<configurator><device>2001</device></configurator>");
+            project.LoadXml("<configurator><device>2001</device><setup><projectName>Hall</projectName><clock><timezone>1</timezone></clock></setup></configurator>");
             flow.GetDeviceDataFlowHelper(guid).SetProjectXml(project);
             string logo = Path.Combine(flow.GetDeviceDataFlowHelper(guid).GetWorkingFolder, "5");
             Directory.CreateDirectory(logo);
             File.WriteAllText(Path.Combine(logo, "logo.txt"), "logo");
-            // the device's rules for a download, which the product's set-up places in the device's folder
-            Directory.CreateDirectory(AppAttributes.FirstDeviceAttributes.DeviceFolder);
-            File.WriteAllText(Path.Combine(AppAttributes.FirstDeviceAttributes.DeviceFolder, "prj2conf.xml"),
-                "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:template match='/configurator'><conf><xsl:copy-of select='device'/></conf></xsl:template></xsl:stylesheet>");
             var devices = new List<Device> { new Device(guid) };
             string folder = AppFolderManager.CreateMyTempFolderName();
             Directory.CreateDirectory(folder);
@@ -113,7 +109,7 @@ namespace CalraVia.GUIDirector.Tests
         [Fact]
         public void DownloadSendsTheProjectAsTheConfigurationExtraBeforeTheDeviceExtras()
         {
-            Assert.Equal("OP_DOWNLOAD 0 0.xtz,5 5.xtz <conf><device>2001</device></conf>", Run(r => r.PrepareDownload()));
+            Assert.Equal("OP_DOWNLOAD 0 0.xtz,5 5.xtz <configurator><device>2001</device><name>Hall</name><timezone>1</timezone></configurator>", Run(r => r.PrepareDownload()));
         }
 
         [Fact]

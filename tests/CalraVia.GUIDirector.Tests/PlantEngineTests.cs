@@ -4,6 +4,7 @@ using System.Data.SQLite;
 using System.IO;
 using System.Threading;
 using CalraVia.GUIDirector.Utilities;
+using CalraVia.GUIMasterCommon;
 using CalraVia.PlantDatabaseManager;
 using CyneVex;
 using Newtonsoft.Json;
@@ -18,22 +19,6 @@ namespace CalraVia.GUIDirector.Tests
     /// </summary>
     public class PlantEngineRun : MarshalByRefObject
     {
-        /// <summary>Actuator F411 and gateway F412 of one item, whose LAN_IP_ADDRESS and CMD_PORT default to 127.0.0.1 and 20004.</summary>
-        internal const string CatalogueRows =
-            "INSERT INTO EN_BRAND VALUES (1,'Brand A');INSERT INTO EN_LINE VALUES (1,1,'Line A');INSERT INTO EN_ITEM VALUES (10,4);" +
-            "INSERT INTO EN_SYSTEM VALUES (1,'Automation','Lights and shutters',0,1,'AUTOM','1');" +
-            "INSERT INTO EN_OBJECT_DEVICE_FAMILY VALUES (1,'Actuators','Relay actuators',1);" +
-            "INSERT INTO EN_DEVICE VALUES (100,'F411','Actuator','Two relay actuator',1,1,1,1,1,1,1,10,0,0,0),(101,'F412','Gateway','Bus gateway',1,1,1,1,2,1,1,10,0,0,1);" +
-            "INSERT INTO AS_DEVICE_SYSTEM VALUES (100,1,1),(101,1,1);INSERT INTO AS_ITEM_CONFIG_MODE VALUES (10,1);" +
-            "INSERT INTO EN_BUS_TYPE VALUES (1,'SCS');INSERT INTO EN_BUS VALUES (2,'Local bus',1,3,'Level 3');INSERT INTO AS_BUS_SYSTEM VALUES (2,1);" +
-            "INSERT INTO EN_KEY_OBJECT (KEY_OBJECT,ID_EN,ID_KEY_OBJECT,DESCR,ID_FAMILY,SLOTS,VISIBLE,ID_MOD_OBJ,KO_CPL_SLOT,IS_INTERFACE) VALUES (5,5,5,'Light',1,1,1,1,1,0);INSERT INTO AS_OBJECT_SYSTEM VALUES (5,1);INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,4,1,0);" +
-            "INSERT INTO AS_ITEM_VIRGIN_OBJECT VALUES (10,9,1);INSERT INTO AS_OBJECT_VIRGIN_OBJECT VALUES (9,5);" +
-            "INSERT INTO AS_OBJECT_CONF VALUES (5,'MODE',7,1,1,1,0,'MODE','Mode',1,'INT','0','0','9',0);INSERT INTO EN_CONF_RANGE VALUES (7,1,'OFF','0','Off','',1,0,NULL),(7,2,'ON','1','On','',0,0,NULL);" +
-            "INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (1,1,1,1,'A','1','Lights',0);INSERT INTO RIF_MH_OBJECT VALUES (1,1,1,5);" +
-            "INSERT INTO EN_COLLECTION_TYPE VALUES (1,'1');INSERT INTO EN_COLLECTION VALUES (1,1,1,'Lights','A','1');INSERT INTO AS_OBJECT_COLLECTION VALUES (5,1,1);INSERT INTO AS_GROUP_MAX_DEVICE VALUES (1,1,99);" +
-            "INSERT INTO AS_ITEM_CONF VALUES (10,'ADDR',7,1,1,'ADDR','Address',2,'INT','3','0','9',0)," +
-            "(10,'LAN_IP_ADDRESS',12,1,1,'LAN_IP_ADDRESS','IP',2,'TEXT','127.0.0.1','','',0),(10,'CMD_PORT',13,2,1,'CMD_PORT','Port',2,'TEXT','20004','','',0);";
-
         public static List<string> Run(params string[] operations)
         {
             AppDomain domain = AppDomain.CreateDomain("plant", null, AppDomain.CurrentDomain.SetupInformation);
@@ -53,8 +38,9 @@ namespace CalraVia.GUIDirector.Tests
             AppHelper.InitApplication();
             string folder = Path.Combine(Path.GetTempPath(), "plant" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(folder);
-            string catalogue = Make(folder, "MHCatalogue", CatalogueRows);
-            string project = Make(folder, "MHPrj", string.Empty);
+            ProductStart.InstallShippedData("NoDeviceDef");
+            string catalogue = string.Format(AppAttributes.DBCataloguePath, AppFolderManager.AppDataFolder);
+            string project = string.Format(AppAttributes.DBPrjPath, AppFolderManager.AppDataFolder);
             DatabaseManager db = DatabaseManager.GetInstance(DatabaseManager.Databases.LIBRARY_DATABASE);
             string error = null;
             db.VCInit(catalogue, project, folder, folder, 0, ref error);
@@ -106,18 +92,6 @@ namespace CalraVia.GUIDirector.Tests
             SQLiteConnection.ClearAllPools();
             Directory.Delete(folder, true);
             return lines;
-        }
-
-        internal static string Make(string folder, string name, string rows)
-        {
-            string path = Path.Combine(folder, name + ".db");
-            using (var connection = new SQLiteConnection("data source=" + path))
-            {
-                connection.Open();
-                using (var command = new SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", name + ".sql")) + rows, connection))
-                    command.ExecuteNonQuery();
-            }
-            return path;
         }
     }
 

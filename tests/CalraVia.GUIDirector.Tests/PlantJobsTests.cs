@@ -51,12 +51,11 @@ namespace CalraVia.GUIDirector.Tests
                 return Database();
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
             AppHelper.InitApplication();
+            ProductStart.InstallShippedData("MultiDevice");
             _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
             Localize.InitResManager();
             DeviceAttributes attributes = AppAttributes.GetDeviceAttribute("2001_2_1");
-            Directory.CreateDirectory(attributes.DefaultProjectFolder);
-            File.Copy(MakePrj("2001", "Default"), attributes.DefaultProjectFullPath, true);
 
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
             File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
@@ -115,13 +114,10 @@ namespace CalraVia.GUIDirector.Tests
                     Device reopened = NewDevice();
                     controller.AddDevice(reopened, saved, AddDeviceMode.Import, false);
                     values["reopened"] = Name(flow, reopened.Guid);
-                    File.WriteAllText(Path.Combine(attributes.DeviceFolder, "conf2prj.xml"), "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:template match='/'>"
-                        + "<configurator><device><xsl:value-of select='configurator/device'/></device><setup><projectName><xsl:value-of select='configurator/name'/></projectName></setup></configurator></xsl:template></xsl:stylesheet>");
-                    Directory.CreateDirectory(Path.Combine(attributes.DeviceFolder, "defaultExtras"));
-                    File.WriteAllText(Path.Combine(attributes.DeviceFolder, "defaultExtras", "logo.txt"), "logo");
                     Device old = NewDevice();
                     values["converted"] = controller.AddDevice(old, MakeOldProject("2001"), AddDeviceMode.Import, false) + " " + Name(flow, old.Guid) + " "
-                        + File.Exists(Path.Combine(flow.GetDeviceDataFlowHelper(old.Guid).GetWorkingFolder, "5", "logo.txt"));
+                        + flow.GetDeviceDataFlowHelper(old.Guid).GetProjectXml().SelectSingleNode("configurator/setup/clock/timezone").InnerText + " "
+                        + File.Exists(Path.Combine(flow.GetDeviceDataFlowHelper(old.Guid).GetWorkingFolder, "5", "logo.png"));
                     values["otherDevice"] = controller.AddDevice(NewDevice(), MakeOldProject("2002"), AddDeviceMode.Import, false).ToString();
                     break;
             }
@@ -129,21 +125,22 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         /// <summary>
-        /// The no-device-definition product's plant, in the plant database that ModuleCreator.ConnectDB opens: saved and
-        /// opened as a plant file, exported and imported as .mhz (asynchronous, with its result event), and the secondary plant reset.
+        /// The no-device-definition product's plant, in the plant databases of its set-up that ModuleCreator.ConnectDB opens: two new
+        /// plants in a row, saved and opened as a plant file, exported and imported as .mhz (asynchronous, with its result event), and the
+        /// secondary plant reset.
         /// </summary>
         private Dictionary<string, string> Database()
         {
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.NoDeviceDef.dll"));
             AppHelper.InitApplication();
-            string data = AppFolderManager.AppDataFolder;
+            ProductStart.InstallShippedData("NoDeviceDef");
             _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
-            BTUtil.SafeDeleteDirectory(Path.Combine(data, "working2")); // the secondary plant's working folder, which the data flow makes
-            string catalogue = PlantEngineRun.Make(_folder, "MHCatalogue", PlantEngineRun.CatalogueRows), error = null;
+            // the databases as ModuleCreator.ConnectDB opens them (its result handler, which ends in the main window, is left out)
+            string data = AppFolderManager.AppDataFolder, catalogue = string.Format(AppAttributes.DBCataloguePath, data), error = null;
             DatabaseManager db = DatabaseManager.GetInstance(DatabaseManager.Databases.LIBRARY_DATABASE);
-            db.VCInit(catalogue, PlantEngineRun.Make(_folder, "MHPrj", ""), Path.Combine(data, "working"), data, 0, ref error);
-            db.VCInit(DatabaseManager.Databases.CONFIGURATOR_DATABASE, catalogue, PlantEngineRun.Make(Directory.CreateDirectory(Path.Combine(_folder, "secondary")).FullName, "MHPrj", ""), Path.Combine(data, "working2"), data, 0, ref error);
+            db.VCInit(catalogue, string.Format(AppAttributes.DBPrjPath, data), string.Format(AppAttributes.PathWorking, data), data, 0, ref error);
+            db.VCInit(DatabaseManager.Databases.CONFIGURATOR_DATABASE, catalogue, string.Format(AppAttributes.DBPrj2Path, data), string.Format(AppAttributes.PathWorking2, data), data, 0, ref error);
             var results = new List<string>();
             var returned = new System.Threading.AutoResetEvent(false);
             db.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(action + " " + ok); returned.Set(); };
@@ -274,7 +271,7 @@ namespace CalraVia.GUIDirector.Tests
         {
             string source = Path.Combine(_folder, Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(source);
-            File.WriteAllText(Path.Combine(source, "conf.xml"), "<configurator><device>" + deviceType + "</device><name>Old</name></configurator>");
+            File.WriteAllText(Path.Combine(source, "conf.xml"), "<configurator><device>" + deviceType + "</device><name>Old</name><timezone>1</timezone></configurator>");
             BTUtil.Zip(source + ".cfg", "old-project", source, "*.*");
             return source + ".cfg";
         }
@@ -390,7 +387,7 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("False", values["refused"]);
             Assert.Equal("True False", values["saved"]);
             Assert.Equal("Saved", values["reopened"]);
-            Assert.Equal("True Old True", values["converted"]);
+            Assert.Equal("True Old 1 True", values["converted"]);
             Assert.Equal("False", values["otherDevice"]);
         }
     }

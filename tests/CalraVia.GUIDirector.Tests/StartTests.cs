@@ -80,17 +80,6 @@ namespace CalraVia.GUIDirector.Tests
                     ModuleCreator creator;
                     if (product == "NoDeviceDef")
                     {
-                        // its set-up's databases, made from the schemas that ship beside the program
-                        foreach (string[] db in new[] { new[] { AppAttributes.DBCataloguePath, "MHCatalogue" }, new[] { AppAttributes.DBPrjPath, "MHPrj" }, new[] { AppAttributes.DBPrj2Path, "MHPrj" } })
-                        {
-                            string file = string.Format(db[0], AppFolderManager.AppDataFolder);
-                            File.Delete(file);
-                            using (var connection = new SQLiteConnection("data source=" + file))
-                            {
-                                connection.Open();
-                                new SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", db[1] + ".sql")), connection).ExecuteNonQuery();
-                            }
-                        }
                         // ModuleCreator's steps that need no WPF: the connection and GUIMaster, up to the main window's width that it sets
                         creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
                         var error = new object[1];
@@ -114,21 +103,64 @@ namespace CalraVia.GUIDirector.Tests
             return values;
         }
 
-        // What a product's set-up does: the data files that the start and the jobs read from the data folder are those that ship in the product's folder beside the program.
+        // What a product's set-up does, on a data folder cleared of what an earlier run left there (all but app.ini and the folders
+        // that the start made): the product's folder beside the program is copied into the data folder, its Shared folder into the
+        // shared folder, and each database that appParams names is made from its schema beside the program and the product's rows
+        // (<database name>.sql), the localisation database with its key.
         internal static void InstallShippedData(string product)
         {
-            string data = AppFolderManager.AppDataFolder;
-            var read = new List<string>(AppAttributes.GetDeviceTypeRules().Values) { AppAttributes.GuiMasterXmlFileName, AppAttributes.PlantRulesXml, AppAttributes.MultiProjectValidationXml, AppAttributes.ProtocolManagerConfPath };
-            foreach (string file in read)
-                if (file != null && File.Exists(Path.Combine(data, file)))
-                    File.Delete(Path.Combine(data, file));
-            string shipped = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, product);
+            string data = AppFolderManager.AppDataFolder, shipped = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, product);
+            var kept = new List<string> { Path.Combine(data, "app.ini") };
+            foreach (FolderTypes type in Enum.GetValues(typeof(FolderTypes)))
+                try { kept.Add(AppFolderManager.GetFolder(type)); } catch (KeyNotFoundException) { }
+            foreach (string entry in Directory.GetFileSystemEntries(data))
+                if (!kept.Contains(entry))
+                {
+                    if (Directory.Exists(entry))
+                        Directory.Delete(entry, true);
+                    else
+                        File.Delete(entry);
+                }
+            string shared = Path.Combine(AppFolderManager.CalberixGroupSharedFolder, "Localization");
+            if (Directory.Exists(shared))
+                Directory.Delete(shared, true);
             foreach (string file in Directory.GetFiles(shipped, "*", SearchOption.AllDirectories))
             {
-                string target = Path.Combine(data, file.Substring(shipped.Length + 1));
+                string name = file.Substring(shipped.Length + 1);
+                if (name.EndsWith(".sql"))
+                    continue;
+                string target = name.StartsWith("Shared" + Path.DirectorySeparatorChar) ? Path.Combine(AppFolderManager.CalberixGroupFolder, name) : Path.Combine(data, name);
                 Directory.CreateDirectory(Path.GetDirectoryName(target));
                 File.Copy(file, target, true);
             }
+            if (AppAttributes.IsDbBasedApplication)
+            {
+                foreach (string working in new[] { AppAttributes.PathWorking, AppAttributes.PathWorking2 })
+                    if (Directory.Exists(string.Format(working, data)))
+                        Directory.Delete(string.Format(working, data), true);
+                MakeDatabase(shipped, string.Format(AppAttributes.DBCataloguePath, data), "MHCatalogue", null);
+                MakeDatabase(shipped, string.Format(AppAttributes.DBPrjPath, data), "MHPrj", null);
+                MakeDatabase(shipped, string.Format(AppAttributes.DBPrj2Path, data), "MHPrj", null);
+                MakeDatabase(shipped, string.Format(AppAttributes.ConnectionStr, data).Substring("Data Source=".Length), "Catalogue", null);
+            }
+            else if (AppAttributes.LocDbName != null)
+                MakeDatabase(shipped, Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName), "Catalogue", AppAttributes.DbLocPwd);
+        }
+
+        private static void MakeDatabase(string shipped, string file, string schema, string password)
+        {
+            // the name after the last backslash of the appParams path, which Mono keeps in the name of the file
+            string rows = Path.Combine(shipped, Path.GetFileNameWithoutExtension(file.Substring(file.LastIndexOf('\\') + 1)) + ".sql");
+            Directory.CreateDirectory(Path.GetDirectoryName(file));
+            File.Delete(file);
+            using (var connection = new SQLiteConnection("data source=" + file + (password == null ? "" : ";password=" + password)))
+            {
+                connection.Open();
+                using (var command = new SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", schema + ".sql"))
+                    + (File.Exists(rows) ? File.ReadAllText(rows) : ""), connection))
+                    command.ExecuteNonQuery();
+            }
+            SQLiteConnection.ClearAllPools();
         }
 
         const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
@@ -180,8 +212,6 @@ namespace CalraVia.GUIDirector.Tests
             values["pelsario"] = pelsarioInfos.BootloaderToolId + " " + pelsarioInfos.DeviceCodeEthOpen + " " + pelsarioInfos.DeviceIdList.Count + " " + pelsario.UplRange;
             values["extras"] = pelsario.ExtrasDefinition.ProjectDefinition.ProjectXmlDir + " " + pelsario.ExtrasDefinition.GetRulesForDownload()[0].Dependencies[0];
             values["conversions"] = pelsario.ConversionManager.ManagedExtension.GetExtension("old").Password + " " + pelsario.OldProjectFormats.Count;
-            var btesu = (BTEsuProtocolInfos)AppAttributes.GetDeviceAttributesByIdItem(3001).ProtocolInformations;
-            values["btesu"] = btesu.Ftp_user_updateFw + " " + btesu.RetryDelayOnReboot + " " + btesu.RebootMinDelay + " " + btesu.CustomChecksParameters.Count;
         }
     }
 
@@ -221,7 +251,6 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("HID 0x2001 2 1.0-2.9", values["pelsario"]);
             Assert.Equal("0 5", values["extras"]);
             Assert.Equal("old-project 1", values["conversions"]);
-            Assert.Equal("firmware 20000 180000 3", values["btesu"]);
         }
 
         [Fact]

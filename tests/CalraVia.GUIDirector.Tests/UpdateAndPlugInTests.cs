@@ -50,6 +50,7 @@ namespace CalraVia.GUIDirector.Tests
             AppHelper.InitApplication();
             LogHelper.ActivateLogs(1);
             Localize.InitResManager();
+            ProductStart.InstallShippedData(product);
             string data = AppFolderManager.AppDataFolder;
             File.WriteAllText(Path.Combine(data, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
@@ -101,43 +102,20 @@ namespace CalraVia.GUIDirector.Tests
             Directory.Delete(folder, true);
         }
 
-        // Item 2001, firmware 2.1 (localisation level 1): package 30 (group 1, Latin and à) for it, 31 (group 2) for en and de.
-        private const string LanguageRows =
-            "INSERT INTO en_firmware VALUES (20,2001,2,1,0,1),(21,2001,3,0,0,2);INSERT INTO as_firmware_package VALUES (20,30),(20,31),(21,32);" +
-            "INSERT INTO en_package VALUES (30,'GL1',1,0,4,1,40),(31,'GL2',1,0,0,2,41),(32,'GL3',1,0,0,3,41);" +
-            "INSERT INTO en_language VALUES ('it','Italiano',30,NULL),('en','English',31,NULL),('de','Deutsch',31,NULL);" +
-            "INSERT INTO as_language_package VALUES ('it',30,1,0),('en',31,1,0),('de',31,2,0);" +
-            "INSERT INTO en_unicode_set VALUES (40,'Latin');INSERT INTO en_unicode_range VALUES (50,'0020','007E'),(51,'\\u00E0','\\u00E0');" +
-            "INSERT INTO as_unicode_set_range VALUES (40,50),(40,51);INSERT INTO en_file VALUES (60,30,'it.loc',1,0,0,NULL);";
-
-        // The language packs of a device read from the localisation database, which the program's start (AppHelper.InitManagers)
-        // connects with the name and password that appParams.xml gives; the product's set-up would place the database.
+        // The language packs of the panel read from the localisation database that the product's set-up makes, which the program's
+        // start (AppHelper.InitManagers) connects with the name and password that appParams.xml gives.
         private static void ReadLanguagePacks(Dictionary<string, string> values)
         {
-            Directory.CreateDirectory(AppFolderManager.LocalizationDbFolder);
-            string connection = "data source=" + Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName) + ";password=" + AppAttributes.DbLocPwd;
-            File.Delete(Path.Combine(AppFolderManager.LocalizationDbFolder, AppAttributes.LocDbName));
-            using (var db = new System.Data.SQLite.SQLiteConnection(connection))
-            {
-                db.Open();
-                using (var command = new System.Data.SQLite.SQLiteCommand(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema", "Catalogue.sql")) + LanguageRows, db))
-                    command.ExecuteNonQuery();
-            }
-            System.Data.SQLite.SQLiteConnection.ClearAllPools();
-
             LocalizerDbManager localizer = LocalizerDbManager.GetInstance();
             DeviceAttributes device = AppAttributes.GetDeviceAttribute("2001_2_1");
             values["languages"] = string.Join(",", localizer.GetPossibleLangsForDevice(device).Select(l => l.Code));
-            values["packages"] = string.Join(",", localizer.GetPackagesByLanguage(device, "de").Select(p => p.IdPackage));
+            values["packages"] = string.Join(",", localizer.GetPackagesByLanguage(device, "it").Select(p => p.IdPackage));
             values["monoLanguage"] = localizer.AskIsDeviceMonoLang(device) + " " + localizer.GetMonoLanguageDefaultPackage(device, "en").IdPackage;
-            values["packageId"] = localizer.GetLanguagePackageIdByGl(device, 1) + " " + localizer.GetLangPackGlByIdPackage(31) + " " + localizer.GetLanguagePackageIdByGl(device, 3);
+            values["packageId"] = localizer.GetLanguagePackageIdByGl(device, 1) + " " + localizer.GetLangPackGlByIdPackage(30) + " " + localizer.GetLanguagePackageIdByGl(device, 3);
             values["regExpr"] = LocalizerDbManager.ConvertUniRangesToRegExpr(localizer.GetUnicodeSetByPackageId(30).UnicodeRanges);
-            values["files"] = string.Join(",", localizer.GetFilesByIdPackage(30).Select(f => f.FileName)) + " " + localizer.GetPossibleLangsByPackage(31).Count;
+            values["files"] = string.Join(",", localizer.GetFilesByIdPackage(30).Select(f => f.FileName)) + " " + localizer.GetPossibleLangsByPackage(30).Count;
 
             // the sdc's changeLocalizationEvent on a device of the plant: the package's file goes to the device's exchange folder
-            string packFolder = LocalizerDbManager.GetExtraFilesPathByPackId(2001, 2, 1, "30");
-            Directory.CreateDirectory(packFolder);
-            File.WriteAllText(Path.Combine(packFolder, "it.loc"), "pack 30");
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
             flow.NewPlant();
             Guid guid = Guid.NewGuid();
@@ -149,7 +127,7 @@ namespace CalraVia.GUIDirector.Tests
             values["localization"] = string.Join(" ", AppAttributes.LanguageGroup, AppAttributes.LanguagePackageId, AppAttributes.LangGroupVV, AppAttributes.LangGroupRR,
                 AppAttributes.LangGroupBB, AppAttributes.LanguageNum, AppAttributes.LocalizatorRegExps.Single());
             string exchange = (string)typeof(DeviceDataFlowHelper).GetField("_exchangeFolder", Any).GetValue(flow.CurrentDeviceDataFlowHelper);
-            values["exchange"] = File.ReadAllText(Path.Combine(exchange, "it.loc"));
+            values["exchange"] = File.ReadAllText(Path.Combine(exchange, "GL1.loc"));
         }
 
         // The events that the Modbus plug-in (part 025) raises, each through its own raising method.
@@ -220,14 +198,14 @@ namespace CalraVia.GUIDirector.Tests
         {
             Dictionary<string, string> values = ControllerRun.Run("MultiDevice", "language");
 
-            Assert.Equal("it,en,de", values["languages"]);
-            Assert.Equal("31", values["packages"]);
-            Assert.Equal("True 31", values["monoLanguage"]);
-            Assert.Equal("30 2 -1", values["packageId"]);
-            Assert.Equal(@"[\u0020-\u007E \u00E0]", values["regExpr"]);
-            Assert.Equal("it.loc 2", values["files"]);
-            Assert.Equal(@"GL1 30 1 0 4 1 [\u0020-\u007E \u00E0]", values["localization"]);
-            Assert.Equal("pack 30", values["exchange"]);
+            Assert.Equal("en,it", values["languages"]);
+            Assert.Equal("30", values["packages"]);
+            Assert.Equal("True 30", values["monoLanguage"]);
+            Assert.Equal("30 1 -1", values["packageId"]);
+            Assert.Equal(@"[\u0020-\u007E \u00A0-\u00FF]", values["regExpr"]);
+            Assert.Equal("GL1.loc 2", values["files"]);
+            Assert.Equal(@"GL1 30 1 0 0 2 [\u0020-\u007E \u00A0-\u00FF]", values["localization"]);
+            Assert.Contains("<Loc />", values["exchange"]);
         }
 
         [Fact]
