@@ -36,6 +36,18 @@ namespace CalraVia.GUIDirector.Tests
             ((SpecificBehavior)typeof(AppController).GetField("_currentSpecificBehavior", Any).GetValue(controller)).IncomingCallHandler("convertParameterTreeToGMData",
                 new Dictionary<string, object> { { "readablePars", trees[0] }, { "writeablePars", trees[1] }, { "curvesPresence", trees[2] }, { "language", "en" }, { "disabledfrw", 0 } }, out screen);
             ((GUIMasterData)screen).Save(device.DeviceFolder, device.SdcXmlFileName);
+            MakeSdcPane(controller, device);
+            // what PcsChangeDevice does next: the values read handed to the pane's components
+            typeof(AppController).GetMethod("CallUpdateValuesOnSdc", Any).Invoke(controller, new object[] { ((ParametersTree)trees[0]).ToKeyParametersHashtable(), ConvertionParameterTypes.ParRead });
+            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".csv");
+            PlantJobsRun.Answer(file, controller.ExportCsv);
+            return "csv " + File.ReadAllText(file);
+        }
+
+        /// <summary>The device's sdc pane, as GUIMasterManager.CreateSdcModule makes it from the device's SDC XML, without its WPF control, with its components made
+        /// (the pane's WPF layout after them fails here).</summary>
+        internal static void MakeSdcPane(AppController controller, DeviceAttributes device)
+        {
             var sdc = new XmlDocument();
             sdc.Load(Path.Combine(device.DeviceFolder, device.SdcXmlFileName));
             // SDC takes the components from the program's folder, which here is not the test host's
@@ -54,12 +66,7 @@ namespace CalraVia.GUIDirector.Tests
             components.GetType().GetMethod("Add", Any).Invoke(components, new[] { pane,
                 Activator.CreateInstance(typeof(GUIMasterManager).Assembly.GetType("CalraVia.GUIMaster.Model.GUIMasterControlModel"), Any, null, new object[] { "sdc", null }, null) });
             typeof(AppController).GetField("_guiMasterModule", Any).SetValue(controller, guiMaster);
-            // what PcsChangeDevice does next: the pane's components made (the pane's WPF layout after them fails here), and the values read handed to them
             guiMaster.CallGMCMethod("sdc", "InitComponents", null);
-            typeof(AppController).GetMethod("CallUpdateValuesOnSdc", Any).Invoke(controller, new object[] { ((ParametersTree)trees[0]).ToKeyParametersHashtable(), ConvertionParameterTypes.ParRead });
-            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + ".csv");
-            PlantJobsRun.Answer(file, controller.ExportCsv);
-            return "csv " + File.ReadAllText(file);
         }
 
         static object Make(string manager, XmlDocument sdc)

@@ -84,6 +84,12 @@ namespace CalraVia.GUIDirector.Tests
                     var current = (DeviceAttributes)typeof(AppController).GetMethod("SetEnvironment", Any).Invoke(controller, new object[] { configured.Guid });
                     values["configured"] = Path.GetFileName(current.DeviceFolder) + " " + current.SdcXmlFileName + " " + Name(flow, flow.CurrentDeviceDataFlowHelper.GetGuid())
                         + " " + Directory.Exists(flow.CurrentDeviceDataFlowHelper.GetWorkingFolder);
+                    // the device's screen over its project, from the SDC XML that the product ships: the tree beside the parameter editor, which exports its parameters as shown
+                    CsvExportRun.MakeSdcPane(controller, current);
+                    typeof(AppController).GetMethod("SetProjectXmlOnSdc", Any).Invoke(controller, new object[] { CalraVia.Core.CommonEnums.SetProjectXmlAction.ReplaceAll });
+                    string csv = Path.Combine(_folder, "parameters.csv");
+                    Answer(csv, controller.ExportCsv);
+                    values["screen"] = File.ReadAllText(csv);
                     typeof(AppController).GetMethod("ResetEnvironment", Any).Invoke(controller, null);
                     values["ended"] = (flow.CurrentDeviceDataFlowHelper == null).ToString();
                     break;
@@ -259,7 +265,7 @@ namespace CalraVia.GUIDirector.Tests
             Directory.CreateDirectory(Path.Combine(source, "0"));
             Directory.CreateDirectory(extras);
             File.WriteAllText(Path.Combine(source, "0", "project.xml"),
-                "<configurator><device>" + deviceType + "</device><setup><projectName>" + projectName + "</projectName></setup></configurator>");
+                "<configurator><device>" + deviceType + "</device><setup><projectName>" + projectName + "</projectName><clock><timezone>1</timezone></clock></setup></configurator>");
             ExtraFileManager.BuildExtraFile(Path.Combine(source, "0"), extras, AppAttributes.ExtraPassword, "0");
             string prj = source + ".prj";
             BTUtil.Zip(prj, AppAttributes.ProjectPassword, extras, "*.*");
@@ -332,11 +338,12 @@ namespace CalraVia.GUIDirector.Tests
     public class PlantJobsTests
     {
         [Fact]
-        public void DeviceIsConfiguredWithItsFolderAndSdcXmlAndClosingEndsTheConfiguration()
+        public void DeviceIsConfiguredOnItsScreenOverItsProjectAndClosingEndsTheConfiguration()
         {
             Dictionary<string, string> values = PlantJobsRun.Run("configure");
 
             Assert.Equal("PELSARIO_2001 sdc.xml Hall True", values["configured"]);
+            Assert.Equal("Project;Project name;Hall\nClock;Time zone;1\n", values["screen"]);
             Assert.Equal("True", values["ended"]);
         }
 
