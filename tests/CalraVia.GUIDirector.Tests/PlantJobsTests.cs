@@ -348,6 +348,12 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
+        public void NewProjectOfTheModbusProductIsItsDefaultProject()
+        {
+            Assert.Equal("True <modbus />", ControllerRun.Run("MonoDevice", "newProject")["project"]);
+        }
+
+        [Fact]
         public void DatabasePlantIsSavedOpenedExportedAndImportedAndTheSecondaryPlantIsImportedAndReset()
         {
             Dictionary<string, string> values = PlantJobsRun.Run("database");

@@ -70,6 +70,14 @@ namespace CalraVia.GUIDirector.Tests
                 RaisePlugInEvents(values);
             else if (action == "language")
                 ReadLanguagePacks(values);
+            else if (action == "newProject")
+            {
+                // a new project of a mono-device product, as AppController.NewProject opens it: the device's default project, which its set-up placed
+                PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
+                DeviceDataFlowHelper project = flow.CreateDeviceDataFlowHelper(Guid.NewGuid(), AppAttributes.FirstDeviceAttributes.DeviceType.DeviceType);
+                string fileName;
+                values["project"] = flow.OpenProject(project, true, out fileName) + " " + project.GetProjectXml().DocumentElement.OuterXml;
+            }
             else
                 CheckUpdates(action, values);
             values["messages"] = messages.ToString();
