@@ -3,6 +3,7 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data.SQLite;
 using System.IO;
+using System.Linq;
 using CalraVia.Core;
 using CalraVia.GUIDirector;
 using CalraVia.GUIDirector.Localization;
@@ -98,6 +99,8 @@ namespace CalraVia.GUIDirector.Tests
                         values["modules"] += " " + pane.GetType().GetProperty("Name", Any).GetValue(pane);
                     var database = (PlantDatabaseManager.DatabaseManager)typeof(PlantDatabaseManager.DatabaseManager).GetField("_instance", Any).GetValue(null);
                     values["database"] = database == null ? "none" : database.ConnectorInterface.DBPathMHCatalogue;
+                    string catalogueError;
+                    values["catalogue"] = database == null ? "none" : string.Join(",", database.GetEveryDevice(out catalogueError).Select(d => d.Code)); // the device selector's list
                     break;
             }
             return values;
@@ -284,6 +287,7 @@ namespace CalraVia.GUIDirector.Tests
                 ProductStart.Run("MultiDevice", "modules")["modules"]);
             values = ProductStart.Run("NoDeviceDef", "modules");
             Assert.EndsWith("catalogue.db", values["database"]);
+            Assert.Equal("F411,F412", values["catalogue"]);
             Assert.Equal("", values["error"]);
             Assert.Equal("none GUIMasterManager none deviceSelector upnpSearcher plantManager3", values["modules"]);
         }
