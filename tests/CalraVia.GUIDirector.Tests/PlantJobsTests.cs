@@ -51,12 +51,11 @@ namespace CalraVia.GUIDirector.Tests
                 return Database();
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.MultiDevice.dll"));
             AppHelper.InitApplication();
+            ProductStart.InstallShippedData("MultiDevice");
             _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
             Localize.InitResManager();
             DeviceAttributes attributes = AppAttributes.GetDeviceAttribute("2001_2_1");
-            Directory.CreateDirectory(attributes.DefaultProjectFolder);
-            File.Copy(MakePrj("2001", "Default"), attributes.DefaultProjectFullPath, true);
 
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
             File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
@@ -85,6 +84,12 @@ namespace CalraVia.GUIDirector.Tests
                     var current = (DeviceAttributes)typeof(AppController).GetMethod("SetEnvironment", Any).Invoke(controller, new object[] { configured.Guid });
                     values["configured"] = Path.GetFileName(current.DeviceFolder) + " " + current.SdcXmlFileName + " " + Name(flow, flow.CurrentDeviceDataFlowHelper.GetGuid())
                         + " " + Directory.Exists(flow.CurrentDeviceDataFlowHelper.GetWorkingFolder);
+                    // the device's screen over its project, from the SDC XML that the product ships: the tree beside the parameter editor, which exports its parameters as shown
+                    CsvExportRun.MakeSdcPane(controller, current);
+                    typeof(AppController).GetMethod("SetProjectXmlOnSdc", Any).Invoke(controller, new object[] { CalraVia.Core.CommonEnums.SetProjectXmlAction.ReplaceAll });
+                    string csv = Path.Combine(_folder, "parameters.csv");
+                    Answer(csv, controller.ExportCsv);
+                    values["screen"] = File.ReadAllText(csv);
                     typeof(AppController).GetMethod("ResetEnvironment", Any).Invoke(controller, null);
                     values["ended"] = (flow.CurrentDeviceDataFlowHelper == null).ToString();
                     break;
@@ -115,13 +120,10 @@ namespace CalraVia.GUIDirector.Tests
                     Device reopened = NewDevice();
                     controller.AddDevice(reopened, saved, AddDeviceMode.Import, false);
                     values["reopened"] = Name(flow, reopened.Guid);
-                    File.WriteAllText(Path.Combine(attributes.DeviceFolder, "conf2prj.xml"), "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:template match='/'>"
-                        + "<configurator><device><xsl:value-of select='configurator/device'/></device><setup><projectName><xsl:value-of select='configurator/name'/></projectName></setup></configurator></xsl:template></xsl:stylesheet>");
-                    Directory.CreateDirectory(Path.Combine(attributes.DeviceFolder, "defaultExtras"));
-                    File.WriteAllText(Path.Combine(attributes.DeviceFolder, "defaultExtras", "logo.txt"), "logo");
                     Device old = NewDevice();
                     values["converted"] = controller.AddDevice(old, MakeOldProject("2001"), AddDeviceMode.Import, false) + " " + Name(flow, old.Guid) + " "
-                        + File.Exists(Path.Combine(flow.GetDeviceDataFlowHelper(old.Guid).GetWorkingFolder, "5", "logo.txt"));
+                        + flow.GetDeviceDataFlowHelper(old.Guid).GetProjectXml().SelectSingleNode("configurator/setup/clock/timezone").InnerText + " "
+                        + File.Exists(Path.Combine(flow.GetDeviceDataFlowHelper(old.Guid).GetWorkingFolder, "5", "logo.png"));
                     values["otherDevice"] = controller.AddDevice(NewDevice(), MakeOldProject("2002"), AddDeviceMode.Import, false).ToString();
                     break;
             }
@@ -129,21 +131,22 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         /// <summary>
-        /// The no-device-definition product's plant, in the plant database that ModuleCreator.ConnectDB opens: saved and
-        /// opened as a plant file, exported and imported as .mhz (asynchronous, with its result event), and the secondary plant reset.
+        /// The no-device-definition product's plant, in the plant databases of its set-up that ModuleCreator.ConnectDB opens: two new
+        /// plants in a row, saved and opened as a plant file, exported and imported as .mhz (asynchronous, with its result event), and the
+        /// secondary plant reset.
         /// </summary>
         private Dictionary<string, string> Database()
         {
             AppHelper.PrepareApplication(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CalraVia.Product.NoDeviceDef.dll"));
             AppHelper.InitApplication();
-            string data = AppFolderManager.AppDataFolder;
+            ProductStart.InstallShippedData("NoDeviceDef");
             _folder = Path.Combine(Path.GetTempPath(), "jobs" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(_folder);
-            BTUtil.SafeDeleteDirectory(Path.Combine(data, "working2")); // the secondary plant's working folder, which the data flow makes
-            string catalogue = PlantEngineRun.Make(_folder, "MHCatalogue", PlantEngineRun.CatalogueRows), error = null;
+            // the databases as ModuleCreator.ConnectDB opens them (its result handler, which ends in the main window, is left out)
+            string data = AppFolderManager.AppDataFolder, catalogue = string.Format(AppAttributes.DBCataloguePath, data), error = null;
             DatabaseManager db = DatabaseManager.GetInstance(DatabaseManager.Databases.LIBRARY_DATABASE);
-            db.VCInit(catalogue, PlantEngineRun.Make(_folder, "MHPrj", ""), Path.Combine(data, "working"), data, 0, ref error);
-            db.VCInit(DatabaseManager.Databases.CONFIGURATOR_DATABASE, catalogue, PlantEngineRun.Make(Directory.CreateDirectory(Path.Combine(_folder, "secondary")).FullName, "MHPrj", ""), Path.Combine(data, "working2"), data, 0, ref error);
+            db.VCInit(catalogue, string.Format(AppAttributes.DBPrjPath, data), string.Format(AppAttributes.PathWorking, data), data, 0, ref error);
+            db.VCInit(DatabaseManager.Databases.CONFIGURATOR_DATABASE, catalogue, string.Format(AppAttributes.DBPrj2Path, data), string.Format(AppAttributes.PathWorking2, data), data, 0, ref error);
             var results = new List<string>();
             var returned = new System.Threading.AutoResetEvent(false);
             db.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(action + " " + ok); returned.Set(); };
@@ -262,7 +265,7 @@ namespace CalraVia.GUIDirector.Tests
             Directory.CreateDirectory(Path.Combine(source, "0"));
             Directory.CreateDirectory(extras);
             File.WriteAllText(Path.Combine(source, "0", "project.xml"),
-                "<configurator><device>" + deviceType + "</device><setup><projectName>" + projectName + "</projectName></setup></configurator>");
+                "<configurator><device>" + deviceType + "</device><setup><projectName>" + projectName + "</projectName><clock><timezone>1</timezone></clock></setup></configurator>");
             ExtraFileManager.BuildExtraFile(Path.Combine(source, "0"), extras, AppAttributes.ExtraPassword, "0");
             string prj = source + ".prj";
             BTUtil.Zip(prj, AppAttributes.ProjectPassword, extras, "*.*");
@@ -274,7 +277,7 @@ namespace CalraVia.GUIDirector.Tests
         {
             string source = Path.Combine(_folder, Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(source);
-            File.WriteAllText(Path.Combine(source, "conf.xml"), "<configurator><device>" + deviceType + "</device><name>Old</name></configurator>");
+            File.WriteAllText(Path.Combine(source, "conf.xml"), "<configurator><device>" + deviceType + "</device><name>Old</name><timezone>1</timezone></configurator>");
             BTUtil.Zip(source + ".cfg", "old-project", source, "*.*");
             return source + ".cfg";
         }
@@ -335,12 +338,19 @@ namespace CalraVia.GUIDirector.Tests
     public class PlantJobsTests
     {
         [Fact]
-        public void DeviceIsConfiguredWithItsFolderAndSdcXmlAndClosingEndsTheConfiguration()
+        public void DeviceIsConfiguredOnItsScreenOverItsProjectAndClosingEndsTheConfiguration()
         {
             Dictionary<string, string> values = PlantJobsRun.Run("configure");
 
             Assert.Equal("PELSARIO_2001 sdc.xml Hall True", values["configured"]);
+            Assert.Equal("Project;Project name;Hall\nClock;Time zone;1\n", values["screen"]);
             Assert.Equal("True", values["ended"]);
+        }
+
+        [Fact]
+        public void NewProjectOfTheModbusProductIsItsDefaultProject()
+        {
+            Assert.Equal("True <modbus />", ControllerRun.Run("MonoDevice", "newProject")["project"]);
         }
 
         [Fact]
@@ -390,7 +400,7 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("False", values["refused"]);
             Assert.Equal("True False", values["saved"]);
             Assert.Equal("Saved", values["reopened"]);
-            Assert.Equal("True Old True", values["converted"]);
+            Assert.Equal("True Old 1 True", values["converted"]);
             Assert.Equal("False", values["otherDevice"]);
         }
     }
