@@ -49,14 +49,17 @@ namespace CalraVia.GUIDirector.Tests
                 f => DeviceOperationRun.Find<StepSerialPort>(f, s => s.Visible) != null,
                 f => { DeviceOperationRun.Find<ComboBox>(f, c => c.Visible).Text = port; return DeviceOperationRun.Click(f, "Next >"); },
                 f => DeviceOperationRun.Find<StepDataTransfer>(f, s => s.Visible) != null,
-                f =>
-                {
-                    IList<PrpProtocolOperations.PrpOperation> operations = DeviceOperationRun.Find<PrpProtocolOperations>(f, g => true).Operations;
-                    text = string.Join("|", operations.Select(o => o.Text));
-                    return DeviceOperationRun.Click(f, operations.Any(o => o.Icon == PrpProtocolOperations.PrpIcon.Error) ? "Cancel" : "OK");
-                });
+                f => EndTransfer(f, out text));
             ProtocolHelperMultiConfigurator.ReleaseInstance();
             return completed + " " + text;
+        }
+
+        /// <summary>The data-transfer page: its list of messages, then OK, or Cancel after an error.</summary>
+        private static bool EndTransfer(MainForm form, out string text)
+        {
+            IList<PrpProtocolOperations.PrpOperation> operations = DeviceOperationRun.Find<PrpProtocolOperations>(form, g => true).Operations;
+            text = string.Join("|", operations.Select(o => o.Text));
+            return DeviceOperationRun.Click(form, operations.Any(o => o.Icon == PrpProtocolOperations.PrpIcon.Error) ? "Cancel" : "OK");
         }
 
         /// <summary>
@@ -88,12 +91,7 @@ namespace CalraVia.GUIDirector.Tests
                 f => DeviceOperationRun.Find<StepCommunicationType>(f, s => s.Visible) != null,
                 f => { DeviceOperationRun.Find<RadioButton>(f, r => r.Text == "USB").Checked = true; return DeviceOperationRun.Click(f, "Next >"); },
                 f => DeviceOperationRun.Find<StepDataTransfer>(f, s => s.Visible) != null,
-                f =>
-                {
-                    IList<PrpProtocolOperations.PrpOperation> operations = DeviceOperationRun.Find<PrpProtocolOperations>(f, g => true).Operations;
-                    text = string.Join("|", operations.Select(o => o.Text));
-                    return DeviceOperationRun.Click(f, operations.Any(o => o.Icon == PrpProtocolOperations.PrpIcon.Error) ? "Cancel" : "OK");
-                });
+                f => EndTransfer(f, out text));
             ProtocolHelperMultiConfigurator.ReleaseInstance();
             return text + " " + string.Join(",", device.Memory.Select(cell => cell.Key.ToString("X") + "=" + cell.Value.ToString("X2")));
         }
