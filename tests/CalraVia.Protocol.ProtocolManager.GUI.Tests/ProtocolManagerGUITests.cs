@@ -184,22 +184,30 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.Tests
         [Fact]
         public void RefusedOperationIsReportedAndEndsKO()
         {
-            // in the wizard the refused operation ends KO in the page's log, which the page shows in front, and OK does not complete the flow
+            // in the wizard the refused operation ends KO in the page's log, which the page shows in front and wholly within it, and OK does not complete the flow
             ProtocolManagerGUI pm = new ProtocolManagerGUI();
             EntitiesBasedOperationInfo getAll = new EntitiesBasedOperationInfo(OperationType.GetAllParams);
             PrpProtocolOperations grid = null;
+            StepDataTransfer page = null;
             Control front = null;
+            bool inPage = false;
             FakeProvider.RefuseReading = true;
             bool completed = LaunchGUI(pm, Devices(new MODBUSSingleDeviceInfo(), getAll),
                 On<StepCommunicationType>(), Check("USB"), Click("Next >"),
-                On<StepDataTransfer>(s => grid = Find<PrpProtocolOperations>(s, g => true)),
-                f => { front = grid.GetChildAtPoint(new System.Drawing.Point(grid.Width / 2, grid.Height / 4)); return Click("OK")(f); });
+                On<StepDataTransfer>(s => grid = Find<PrpProtocolOperations>(page = s, g => true)),
+                f =>
+                {
+                    front = grid.GetChildAtPoint(new System.Drawing.Point(grid.Width / 2, grid.Height / 4));
+                    inPage = page.ClientRectangle.Contains(page.RectangleToClient(grid.RectangleToScreen(grid.ClientRectangle)));
+                    return Click("OK")(f);
+                });
             FakeProvider.RefuseReading = false;
 
             Assert.False(completed);
             Assert.Equal(OperationResult.KO, getAll.OpResult);
             Assert.Contains(grid.Operations, op => op.Icon == PrpProtocolOperations.PrpIcon.Error && op.Text == "err.ValueRefused");
             Assert.Contains("[Error] err.ValueRefused", Assert.IsType<ListBox>(front).Items.Cast<string>());
+            Assert.True(inPage, "the log list lies wholly within the page");
 
             // afterwards, without the wizard, the provider's refusal goes to the log through SendErrorLog and the call fails
             object arg = null;

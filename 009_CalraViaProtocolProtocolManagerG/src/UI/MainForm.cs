@@ -27,7 +27,10 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.UI
 
         public MainForm(string caption, bool isMultiDevice)
         {
+            SuspendLayout();
             Text = caption;
+            AutoScaleDimensions = new SizeF(6F, 13F);
+            AutoScaleMode = AutoScaleMode.Font;
             ClientSize = new Size(610, 380);
             StartPosition = FormStartPosition.CenterParent;
             FormBorderStyle = FormBorderStyle.FixedDialog;
@@ -59,6 +62,7 @@ namespace CalraVia.Protocol.ProtocolManager.GUI.UI
             InternationalizationHandler.AddObject(this);
             if (ProtocolManagerContextGUI.ThemeManager != null)
                 ProtocolManagerContextGUI.ThemeManager.ApplyTheme(this);
+            ResumeLayout(false);
         }
 
         internal StepManager StepManager
