@@ -350,7 +350,7 @@ namespace CalraVia.GUIDirector.Tests
         [Fact]
         public void NewProjectOfTheModbusProductIsItsDefaultProject()
         {
-            Assert.Equal("True <modbus />", ControllerRun.Run("MonoDevice", "newProject")["project"]);
+            Assert.Equal("Modbus Configurator <modbus /> False", ControllerRun.Run("MonoDevice", "newProject")["project"]);
         }
 
         [Fact]

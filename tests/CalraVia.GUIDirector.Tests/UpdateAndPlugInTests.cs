@@ -72,11 +72,13 @@ namespace CalraVia.GUIDirector.Tests
                 ReadLanguagePacks(values);
             else if (action == "newProject")
             {
-                // a new project of a mono-device product, as AppController.NewProject opens it: the device's default project, which its set-up placed
+                // the ribbon's "new" on a mono-device product after the start's first step: the device's default project, which its set-up placed;
+                // the question whether to save the project that is not saved is answered No
+                typeof(AppController).GetMethod("InitMonoConfigApplicationCommon", Any).Invoke(AppHelper.Controller, null);
+                AnswerBox(values, System.Windows.Forms.DialogResult.No);
+                AppHelper.Controller.NewProject();
                 PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
-                DeviceDataFlowHelper project = flow.CreateDeviceDataFlowHelper(Guid.NewGuid(), AppAttributes.FirstDeviceAttributes.DeviceType.DeviceType);
-                string fileName;
-                values["project"] = flow.OpenProject(project, true, out fileName) + " " + project.GetProjectXml().DocumentElement.OuterXml;
+                values["project"] = values["box"] + " " + flow.CurrentDeviceDataFlowHelper.GetProjectXml().DocumentElement.OuterXml + " " + flow.IsCurrentProjectSaved();
             }
             else
                 CheckUpdates(action, values);
@@ -151,6 +153,21 @@ namespace CalraVia.GUIDirector.Tests
             values["exchange"] = File.ReadAllText(Path.Combine(exchange, "GL1.loc"));
         }
 
+        // Answers the next message box as the user would, keeping its caption.
+        private static void AnswerBox(Dictionary<string, string> values, System.Windows.Forms.DialogResult answer)
+        {
+            var timer = new System.Windows.Forms.Timer { Interval = 50 };
+            timer.Tick += (s, e) =>
+            {
+                var box = System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>().FirstOrDefault(f => f.Modal);
+                if (box == null) return;
+                timer.Stop();
+                values["box"] = box.Text;
+                box.DialogResult = answer;
+            };
+            timer.Start();
+        }
+
         // The events that the Modbus plug-in (part 025) raises, each through its own raising method.
         private static void RaisePlugInEvents(Dictionary<string, string> values)
         {
@@ -171,16 +188,7 @@ namespace CalraVia.GUIDirector.Tests
             raise("UnlockGui", null);
             raise("CloseSession", null);
             // the plug-in's question (ShowMessage), answered No in its message box
-            var timer = new System.Windows.Forms.Timer { Interval = 50 };
-            timer.Tick += (s, e) =>
-            {
-                var box = System.Windows.Forms.Application.OpenForms.Cast<System.Windows.Forms.Form>().FirstOrDefault(f => f.Modal);
-                if (box == null) return;
-                timer.Stop();
-                values["box"] = box.Text;
-                box.DialogResult = System.Windows.Forms.DialogResult.No;
-            };
-            timer.Start();
+            AnswerBox(values, System.Windows.Forms.DialogResult.No);
             values["answer"] = raise("RaiseAskQuestion", new object[] { "Keep the device's settings?", false, 4, 3 }) + " " + values["box"];
             raise("RaiseCloseApplication", null);
             values["initLibrary"] = AppAttributes.InitLibrary.ToString();
