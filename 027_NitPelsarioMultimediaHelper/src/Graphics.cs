@@ -219,8 +219,8 @@ namespace Nit.Pelsario.MultimediaHelper
                 if ((nfz != null) && (nfz.Length > 0) && (maxByteToSend > 0))
                 {
                     buffer = maxByteToSend;
-                    core.SendBlockedMessage(nfz[0], maxByteToSend);
                     nfzToSend--;
+                    core.SendBlockedMessage(nfz[0], maxByteToSend);
                 }
             }
             catch
