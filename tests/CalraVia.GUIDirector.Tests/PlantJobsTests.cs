@@ -58,7 +58,6 @@ namespace CalraVia.GUIDirector.Tests
             DeviceAttributes attributes = AppAttributes.GetDeviceAttribute("2001_2_1");
 
             PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
-            File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             AppController controller = StartController(flow);
             flow.NewPlant();
 
@@ -152,7 +151,6 @@ namespace CalraVia.GUIDirector.Tests
             db.ConnectorInterfaceAsyncResultReturned += (action, ok, warning, message, parameters) => { results.Add(action + " " + ok); returned.Set(); };
 
             NoDeviceDefPlantDataFlowHelper flow = NoDeviceDefPlantDataFlowHelper.GetInstance();
-            File.WriteAllText(Path.Combine(AppFolderManager.AppDataFolder, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             AppController controller = StartController(flow);
             flow.NewPlant();
             flow.NewPlantSecondary();
@@ -190,12 +188,20 @@ namespace CalraVia.GUIDirector.Tests
             return values;
         }
 
+        /// <summary>The test's own pane configuration, without panes (they are WPF), beside the product's shipped GUIMaster.xml.</summary>
+        internal static string NoPanes()
+        {
+            string noPanes = Path.Combine(Path.GetTempPath(), "noPanes.xml");
+            File.WriteAllText(noPanes, "<guiMaster><components/></guiMaster>");
+            return noPanes;
+        }
+
         /// <summary>AppHelper.InitManagers' controller on the data flow, with the main window standing without its WPF controls (Mono has no WPF):
         /// the pane configuration without panes loaded, no status bar, no blinking pane.</summary>
         internal static AppController StartController(IPlantDataFlowHelper flow, ModuleCreator creator = null, CalraVia.SVM.SVM svm = null)
         {
             var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
-                AppAttributes.VisualMode, null, AppFolderManager.AppDataFolder, "GUIMaster.xml", new Dictionary<string, object>(), false);
+                AppAttributes.VisualMode, null, AppFolderManager.AppDataFolder, NoPanes(), new Dictionary<string, object>(), false);
             Assembly module = typeof(GUIMasterManager).Assembly;
             var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
             var docking = FormatterServices.GetUninitializedObject(typeof(WpfDockingControl));

@@ -52,9 +52,8 @@ namespace CalraVia.GUIDirector.Tests
             Localize.InitResManager();
             ProductStart.InstallShippedData(product);
             string data = AppFolderManager.AppDataFolder;
-            File.WriteAllText(Path.Combine(data, "GUIMaster.xml"), "<guiMaster><components/></guiMaster>");
             var guiMaster = new GUIMasterManager(new BTThemeParser(), AppParamsHelper.GetAppAttributes(), false, true, AppAttributes.ApplicationType,
-                AppAttributes.VisualMode, null, data, "GUIMaster.xml", new Dictionary<string, object>(), false);
+                AppAttributes.VisualMode, null, data, PlantJobsRun.NoPanes(), new Dictionary<string, object>(), false);
             Assembly module = typeof(GUIMasterManager).Assembly;
             var form = (WPFMainForm)FormatterServices.GetUninitializedObject(typeof(WPFMainForm));
             typeof(WPFMainForm).GetField("_menuManager", Any).SetValue(form, BTMenuManager.GetInstance("en", new List<CultureInfo>(), new List<ViewItem>(), new List<GroupItem>()));
