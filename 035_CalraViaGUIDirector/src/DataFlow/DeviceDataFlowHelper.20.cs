@@ -49,12 +49,7 @@ namespace CalraVia.GUIDirector.DataFlow
                     foreach (AddFile file in conversion.AddFiles.GetFiles)
                         if (Directory.Exists(Path.Combine(_deviceAttributes.DeviceFolder, file.SourceFolderPath)))
                             BTUtil.CopyFolder(Path.Combine(_deviceAttributes.DeviceFolder, file.SourceFolderPath), Path.Combine(_workingFolder, file.Dir));
-                if (!File.Exists(ProjectXmlPath))
-                    return false;
-                var projectXml = new XmlDocument();
-                projectXml.Load(ProjectXmlPath);
-                _projectXmlManager.SetProjectXml(projectXml);
-                return true;
+                return LoadProjectXml();
             }
             return false;
         }

@@ -164,6 +164,12 @@ namespace CalraVia.GUIDirector.DataFlow
                 extraInfo.CreateExtraXMLFileInfo();
                 ExtraFileManager.GetExtraContent(extraInfo, Path.Combine(_workingFolder, extraInfo.ExtraXmlInfo.Dir), AppAttributes.ExtraPassword);
             }
+            return LoadProjectXml();
+        }
+
+        /// <summary>Makes the working folder's project.xml the current project; false without one.</summary>
+        private bool LoadProjectXml()
+        {
             if (!File.Exists(ProjectXmlPath))
                 return false;
             var projectXml = new XmlDocument();
