@@ -101,6 +101,7 @@ namespace CalraVia.GUIDirector
                 LogHelper.LogTiming("Common Resource Managers correctly initialized....");
                 //Resource manager for devices will be initialized after the first one because they need its values
                 AppAttributes.InitResManagers();
+                Localize.DeviceTypeResourceManagers = AppAttributes.GetDeviceTypeResManagers();
 
                 LogHelper.LogTiming("Devices Resource Managers correctly initialized....");
 

@@ -74,6 +74,14 @@ namespace CalraVia.GUIDirector.Tests
                 case "validate":
                     Validate(values);
                     break;
+                case "changeLanguage":
+                    // a plant's device opened on its screen (DoConfigureDevice's environment), then the menu's language change
+                    Validate(values);
+                    Guid device = PlantDataFlowHelper.GetInstance().GetDevices()[0].Guid;
+                    PlantDataFlowHelper.GetInstance().CreateDeviceDataFlowHelper(device, "2001_2_1");
+                    typeof(AppController).GetMethod("SetEnvironment", Any).Invoke(AppHelper.Controller, new object[] { device });
+                    ChangeLanguageThereAndBack(values);
+                    break;
                 case "modules":
                     InstallShippedData(product);
                     Thread.CurrentThread.CurrentUICulture = new System.Globalization.CultureInfo("en"); // the system's language, that GUIMaster takes
@@ -170,9 +178,9 @@ namespace CalraVia.GUIDirector.Tests
         // ModuleCreator's SVM from the product's shipped data with a plant rule and AppHelper.InitManagers' controller (PlantJobsRun.StartController).
         private static void Validate(Dictionary<string, string> values)
         {
-            string data = AppFolderManager.AppDataFolder;
             InstallShippedData("MultiDevice");
-            File.WriteAllText(Path.Combine(data, AppAttributes.PlantRulesXml), "<rules><rule name='macaddress'><leaf dataSource='plant' itemLeaf='device' leaf='macAddress'/></rule></rules>");
+            AppAttributes.PlantRulesXml = Path.Combine(Path.GetTempPath(), "macAddressRule.xml"); // the test's own plant rule, beside the installed rules
+            File.WriteAllText(AppAttributes.PlantRulesXml, "<rules><rule name='macaddress'><leaf dataSource='plant' itemLeaf='device' leaf='macAddress'/></rule></rules>");
             Localize.InitResManager();
 
             var creator = (ModuleCreator)FormatterServices.GetUninitializedObject(typeof(ModuleCreator));
@@ -197,6 +205,24 @@ namespace CalraVia.GUIDirector.Tests
             }
             List<ValidityItem> items = group.GetValidityItemsByOwnerIdsAndGuid(new List<int> { -101 }, device.Guid);
             values["plantItems"] = string.Join("|", items.ConvertAll(item => item.ItemValidityDescription));
+        }
+
+        // The menu's language change it → en with a device's project open: each change's result and a director's text, and where the product
+        // validates, the SVM's language and whether the project was validated again. A box that an error shows is answered and kept.
+        internal static void ChangeLanguageThereAndBack(Dictionary<string, string> values)
+        {
+            var svm = (SVM.SVM)typeof(AppController).GetField("_svmModule", Any).GetValue(AppHelper.Controller);
+            FieldInfo result = typeof(AppController).GetField("_projectValidityGroup", Any);
+            ControllerRun.AnswerBox(values, System.Windows.Forms.DialogResult.OK);
+            foreach (string language in new[] { "it", "en" })
+            {
+                result.SetValue(AppHelper.Controller, null); // the SVM hands on the same validity group each time
+                values[language] = AppHelper.Controller.ChangeLanguage(AppHelper.Controller, language) + " " + Localize.GetString("plantNotSaved");
+                for (int i = 0; svm != null && i < 200 && result.GetValue(AppHelper.Controller) == null; i++)
+                    Thread.Sleep(100);
+                if (svm != null)
+                    values[language] += " " + typeof(SVM.SVM).GetField("_langCode", Any).GetValue(svm) + " " + (result.GetValue(AppHelper.Controller) != null);
+            }
         }
 
         private static void ReadSections(Dictionary<string, string> values)
@@ -272,6 +298,17 @@ namespace CalraVia.GUIDirector.Tests
 
             Assert.Equal("New plant", values["en"]);
             Assert.Equal("True it Nuovo impianto", values["it"]);
+        }
+
+        [Fact]
+        public void LanguageChangeWithADevicesProjectOpenReloadsTheTextsAndValidatesAgain()
+        {
+            Dictionary<string, string> mono = ControllerRun.Run("MonoDevice", "changeLanguage");
+            Dictionary<string, string> multi = ProductStart.Run("MultiDevice", "changeLanguage");
+
+            Assert.Equal(new[] { "True Nuovo impianto", "True New plant" }, new[] { mono["it"], mono["en"] });
+            Assert.Equal(new[] { "True Nuovo impianto it True", "True New plant en True" }, new[] { multi["it"], multi["en"] });
+            Assert.False(mono.ContainsKey("box") || multi.ContainsKey("box"));
         }
 
         [Fact]

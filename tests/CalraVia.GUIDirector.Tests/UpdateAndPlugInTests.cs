@@ -69,7 +69,7 @@ namespace CalraVia.GUIDirector.Tests
                 RaisePlugInEvents(values);
             else if (action == "language")
                 ReadLanguagePacks(values);
-            else if (action == "newProject")
+            else if (action == "newProject" || action == "changeLanguage")
             {
                 // the ribbon's "new" on a mono-device product after the start's first step: the device's default project, which its set-up placed;
                 // the question whether to save the project that is not saved is answered No
@@ -78,6 +78,11 @@ namespace CalraVia.GUIDirector.Tests
                 AppHelper.Controller.NewProject();
                 PlantDataFlowHelper flow = PlantDataFlowHelper.GetInstance();
                 values["project"] = values["box"] + " " + flow.CurrentDeviceDataFlowHelper.GetProjectXml().DocumentElement.OuterXml + " " + flow.IsCurrentProjectSaved();
+                if (action == "changeLanguage") // then the menu's language change on the project open
+                {
+                    values.Remove("box");
+                    ProductStart.ChangeLanguageThereAndBack(values);
+                }
             }
             else
                 CheckUpdates(action, values);
@@ -153,7 +158,7 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         // Answers the next message box as the user would, keeping its caption.
-        private static void AnswerBox(Dictionary<string, string> values, System.Windows.Forms.DialogResult answer)
+        internal static void AnswerBox(Dictionary<string, string> values, System.Windows.Forms.DialogResult answer)
         {
             var timer = new System.Windows.Forms.Timer { Interval = 50 };
             timer.Tick += (s, e) =>

@@ -1969,6 +1969,7 @@ namespace CalraVia.GUIDirector.Managers
                 if (!Localize.TryInitResManager(languageCode))
                     throw new BTException(Localize.GetString("err.UnableInitResourceManager"));
                 AppAttributes.InitResManagers();
+                Localize.DeviceTypeResourceManagers = AppAttributes.GetDeviceTypeResManagers();
                 DialogsManager.ChangeLanguage();
                 if (!_multiProjectDataFlow.GetCurrentGuid().Equals(Guid.Empty))
                 {
