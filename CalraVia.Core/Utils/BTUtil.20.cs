@@ -10,7 +10,7 @@ namespace CalraVia.Core.Utils
     /// </summary>
     public static partial class BTUtil
     {
-        /// <summary>Writes a new archive of the entries (entry name, then the file or, when the file is null, the content written by the action).</summary>
+        /// <summary>Writes a new archive of the files (entry name, then the file's path) and, when given, one entry of that name written by the action.</summary>
         internal static void WriteZip(string zipFile, string password, IEnumerable<KeyValuePair<string, string>> files, string contentName = null, System.Action<Stream> content = null)
         {
             using (var zip = new ZipOutputStream(File.Create(zipFile)))
