@@ -169,7 +169,7 @@ namespace CyneVex
         voltage_failure             = 524288,
         load_failure                = 262144,
         internal_e2p_failure        = 131072,
-        missed_ack_e2p              = 65535,
+        missed_ack_e2p              = 65536,
         debug_mode                  = 256,
         device_disable              = 32,
         system_error                = 8,
