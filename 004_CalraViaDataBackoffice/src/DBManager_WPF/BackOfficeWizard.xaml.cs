@@ -490,6 +490,9 @@ namespace CalraVia.Data.Backoffice.DBManager_WPF
             if (currPage.CanMoveCurrentToFirst)
             {
                 currPage.MoveCurrentToFirst();
+            }
+            if (currPage.CurrentIndex >= 0)
+            {
                 currPage.ValidateItem();
             }
 
