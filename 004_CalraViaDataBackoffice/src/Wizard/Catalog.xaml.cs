@@ -185,6 +185,10 @@ namespace CalraVia.Data.Backoffice.Wizard
                 foreach (int index in indexes)
                 {
                     catalogId = keyAssociated[index];
+                    if (!oldDeviceId.ContainsKey(catalogId))
+                    {
+                        oldDeviceId.Add(catalogId, BackOfficeWizard.DUMMY_DEVICE);
+                    }
                     deviceId = (int)oldDeviceId[catalogId];
 
                     if (deviceId == _caller.DeviceId)
