@@ -22,6 +22,7 @@ namespace CalraVia.Data.Backoffice.Wizard
         private BackOfficeWizard _caller;
         private int uniRangeIdDeleting = -1;
         private bool modifyUniRangConfirm = true;
+        private bool modifyUniRangConfirmed = false;
         private List<int> keyUniSets;
         private List<int> keyAvailables;
         private List<int> keyAssociated;
@@ -67,7 +68,9 @@ namespace CalraVia.Data.Backoffice.Wizard
                     if (strId.ToString() != string.Empty) strId.Append(",");
                     strId.Append(row.Id.ToString());
                 }
-                unicodeRangeView.CustomFilter = _caller.Db.UnicodeRange.IdColumn.ColumnName + " in ( " + strId.ToString() + " )";
+                unicodeRangeView.CustomFilter = strId.Length > 0
+                    ? _caller.Db.UnicodeRange.IdColumn.ColumnName + " in ( " + strId.ToString() + " )"
+                    : _caller.Db.UnicodeRange.IdColumn.ColumnName + " is null";
             }
             else
             {
@@ -300,7 +303,7 @@ namespace CalraVia.Data.Backoffice.Wizard
                 else
                 {
                     MagratheaDBDataSet_noRel.UnicodeSetRow[] rows = _caller.Db.GetUnicodeSetTiedToUnicodeRange(unicodeRangeRow.Id);
-                    if (rows != null && rows.Count() > 1)
+                    if (rows != null && rows.Count() > 1 && !modifyUniRangConfirmed)
                     {
                         StringBuilder strName = new StringBuilder();
                         foreach (MagratheaDBDataSet_noRel.UnicodeSetRow someRow in rows)
@@ -309,6 +312,8 @@ namespace CalraVia.Data.Backoffice.Wizard
                             strName.Append(UnicodeSet.GetVisibleName(someRow));
                         }
                         RadWindow.Confirm("Current unicode range is tied to more than just one unicode set \n(" + strName.ToString() + "). \nAre you sure you want to continue modifing current unicode range?", OnConfirmModifyUniRangeClosed);
+                        e.Cancel = true;
+                        return;
                     }
                 }
                 if (!modifyUniRangConfirm)
@@ -332,9 +337,20 @@ namespace CalraVia.Data.Backoffice.Wizard
 
         private void OnConfirmModifyUniRangeClosed(object sender, WindowClosedEventArgs e)
         {
-            if (e.DialogResult == false)
+            if (e.DialogResult == true)
             {
-                modifyUniRangConfirm = false;
+                modifyUniRangConfirmed = true;
+                try
+                {
+                    unicodeRangeDataForm.CommitEdit();
+                }
+                finally
+                {
+                    modifyUniRangConfirmed = false;
+                }
+            }
+            else
+            {
                 RadWindow.Alert("Unicode range modification aborted by user.");
             }
         }
