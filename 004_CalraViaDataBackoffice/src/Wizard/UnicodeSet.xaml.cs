@@ -176,10 +176,14 @@ namespace CalraVia.Data.Backoffice.Wizard
                     
                     sbPkgNames.Append(Package.GetVisibleName(pkg));
                 }
-                RadWindow.Confirm("Current unicode set is tied to one or more package " + "\n"
+                if (System.Windows.MessageBox.Show("Current unicode set is tied to one or more package " + "\n"
                     + "(" + sbPkgNames.ToString() + "). " + "\n"
                     + "Are you sure you want to continue deleting unicode set?\n(Remember to modify packages unicode set after deletion)",
-                    OnConfirmDeleteUniSetClosed);
+                    GetTitle(), System.Windows.MessageBoxButton.YesNo) != System.Windows.MessageBoxResult.Yes)
+                {
+                    cancelPendingDelete = true;
+                    RadWindow.Alert("Unicode set deletion aborted by user.");
+                }
 
                 if (cancelPendingDelete)
                 {
