@@ -46,6 +46,11 @@ namespace CalraVia.GUI.ImageComponent.Tests
 
             component.Update(new Hashtable { { "P1", new Parameter { Id = "P1", Value = 0 } } });
             Assert.Equal(Path.Combine("img", "off.png"), model.Value);
+
+            // on a later update that meets several conditions, the first of them wins
+            Set(component, "_conditions", new List<Condition> { When("any.png", "2", "A"), When("on.png", "1", "1") });
+            component.Update(new Hashtable { { "P1", new Parameter { Id = "P1", Value = 1 } } });
+            Assert.Equal(Path.Combine("img", "any.png"), model.Value);
         }
     }
 }

@@ -153,7 +153,7 @@ namespace CalraVia.GUI.ValuesMonitor.ImageComponent.GUI
 		            node = component.SelectSingleNode(TAG_DESCRIPTION);
                     if (_typeDescription.Equals(ONE))
                     {
-                        Model.IdNeeded.Add(TAG_DESCRIPTION, component.SelectSingleNode(TAG_VALUE).InnerText);
+                        Model.IdNeeded.Add(TAG_DESCRIPTION, (values ?? component).SelectSingleNode(TAG_VALUE).InnerText);
                     }
 		            else if (node != null) 
                     {
@@ -236,8 +236,8 @@ namespace CalraVia.GUI.ValuesMonitor.ImageComponent.GUI
 	    	            if (_description != null) {
 		                    Dispatcher.Invoke(System.Windows.Threading.DispatcherPriority.Normal, new Action(MakeDescriptionVisible));
                         }
-                        break;
                     }
+                    break;
                 }
             }
         }
