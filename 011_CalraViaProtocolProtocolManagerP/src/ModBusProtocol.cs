@@ -411,7 +411,7 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM
             }
             if (originValue is string)
             {
-                return originValue;
+                return strValue;
             }
             throw new BTException((int)ErrorCodes.UnableToWriteParams);
         }
@@ -1071,7 +1071,7 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM
             {
                 lock (_lockObj)
                 {
-                    _modBusLibrary.GetReadableMonitoredItemsValue(ref _devData);
+                    retVal = _modBusLibrary.GetReadableMonitoredItemsValue(ref _devData);
                 }
             }
             catch (Exception)

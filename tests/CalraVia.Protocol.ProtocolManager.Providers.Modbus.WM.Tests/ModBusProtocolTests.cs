@@ -49,13 +49,15 @@ namespace CalraVia.Protocol.ProtocolManager.Providers.Modbus.WM.Tests
         public void WritesWriteableParametersAndReadsThemBack()
         {
             ModbusHost host = new ModbusHost();
+            SimulatedDevice.Current.Write(1, 1, 2, 2, "v1");
             host.Provider.GetAllDeviceParameters();
 
-            host.Provider.WriteWriteableParams(new Hashtable { { "PNW|2|1|1|1|0", "20.5" }, { "PNW|3|2|2|1|0", "0.1|*" } });
+            host.Provider.WriteWriteableParams(new Hashtable { { "PNW|2|1|1|1|0", "20.5" }, { "PNW|3|2|2|1|0", "0.1|*" }, { "PNW|2|2|1|1|0", "v2" } });
             host.Provider.GetWriteableParams();
 
             Assert.Equal(20.5, SimulatedDevice.Current.Read(1, 1, 2, 1));
             Assert.Equal(0.1, SimulatedDevice.Current.Read(2, 1, 3, 2));
+            Assert.Equal("v2", SimulatedDevice.Current.Read(1, 1, 2, 2));
             ParametersTree readBack = (ParametersTree)host.Events.Last(e => e.Key == ProtocolProvider.ParametersUpdatedEventId).Value["Pars"];
             Assert.Equal(20.5, ValueOf(readBack, "NominalCurrent"));
         }
