@@ -85,8 +85,8 @@ namespace CalraVia.VC3Util.Tests
             Assert.Equal("3", apl[AddrTypeConstants.A]);
             Assert.Equal("5", apl[AddrTypeConstants.PL]);
 
-            Assert.True(CmdUtility.isVisibleKConf(new BTKConf { Visible = false, Hidden = false }));
-            Assert.False(CmdUtility.isVisibleKConf(new BTKConf { Visible = true, Hidden = false }));
+            Assert.False(CmdUtility.isVisibleKConf(new BTKConf { Visible = false, Hidden = false }));
+            Assert.True(CmdUtility.isVisibleKConf(new BTKConf { Visible = true, Hidden = false }));
         }
 
         [Fact]

@@ -27,7 +27,7 @@ namespace CalraVia.VC3Util.Command.Util
         {
             //Hidden значит, что параметр не включен [false = should be shown in UI]; 
             //Visible значит, что параметр включен [false = should be hidden in UI]
-            return btkconf.Visible == ((CatalogueBTKConf)btkconf).Hidden;
+            return btkconf.Visible && !((CatalogueBTKConf)btkconf).Hidden;
         }
 
         // Retrieve the first addr_type parameter occurrence
