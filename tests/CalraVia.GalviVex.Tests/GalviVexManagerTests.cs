@@ -248,6 +248,12 @@ namespace CalraVia.GalviVex.Tests
             Assert.Equal("10", Leaf("/project/device/speed"));
             Assert.Contains("Total: 15", Texts(grid));
             Assert.Contains("Gap: -5", Texts(grid));
+
+            // init events on a fresh project report its change
+            _project.SelectSingleNode("/project/device/speed").InnerText = "7";
+            _events.Clear();
+            _editor.SetProjectXml(_project, SetProjectXmlAction.FirstUpdate);
+            Assert.Contains(_events, e => e.Key == "ProjectModified");
         }
 
         [Fact]

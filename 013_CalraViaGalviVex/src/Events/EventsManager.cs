@@ -44,7 +44,7 @@ namespace CalraVia.GalviVex.Events
                             throw new BTException(string.Format("Unable to run event '{0}'", e.Id));
                     }
                 }
-                thereAreModifications = keepCicling;
+                thereAreModifications = thereAreModifications || keepCicling;
                 if (!thereAreEventsToCheck)
                     break;
 
@@ -292,7 +292,9 @@ namespace CalraVia.GalviVex.Events
                     catch (Exception)
                     {
                     }
-                    ExecByParameterOrigin(componentId, e.Target, xmlLeafEv, maxCycle, numCycle, model, projectXml, manager, out thereAreModifications);
+                    var thereAreModificationsByRecursion = false;
+                    ExecByParameterOrigin(componentId, e.Target, xmlLeafEv, maxCycle, numCycle, model, projectXml, manager, out thereAreModificationsByRecursion);
+                    thereAreModifications = thereAreModifications ? true : thereAreModificationsByRecursion;
                 }
                 catch (Exception ex)
                 {
