@@ -194,6 +194,7 @@ namespace CalraVia.GalviVex.Events
                 {
                     GridCellEntity gridcell = affectedEntity as GridCellEntity;
                     DynamicNode dynamicNode = model.GetDynamicNode(gridcell.NodeId);
+                    XMLConfParser.SetLeaf(projectXml, gridcell.GetAbsolutePath(), gridcell.Value, out thereAreModifications);
                 }
             }
 
