@@ -47,6 +47,7 @@ namespace CalraVia.GalviVex.Tests
             "<event-declarations maxCycle='10'>" +
             "<event id='disable-property' priority='1' target='p3' origin='p2' conditionOp='=' conditionValue='0'/>" +
             "<event id='set-property-value' priority='2' target='p1' origin='p2' conditionOp='=' conditionValue='1' targetValue='{[p3]*2}'/>" +
+            "<event id='set-property-value' priority='3' target='p8' origin='p2' conditionOp='=' conditionValue='1' targetValue='T{[p3]*2-[p3]-1}'/>" +
             "</event-declarations></parametersManager>";
 
         const string Project =
@@ -248,6 +249,7 @@ namespace CalraVia.GalviVex.Tests
             Assert.Equal("10", Leaf("/project/device/speed"));
             Assert.Contains("Total: 15", Texts(grid));
             Assert.Contains("Gap: -5", Texts(grid));
+            Assert.Equal("T4", Leaf("/project/device/tagName"));
 
             // init events on a fresh project report its change
             _project.SelectSingleNode("/project/device/speed").InnerText = "7";

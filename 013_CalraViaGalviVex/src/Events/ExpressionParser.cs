@@ -70,14 +70,18 @@ namespace CalraVia.GalviVex.Events
             string[] occurrencesFound = expression.Split(_allowedOperations, StringSplitOptions.RemoveEmptyEntries);
 
             //base case
-            string elementOccurrence = occurrencesFound[0];
-            float firstArgumentValue = GetSingleValue(model, elementOccurrence, entityId, entityType);
-
             if (occurrencesFound.Length == 1)
-                return firstArgumentValue;
+                return GetSingleValue(model, occurrencesFound[0], entityId, entityType);
 
-            string operation = expression.Substring(elementOccurrence.Length, 1);
-            string nextPartOfExpressionToEval = expression.Substring(elementOccurrence.Length + 1, expression.Length - elementOccurrence.Length - 1);
+            int operationPos = expression.LastIndexOfAny(new[] { '+', '-' });
+            if (operationPos < 0)
+                operationPos = expression.LastIndexOfAny(new[] { '*', '/' });
+
+            string elementOccurrence = expression.Substring(0, operationPos);
+            float firstArgumentValue = EvalExpressionRecursive(model, elementOccurrence, entityId, entityType);
+
+            string operation = expression.Substring(operationPos, 1);
+            string nextPartOfExpressionToEval = expression.Substring(operationPos + 1);
 
             switch (operation)
             {
