@@ -798,7 +798,8 @@ namespace CalraVia.GalviVex
             }
             Parameter par = _modelInstance.GetParByAbsPathModelEntity(item.AbsolutePath);
             ChangeSelectedNode(node.Nid);
-            _propertyGridManager.SetFocusOnAPropertyOfPropertyGrid(par.Pid);
+            if (par != null)
+                _propertyGridManager.SetFocusOnAPropertyOfPropertyGrid(par.Pid);
 
             return node.Nid;
         }
