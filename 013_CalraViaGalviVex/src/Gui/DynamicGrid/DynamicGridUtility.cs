@@ -57,7 +57,7 @@ namespace CalraVia.GalviVex.Gui.DynamicGrid
             try
             {
                 entity = GetGridEntity(row);
-                return true;
+                return entity != null;
             }
             catch
             {
