@@ -167,6 +167,9 @@ namespace CalraVia.GalviVex.Model
             targetContent.LocalizeTag = this.LocalizeTag;
             targetContent.LocalizeTagComm = this.LocalizeTagComm;
             targetContent.Tag = this.Tag;
+            targetContent.TagSuffix = this.TagSuffix;
+            targetContent.TagSuffixFormat = this.TagSuffixFormat;
+            targetContent.LocalizeTagSuffix = this.LocalizeTagSuffix;
             targetContent.RelativeLeaf = this.RelativeLeaf;
 
             targetContent.DefValMode = this.DefValMode;
