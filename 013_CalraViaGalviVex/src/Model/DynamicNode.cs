@@ -295,11 +295,11 @@ namespace CalraVia.GalviVex.Model
         {
             if (moveDown)
             {
-                idList = idList.OrderByDescending(id => id).ToList();
+                idList = idList.OrderByDescending(id => GetEntity(id).Order).ToList();
             }
             else
             {
-                idList = idList.OrderBy(id => id).ToList();
+                idList = idList.OrderBy(id => GetEntity(id).Order).ToList();
             }
             idList.ForEach(id => SwitchEntitiesOrder(id, GetNearEntityId(id,moveDown)));
         }
@@ -480,7 +480,7 @@ namespace CalraVia.GalviVex.Model
                                           Tid = tid,
                                           Nid = nidGenerator.GetNextId(Nid),
                                           Mode = Mode,
-                                          Status = Status,
+                                          Status = new GridStatusInformation(),
                                           HtNodeEvents = HtNodeEvents,
                                           Editing = Editing,
                                           DataSource = DataSource,
