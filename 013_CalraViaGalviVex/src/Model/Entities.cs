@@ -822,6 +822,7 @@ namespace CalraVia.GalviVex.Model
 
             _dictParameterIdCategoryId.Add(p.Pid, p.Cid);
             _dictParameters.Add(p.Pid, p);
+            _computedParameters = null;
             return true;
         }
 
@@ -1619,11 +1620,11 @@ namespace CalraVia.GalviVex.Model
                 {
                     fatherNodeIds.AddRange(kvp.Value);
                 }
+            }
 
-                if (_dictNidDependantNid.ContainsKey(fatherNodeId))
-                {
-                    fatherNodeIds.AddRange(_dictNidDependantNid[fatherNodeId]);
-                }
+            if (_dictNidDependantNid.ContainsKey(fatherNodeId))
+            {
+                fatherNodeIds.AddRange(_dictNidDependantNid[fatherNodeId]);
             }
 
             foreach (String id in fatherNodeIds)
@@ -1706,6 +1707,7 @@ namespace CalraVia.GalviVex.Model
                 return;
 
             _dictParameters.Remove(pid);
+            _computedParameters = null;
 
             if (_dictParameterIdCategoryId.ContainsKey(pid))
                 _dictParameterIdCategoryId.Remove(pid);
