@@ -20,7 +20,7 @@ namespace CalraVia.GalviVex.Model
 		
 		internal override Content Clone()
 		{
-            Content clonedContent = new GenericContent(this.Type);
+            Content clonedContent = new GenericContent(this.Type) { Encrypt = this.Encrypt };
 
             this.CloneCommonFields(clonedContent);
 
