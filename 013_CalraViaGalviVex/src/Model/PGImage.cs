@@ -130,7 +130,7 @@ namespace CalraVia.GalviVex.Model
             {
                 return null;
             }
-            return BTUtil.SafeLoadImage(_callerId, Path.Combine(Application.StartupPath, Path.Combine(img.Path, img.Name)));
+            return BTUtil.SafeLoadImage(_callerId, Path.Combine(_basePath, Path.Combine(img.Path, img.Name)));
         }
     }
 }
