@@ -266,6 +266,13 @@ namespace CalraVia.GalviVex.Tests
             var errors = ((IValidable)_editor).GetCustomErrors();
             Assert.Equal("/project/device/speed", errors.Items.Single().AbsolutePath);
 
+            // characters outside the localization set only warn
+            _project.SelectSingleNode("/project/device/speed").InnerText = "7";
+            _project.SelectSingleNode("/project/zones/item/name").InnerText = "Zone_A";
+            _editor.SetLocalizationString(new List<string> { "[A-Za-z0-9 ]" });
+            _editor.SetProjectXml(_project, SetProjectXmlAction.Reload);
+            Assert.Equal(CalraVia.Core.Validation.ProjectsValidity.Severity.Warning, ((IValidable)_editor).GetCustomErrors().Items.Single().Severity);
+
             _editor.Update(new Hashtable { { "p3", "8" } }, true);
             Assert.Contains("Level: 8", Texts(ShowStaticPage()));
             Assert.Equal("8|*", _editor.RetrieveWritableParameters()["p3"]);

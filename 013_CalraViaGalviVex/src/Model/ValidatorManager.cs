@@ -86,6 +86,7 @@ namespace CalraVia.GalviVex.Model
             if (!CheckLocalizationStrings(ntt, value, localizationStrings, out errMsg))
             {
                 // if it is localization and the string is not valid, we don't give an error, just a warning
+                item.Severity = Severity.Warning;
                 if (setEntityStatus)
                     ntt.ParameterStatus = EntityStatus.Warning;
                 item.ItemValidityDescription = errMsg;
