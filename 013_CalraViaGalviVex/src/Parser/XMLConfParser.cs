@@ -84,7 +84,7 @@ namespace CalraVia.GalviVex.Parser
                                         pack = -1;
                                 par.Value = pack.ToString();
                             }
-                            return;
+                            continue;
                         }
                     }
 
