@@ -98,7 +98,7 @@ namespace CalraVia.GalviVex.StaticGrid.Converter
                 case ModelEntityType.TagList:
                     foreach (ListItem item in (par.Content as ListContent).List)
                     {
-                        if (value.ToString().Equals(item.Value))
+                        if (retVal.Equals(item.Value))
                         {
                             retVal = Localize.GetString(item.Tag);
                             break;
@@ -109,7 +109,7 @@ namespace CalraVia.GalviVex.StaticGrid.Converter
                 case ModelEntityType.NumericList:
                     foreach (ListItem item in (par.Content as ListContent).List)
                     {
-                        if (value.ToString().Equals(item.Value))
+                        if (retVal.Equals(item.Value))
                         {
                             retVal = item.Text;
                             break;
