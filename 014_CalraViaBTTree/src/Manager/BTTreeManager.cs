@@ -1080,8 +1080,14 @@ namespace CalraVia.BTTree.Manager
                                 descList = (List<string>)parameters["nodeDescriptions"];
 
                             this._bttreeInst.Hide();
-                            AddNodesDynamically(ids, parentNodeIds, templIds, descList);
-                            this._bttreeInst.Show();
+                            try
+                            {
+                                AddNodesDynamically(ids, parentNodeIds, templIds, descList);
+                            }
+                            finally
+                            {
+                                this._bttreeInst.Show();
+                            }
                         }
                         break;
                     case "RemoveNode":
