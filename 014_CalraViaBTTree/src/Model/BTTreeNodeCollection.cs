@@ -131,7 +131,6 @@ namespace CalraVia.BTTree.Model
 
             foreach (var child in GetChildNodes(focusedNode))
             {
-                affectedNodes.Add(child);
                 affectedNodes.AddRange(GetAffectedNodes(child.Id, true));
             }
 
