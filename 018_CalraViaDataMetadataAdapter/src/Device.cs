@@ -789,9 +789,10 @@ namespace CalraVia.Data.MetadataAdapter
                     As_Object_ItemQuery objItemQr = new As_Object_ItemQuery();
                     As_Object_Item objItem = new As_Object_Item();
 
-                    // Looks for an item row of this item whose first slot is 1. When such a row
-                    // loads, the slot is 1.
+                    // Looks for a row of this item and key object whose first slot is 1. When
+                    // such a row loads, the slot is 1.
                     objItemQr.Where(objItemQr.Id_Item == objIt.Id_Item &&
+                                     objItemQr.Key_Object == objIt.Key_Object &&
                                      objItemQr.First_Slot == 1);
                     try
                     {
