@@ -157,12 +157,13 @@ namespace CalraVia.SDC.Model
 
             // get all active sdc control models
             IEnumerable<SDCComponentModel> depenControlIdListTemp = sdcModelList.Where(depCmpId => depCmpId.Active);
-            return depenControlIdListTemp.First().Id;
+            return depenControlIdListTemp.Select(depCmp => depCmp.Id).DefaultIfEmpty(-1).First();
         }
 
         private List<SDCComponentModel> GetSdcComponentModelsFromColumn(int columnId)
         {
-            return _sdcComponentDictionary[columnId].ToList();
+            List<SDCComponentModel> sdcModels;
+            return _sdcComponentDictionary.TryGetValue(columnId, out sdcModels) ? sdcModels.ToList() : null;
         }
 
         internal List<int> GetSDCComponentIdsFromColumnId(int columnId)
