@@ -1612,7 +1612,7 @@ namespace CalraVia.SDC
                 _myLogger.LogException("[SDCManager][ChangeLanguage] Error applying theme to Sdc", ex);
             }
 
-            Localize.SetLanguage(currentDeviceRm, langCode);
+            Localize.SetLanguage(applicationResourceManager, langCode);
 
             SetWizardTooltips();
 
