@@ -141,7 +141,7 @@ namespace CalraVia.Logger
 
         private string FormatMsg(string msg)
         {
-            StackFrame sf = new StackFrame(2, true);
+            StackFrame sf = new StackFrame(3, true);
 
             string formatted = msg 
                                 + ", File: " + sf.GetFileName()
