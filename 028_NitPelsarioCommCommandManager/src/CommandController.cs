@@ -734,7 +734,7 @@ namespace Nit.Pelsario.Comm.CommandManager
             foreach (Type zType in zAssembly.GetTypes())
             {
                 //is a class?
-                if (zType.IsClass)
+                if (zType.IsClass && !zType.IsAbstract && zType.GetConstructor(Type.EmptyTypes) != null)
                 {
                     //subclass of MessageSoft?
                     if (zType.IsSubclassOf(typeof(MessageSoft)))
@@ -859,7 +859,7 @@ namespace Nit.Pelsario.Comm.CommandManager
                     }
                     if (zEqual)
                     {
-                        if (pd != null && msg.Value.FieldPD != null && pd[0] == msg.Value.FieldPD[0])
+                        if (pd != null && pd.Length > 0 && msg.Value.FieldPD != null && pd[0] == msg.Value.FieldPD[0])
                         {
                             zExist = true;
                         }
@@ -873,7 +873,7 @@ namespace Nit.Pelsario.Comm.CommandManager
                     break;
                 }
             }
-            if (!zExist && fc != null)
+            if (!zExist && fc != null && pd != null && pd.Length > 0)
             {
                 string zFTFC = ft.ToString();
                 for (int c = 0; c < fc.Length; c++)
