@@ -183,7 +183,7 @@ namespace Nit.Pelsario.Comm.SessionManager
                                 Message Msg = (Message)this.messageQueue.Dequeue().Message;
                                 responseSession.AddCommand(Msg, SessionItem.DirectionType.Output, stopSession);
 
-                                if (!core.SendMessage(Msg))
+                                if (!(this.MaxMsgLenght > 0 && core.NumOfBlockedMessages(Msg, MaxMsgLenght) != 1 ? core.SendBlockedMessage(Msg, this.MaxMsgLenght) : core.SendMessage(Msg)))
                                 {
                                     core.OnDataReceived -= new Pelsario.Comm.Core.Core.OnDataReceivedEventHandler(core_OnDataReceived);
                                     core.OnError -= new Pelsario.Comm.Core.Core.OnErrorEventHandler(core_OnError);
@@ -247,7 +247,7 @@ namespace Nit.Pelsario.Comm.SessionManager
                 }
                 else
                 {
-                    bool unexpecter_message = false;
+                    bool unexpecter_message = this.messageQueue.Count == 0;
                     if (this.messageQueue.Count > 0)
                     {
                         if (this.messageQueue.Peek().Direction == SessionItem.DirectionType.Input)
