@@ -208,6 +208,8 @@ namespace Nit.Pelsario.Comm.SessionManager
                                 {
                                     messageName = messageSearch.Attributes["name"].Value; ;
                                 }
+                                ft = 0;
+                                fc = null;
                                 pd = null;
                                 info = null;
                                 foreach (XmlNode item in messageSearch)
@@ -496,10 +498,10 @@ namespace Nit.Pelsario.Comm.SessionManager
                 int cnt = session.CommandsQueue.Count;
                 retSessItemArray = new SessionItem[cnt];
 
-                for (int mySci = 0; mySci < cnt; mySci++)
+                int mySci = 0;
+                foreach (SessionItem mySi in session.CommandsQueue)
                 {
-                    SessionItem mySi = session.CommandsQueue.Dequeue();
-                    retSessItemArray[mySci] = mySi;
+                    retSessItemArray[mySci++] = mySi;
                 }
             }
             return retSessItemArray;
