@@ -106,6 +106,7 @@ namespace CalraVia.SVM
     {
         #region  Fields & Events
         readonly object _lockObject = new object();
+        readonly object _validationLock = new object();
 
         private string _langCode;
         private SVMMode _svmMode;
@@ -435,7 +436,11 @@ namespace CalraVia.SVM
                         }
                         catch (Exception e)
                         {
-                            CollectException(e is BTException ? e : new BTException(Localize.GetString("err.UnableValidate")));
+                            ErrorCollectedEventHandler handler = errorCollectedEvent;
+                            if (handler != null)
+                            {
+                                handler(this, e is BTException ? e : new BTException(Localize.GetString("err.UnableValidate")));
+                            }
                         }
                     };
                 }
@@ -497,29 +502,32 @@ namespace CalraVia.SVM
                                     return; //When we cannot understand reason, exit immediately
                                 }
 
-                                if (deletePrjValidity)
+                                lock (_validationLock)
                                 {
-                                    foreach (var guid in prjToValidate)
+                                    if (deletePrjValidity)
                                     {
-                                        _validityStatus.RemoveGuid(guid);
+                                        foreach (var guid in prjToValidate)
+                                        {
+                                            _validityStatus.RemoveGuid(guid);
+                                        }
                                     }
-                                }
 
-                                Dictionary<System.Guid, XmlDocument> xmlDocuments; //temporary dictionaries of guids and xml
-                                SingleProjectsValidation(validationItems, projectValidationCardinality, prjToValidate, modifiedLeaves, out xmlDocuments);
+                                    Dictionary<System.Guid, XmlDocument> xmlDocuments; //temporary dictionaries of guids and xml
+                                    SingleProjectsValidation(validationItems, projectValidationCardinality, prjToValidate, modifiedLeaves, out xmlDocuments);
 
-                                if (validatePlant)
-                                {
-                                    //Parte di validazione impianto
-                                    //singleProject alleg.F OwnerId = -101
-                                    PlantValidation(plantXml);
-                                }
+                                    if (validatePlant)
+                                    {
+                                        //Parte di validazione impianto
+                                        //singleProject alleg.F OwnerId = -101
+                                        PlantValidation(plantXml);
+                                    }
 
-                                if (validateMultiPrj)
-                                {
-                                    //Parte di validazione Multiproject
-                                    //multiproject alleg.E OwnerId = -102
-                                    MultiProjectValidation(xmlDocuments);
+                                    if (validateMultiPrj)
+                                    {
+                                        //Parte di validazione Multiproject
+                                        //multiproject alleg.E OwnerId = -102
+                                        MultiProjectValidation(xmlDocuments);
+                                    }
                                 }
 
                                 if (validationCompletedEventHandler != null)
@@ -534,7 +542,11 @@ namespace CalraVia.SVM
                             }
                             catch (Exception e)
                             {
-                                CollectException(e is BTException ? e : new BTException(Localize.GetString("err.UnableValidate")));
+                                ErrorCollectedEventHandler handler = errorCollectedEvent;
+                                if (handler != null)
+                                {
+                                    handler(this, e is BTException ? e : new BTException(Localize.GetString("err.UnableValidate")));
+                                }
                             }
                         };
                     }
