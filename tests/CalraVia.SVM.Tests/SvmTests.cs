@@ -140,7 +140,7 @@ public class SvmTests
     [InlineData("<rule name='dynamicopenaddressdependency'><interfacesLeaf dataSource='p/i' leaf='v'/><addressesLeaf dataSource='p/a' leaf='v' end='3'/></rule>",
         "<p><i><item id='1'><v>if1</v></item></i><a><item id='1'><v>if1#3</v></item><item id='2'><v>7</v></item></a></p>", "<p><i><item id='1'><v>if1</v></item></i><a><item id='1'><v>if2#3</v></item></a></p>")]
     [InlineData("<rule name='conditioneddynamicvaluedependency'><masterLeaf dataSource='p/l' leaf='m'/><slaveLeaf dataSource='p/l' leaf='s'/><controlLeaf dataSource='p/l' leaf='on'><compare>equals</compare><value>1</value></controlLeaf></rule>",
-        "<p><l><item id='1'><on>1</on><m>5</m><s>5</s></item><item id='2'><on>0</on><m>5</m><s>6</s></item></l></p>", "<p><l><item id='1'><on>1</on><m>5</m><s>6</s></item></l></p>")]
+        "<p><l><item id='1'><on>1</on><m>5</m><s>5</s></item><item id='2'><on>0</on><m>5</m><s>6</s></item><item id='3'><on>1</on><m>5</m></item></l></p>", "<p><l><item id='1'><on>1</on><m>5</m><s>6</s></item></l></p>")]
     [InlineData("<rule name='netmask'><leaf leaf='p/mask'/></rule>", "<p><mask>255.255.255.0</mask></p>", "<p><mask>255.0.255.0</mask></p>")]
     [InlineData("<rule name='subnetmaskcheck'><masterLeaf leaf='p/ip'/><maskLeaf leaf='p/mask'/><slaveLeaf leaf='p/gw'/></rule>",
         "<p><ip>192.168.1.10</ip><mask>255.255.255.0</mask><gw>192.168.1.1</gw></p>", "<p><ip>192.168.1.10</ip><mask>255.255.255.0</mask><gw>192.168.2.1</gw></p>")]
@@ -148,7 +148,7 @@ public class SvmTests
         "<p><l><item id='1'><lo>1</lo><hi>3</hi></item><item id='2'><lo>4</lo><hi>5</hi></item></l></p>", "<p><l><item id='1'><lo>1</lo><hi>3</hi></item><item id='2'><lo>3</lo><hi>5</hi></item></l></p>")]
     [InlineData("<rule name='bfacodelengthcheck'><leaf leaf='p/c'/><length>4</length></rule>", "<p><c>ABCD</c></p>", "<p><c>ABC</c></p>")]
     [InlineData("<rule name='macaddress'><leaf dataSource='p/d' leaf='macAddress'/></rule>",
-        "<p><d><item><guid>6f9619ff-8b86-d011-b42d-00c04fc964ff</guid><macAddress>00:1A:2b:3C:4d:5E</macAddress></item></d></p>", "<p><d><item><guid>6f9619ff-8b86-d011-b42d-00c04fc964ff</guid><macAddress>00:1A:2b:3C:4d</macAddress></item></d></p>")]
+        "<p><d><item><guid>6f9619ff-8b86-d011-b42d-00c04fc964ff</guid><macAddress>00:1A:2b:3C:4d:5E</macAddress></item><item/></d></p>", "<p><d><item><guid>6f9619ff-8b86-d011-b42d-00c04fc964ff</guid><macAddress>00:1A:2b:3C:4d</macAddress></item></d></p>")]
     [InlineData("<rule name='pwdopen'><leaf dataSource='p/d' leaf='passwordOpen'/></rule>",
         "<p><d><item><guid>6f9619ff-8b86-d011-b42d-00c04fc964ff</guid><passwordOpen>12345</passwordOpen></item></d></p>", "<p><d><item><guid>6f9619ff-8b86-d011-b42d-00c04fc964ff</guid><passwordOpen>12a45</passwordOpen></item></d></p>")]
     public void EachRuleFamilyPassesGoodInputAndFlagsBadInput(string rule, string good, string bad)

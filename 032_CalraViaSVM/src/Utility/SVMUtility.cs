@@ -215,7 +215,7 @@ namespace CalraVia.SVM.Utility
                     XmlNode node = itemNode.SelectSingleNode(nid.Leaf);
 
                     string itemID = itemNode.Attributes["id"].Value;
-                    if (idsToCheck.Contains(itemID))
+                    if (node != null && idsToCheck.Contains(itemID))
                     {
                         // RT_192 - 03/11/2011 - Correzione: Bisogna controllare anche che l'attributo cercato sia diverso da null
                         string res = (nid.Attribute != null) &&
@@ -257,6 +257,7 @@ namespace CalraVia.SVM.Utility
                 XmlNode valueNode = (nid.DataSource != null) ?
                     dataSourceNode.SelectSingleNode(nid.Leaf) :
                     dataSourceNode;
+                if (valueNode == null) { continue; }
                 string val = valueNode.InnerXml;
 
                 XmlValueWithAdditionalInfos info = new XmlValueWithAdditionalInfos(val);
@@ -529,6 +530,10 @@ namespace CalraVia.SVM.Utility
                 if (min < 0)
                 {
                     min = current;
+                    if (i == addresses.Count - 1)
+                    {
+                        groupList.Add(new AddressGroup(min, current));
+                    }
                 }
                 else
                 {
