@@ -335,7 +335,9 @@ namespace CalraVia.GUIDirector.DataFlow
             string projectName;
             dataFlowHelper.GetProjectName(out projectName);
 
-            PlantDevice pd = new PlantDevice();
+            PlantDevice pd = _plantFileManager.GetDevices().Find(p => p.Guid == guid);
+            if (pd == null)
+                return;
             pd.PEEnabled = peEnabled;
             pd.PIEnabled = piEnabled;
             pd.PEBaseAddress = peBaseAddress;
@@ -344,8 +346,9 @@ namespace CalraVia.GUIDirector.DataFlow
             pd.PELowAddress = peLowAddress;
             pd.PIHighAddress = piHighAddress;
             pd.PEHighAddress = peHighAddress;
-            pd.Guid = guid;
             pd.ProjectName = projectName;
+
+            _plantFileManager.UpdateDevice(pd);
         }
         #endregion
 
