@@ -104,6 +104,11 @@ namespace CalraVia.GUIDirector.Tests
                     values["new"] = flow.GetGuids().Count.ToString();
                     values["opened"] = Answer(plantFile, () => flow.OpenPlant(null, null, out cancel)) + " " + string.Join(",", flow.GetGuids().ConvertAll(g => Name(flow, g)));
                     values["protected"] = Throws(() => BTUtil.UnzipAll(plantFile, "wrong", Path.Combine(_folder, "out")));
+                    // a plant file that cannot be written is not reported saved
+                    File.Delete(plantFile);
+                    Directory.CreateDirectory(plantFile);
+                    flow.RemoveDevice(flow.GetGuids()[0]);
+                    values["failed"] = flow.SavePlant("plant", null, false, false, out cancel, out no) + " " + flow.IsPlantModified();
                     break;
                 case "project":
                     string prj = MakePrj("2001", "Hall"), saved = Path.Combine(_folder, "saved.prj");
@@ -395,6 +400,7 @@ namespace CalraVia.GUIDirector.Tests
             Assert.Equal("0", values["new"]);
             Assert.Equal("True Renamed", values["opened"]);
             Assert.Equal("refused", values["protected"]);
+            Assert.Equal("False True", values["failed"]);
         }
 
         [Fact]

@@ -119,6 +119,7 @@ namespace CalraVia.GUIDirector.DataFlow
       catch (Exception ex)
       {
         LogHelper.LogException(ex, "[PlantFileManager][SavePlant]");
+        throw;
       }
       finally
       {
