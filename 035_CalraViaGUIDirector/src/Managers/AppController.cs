@@ -1538,6 +1538,8 @@ namespace CalraVia.GUIDirector.Managers
             {
                 bool dialogResponseIsNo;
                 SavePlant(false, false, out dialogResponseIsCancel, out dialogResponseIsNo);
+                if (dialogResponseIsCancel)
+                    return;
             }
             try
             {
@@ -2213,6 +2215,8 @@ namespace CalraVia.GUIDirector.Managers
             {
                 bool dialogResponseIsNo;
                 SavePlant(false, false, out isPlantSaved, out dialogResponseIsNo);
+                if (isPlantSaved)
+                    return;
             }
             try
             {
@@ -2250,6 +2254,8 @@ namespace CalraVia.GUIDirector.Managers
             {
                 bool dialogResponseIsNo;
                 SavePlant(false, false, out isPlantSaved, out dialogResponseIsNo);
+                if (isPlantSaved)
+                    return;
             }
             UnbindDataFromPlantManager3();
             bool isCancelled;
@@ -2763,9 +2769,10 @@ namespace CalraVia.GUIDirector.Managers
             }
             catch (Exception exc)
             {
+                ret = enPcsChangeDevice.GenericError;
+                LogHelper.LogException(exc, "[AppController][PcsChangeDevice]");
                 if (exc is BTException)
                 {
-                    ret = enPcsChangeDevice.GenericError;
                     BTException btExc = (exc as BTException);
                     SpecificBehaviorsManager.GetInstance().ExceptionRaised(btExc);
                 }
