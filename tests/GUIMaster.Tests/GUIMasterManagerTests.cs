@@ -147,6 +147,8 @@ namespace GUIMaster.Tests
             Assert.Equal(new object[] { "en", _theme, 2, _dir, "ds.xml", "img", "mostUsed.xml" }, RecordingPane.Created[0]);
             Assert.Equal(new object[] { "en", _theme, Path.Combine(_dir, "img") }, RecordingPane.Created[1]);
             Assert.Equal(new[] { "Starting deviceSelector...", "Starting upnpSearcher...", "Starting plantManager..." }, _statuses);
+            Assert.Throws<CalraVia.Core.Exceptions.BTException>(() => new GUIMasterManager(_theme, new Hashtable { { "askUserWhenClosing", false } }, false, false,
+                AppType.DeviceConfiguration, GuiMasterVisualMode.PP, null, _dir, "missing.xml", _constructorParams, false));
         }
 
         [Fact]

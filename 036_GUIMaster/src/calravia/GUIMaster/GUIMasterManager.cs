@@ -405,6 +405,8 @@ namespace calravia.GUIMaster
 			{
 				if (this.ErrorCollected != null)
 				    this.ErrorCollected(this, new BTException(CalraVia.Core.Events.ErrorCode.ERRORINGUIMASTER, ex));
+				if (this._componentManager == null)
+				    throw;
 			}
 		}
 
