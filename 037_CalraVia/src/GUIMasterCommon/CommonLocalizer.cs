@@ -87,6 +87,7 @@ namespace CalraVia.GUIMasterCommon
         {
           LogManager.Log(string.Format("WARNING: lang '{0}' not found! Setting fallback culture to {1}", code, _fallbackCode));
           _currentCode = _fallbackCode;
+          code = _fallbackCode;
         }
 
         LogManager.Log("initializing GUIDirectorCommonResourceManager for language {0}...", code);
