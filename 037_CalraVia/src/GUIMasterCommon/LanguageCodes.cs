@@ -16,7 +16,7 @@ namespace CalraVia.GUIMasterCommon
         public const string Portuguese = "pt";
         public const string Slovenian = "sl";
         public const string Romanian = "ro";
-        public const string Slovak = "sl";
+        public const string Slovak = "sk";
 		public const string Hungarian = "hu";
 		public const string Czech = "cs";
         public const string Croatian = "hr";
