@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Xml;
 
 namespace CalraVia.GUIMasterCommon.Reflection
@@ -104,7 +105,7 @@ namespace CalraVia.GUIMasterCommon.Reflection
 
             if (Anchorage != Anchorages.Center)
             {
-                _size = double.Parse(graficsNode.SelectSingleNode(_sizeSubLeaf).InnerText);
+                _size = double.Parse(graficsNode.SelectSingleNode(_sizeSubLeaf).InnerText, CultureInfo.InvariantCulture);
 
                 if (graficsNode.SelectSingleNode(_canFloatSubLeaf) != null)
                 {
