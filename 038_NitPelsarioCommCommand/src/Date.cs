@@ -33,7 +33,7 @@ namespace Nit.Pelsario.Comm.Command {
             }
             set {
                 base.FieldINFO = value;
-                if ((value != null) && (value.Length >= 3)) {
+                if ((value != null) && (value.Length >= 4)) {
                     this.Day = this.FieldINFO[0];
                     this.Month = this.FieldINFO[1];
                     Byte[] year = new Byte[2];
