@@ -240,7 +240,7 @@ namespace Nit.Pelsario.Comm.Command
             return "ExecuteEraseExx";
         }
 
-        [DispId(54)]
+        [DispId(55)]
         public new IMessage Clone()
         {
             ExecuteEraseExx e = new ExecuteEraseExx();
