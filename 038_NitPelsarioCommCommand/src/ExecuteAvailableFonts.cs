@@ -27,7 +27,7 @@ namespace Nit.Pelsario.Comm.Command
             ref byte[] availableFontsHeight
             )
         {
-            FT = Message.TYPE_MESSAGE_RESPONSE;
+            FT = Message.TYPE_MESSAGE_EXECUTE;
             FC = new byte[] { 120 }; //COMMAND_AVIALABLE_FONTS = 120
             if(availableFontsHeight != null)
             {
