@@ -1014,6 +1014,7 @@ namespace Nit.Pelsario.Comm.Command
             FieldINFO[3] = (byte)heightPixel;
             for (int i = 0; i < bitmapByte; i++)
                 FieldINFO[4 + i] = bitmapArray[i];
+            FieldPD = new byte[3] { 5, (byte)(messageLenghtByte >> 8), (byte)(messageLenghtByte) };
 
             this.IconProgressiveIndex = iconProgressiveIndex;
             this.WidthPixel = widthPixel;
