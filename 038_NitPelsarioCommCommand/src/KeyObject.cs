@@ -152,7 +152,7 @@ namespace Nit.Pelsario.Comm.Command
         }
         #region ICommBytesInit members
         //buildup Message
-        [DispId(50)]
+        [DispId(52)]
         public void Init(
             byte progr
             )
