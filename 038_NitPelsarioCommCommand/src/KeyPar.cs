@@ -199,7 +199,7 @@ namespace Nit.Pelsario.Comm.Command
         /// </summary>
         /// <param name="ko_Progr">ko_Progr value</param>
         /// <param name="kPar">kPar value</param>
-        [DispId(50)]
+        [DispId(52)]
         public void Init(byte ko_Progr, byte kPar)
         {
             this.FieldFT = Nit.Pelsario.Comm.Command.Message.ASK;
