@@ -64,7 +64,7 @@ namespace Nit.Pelsario.Comm.Command
 					Version = FieldINFO[1];
 					Release = FieldINFO[2];
 					Build = FieldINFO[3];
-					if( value.Length > 4 )
+					if( value.Length >= 8 )
 					{
 						byte[] bytesBaseAddr = new byte[4];
 						bytesBaseAddr[3] = FieldINFO[4];
