@@ -54,6 +54,7 @@ namespace Nit.Pelsario.Comm.Command {
                 aux[3] = diagnosticState[2];
 
                 base.FieldINFO = aux;
+                this.Device = device;
 
                 this.DiagnosticState = diagnosticState;
             }
