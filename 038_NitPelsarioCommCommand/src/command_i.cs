@@ -431,7 +431,7 @@ namespace Nit.Pelsario.Comm.Command
                 base.FieldINFO = value;
                 if (value != null && value.Length >= 4)
                 {
-                    byte[] b = { this.FieldINFO[0], this.FieldINFO[1], this.FieldINFO[2], this.FieldINFO[3] };
+                    byte[] b = { this.FieldINFO[3], this.FieldINFO[2], this.FieldINFO[1], this.FieldINFO[0] };
                     this.Id = BitConverter.ToUInt32(b, 0);
                 }
             }
@@ -618,7 +618,7 @@ namespace Nit.Pelsario.Comm.Command
                 if (value != null && value.Length >= 5)
                 {
                     this.Device = (byte)this.FieldINFO[0];
-                    byte[] b = { FieldINFO[1], FieldINFO[2], FieldINFO[3], FieldINFO[4]};
+                    byte[] b = { FieldINFO[4], FieldINFO[3], FieldINFO[2], FieldINFO[1]};
                     this.Id = BitConverter.ToUInt32(b, 0);
                 }
             }
@@ -791,7 +791,7 @@ namespace Nit.Pelsario.Comm.Command
                 if (value != null && value.Length >= 5)
                 {
                     this.Device = (byte)this.FieldINFO[0];
-                    byte[] b = { FieldINFO[1], FieldINFO[2], FieldINFO[3], FieldINFO[4] };
+                    byte[] b = { FieldINFO[4], FieldINFO[3], FieldINFO[2], FieldINFO[1] };
                     this.Id = BitConverter.ToUInt32(b, 0);
                 }
             }

@@ -45,6 +45,14 @@ namespace Nit.Pelsario.Tests
         }
 
         [Fact]
+        public void CloneAMessageCarryingAnId()
+        {
+            Assert.Equal(0x01020304u, ((ResponseID)new ResponseID(0x01020304u).Clone()).Id);
+            Assert.Equal(0x01020304u, ((ResponseIDEx)new ResponseIDEx(5, 0x01020304u).Clone()).Id);
+            Assert.Equal(0x01020304u, ((ExecuteIDEx)new ExecuteIDEx(5, 0x01020304u).Clone()).Id);
+        }
+
+        [Fact]
         public void SendAFragmentedMessage()
         {
             ExecuteTextualMessage text = new ExecuteTextualMessage(7, 1, 30, Encoding.ASCII.GetBytes("thirty characters of some text"));
