@@ -53,7 +53,7 @@ namespace Nit.Pelsario.Comm.Command
         [DispId(0x2e)]
         public IMessageSoft Clone(byte[] pd)
         {
-            sfTextualMessage message1 = new sfTextualMessage();
+            sfColorIconYCbCr422Big message1 = new sfColorIconYCbCr422Big();
             message1.FieldPD = pd;
             byte[] buffer = null;
             if (this.FieldINFO != null)
