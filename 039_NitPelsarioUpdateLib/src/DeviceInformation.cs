@@ -99,6 +99,20 @@ namespace Nit.Pelsario.UpdateLib
 					throw e;
 				}
 			}
+			else
+			{
+				// Reset the devInfo (set all parameters to null)
+				devInfo.ResetFields();
+
+				vr.ResetFields();
+				vr.Error = DeviceError.ConnectionFailed;
+
+				// Raise the OnDeviceInformationResult event
+				if (OnDeviceInformationResult != null)
+				{
+					OnDeviceInformationResult(devInfo, vr, "");
+				}
+			}
 		}
 
 		/// <summary>
