@@ -82,6 +82,16 @@ namespace Nit.Pelsario.UpdateLib
                     throw e;
                 }
             }
+            else
+            {
+                devInfoExtra.ResetFields();
+                vr.ResetFields();
+                vr.Error = DeviceError.ConnectionFailed;
+                if (OnDeviceInformationExtraResult != null)
+                {
+                    OnDeviceInformationExtraResult(devInfoExtra, vr, "");
+                }
+            }
         }
 
         [ComVisible(false)]
@@ -134,6 +144,7 @@ namespace Nit.Pelsario.UpdateLib
             {
                 if (sessionResult.ExecuteOk == true)
                 {
+                    vr.ResetFields();
                     foreach (SessionItem item in sessionResult.CommandsQueue)
                     {
                         if (item.Message.ToString().IndexOf("ResponseLingGroup") >= 0)
@@ -505,7 +516,7 @@ namespace Nit.Pelsario.UpdateLib
 
         [ComVisible(false)]
         public Nullable<byte> Id { get { return id; } set { id = value; } }
-        [DispId(40)]
+        [DispId(44)]
         public Boolean GetId(out byte ret)
         {
             if (id != null)
