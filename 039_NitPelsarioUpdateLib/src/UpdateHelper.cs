@@ -191,6 +191,8 @@ namespace Nit.Pelsario.UpdateLib
 
                 core = coreObj;
                 core.ProgressStepsParameter = this.progressStepParameter;
+                this.pathFileName = pathBINFile;
+                this.bufferDimension = maxByteToSend;
 
                 this.PrimaryUpdaterCheck();
             }

@@ -70,7 +70,7 @@ namespace Nit.Pelsario.Tests
             string path = Path.GetTempFileName();
             File.WriteAllBytes(path, image);
             Updater.UpdateError result = Updater.UpdateError.GenericError;
-            Updater updater = new Updater(3, path, 2, 0, 1, 64, 0, 0, 0x08004000);
+            Updater updater = new Updater(3, null, 2, 0, 1, 64, 0, 0, 0x08004000);
             updater.OnBINUpgradeResult += (e, text) => { result = e; done.Set(); };
             Core core = link.Core;
             updater.UpdateFirmwareModule(path, 64, ref core);
