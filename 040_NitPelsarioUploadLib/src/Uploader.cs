@@ -71,6 +71,8 @@ namespace Nit.Pelsario.UploadLib
         private IMessage current_ask;
         [ComVisible(false)]
         private bool safety_close = false;
+        [ComVisible(false)]
+        private bool closing_session = false;
 
         [GuidAttribute("4FB1E907-24DC-48cf-B2CB-8802778EF673")]
         public delegate void OnUploadResultEventHandler(UploadError error, string additional, Session responseSession);
@@ -78,7 +80,7 @@ namespace Nit.Pelsario.UploadLib
         public event OnUploadResultEventHandler OnUploadResult;
         private int internalCounter;
 
-        public Uploader() { }
+        public Uploader() { Init(); }
 
         /// <summary>
         /// Costruttore di UploadManager che prepara una sessione di go2cfg con lo sectionId
@@ -239,6 +241,7 @@ namespace Nit.Pelsario.UploadLib
                         this.current_ask = askMessage;
                         this.expected_response = responseMessage;
                         this.start_info_value = askMessage.FieldINFO;
+                        internalCounter = 0;
                         UploadCounterInternal(askMessage, responseMessage);
                         break;
                     case UploadPolitic.UploadNext:
@@ -293,6 +296,7 @@ namespace Nit.Pelsario.UploadLib
                 sc = new SessionController();
                 session = sc.CreateSession(string.Empty);
                 sc.OnSessionError += new SessionController.OnSessionErrorEventHandler(sc_OnSessionError);
+                closing_session = true;
                 if (!safety_close)
                     sc.OnSessionResult += new SessionController.OnSessionResultEventHandler(sc_OnCloseSessionResult);
                 else
@@ -327,6 +331,11 @@ namespace Nit.Pelsario.UploadLib
                 if (OnUploadResult != null)
                     OnUploadResult.Invoke(UploadError.None, "Upload end ok.", response_session);
             }
+            else
+            {
+                if (OnUploadResult != null)
+                    OnUploadResult.Invoke(UploadError.EndOfConfig_Error, "End of config failed.", null);
+            }
         }
 
         [ComVisible(false)]
@@ -340,8 +349,11 @@ namespace Nit.Pelsario.UploadLib
             if (OnUploadResult != null)
             {
                 OnUploadResult.Invoke(UploadError.Session_Error, error.ToString(), null);
-                this.safety_close = true;
-                this.Close();
+                if (!closing_session)
+                {
+                    this.safety_close = true;
+                    this.Close();
+                }
             }
         }
 
@@ -360,6 +372,7 @@ namespace Nit.Pelsario.UploadLib
             {
                 if (OnUploadResult != null)
                     OnUploadResult.Invoke(UploadError.Upload_Error, ex.Message, null);
+                this.safety_close = true;
                 this.Close();
             }
         }
@@ -444,6 +457,7 @@ namespace Nit.Pelsario.UploadLib
             {
                 if (OnUploadResult != null)
                     OnUploadResult.Invoke(UploadError.Upload_Error, "Error uploading with puncual politics.", null);
+                this.safety_close = true;
                 this.Close();
             }
         }
@@ -503,6 +517,7 @@ namespace Nit.Pelsario.UploadLib
             }
             else
             {
+                internalCounter = 0;
                 IMessage askMessage;
                 IMessage responseMessage;
                 UploadPolitic uploadPolitic;
@@ -664,6 +679,10 @@ namespace Nit.Pelsario.UploadLib
             {
                 if (OnUploadResult != null)
                     OnUploadResult.Invoke(UploadError.Upload_Error, "Error uploading with plugged politic: " + ex.ToString(), null);
+                if (core != null)
+                    core.OnDataReceived -= new Core.OnDataReceivedEventHandler(core_OnDataReceived);
+                this.safety_close = true;
+                this.Close();
             }
         }    
 
@@ -759,6 +778,9 @@ namespace Nit.Pelsario.UploadLib
             {
                 if (OnUploadResult != null)
                     OnUploadResult.Invoke(UploadError.Upload_Error, "Error uploading with plugged politic: " + ex.ToString(), null);
+                core.OnDataReceived -= new Core.OnDataReceivedEventHandler(core_OnDataReceived);
+                this.safety_close = true;
+                this.Close();
             }
         }
 

@@ -94,6 +94,7 @@ namespace Nit.Pelsario.Tests
             uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 2 }, "ResponseKeyObject", Uploader.UploadPolitic.UploadPunctual);
             uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 0 }, "ResponseKeyObject", Uploader.UploadPolitic.UploadCounter);
             uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 1 }, "ResponseKeyObject", Uploader.UploadPolitic.UploadNext);
+            uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 0 }, "ResponseKeyObject", Uploader.UploadPolitic.UploadCounter);
             uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 0xFF }, "ResponseKeyObject", Uploader.UploadPolitic.UploadPlugged, "ExecuteEndOfCfg");
             uploader.Execute();
             Assert.True(done.WaitOne(30000));
@@ -103,7 +104,7 @@ namespace Nit.Pelsario.Tests
             foreach (SessionItem item in read.CommandsQueue)
                 if (item.Direction == SessionItem.DirectionType.Input)
                     progressives.Add(item.Message.FieldINFO[0]);
-            Assert.Equal(new byte[] { 2, 0, 1, 2, 1, 2, 0, 1, 2 }, progressives);
+            Assert.Equal(new byte[] { 2, 0, 1, 2, 1, 2, 0, 1, 2, 0, 1, 2 }, progressives);
             Assert.False(link.Device.ConfigMode);
         }
 
