@@ -70,6 +70,8 @@ namespace CalraVia.SVM.Model.RulesImplementation.ValueDependencyRules.Conditione
             foreach (DynamicValidationInfos sdvi in sourceList)
             {
                 var tgtDvi = targetList.FirstOrDefault(d => d.Id == sdvi.Id);
+                if (tgtDvi == null)
+                    continue;
                 switch (dynamicValueRuleType)
                 {
                     case DynamicValueRuleType.DynamicValueConflict:
