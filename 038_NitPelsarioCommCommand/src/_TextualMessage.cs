@@ -188,7 +188,7 @@ namespace Nit.Pelsario.Comm.Command
             Init(index);
         }
         //=======================================
-        [System.Runtime.InteropServices.DispId(50)]
+        [System.Runtime.InteropServices.DispId(52)]
         public void Init(Int16 index)
         {
             this.FieldFT = 126;
