@@ -90,7 +90,7 @@ namespace Nit.Pelsario.Comm.Command
             return (pd[0] == num);
         }
 
-        [DispId(0x35)]
+        [DispId(0x36)]
         public IMessage Clone()
         {
             ResponseColorIconYCbCr422Big big = new ResponseColorIconYCbCr422Big();
