@@ -147,9 +147,9 @@ namespace CalraVia.GUIDirector.Protocol
                         }
                         
                         var filename = Path.GetFileName(desBtFileInfo.FullPath);
-                        var auraChopxtzPath = Path.Combine(tmpFolder, filename);
+                        var xtzPath = Path.Combine(tmpFolder, filename);
 
-                        File.Copy(desBtFileInfo.FullPath, auraChopxtzPath, true);
+                        File.Copy(desBtFileInfo.FullPath, xtzPath, true);
 
                     }
 
@@ -208,15 +208,15 @@ namespace CalraVia.GUIDirector.Protocol
         private static void RenameExtrasWithDir(string path)
         {
             var dInfo = new DirectoryInfo(path);
-            var auraChopxtzInfos = dInfo.GetFiles("*.xtz");
-            foreach (var auraChopxtzInfo in auraChopxtzInfos)
+            var xtzFiles = dInfo.GetFiles("*.xtz");
+            foreach (var xtzFile in xtzFiles)
             {
-                var info = ExtraFileManager.GetExtraXmlInfo(@"btxtrpsw", auraChopxtzInfo.FullName);
+                var info = ExtraFileManager.GetExtraXmlInfo(@"btxtrpsw", xtzFile.FullName);
                 
                 var dir = info.Dir;
 
                 var newName = Path.Combine(path, string.Format("{0}.xtz", dir));
-                File.Move(auraChopxtzInfo.FullName, newName);
+                File.Move(xtzFile.FullName, newName);
             }
         }
 
@@ -563,7 +563,7 @@ namespace CalraVia.GUIDirector.Protocol
 
             _protocolManager.ID_HWs = AppAttributes.ID_HWs;
            
-            bool outIsForklift;
+            bool operationsFlowCompleted;
             _protocolManager.LaunchGUI(
                 null,
                 ThemeHelper.ThemeParser,
@@ -575,12 +575,12 @@ namespace CalraVia.GUIDirector.Protocol
                 GetUPNPSelectionMode(),
                 AppFolderManager.GetFolder(FolderTypes.LogFolder),
                 (short)LogHelper.GetLogLevel(), AppAttributes.TimeZone, GlobalProperties.GetCheckMode(),
-                false, true, out outIsForklift);
+                false, true, out operationsFlowCompleted);
 
             var modbusDevice = ProtocolManagerContext.CurrentDeviceInfo as MODBUSSingleDeviceInfo;
             if (modbusDevice != null)
                 _protocolManager.PresetComPort = modbusDevice.ChannelInfo.ComPortNum;
-            return outIsForklift;
+            return operationsFlowCompleted;
 
         }
 
