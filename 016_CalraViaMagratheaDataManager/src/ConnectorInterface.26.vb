@@ -439,14 +439,14 @@ Partial Public Class ConnectorInterface
                             ' join decides, so Modes True then False give off. While
                             ' lcIsImportMHZinAction is set it is always on.
                             If lcIsImportMHZinAction = False Then
-                                Dim lacquerAUTOMATIC_ADD = From myelem In lcCacheBTInstallation.GetBTBuss() From mysys In myelem.BTSystems() _
+                                Dim queryAUTOMATIC_ADD = From myelem In lcCacheBTInstallation.GetBTBuss() From mysys In myelem.BTSystems() _
                                                 Where mysys.ID_System = BTKeyObject.ID_System _
                                                 Join AUTOMATIC_ADD In lcListAutomaticAddressing On mysys.ID_System Equals AUTOMATIC_ADD.IdSystem _
                                                 Select AUTOMATIC_ADD
-                                If lacquerAUTOMATIC_ADD.Count() = 0 Then
+                                If queryAUTOMATIC_ADD.Count() = 0 Then
                                     lcAUTOMATIC_ADD = True
                                 Else
-                                    For Each AUTOMATIC_ADD In lacquerAUTOMATIC_ADD
+                                    For Each AUTOMATIC_ADD In queryAUTOMATIC_ADD
                                         If AUTOMATIC_ADD.Mode Then
                                             lcAUTOMATIC_ADD = True
                                         Else
@@ -791,14 +791,14 @@ Partial Public Class ConnectorInterface
                                 Dim lcAUTOMATIC_ADD As Boolean = False
                                 ' Same rule as in the smart-install branch above.
                                 If lcIsImportMHZinAction = False Then
-                                    Dim lacquerAUTOMATIC_ADD = From myelem In lcCacheBTInstallation.GetBTBuss() From mysys In myelem.BTSystems() _
+                                    Dim queryAUTOMATIC_ADD = From myelem In lcCacheBTInstallation.GetBTBuss() From mysys In myelem.BTSystems() _
                                                     Where mysys.ID_System = BTKeyObject.ID_System _
                                                     Join AUTOMATIC_ADD In lcListAutomaticAddressing On mysys.ID_System Equals AUTOMATIC_ADD.IdSystem _
                                                     Select AUTOMATIC_ADD
-                                    If lacquerAUTOMATIC_ADD.Count() = 0 Then
+                                    If queryAUTOMATIC_ADD.Count() = 0 Then
                                         lcAUTOMATIC_ADD = True
                                     Else
-                                        For Each AUTOMATIC_ADD In lacquerAUTOMATIC_ADD
+                                        For Each AUTOMATIC_ADD In queryAUTOMATIC_ADD
                                             If AUTOMATIC_ADD.Mode Then
                                                 lcAUTOMATIC_ADD = True
                                             Else
