@@ -36,7 +36,7 @@ Partial Public Class ConnectorInterface
         Dim dtsListAddress As DataSet
         Dim dtListAddress As DataTable
         Dim dtrowAddress As DataRow
-        Dim TelsearchHome As Integer
+        Dim MaxAddress As Integer
 
         Ins2Log("MakePresetConfig", "========= Start procedure =========")
         Try
@@ -130,7 +130,7 @@ Partial Public Class ConnectorInterface
 
                     For Each BTCollectionAMB_AUT In myListBTCollection_result
                         Find_Collection_Type = True
-                        TelsearchHome = -1
+                        MaxAddress = -1
                         Select Case ConfigMode
                             Case CyneVex.ConfigModeEnum.PresetConfig_AMB_AUT, CyneVex.ConfigModeEnum.PresetConfig_ZONE_T
                                 Select Case dtrowtrovato.Item("xml_key_collection").ToString.ToUpper
@@ -140,12 +140,12 @@ Partial Public Class ConnectorInterface
                                                 Find_Collection_Type = True
                                                 'Scandisco la tabella degli indirizzi per vedere quali sono utilizzati
                                                 'B_LIVING_TYPE
-                                                TelsearchHome = 9
+                                                MaxAddress = 9
                                             Case Else
                                                 Find_Collection_Type = False
                                         End Select
                                     Case "ZONE_T"
-                                        TelsearchHome = 1
+                                        MaxAddress = 1
                                     Case Else
                                         Find_Collection_Type = True
                                 End Select
@@ -192,7 +192,7 @@ Partial Public Class ConnectorInterface
                                 ListAddressForCollection = lcSqlConnector.GetListAddressForCollection(lcID_APARTMENT, ID_RT_Bus,
                                              KeyObject.ID_RT_System,
                                               ID_RT_Collection,
-                                             TelsearchHome,
+                                             MaxAddress,
                                              dtsListAddress)
                                 Select Case ListAddressForCollection
                                     Case SqlConnector.enGetListAddressForCollection.enNoError
