@@ -78,8 +78,8 @@ Partial Public Class ConnectorInterface
 
                             Dim myITE_ As IEnumerable(Of BTKConf) = From x As BTKConf In myKeyObject.GetBTKConfs Where x.Name = FunctionName Select x
                             If myITE_.Count > 0 Then
-                                For Each myMLUKCTMP In myITE_
-                                    myMLUKCTMP.Visible = True
+                                For Each myBTKConf In myITE_
+                                    myBTKConf.Visible = True
                                 Next
                             End If
                         Next
