@@ -999,9 +999,9 @@ namespace CalraVia.SDC
 
                     #region 1st panel
                     int firstComponent;
-                    List<SDCComponent> wehp = GetComponentsInTheColumn(s, splitterCol.Panel1Id, out firstComponent);
+                    List<SDCComponent> columnComponents = GetComponentsInTheColumn(s, splitterCol.Panel1Id, out firstComponent);
 
-                    foreach (SDCComponent sdcComponent in wehp)
+                    foreach (SDCComponent sdcComponent in columnComponents)
                     {
                         if (sdcComponent == null || (sdcComponent.TheControl == null && sdcComponent.TheWPFControl == null) )
                             continue;
@@ -1029,7 +1029,7 @@ namespace CalraVia.SDC
                             theControl = sdcComponent.TheControl;
                         }
 
-                        if (wehp.Count <= 1 && firstComponent != -1)
+                        if (columnComponents.Count <= 1 && firstComponent != -1)
                         {
                             _controlManager.AddControlToSplitContainer(theControl, 1);
                         }
@@ -1039,9 +1039,9 @@ namespace CalraVia.SDC
 
                     #region 2nd panel
                     int secondComponent;
-                    List<SDCComponent> wehp2 = GetComponentsInTheColumn(s, splitterCol.Panel2Id, out secondComponent);
+                    List<SDCComponent> columnComponents2 = GetComponentsInTheColumn(s, splitterCol.Panel2Id, out secondComponent);
 
-                    foreach (SDCComponent sdcComponent in wehp2)
+                    foreach (SDCComponent sdcComponent in columnComponents2)
                     {
                         if (sdcComponent == null || (sdcComponent.TheControl == null && sdcComponent.TheWPFControl == null))
                             continue;
@@ -1069,7 +1069,7 @@ namespace CalraVia.SDC
                             theControl = sdcComponent.TheControl;
                         }
 
-                        if (wehp2.Count <= 1 && secondComponent != -1)
+                        if (columnComponents2.Count <= 1 && secondComponent != -1)
                         {
                             _controlManager.AddControlToSplitContainer(theControl, 2);
                         }
@@ -1082,9 +1082,9 @@ namespace CalraVia.SDC
                 else
                 {
                     int visibleComp;
-                    List<SDCComponent> wehp = GetComponentsInTheColumn(s, column.Id, out visibleComp);
+                    List<SDCComponent> columnComponents = GetComponentsInTheColumn(s, column.Id, out visibleComp);
 
-                    foreach (SDCComponent sdcComponent in wehp)
+                    foreach (SDCComponent sdcComponent in columnComponents)
                     {
                         if (sdcComponent == null || (sdcComponent.TheControl == null && sdcComponent.TheWPFControl == null))
                             continue;
@@ -1112,7 +1112,7 @@ namespace CalraVia.SDC
                         }
 
 
-                        if (wehp.Count <= 1 && visibleComp != -1)
+                        if (columnComponents.Count <= 1 && visibleComp != -1)
                         {
                             _controlManager.AddControl(theControl, column.Order);
                         }
