@@ -275,26 +275,26 @@ Partial Public Class ComponentManager
 
                 If resultsDeviceGroupKOBy.Count > 0 Then
 
-                    For Each queryReixGKO In resultsDeviceGroupKOBy
+                    For Each deviceKO In resultsDeviceGroupKOBy
                         Dim deviceSource As cDeviceSource
                         deviceSource = Nothing
-                        Dim resultsKOBy = From myQueryKOBy In queryReixGKO.GetBTKConfs _
+                        Dim resultsKOBy = From myQueryKOBy In deviceKO.GetBTKConfs _
                                           Where myQueryKOBy.ConfigType = ConfigTypeEnum.GroupConf _
                                           Select myQueryKOBy
 
                         If resultsKOBy.Count > 0 Then
                             ' One row per group conf, so a key object in two groups appears twice.
-                            For Each queryReixKOby In resultsKOBy
+                            For Each groupConf In resultsKOBy
                                 deviceSource = New cDeviceSource
                                 deviceSource.ID_RT_DEVICE = device.ID_RT_Device
-                                deviceSource.ID_RT_OBJECT = queryReixGKO.ID_RT_Object
-                                deviceSource.DeviceName = queryReixGKO.User_Descr
-                                deviceSource.ID_GROUP = queryReixKOby.ConfValue
-                                deviceSource.GroupDescri = "Group " & queryReixKOby.ConfValue
-                                deviceSource.Key_Object = queryReixGKO.ID_Object
+                                deviceSource.ID_RT_OBJECT = deviceKO.ID_RT_Object
+                                deviceSource.DeviceName = deviceKO.User_Descr
+                                deviceSource.ID_GROUP = groupConf.ConfValue
+                                deviceSource.GroupDescri = "Group " & groupConf.ConfValue
+                                deviceSource.Key_Object = deviceKO.ID_Object
 
 
-                                Dim ID_RT_Object As Integer = queryReixGKO.ID_RT_Object
+                                Dim ID_RT_Object As Integer = deviceKO.ID_RT_Object
                                 Dim resultsKOForChannel2 = From myQueryKO In Me.lcListDeviceSource _
                                                            Where myQueryKO.ID_RT_DEVICE = device.ID_RT_Device And myQueryKO.ID_RT_OBJECT = ID_RT_Object _
                                                            Select myQueryKO
@@ -326,12 +326,12 @@ Partial Public Class ComponentManager
                             ' group 0.
                             deviceSource = New cDeviceSource
                             deviceSource.ID_RT_DEVICE = device.ID_RT_Device
-                            deviceSource.ID_RT_OBJECT = queryReixGKO.ID_RT_Object
-                            deviceSource.DeviceName = queryReixGKO.User_Descr
+                            deviceSource.ID_RT_OBJECT = deviceKO.ID_RT_Object
+                            deviceSource.DeviceName = deviceKO.User_Descr
                             deviceSource.ID_GROUP = 0
-                            deviceSource.Key_Object = queryReixGKO.ID_Object
+                            deviceSource.Key_Object = deviceKO.ID_Object
                             deviceSource.GroupDescri = "No group"
-                            Dim ID_RT_Object As Integer = queryReixGKO.ID_RT_Object
+                            Dim ID_RT_Object As Integer = deviceKO.ID_RT_Object
                             Dim resultsKOForChannel2 = From myQueryKO In Me.lcListDeviceSource _
                                                        Where myQueryKO.ID_RT_DEVICE = device.ID_RT_Device And myQueryKO.ID_RT_OBJECT = ID_RT_Object _
                                                        Select myQueryKO
