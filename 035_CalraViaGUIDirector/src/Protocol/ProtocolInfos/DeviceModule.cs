@@ -124,9 +124,9 @@ namespace CalraVia.GUIDirector.Protocol.ProtocolInfos
             else
             {
                 XmlNode parentBootloaderNode = module.ParentNode.ParentNode.SelectSingleNode("managedBootloader");
-                string managedBootloetr = parentBootloaderNode != null ? parentBootloaderNode.InnerText : null;
-                if (managedBootloetr != null)
-                    _managedBootloader = (BootLoaderId)Enum.Parse(typeof(BootLoaderId), managedBootloetr);
+                string managedBootloader = parentBootloaderNode != null ? parentBootloaderNode.InnerText : null;
+                if (managedBootloader != null)
+                    _managedBootloader = (BootLoaderId)Enum.Parse(typeof(BootLoaderId), managedBootloader);
             }
 
             unprocessedNode = module.SelectSingleNode("managedBootloaderGuid");
