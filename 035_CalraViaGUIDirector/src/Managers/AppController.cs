@@ -1498,13 +1498,13 @@ namespace CalraVia.GUIDirector.Managers
             {
                 _isCreatingPlant = true;
                 Mouse.OverrideCursor = Cursors.Wait;
-                bool isPlantSaved = false;
+                bool dialogResponseIsCancel = false;
                 if (!isStart && AskIfUserWantToSaveThePlant())
                 {
                     bool dialogResponseIsNo;
-                    SavePlant(false, false, out isPlantSaved, out dialogResponseIsNo);
+                    SavePlant(false, false, out dialogResponseIsCancel, out dialogResponseIsNo);
                 }
-                if (isPlantSaved)
+                if (dialogResponseIsCancel)
                     return;
                 _multiProjectDataFlow.NewPlant();
                 if (AppAttributes.ApplicationType == AppType.MultiConfigurator) 
@@ -2210,12 +2210,12 @@ namespace CalraVia.GUIDirector.Managers
 
         internal void MhzImport()
         {
-            bool isPlantSaved;
+            bool dialogResponseIsCancel;
             if (AskIfUserWantToSaveThePlant())
             {
                 bool dialogResponseIsNo;
-                SavePlant(false, false, out isPlantSaved, out dialogResponseIsNo);
-                if (isPlantSaved)
+                SavePlant(false, false, out dialogResponseIsCancel, out dialogResponseIsNo);
+                if (dialogResponseIsCancel)
                     return;
             }
             try
@@ -2249,12 +2249,12 @@ namespace CalraVia.GUIDirector.Managers
 
         internal void MhzImportAsynch()
         {
-            bool isPlantSaved;
+            bool dialogResponseIsCancel;
             if (AskIfUserWantToSaveThePlant())
             {
                 bool dialogResponseIsNo;
-                SavePlant(false, false, out isPlantSaved, out dialogResponseIsNo);
-                if (isPlantSaved)
+                SavePlant(false, false, out dialogResponseIsCancel, out dialogResponseIsNo);
+                if (dialogResponseIsCancel)
                     return;
             }
             UnbindDataFromPlantManager3();
