@@ -414,7 +414,7 @@ namespace CalraVia.SVM
                             lock (_lockObject)
                             {
                                 Rules rules = _rulesDictionary[new DeviceTypeIdentifier()];
-                                var projectVal = new ProjectValidity {OwnerId = -100};
+                                var projectVal = new ProjectValidity {OwnerId = ProjectValidityGroup.ProjectOwnerId};
                                 List<int> checkIdsToClean;
                                 List<Rule> rulesToRun = rules.GetRulesToRun(modifiedLeaves, out checkIdsToClean);
                                 projectVal.Merge(DoProjectXmlValidation(projectXml, rulesToRun));
@@ -603,17 +603,17 @@ namespace CalraVia.SVM
 
         private void PlantValidation(XmlDocument plantXml)
         {
-            _validityStatus.RemoveOwnerId(-101); //Removing from list Plant validity status
+            _validityStatus.RemoveOwnerId(ProjectValidityGroup.PlantOwnerId); //Removing from list Plant validity status
             if (resetValidityItemNeededEventHandler != null)
             {
-                resetValidityItemNeededEventHandler(this, -101); //Let's cleanup consumer's list from Plant validity status
+                resetValidityItemNeededEventHandler(this, ProjectValidityGroup.PlantOwnerId); //Let's cleanup consumer's list from Plant validity status
             }
             ProjectValidity plantProjectValidity = DoProjectXmlValidation
                 (plantXml, _plantRules == null ? null : _plantRules.GetRules());
             List<ProjectValidity> plantProjectValidityList = plantProjectValidity.ToHomogeneousList();
             foreach (ProjectValidity pv in plantProjectValidityList)
             {
-                pv.OwnerId = -101;
+                pv.OwnerId = ProjectValidityGroup.PlantOwnerId;
                 UpdateProjectValidity(pv, null);
                 if (validatyItemReadyEvent != null)
                 {
@@ -625,17 +625,17 @@ namespace CalraVia.SVM
 
         private void MultiProjectValidation(Dictionary<Guid, XmlDocument> projects)
         {
-            _validityStatus.RemoveOwnerId(-102);
+            _validityStatus.RemoveOwnerId(ProjectValidityGroup.MultiProjectOwnerId);
             if (resetValidityItemNeededEventHandler != null)
             {
-                resetValidityItemNeededEventHandler(this, -102);
+                resetValidityItemNeededEventHandler(this, ProjectValidityGroup.MultiProjectOwnerId);
             }
             ProjectValidity projectValidity = DoMultiProjectXmlValidation(projects);
             
             List<ProjectValidity> projectValidityList = projectValidity.ToHomogeneousList();
             foreach (ProjectValidity pv in projectValidityList)
             {
-                pv.OwnerId = -102;
+                pv.OwnerId = ProjectValidityGroup.MultiProjectOwnerId;
                 UpdateProjectValidity(pv, null);
                 if (validatyItemReadyEvent != null)
                 {
@@ -722,7 +722,7 @@ namespace CalraVia.SVM
                 multiPrjRules.ForEach(rule => retVal.Merge(rule.Validate(allXmlDocs, htLeafDescription)));
             }
 
-            retVal.OwnerId = -102;
+            retVal.OwnerId = ProjectValidityGroup.MultiProjectOwnerId;
             return retVal;
         }
 
@@ -739,7 +739,7 @@ namespace CalraVia.SVM
 
         private ProjectValidity DoProjectXmlValidation(XmlDocument prj, IEnumerable<Rule> rules, Guid guid)
         {
-            ProjectValidity projectValidity = new ProjectValidity(-100, guid);
+            ProjectValidity projectValidity = new ProjectValidity(ProjectValidityGroup.ProjectOwnerId, guid);
             if (rules == null)
             {
                 return projectValidity;
