@@ -72,7 +72,7 @@ Partial Public Class ConnectorInterface
                 lcDict_BUSES(CInt(ChildNumber(BusNode, "ID_BUS"))) = IdBus
                 For Each SystemNode As XmlNode In BusNode.SelectNodes("SYSTEM")
                     Dim Key As String = Mid(ChildText(SystemNode, "SYSTEM_TYPE"), 3)
-                    If Key.ToUpper = "TEMP_CTRL" Then Key = "TERMO"
+                    If Key.ToUpper = lccTEMP_CTRL Then Key = "TERMO"
                     Dim Catalogue = lcDT_EN_SYSTEM.AsEnumerable.FirstOrDefault(Function(r) Not IsDBNull(r("XML_KEY_SYSTEM")) AndAlso CStr(r("XML_KEY_SYSTEM")).ToUpper = Key.ToUpper)
                     If Catalogue Is Nothing Then Return False
                     Dim IdSys As Integer
