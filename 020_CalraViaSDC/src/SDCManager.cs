@@ -945,18 +945,18 @@ namespace CalraVia.SDC
 
             List<SDCComponent> lc = _componentManager.GetTSdcComponentsByStep<SDCComponent>(_stepManager.CurrentStepId);
 
-            bool theresBtSkiGui = false;
+            bool theresBtGuiButton = false;
 
             foreach (SDCComponent c in lc)
             {
                 if (c is IBTGuiButton)
-                    theresBtSkiGui = true;
+                    theresBtGuiButton = true;
 
                 c.Draw();
             }
 
             if (_navigationManager != null)
-                _navigationManager.SetBTGUIButtonsVisibility(theresBtSkiGui);
+                _navigationManager.SetBTGUIButtonsVisibility(theresBtGuiButton);
             #endregion Get components
             AddControlsOfTheStepToLayout();
 
