@@ -1626,19 +1626,19 @@ namespace CalraVia.SDC
         private void ProjectValidated(ProjectValidityGroup val)
         {
 
-            string letters;
+            string errorMessage;
             if (_stepManager == null)
             {
-                letters = "Internal error into SDCCManager.ProjectValidated: _stepManager is null";
-                _myLogger.Log(letters);
-                throw new BTException("", letters);
+                errorMessage = "Internal error into SDCCManager.ProjectValidated: _stepManager is null";
+                _myLogger.Log(errorMessage);
+                throw new BTException("", errorMessage);
             }
 
             if (_componentManager == null)
             {
-                letters = "Internal error into SDCCManager.ProjectValidated: _componentManager is null";
-                _myLogger.Log(letters);
-                throw new BTException("", letters);
+                errorMessage = "Internal error into SDCCManager.ProjectValidated: _componentManager is null";
+                _myLogger.Log(errorMessage);
+                throw new BTException("", errorMessage);
             }
 
             List<IManageValidationResult> lmvr = _componentManager.GetTSdcComponents<IManageValidationResult>();
