@@ -42,7 +42,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.AddressOverlap
             }
 
             //controllo per ogni progetto se l'insieme degli indirizzi presenti contiene degli indirizzi presenti tra la somma di quelli di tutti i progetti
-            List<Guid> faultsyGuid = new List<Guid>();
+            List<Guid> faultyGuids = new List<Guid>();
             Dictionary<Guid, AddressOverlapInfo> dctGuidAndAddress = new Dictionary<Guid, AddressOverlapInfo>();
 
             //per ogni progetto...
@@ -69,7 +69,7 @@ namespace CalraVia.SVM.Model.RulesImplementation.AddressOverlap
                 List<string> tmpOverlaps;
                 if (SVMUtility.CheckOverlap(currentAddresses, allOtherAddresses, out tmpOverlaps))
                 {
-                    faultsyGuid.Add(projectToEvaluate);
+                    faultyGuids.Add(projectToEvaluate);
 
                     if (currentProject.Value.Count > 0)
                         dctGuidAndAddress.Add(projectToEvaluate, currentProject.Value[0]);
@@ -82,12 +82,12 @@ namespace CalraVia.SVM.Model.RulesImplementation.AddressOverlap
                 }
             }
 
-            if (faultsyGuid.Count != 0)
+            if (faultyGuids.Count != 0)
             {
                 ValidityItem vItem = new ValidityItem();
                 vItem.Severity = this.GetSeverity();
-                vItem.Guids = faultsyGuid;
-                vItem.AbsolutePath = (dctGuidAndAddress.Count > 0) ? dctGuidAndAddress[faultsyGuid[0]].XPath : null;
+                vItem.Guids = faultyGuids;
+                vItem.AbsolutePath = (dctGuidAndAddress.Count > 0) ? dctGuidAndAddress[faultyGuids[0]].XPath : null;
                 vItem.ItemValidityDescription = this.GetErrorMessage(new string[] { SVMUtility.GetListDescription(overlaps) });
                 projectValidity.Add(vItem);
             }
