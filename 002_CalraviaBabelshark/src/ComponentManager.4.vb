@@ -110,16 +110,16 @@ Partial Public Class ComponentManager
                                                     For Each myFilterKODuplicate In myfilterKO.FilterKODuplicate
                                                         SequentialNumber += 1
                                                         If SequentialNumber > 1 Then
-                                                            Dim tempTicketing As cDeviceSource = Nothing
-                                                            tempTicketing = DirectCast(CloneObject(myres), cDeviceSource)
+                                                            Dim tempDeviceSource As cDeviceSource = Nothing
+                                                            tempDeviceSource = DirectCast(CloneObject(myres), cDeviceSource)
                                                             ' A failed clone aborts the whole apply with False.
                                                             ' Devices already linked or cloned stay in the list.
-                                                            If tempTicketing Is Nothing Then Return False
-                                                            tempTicketing.GUID = Guid.NewGuid()
-                                                            tempTicketing.KeyConfDuplicate = myFilterKODuplicate.Keyconf
-                                                            tempTicketing.ParentGUID = myParentGuid
+                                                            If tempDeviceSource Is Nothing Then Return False
+                                                            tempDeviceSource.GUID = Guid.NewGuid()
+                                                            tempDeviceSource.KeyConfDuplicate = myFilterKODuplicate.Keyconf
+                                                            tempDeviceSource.ParentGUID = myParentGuid
 
-                                                            lcListDeviceSource.Add(tempTicketing)
+                                                            lcListDeviceSource.Add(tempDeviceSource)
                                                             RestartScan = True
 
                                                         Else
@@ -169,14 +169,14 @@ Partial Public Class ComponentManager
                                                     SequentialNumber += 1
                                                     If SequentialNumber > 1 Then
 
-                                                        Dim tempTicketing As cDeviceSource = Nothing
-                                                        tempTicketing = DirectCast(CloneObject(myres), cDeviceSource)
-                                                        If tempTicketing Is Nothing Then Return False
-                                                        tempTicketing.GUID = Guid.NewGuid()
-                                                        tempTicketing.KeyConfDuplicate = myFilterKODuplicate.Keyconf
-                                                        tempTicketing.ParentGUID = myParentGuid
+                                                        Dim tempDeviceSource As cDeviceSource = Nothing
+                                                        tempDeviceSource = DirectCast(CloneObject(myres), cDeviceSource)
+                                                        If tempDeviceSource Is Nothing Then Return False
+                                                        tempDeviceSource.GUID = Guid.NewGuid()
+                                                        tempDeviceSource.KeyConfDuplicate = myFilterKODuplicate.Keyconf
+                                                        tempDeviceSource.ParentGUID = myParentGuid
 
-                                                        lcListDeviceSource.Add(tempTicketing)
+                                                        lcListDeviceSource.Add(tempDeviceSource)
                                                         RestartScan = True
 
                                                     Else
