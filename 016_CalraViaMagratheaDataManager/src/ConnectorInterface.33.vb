@@ -19,7 +19,7 @@ Partial Public Class ConnectorInterface
         Dim sNode3 As Xml.XmlNode
         Dim sNode4 As Xml.XmlNode
         Dim sNode5 As Xml.XmlNode
-        Dim stCorrettoy As String
+        Dim stKeyValue As String
         Dim MyDatasetBus As DataSet
         Dim dtable As DataTable
         Dim drow As DataRow
@@ -201,12 +201,12 @@ Partial Public Class ConnectorInterface
                                                     Case Else
                                                         'aggiunta aprile 2011
                                                         'al posto di Roomcod c'è una stringa vuota
-                                                        stCorrettoy = ""
-                                                        stCorrettoy = drowConf("KEY_VALUE")
+                                                        stKeyValue = ""
+                                                        stKeyValue = drowConf("KEY_VALUE")
                                                         ' An empty configuration value is exported as "0"
                                                         ' rather than dropped.
-                                                        If stCorrettoy = "" Then stCorrettoy = "0"
-                                                        If stCorrettoy <> "" Then
+                                                        If stKeyValue = "" Then stKeyValue = "0"
+                                                        If stKeyValue <> "" Then
                                                             'crea configurazione
                                                             sNode4 = oDoc.CreateElement("CONF_INTERFACE")
                                                             sNode3.AppendChild(sNode4)
@@ -401,10 +401,10 @@ Partial Public Class ConnectorInterface
                                         Case Else
                                             'aggiunta aprile 2011
                                             'al posto di Roomcod c'è una stringa vuota
-                                            stCorrettoy = ""
-                                            stCorrettoy = drowConf("KEY_VALUE")
-                                            If stCorrettoy = "" Then stCorrettoy = "0"
-                                            If stCorrettoy <> "" Then
+                                            stKeyValue = ""
+                                            stKeyValue = drowConf("KEY_VALUE")
+                                            If stKeyValue = "" Then stKeyValue = "0"
+                                            If stKeyValue <> "" Then
                                                 'crea configurazione
                                                 sNode4 = oDoc.CreateElement("CONF_INTERFACE")
                                                 sNode3.AppendChild(sNode4)
