@@ -573,7 +573,7 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-#If False Then ' a repeat: the build takes the one of ConnectorInterface.2.vb
+#If False Then ' a repeat: the build takes the one of ConnectorInterface.DeviceCatalogue.vb
     'Restituisce il dettaglio di un device di catalogo in termini di classe CatalogueBTDevice
     Public Function RetriveDeviceCatalogueDetail(ByVal DeviceCode As String, ByVal Id_system As Integer, ByRef Device As CatalogueBTDevice, ByRef Unique As Boolean) As enRetriveDeviceCatalogueDetail
 

@@ -1,6 +1,6 @@
 Imports CyneVex
 
-' What the MHZ import of key objects (ConnectorInterface.30.vb) reads for one key object, and the
+' What the MHZ import of key objects (ConnectorInterface.ImportKeyObjects.vb) reads for one key object, and the
 ' filters that find its bus, system, plant object and slot.
 
 ''' <summary>An interface key object of the XML: its object id in the file, its key object and the device read for it.</summary>

@@ -1,6 +1,6 @@
 Imports System.Data.SQLite
 
-' The device insert and the addresses that key objects take in the collections of a system (ConnectorInterface.26/.27).
+' The device insert and the addresses that key objects take in the collections of a system (ConnectorInterface.InsertDevice/.PresetConfig).
 Partial Public Class SqlConnector
 
     ''' <summary>

@@ -1,10 +1,11 @@
 Imports System.Xml
 Imports CyneVex
 
-' MHZ import of the plant XML that the export (ConnectorInterface.31-.35) writes: rooms, boxes, buses with their
+' MHZ import of the plant XML that the export (ConnectorInterface.ImportKeyObjectConfAndExport, .ExportRooms, .ExportBus,
+' .ExportSystemsAndObjects, .ExportGroupsBoxesItems) writes: rooms, boxes, buses with their
 ' systems, collections and groups, and devices. Each maps the ids of the file to the new ones of the project
 ' (lcDict_ROOMS, lcDict_BOXES, lcDict_BUSES, lcDict_SYSTEMS, lcDict_COLLECTION, lcDict_ITEM, lcList_Id_OBJECT),
-' which the key object steps (ConnectorInterface.30/.31) read.
+' which the key object steps (ConnectorInterface.ImportKeyObjects/.ImportKeyObjectConfAndExport) read.
 Partial Public Class ConnectorInterface
 
     ''' <summary>The text of the child element Name, or "" when there is none.</summary>

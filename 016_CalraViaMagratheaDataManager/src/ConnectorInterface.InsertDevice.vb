@@ -6,7 +6,7 @@ Imports FWBL
 Partial Public Class ConnectorInterface
 
 #Region "Action"
-#If False Then ' a repeat: the build takes the enum of ConnectorInterface.38.vb
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.DeviceAndUpdateEnums.vb
     ''' <summary>
     ''' Result of ACTInsertDevice. Only enNoError means the device was committed.
     ''' </summary>

@@ -1,7 +1,7 @@
 Imports CyneVex
 
 ' Devices and key objects: the insert, list and update actions that the public overloads of
-' ConnectorInterface.10/.11 hand on to, and the helpers of the conversions and of DeviceCompare.
+' ConnectorInterface.BoxesAndDevices/.DeviceAndGatewayLists hand on to, and the helpers of the conversions and of DeviceCompare.
 Partial Public Class ConnectorInterface
 
     ''' <summary>
@@ -183,7 +183,7 @@ Partial Public Class ConnectorInterface
 
 End Class
 
-' Structures of the MHZ import of key object configurators (ConnectorInterface.31.vb).
+' Structures of the MHZ import of key object configurators (ConnectorInterface.ImportKeyObjectConfAndExport.vb).
 Friend Structure Struct_Object
     Public ID_OBJECT As Integer
 End Structure

@@ -138,7 +138,7 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-#If False Then ' a repeat: the build takes the enum of ConnectorInterface.37.vb
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.Enums.vb
     ''' <summary>
     ''' Zero is success, 1 is nothing found, and negative values are failures.
     ''' </summary>
@@ -272,7 +272,7 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-#If False Then ' a repeat: the build takes the enum of ConnectorInterface.37.vb
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.Enums.vb
     Public Enum enListBusByGateway
         enNoError = 0 ' elenco di trovati 
         enNoData = 1 ' nessuno trovato
@@ -397,7 +397,7 @@ Partial Public Class ConnectorInterface
     End Function
 
 
-#If False Then ' a repeat: the build takes the enum of ConnectorInterface.37.vb
+#If False Then ' a repeat: the build takes the enum of ConnectorInterface.Enums.vb
     ''' <summary>
     ''' enBusNottrovati is the only positive code besides enNodata, so callers cannot treat every
     ''' positive value as no data.
