@@ -675,7 +675,7 @@ Partial Public Class SqlConnector
 #End Region
 
 #Region " Enumerators "
-#If False Then ' a repeat: the build takes the enum of SqlConnector.7.vb or SqlConnector.8.vb
+#If False Then ' a repeat: the build takes the enum of SqlConnector.KeyObjectsAndStatus.vb or SqlConnector.InterfacesAndInstallation.vb
     Public Enum enLoadInstallation
         enNoError = 0
         enGenericError = -1
@@ -701,7 +701,7 @@ Partial Public Class SqlConnector
         enDbDataError = -4
         Success = enNoError
     End Enum
-#If False Then ' a repeat: the build takes the enum of SqlConnector.7.vb or SqlConnector.8.vb
+#If False Then ' a repeat: the build takes the enum of SqlConnector.KeyObjectsAndStatus.vb or SqlConnector.InterfacesAndInstallation.vb
     Public Enum enDeleteKeyObject
         enNoError = 0
         enGenericError = -1
@@ -747,7 +747,7 @@ Partial Public Class SqlConnector
         enDbDataError = -4
     End Enum
 
-#If False Then ' a repeat: the build takes the enum of SqlConnector.7.vb or SqlConnector.8.vb
+#If False Then ' a repeat: the build takes the enum of SqlConnector.KeyObjectsAndStatus.vb or SqlConnector.InterfacesAndInstallation.vb
     Public Enum enGetRT_AS_BUS_INTERFACE
         enNoError = 0
         enGenericError = -1

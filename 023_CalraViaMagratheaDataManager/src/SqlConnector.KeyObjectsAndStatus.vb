@@ -252,7 +252,7 @@ Partial Public Class SqlConnector
 
 #Region "Status manager"
 
-#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
+#If False Then ' a repeat: the build takes the enum of SqlConnector.TransactionsAndEnums.vb, with the values of the callers
     Public Enum enGetReadDeviceStatus
         enNoError = 0
         enGenericError = 1
@@ -321,7 +321,7 @@ Partial Public Class SqlConnector
 
     'RT_OBJECT_STATE
 
-#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
+#If False Then ' a repeat: the build takes the enum of SqlConnector.TransactionsAndEnums.vb, with the values of the callers
     Public Enum enGetReadKeyOStatus
         enNoError = 0
         enGenericError = 1
@@ -386,7 +386,7 @@ Partial Public Class SqlConnector
     End Function
 
     'RT_ERROR_HISTORY
-#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
+#If False Then ' a repeat: the build takes the enum of SqlConnector.TransactionsAndEnums.vb, with the values of the callers
     Public Enum enGetReadStatusLog
         enNoError = 0
         enGenericError = 1
@@ -467,7 +467,7 @@ Partial Public Class SqlConnector
         End Try
     End Function
 
-#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
+#If False Then ' a repeat: the build takes the enum of SqlConnector.TransactionsAndEnums.vb, with the values of the callers
     Public Enum enGetListStatusLog
         enNoError = 0
         enGenericError = 1
@@ -532,7 +532,7 @@ Partial Public Class SqlConnector
     ''' <summary>
     ''' enNoData takes the next value after enGenericError, so it is 4.
     ''' </summary>
-#If False Then ' a repeat: the build takes the enum of SqlConnector.10.vb, with the values of the callers
+#If False Then ' a repeat: the build takes the enum of SqlConnector.TransactionsAndEnums.vb, with the values of the callers
     Public Enum enSetUpdateStatus
         enNoError = 0
         enDbCommandError = 1
