@@ -21,7 +21,6 @@ namespace CalraVia.Data.Backoffice.Wizard
     {
         private BackOfficeWizard _caller;
         private int uniRangeIdDeleting = -1;
-        private bool modifyUniRangConfirm = true;
         private bool modifyUniRangConfirmed = false;
         private List<int> keyUniSets;
         private List<int> keyAvailables;
@@ -316,16 +315,8 @@ namespace CalraVia.Data.Backoffice.Wizard
                         return;
                     }
                 }
-                if (!modifyUniRangConfirm)
-                {
-                    modifyUniRangConfirm = true;
-                    e.Cancel = true;
-                }
-                else
-                {
-                    string validCfg = _caller.Db.ValidateUnicodeRange(unicodeRangeRow);
-                    if (!string.IsNullOrEmpty(validCfg)) throw new Exception(validCfg);
-                }
+                string validCfg = _caller.Db.ValidateUnicodeRange(unicodeRangeRow);
+                if (!string.IsNullOrEmpty(validCfg)) throw new Exception(validCfg);
             }
             catch (Exception ex)
             {

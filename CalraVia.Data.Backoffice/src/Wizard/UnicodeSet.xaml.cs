@@ -204,15 +204,6 @@ namespace CalraVia.Data.Backoffice.Wizard
                 unicodeSetDataForm.CommandButtonsVisibility = DataFormCommandButtonsVisibility.None;
         }
 
-        private void OnConfirmDeleteUniSetClosed(object sender, WindowClosedEventArgs e)
-        {
-            if (e.DialogResult == false)
-            {
-                cancelPendingDelete = true;
-                RadWindow.Alert("Unicode set deletion aborted by user.");
-            }
-        }
-
         #endregion Unicode SET Details
 
         #region WIZARD PAGE
