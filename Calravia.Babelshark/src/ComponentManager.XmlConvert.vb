@@ -205,11 +205,11 @@ Partial Public Class ComponentManager
                                                                 End If
 
                                                             Case "1"
-                                                                ' Entries are selected by Value equal to the <conf>
-                                                                ' text, so the text written is always that same
-                                                                ' <conf> text. It is written only if at least one
-                                                                ' KConf entry holds it.
-                                                                Dim myKeyConf As IEnumerable(Of KeyValuePair(Of String, String)) = (From keyVal As KeyValuePair(Of String, String) In myDeviceSource.KConf Where keyVal.Value = lcBabelsharkTypeConf Select keyVal)
+                                                                ' Entries are selected by Key equal to the <conf>
+                                                                ' text, and the value of that entry is written.
+                                                                ' It is written only if at least one
+                                                                ' KConf entry has that key.
+                                                                Dim myKeyConf As IEnumerable(Of KeyValuePair(Of String, String)) = (From keyVal As KeyValuePair(Of String, String) In myDeviceSource.KConf Where keyVal.Key = lcBabelsharkTypeConf Select keyVal)
                                                                 If myKeyConf.Count > 0 Then
                                                                     For Each keyVal As KeyValuePair(Of String, String) In myKeyConf
                                                                         Dim myNodeXmlLumi As IEnumerable(Of XElement) = (From n In myXmlTmp.Nodes() Select myChildXmlElement = TryCast(n, XElement) Where myChildXmlElement.Name.LocalName = lcLumiKeyConf Select myChildXmlElement)
@@ -228,7 +228,7 @@ Partial Public Class ComponentManager
                                                                     Case "autom_act"
                                                                         ' Componi l'indirizzo  da A e PL di BabelShark
                                                                         ' Il riferimento preciso è <conf key="AB;PL">15;1</conf>
-                                                                        Dim myKeyConf As IEnumerable(Of KeyValuePair(Of String, String)) = (From keyVal As KeyValuePair(Of String, String) In myDeviceSource.KConf Where keyVal.Key = "AB" Or keyVal.Key = "PL" Select keyVal)
+                                                                        Dim myKeyConf As IEnumerable(Of KeyValuePair(Of String, String)) = (From keyVal As KeyValuePair(Of String, String) In myDeviceSource.KConf Where keyVal.Key = "A" Or keyVal.Key = "PL" Select keyVal)
                                                                         If myKeyConf.Count > 0 Then
                                                                             Dim lcA As Long
                                                                             Dim lcPL As Long
@@ -308,7 +308,7 @@ Partial Public Class ComponentManager
                                                                     Case "scen_cmd"
                                                                         ' Il riferimento preciso è <conf key="AB;PL;DEST_LEV">20;22;1</conf>
                                                                         ' A;PL;DEST_LEV compongono il valore dell'indirizzo Lumi
-                                                                        Dim myKeyConf As IEnumerable(Of KeyValuePair(Of String, String)) = (From keyVal As KeyValuePair(Of String, String) In myDeviceSource.KConf Where keyVal.Key = "AB" Or keyVal.Key = "PL" Or keyVal.Key = "DEST_LEV" Select keyVal)
+                                                                        Dim myKeyConf As IEnumerable(Of KeyValuePair(Of String, String)) = (From keyVal As KeyValuePair(Of String, String) In myDeviceSource.KConf Where keyVal.Key = "A" Or keyVal.Key = "PL" Or keyVal.Key = "DEST_LEV" Select keyVal)
                                                                         If myKeyConf.Count > 0 Then
                                                                             ' Unlike the Long fields above, these are Integer. A
                                                                             ' Val result outside the Integer range throws, and
