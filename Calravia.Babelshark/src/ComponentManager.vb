@@ -287,7 +287,7 @@ Partial Public Class ComponentManager
                                 ' Only the selected sources and groups are passed, but the
                                 ' full configurator and icon lists go with them.
                                 m_Gui.InitGui(lcListDeviceSourceSelected, lcListDeviceSourcebyGroupSelected, lcListConfigurator, lcListIcon)
-                                returnValue = RetValueError.ErrorDuringSetCurrentContext
+                                returnValue = RetValueError.Noerror
                                 Return IncomingCallResult.Success
                             Else
                                 returnValue = RetValueError.ErrorDuringSetCurrentContext
@@ -532,6 +532,9 @@ Partial Public Class ComponentManager
                     ' during the reload.
                     lcProjectGuid = projGuid
                     adds = -(ACTInit())
+                    If adds = 0 Then
+                        MsgBox("Error during init project", MsgBoxStyle.Exclamation, "Warning")
+                    End If
                 Else
                     ' A failed load leaves the previous project GUID and data in place.
                     MsgBox("Error during load project", MsgBoxStyle.Exclamation, "Warning")
