@@ -536,7 +536,6 @@ Namespace GUI
                 Me.lcACTColumnGroup = False
 
                 If Action Then
-                    cmdGroupbyBus.IsChecked = True
                     ' In group mode the grid is grouped by the GroupDescri column, which is shown
                     ' only in the grouped data set.
                     ACTGrouping(True, "GroupDescri")
@@ -763,7 +762,10 @@ Namespace GUI
                 ' is False, the card list is reset to the full original.
                 lcFilterConf = True
 
-                ACTFilterConf()
+                If Not ACTFilterConf() Then
+                    lcFilterConf = False
+                    Exit Sub
+                End If
 
             Catch ex As Exception
 
@@ -924,7 +926,11 @@ Namespace GUI
 
                 lcFilterTxt = True
 
-                ACTFilterConf(False, True)
+                If lcFilterConf Then
+                    ACTFilterConf(False, True)
+                Else
+                    ACTFilterTxt(Me.txtSystem.Text, Me.txtDeviceName.Text, Me.lcOriginalListDeviceSource)
+                End If
 
             Catch ex As Exception
 
@@ -1132,7 +1138,7 @@ Namespace GUI
 
                 ' Recorded in the preview phase so the point is set before the control handles the
                 ' click.
-                Me._startPoint = e.GetPosition(Nothing)
+                Me._startPoint = e.GetPosition(sender)
 
             Catch ex As Exception
 
@@ -1217,7 +1223,7 @@ Namespace GUI
 
             Try
 
-                Me._startPoint = e.GetPosition(Nothing)
+                Me._startPoint = e.GetPosition(sender)
 
             Catch ex As Exception
 
