@@ -175,7 +175,7 @@ Partial Public Class ConnectorInterface
                     ' evaluated before "A=B" (0).
                     AS_OBJECT_ITEMRow = (From DTENDevice In VALUE_ASRow _
                                             Where DTENDevice.Field(Of String)("CONDITION_TYPE") = "COMPLEX" _
-                                            Order By DTENDevice.Field(Of Integer)("NUM_COMPLEX_PAR") Descending _
+                                            Order By DTENDevice.Field(Of Integer?)("NUM_COMPLEX_PAR") Descending _
                                             Select DTENDevice)
                     If AS_OBJECT_ITEMRow.Count > 0 Then
                         'For each record in configuration table evaluate condition (first for complex)
@@ -224,10 +224,10 @@ Partial Public Class ConnectorInterface
                                     BTConfs = (From BTConf In BTDeviceOut.GetBTConfs() _
                                               Where BTConf.ConfParameter = ConditionIDRow(0) _
                                               Select BTConf)
-                                    ' Whether the left side names a device parameter decides the
+                                    ' Whether both sides name device parameters decides the
                                     ' branch. A part whose left side names no parameter fails the
                                     ' whole rule.
-                                    If BTConfs.Count > 0 Then
+                                    If BTConfs.Count > 0 AndAlso BTDeviceOut.GetBTConfs().Any(Function(c) c.ConfParameter = ConditionIDRow(1)) Then
                                         Collectionpar = True
                                     End If
 
@@ -244,19 +244,20 @@ Partial Public Class ConnectorInterface
                                             Dim strvalue2 As String = ""
 
 
-                                            ' Both compared values come from entries whose
-                                            ' parameter is named by the right side of the part.
-                                            ' The left side only has to exist to select this
-                                            ' branch. Empty values are passed over, so the first
-                                            ' two non-empty values are used.
-                                            For Each curConf As CyneVex.BTConf In BTConfsC
+                                            ' The first compared value comes from entries whose
+                                            ' parameter is named by the left side of the part,
+                                            ' the second from those named by the right side.
+                                            ' Empty values are passed over, so the first
+                                            ' non-empty value of each side is used.
+                                            For Each curConf As CyneVex.BTConf In BTConfs
 
                                                 If strvalue1 = "" Then
                                                     strvalue1 = curConf.ConfValue
-                                                Else
-                                                    If strvalue2 = "" Then
-                                                        strvalue2 = curConf.ConfValue
-                                                    End If
+                                                End If
+                                            Next
+                                            For Each curConf As CyneVex.BTConf In BTConfsC
+                                                If strvalue2 = "" Then
+                                                    strvalue2 = curConf.ConfValue
                                                 End If
                                             Next
 
@@ -301,10 +302,12 @@ Partial Public Class ConnectorInterface
                                             Else
 
                                                 EvaluateCondition = False
+                                                Exit For
                                             End If
                                         Else
 
                                             EvaluateCondition = False
+                                            Exit For
                                         End If
 #End Region
                                     Else
@@ -424,6 +427,18 @@ Partial Public Class ConnectorInterface
 
                                                     BtKeyObject = CloneObject(BCkeyObject)
 
+                                                    If FIRST_SLOTValue > 0 Then
+                                                        Dim SlotsTaken As Boolean = False
+                                                        For CmdI = 0 To BtKeyObject.SlotsSize - 1
+                                                            If KeyObjectDefinedArray(FIRST_SLOTValue + CmdI) <> 0 Then
+                                                                SlotsTaken = True
+                                                            End If
+                                                        Next CmdI
+                                                        If SlotsTaken Then
+                                                            Exit For
+                                                        End If
+                                                    End If
+
                                                     result = MakeKODefaultConfig(BtKeyObject)
                                                     If result = False Then
                                                         Return enEvaluateDeviceVirtToAdvConf.enDataInputError
@@ -446,15 +461,17 @@ Partial Public Class ConnectorInterface
 
                                                     CountKoInc = 0
 
-                                                    ' Without FIRST_SLOT the object is always written
-                                                    ' into slots 1 to SLOTS. The inner loop runs once
-                                                    ' per slot and CountKoInc stays 0.
+                                                    ' Without FIRST_SLOT the object is written into the
+                                                    ' first SLOTS free slots. The inner loop fills one
+                                                    ' free slot per pass and CountKoInc stays 0.
                                                     If FIRST_SLOTValue = 0 Then
                                                         For cslot = 1 To ObjectRow("SLOTS")
                                                             'Ciclo scorrendo gli slot se slot free > 0, assegni il KO
                                                             For CmdI = 1 To UBound(KeyObjectDefinedArray, 1)
-                                                                KeyObjectDefinedArray(cslot + CountKoInc) = KOIncluded
-                                                                Exit For
+                                                                If KeyObjectDefinedArray(CmdI) = 0 Then
+                                                                    KeyObjectDefinedArray(CmdI) = KOIncluded
+                                                                    Exit For
+                                                                End If
                                                             Next CmdI
 
                                                         Next
@@ -519,7 +536,7 @@ Partial Public Class ConnectorInterface
                         'Read info on FIXED_KO table
                         FIXED_KORow = (From DTENDevice In VALUE_ASRow _
                                     Where DTENDevice.Field(Of String)("CONDITION_TYPE") = "FIXED_KO" _
-                                    Order By DTENDevice.Field(Of Integer)("FIRST_SLOT") _
+                                    Order By DTENDevice.Field(Of Integer?)("FIRST_SLOT") _
                                     Select DTENDevice)
 
                         'For slot and common object 
@@ -619,6 +636,16 @@ Partial Public Class ConnectorInterface
                                                     End If
 
                                                     BtKeyObject = CloneObject(BCkeyObject)
+
+                                                    Dim SlotsTaken As Boolean = False
+                                                    For CmdI = 0 To BtKeyObject.SlotsSize - 1
+                                                        If KeyObjectDefinedArray(idx + CmdI) <> 0 Then
+                                                            SlotsTaken = True
+                                                        End If
+                                                    Next CmdI
+                                                    If SlotsTaken Then
+                                                        Exit For
+                                                    End If
 
                                                     result = MakeKODefaultConfig(BtKeyObject)
 
