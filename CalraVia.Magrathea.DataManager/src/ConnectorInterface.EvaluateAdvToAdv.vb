@@ -355,14 +355,15 @@ Partial Public Class ConnectorInterface
                                         For Each dr As DataRow In DrEnumerableRowCollection
                                             If dr("SLOTS") > 0 Then
                                                 countKOadd = 0
-                                                For itmp As Integer = 1 To UBound(SlotEvaluate)
-                                                    If SlotEvaluate(itmp) = 0 Then
-                                                        countKOadd = countKOadd + 1
+                                                For itmp As Integer = i To UBound(SlotEvaluate)
+                                                    If SlotEvaluate(itmp) <> 0 Then
+                                                        Exit For
                                                     End If
+                                                    countKOadd = countKOadd + 1
                                                 Next
-                                                ' The count covers free slots anywhere in the
-                                                ' device, while the loop at 348 writes SlotsSize
-                                                ' consecutive entries starting at FirstSlot.
+                                                ' The count covers the consecutive free slots
+                                                ' starting at FirstSlot, which the loop at 348
+                                                ' fills with SlotsSize entries.
                                                 If countKOadd >= dr("SLOTS") Then
                                                     Dim ko = New CyneVex.CatalogueKeyObject()
                                                     Dim kocRetVal = ACTRetriveKeyobjectCatalogueDetail(KeyObjectItem, _
@@ -499,12 +500,12 @@ Partial Public Class ConnectorInterface
             For Each Kon In BTDeviceOut.GetKeyObjects
                 Kon.ID_RT_Device = BTDeviceOut.ID_RT_Device
                 Dim lastKONE = (From bt As CyneVex.KeyObject In BTDeviceIn.GetKeyObjects() _
-                                Where Kon.ID_RT_Device = bt.ID_RT_Device _
+                                Where Kon.ID_RT_Device = bt.ID_RT_Device AndAlso Kon.Slot = bt.Slot _
                                 Select bt)
                 If lastKONE.Count > 0 Then
                     For Each vedKO As CyneVex.KeyObject In lastKONE
                         ' Position, description, room and system are copied from the input key
-                        ' objects with the same ID_RT_Device. With several matches the values of
+                        ' objects with the same ID_RT_Device and slot. With several matches the values of
                         ' the last one remain. These replace the catalogue description and the
                         ' default room set earlier.
                         Kon.Position = vedKO.Position
