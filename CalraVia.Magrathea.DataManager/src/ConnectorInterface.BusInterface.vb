@@ -21,7 +21,7 @@ Partial Public Class ConnectorInterface
         If aidToCheck Is Nothing Then Return False
         If aidToCheck.Trim = "" Or aidToCheck.Length > 8 Then Return False
 
-        Return Text.RegularExpressions.Regex.IsMatch(aidToCheck, "\A\b[0-9a-fA-F]+\b\Z")
+        Return Text.RegularExpressions.Regex.IsMatch(aidToCheck, "\A\b[0-9a-fA-F]+\b\z")
     End Function
 
 
@@ -38,6 +38,8 @@ Partial Public Class ConnectorInterface
     Private Function ACTUpdateInterface(ByVal ID_RT_OBJECT As Integer, ByVal ID_RT_BUS_OUT As Integer) As enUpdateInterface
 
         Ins2Log("UpdateInterface", "========= Start procedure =========")
+
+        Dim myOldAddresses As List(Of KeyValuePair(Of BTBus, String)) = Nothing
 
         Try
             If Not lcLibInit Then
@@ -122,10 +124,6 @@ Partial Public Class ConnectorInterface
                                     Return enUpdateInterface.enBusConnectionNotValid
                                 End If
 
-                                ' This is set before the comparison below, which needs the new
-                                ' output bus.
-                                myDevice.ID_RT_Bus_Out = ID_RT_BUS_OUT
-
                                 ' Names are compared in upper case. If a name occurs twice, the
                                 ' last value read wins.
                                 Dim myConfs = From qConf In myDevice.GetBTConfs()
@@ -167,10 +165,16 @@ Partial Public Class ConnectorInterface
 
                                     Dim resAddress As SqlConnector.enResultUpdateBusInterface_Address = SqlConnector.enResultUpdateBusInterface_Address.enNoError
                                     If resAddress = SqlConnector.enResultUpdateBusInterface_Address.enNoError Then
+                                        myOldAddresses = lcCacheBTInstallation.GetBTBuss.AsEnumerable.Select(Function(qBus) New KeyValuePair(Of BTBus, String)(qBus, qBus.Interface_Address)).ToList()
                                         myBusOut.Interface_Address = Interface_Address
                                         ' The output bus itself gets the address first. The loop
                                         ' below then covers the buses beyond it.
                                         res = CInt(lcSqlConnector.ResultUpdateInterface_Address4BUS(myBusOut.ID_RT_Bus, myBusOut.Interface_Address))
+                                        If res = 0 Then
+                                            RestoreBusAddresses(myOldAddresses)
+                                            lcSqlConnector.RollbackTransaction4Project()
+                                            Return enUpdateInterface.enBusConnectionNotValid
+                                        End If
 
                                         Dim myDS As DataSet = Nothing
                                         Dim resGet As SqlConnector.enGetRT_AS_BUS_INTERFACE = lcSqlConnector.GetRT_AS_BUS_INTERFACE(myDS)
@@ -208,6 +212,11 @@ Partial Public Class ConnectorInterface
                                                                     For Each myNextBus As BTBus In myNextBusses
                                                                         myNextBus.Interface_Address = Interface_Address
                                                                         res = CInt(lcSqlConnector.ResultUpdateInterface_Address4BUS(myNextBus.ID_RT_Bus, myNextBus.Interface_Address))
+                                                                        If res = 0 Then
+                                                                            RestoreBusAddresses(myOldAddresses)
+                                                                            lcSqlConnector.RollbackTransaction4Project()
+                                                                            Return enUpdateInterface.enBusConnectionNotValid
+                                                                        End If
                                                                         Exit For
                                                                     Next
                                                                 End If
@@ -224,31 +233,36 @@ Partial Public Class ConnectorInterface
                                                         End If
                                                     Loop Until myEnd
 
-                                                    ' ID_RT_Bus_Out already holds the new value here.
+                                                    ' ID_RT_BUS_OUT holds the new value here.
                                                     ' The old chain is cleared only when the output
                                                     ' really changed, because otherwise the reset would
                                                     ' blank the address that was just written. This runs
                                                     ' before the commit, so a failed reset rolls back
                                                     ' the whole link.
-                                                    If myDevice.ID_RT_Bus_Out <> ID_RT_Bus_Out_Old Then
+                                                    If ID_RT_BUS_OUT <> ID_RT_Bus_Out_Old Then
                                                         res = CInt(ResetBus(ID_RT_Bus_Out_Old))
                                                         If res = 0 Then
+                                                            RestoreBusAddresses(myOldAddresses)
                                                             lcSqlConnector.RollbackTransaction4Project()
                                                             Return enUpdateInterface.enBusConnectionNotValid
                                                         End If
                                                     End If
 
                                                     lcSqlConnector.CommitTransaction4Project()
+                                                    myDevice.ID_RT_Bus_Out = ID_RT_BUS_OUT
                                                     Return enUpdateInterface.enNoError
                                                 Else
+                                                    RestoreBusAddresses(myOldAddresses)
                                                     lcSqlConnector.RollbackTransaction4Project()
                                                     Return enUpdateInterface.enBusConnectionNotValid
                                                 End If
                                             Else
+                                                RestoreBusAddresses(myOldAddresses)
                                                 lcSqlConnector.RollbackTransaction4Project()
                                                 Return enUpdateInterface.enBusConnectionNotValid
                                             End If
                                         Else
+                                            RestoreBusAddresses(myOldAddresses)
                                             lcSqlConnector.RollbackTransaction4Project()
                                             Return enUpdateInterface.enBusConnectionNotValid
                                         End If
@@ -278,11 +292,18 @@ Partial Public Class ConnectorInterface
 
         Catch ex As Exception
             Ins2Log("ACTUpdateInterface", ex.ToString)
+            If myOldAddresses IsNot Nothing Then RestoreBusAddresses(myOldAddresses)
             lcSqlConnector.RollbackTransaction4Project()
             Return enUpdateInterface.enGenericError
         End Try
 
     End Function
+
+    Private Sub RestoreBusAddresses(ByVal oldAddresses As List(Of KeyValuePair(Of BTBus, String)))
+        For Each myPair As KeyValuePair(Of BTBus, String) In oldAddresses
+            myPair.Key.Interface_Address = myPair.Value
+        Next
+    End Sub
 
     ''' <summary>
     ''' Clears the interface address of the given bus and of every bus reached from it along the
