@@ -113,9 +113,8 @@ Partial Public Class ConnectorInterface
 
                         End If
                     End If
-                    Return enListBusOutByInterface.enKeyObjectNotValid
                 Next
-                Return enListBusOutByInterface.enNoBusAvailable
+                Return enListBusOutByInterface.enKeyObjectNotValid
             End If
 
 
