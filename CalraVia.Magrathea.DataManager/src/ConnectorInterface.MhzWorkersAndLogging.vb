@@ -91,10 +91,6 @@ Partial Public Class ConnectorInterface
             e.Result = dictErr
         End Try
 
-        ' These flags are cleared again in RunWorkerCompleted, so both paths release the busy
-        ' state.
-        lcBusy = False
-        lcIsImportMHZinAction = False
         Ins2Log("ImportThread", String.Format("End Thread {0}", CurrentThread.ManagedThreadId))
     End Sub
 
@@ -146,6 +142,7 @@ Partial Public Class ConnectorInterface
             lcIsExportMHZinAction = True
             Dim Result As enExportMHZ = ACTExportMHZMain(FileMHZin)
             lcBusy = False
+            lcIsExportMHZinAction = False
             Return Result
         Catch ex As Exception
             Ins2Log("ExportMHZ", ex.ToString)
@@ -303,8 +300,6 @@ Partial Public Class ConnectorInterface
             e.Result = dictErr
         End Try
 
-        lcBusy = False
-        lcIsExportMHZinAction = False
         Ins2Log("ExportThread", String.Format("End Thread {0}", CurrentThread.ManagedThreadId))
     End Sub
 
