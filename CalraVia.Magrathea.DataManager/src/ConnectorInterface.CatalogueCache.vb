@@ -306,10 +306,9 @@ Partial Public Class ConnectorInterface
                     If Not FirstDevice Then
 
 
-                        ' Without FirstDevice the join runs against the whole requested id
-                        ' list, not this device's id, so every device gets the config modes of
-                        ' all requested devices.
-                        IQ_DT_CONFIG_MODEbyID_Device = lcDT_CONFIG_MODEbyID_DEVICE.AsEnumerable.Join(listID_DeviceLI, Function(x As DataRow) x.Item("Id_device"), Function(y As Integer) y, Function(x As DataRow, y As Integer) x)
+                        ' Without FirstDevice the join runs against this device's id only,
+                        ' so every device gets only its own config modes.
+                        IQ_DT_CONFIG_MODEbyID_Device = lcDT_CONFIG_MODEbyID_DEVICE.AsEnumerable.Join(New List(Of Integer)({ID_Device}), Function(x As DataRow) x.Item("Id_device"), Function(y As Integer) y, Function(x As DataRow, y As Integer) x)
 
 
                         For Each DRCONFIG_MODE As DataRow In IQ_DT_CONFIG_MODEbyID_Device.Distinct
@@ -340,10 +339,10 @@ Partial Public Class ConnectorInterface
 
                     If Not FirstDevice Then
 
-                        ' Same as for config modes: each device collects the systems of every
-                        ' requested device, and these rows are not de-duplicated before
+                        ' Same as for config modes: each device collects only its own
+                        ' systems, and these rows are not de-duplicated before
                         ' AddSystems.
-                        Dim IQ_DT_AS_DEVICE_SYSTEM As IEnumerable(Of DataRow) = lcDT_AS_DEVICE_SYSTEM.AsEnumerable.Join(listID_DeviceLI, Function(x As DataRow) x.Item("Id_device"), Function(y As Integer) y, Function(x As DataRow, y As Integer) x)
+                        Dim IQ_DT_AS_DEVICE_SYSTEM As IEnumerable(Of DataRow) = lcDT_AS_DEVICE_SYSTEM.AsEnumerable.Join(New List(Of Integer)({ID_Device}), Function(x As DataRow) x.Item("Id_device"), Function(y As Integer) y, Function(x As DataRow, y As Integer) x)
 
 
                         For Each _DtTamp As DataRow In IQ_DT_AS_DEVICE_SYSTEM
