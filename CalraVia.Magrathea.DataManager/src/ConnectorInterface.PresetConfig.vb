@@ -78,8 +78,8 @@ Partial Public Class ConnectorInterface
 
             If mylistSystem_ALL.Count > 0 Then
                 For Each mySystem_ALL_Value In mylistSystem_ALL
-                    Ins2Log("MakePresetConfig", "Find ID_BUS:" & ID_RT_Collection)
                     ID_RT_Collection = mySystem_ALL_Value.Id_Bus
+                    Ins2Log("MakePresetConfig", "Find ID_BUS:" & ID_RT_Collection)
                     'Cerco il System dell bus configurato
                     mylistSystem = mySystem_ALL_Value.GetBTSystems()
 
@@ -176,8 +176,10 @@ Partial Public Class ConnectorInterface
                                      BTCollectionAMB_AUT.key_value_collection))
                                             'Posso mettere la configurazione trovata
                                             'Parte di ridenominazione
-                                            BTKConfAMB_AUT.ConfValue = BTCollectionAMB_AUT.key_value_collection
-                                            ADD_Object = BTKConfAMB_AUT.ConfValue
+                                            If BTKConfAMB_AUT IsNot Nothing Then
+                                                BTKConfAMB_AUT.ConfValue = BTCollectionAMB_AUT.key_value_collection
+                                            End If
+                                            ADD_Object = BTCollectionAMB_AUT.key_value_collection
                                             KeyObject.ID_RT_Collection = ID_RT_Collection
                                             Find = True
                                         End If
@@ -209,15 +211,21 @@ Partial Public Class ConnectorInterface
                                 dtrowAddress.Item("PROGRESSIVE")))
                                                 'Posso mettere la configurazione trovata
                                                 'Parte di ridenominazione
-                                                BTKConfAMB_AUT.ConfValue = BTCollectionAMB_AUT.key_value_collection
-                                                BTKConfZONE_T.ConfValue = dtrowAddress.Item("PROGRESSIVE")
-                                                ADD_Object = BTKConfZONE_T.ConfValue
+                                                If BTKConfAMB_AUT IsNot Nothing Then
+                                                    BTKConfAMB_AUT.ConfValue = BTCollectionAMB_AUT.key_value_collection
+                                                End If
+                                                If BTKConfZONE_T IsNot Nothing Then
+                                                    BTKConfZONE_T.ConfValue = dtrowAddress.Item("PROGRESSIVE")
+                                                End If
+                                                ADD_Object = dtrowAddress.Item("PROGRESSIVE")
                                                 KeyObject.ID_RT_Collection = ID_RT_Collection
                                                 Find = True
                                                 Exit For
                                             Next
                                         End If
-                                        Exit For
+                                        If Find Then
+                                            Exit For
+                                        End If
                                     Case SqlConnector.enGetListAddressForCollection.enItemNoFound
                                     Case Else
                                         Return enMakePresetConfig.enNodata
