@@ -184,8 +184,11 @@ Partial Public Class ConnectorInterface
                 ' The database connection is closed before the copy and reopened on the
                 ' original path afterwards, so the project file is copied while no connection
                 ' is open on it.
-                File.Copy(BCKPrjSRC, BCKPrjDST)
-                lcSqlConnector.OpenConnectionProject(BCKPrjSRC)
+                Try
+                    File.Copy(BCKPrjSRC, BCKPrjDST)
+                Finally
+                    lcSqlConnector.OpenConnectionProject(BCKPrjSRC)
+                End Try
             End If
 
             filename = ""
