@@ -550,6 +550,7 @@ Partial Public Class ConnectorInterface
                         ' The signature is the fallback app_name, replaced if XML_DATA has an
                         ' APP_NAME child.
                         lcRecordSet_REVISION_HISTORY1.Add("app_name", SIGNATUREOUT)
+                        lcId_rt_mhz = 0
 
                         ' This reads XML_DATA's direct children, not the history node. It runs
                         ' once for each REVISION_HISTORY element, so the summary row is written
