@@ -63,12 +63,11 @@ Partial Public Class ConnectorInterface
                                                         Case "ID_ITEM"
                                                             lcItemId = Val(fonnnNode.InnerXml)
                                                         Case "KO_USER_DESC"
-                                                            ' InnerXml keeps markup as written, so an escaped
-                                                            ' description such as "A &amp; B" is stored with the
-                                                            ' entity still in it. COLLECTIONS_INTERFACE_DESC is
-                                                            ' read with InnerText and arrives decoded as "A &
-                                                            ' B".
-                                                            lcMyKO_USER_DESC = fonnnNode.InnerXml
+                                                            ' InnerText decodes markup, so an escaped
+                                                            ' description such as "A &amp; B" is stored as "A &
+                                                            ' B", the same way COLLECTIONS_INTERFACE_DESC is
+                                                            ' read.
+                                                            lcMyKO_USER_DESC = fonnnNode.InnerText
                                                         Case "NR_ID"
                                                             lcNRID = Val(fonnnNode.InnerXml)
                                                         Case "BUS_IN"
@@ -320,7 +319,7 @@ Partial Public Class ConnectorInterface
                                                                     Case "ID_ITEM"
                                                                         lcItemId = Val(fonnnNode_1.InnerXml)
                                                                     Case "KO_USER_DESC"
-                                                                        lcMyKO_USER_DESC = fonnnNode_1.InnerXml
+                                                                        lcMyKO_USER_DESC = fonnnNode_1.InnerText
                                                                     Case "NR_ID"
                                                                         lcNRID = Val(fonnnNode_1.InnerXml)
                                                                 End Select
