@@ -18,9 +18,8 @@ Partial Public Class ConnectorInterface
     ''' </summary>
     Private Function MAKEXML_COLLECTION_ROOMS(ByRef oDoc As XmlDocument, ByRef oNode As XmlNode, ByVal WhichType As SqlConnector.enXMLType) As Boolean
         Try
-            ' Indexes run from 0 to 1000. A room ID outside that range throws, and the Catch
-            ' then returns False with the ROOM elements already appended left in place.
-            Dim RoomList As Boolean() = New Boolean(1000) {}
+            ' Holds the room IDs already written, whatever their value.
+            Dim RoomList As New HashSet(Of Integer)()
             Dim t1Buss As Integer
             Dim t2Buss As Integer
             Ins2Log("MAKEXML_COLLECTION_ROOMS", "========= Start procedure =========")
@@ -55,7 +54,7 @@ Partial Public Class ConnectorInterface
                         For Each e As Room In oQuery.Distinct()
                             ' Keeps one ROOM per ID even when Distinct leaves separate Room
                             ' objects that share an ID.
-                            If RoomList(e.ID_RT_ROOM) = False Then
+                            If RoomList.Contains(e.ID_RT_ROOM) = False Then
                                 Dim nod As XmlNode = oDoc.CreateElement("ROOM")
                                 oNode.AppendChild(nod)
 
@@ -81,7 +80,7 @@ Partial Public Class ConnectorInterface
                                 If IsDBNull(e.Room_Floor) = False Then chNode.InnerText = e.Room_Floor
                                 If chNode.InnerText <> "" Then nod.AppendChild(chNode)
 
-                                RoomList(e.ID_RT_ROOM) = True
+                                RoomList.Add(e.ID_RT_ROOM)
                             End If
                         Next
                     End If
