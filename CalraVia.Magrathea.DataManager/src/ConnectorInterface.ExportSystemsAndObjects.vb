@@ -533,7 +533,7 @@ Partial Public Class ConnectorInterface
             If WhichType = SqlConnector.enXMLType.XMLType_3 Then
                 ExportMHZState(enStepExport.KeyObjectConfL3, lccTotStepExport)
             Else
-                ExportMHZState(enStepExport.KeyObjectConfL3, lccTotStepExport)
+                ExportMHZState(enStepExport.KeyObjectConfL2, lccTotStepExport)
             End If
 
             Dim Esito As Integer
