@@ -462,7 +462,7 @@ Partial Public Class ConnectorInterface
                         For Each drConfItem In dtConf.Rows
                             ' Configuration entries named AID, in any case, are never written as
                             ' CONF_ITEM.
-                            Select Case UCase(drConfItem("ITEM_CONF"))
+                            Select Case UCase(drConfItem("ITEM_CONF").ToString())
                                 Case "AID"
                                     Continue For
                             End Select
