@@ -67,7 +67,7 @@ Partial Public Class ConnectorInterface
             ' is allowed.
             lcSettings.ProhibitDtd = False
             lcSettings.XmlResolver = New XmlUrlResolver() ' the DTD beside the file; no resolver (the default on net48 and Mono) reads none
-            Dim Document As XmlReader = XmlReader.Create(FileName, lcSettings)
+            Using Document As XmlReader = XmlReader.Create(FileName, lcSettings)
 
 
             ' Cleared by the handler on any reported message, so it must be set before reading
@@ -77,7 +77,7 @@ Partial Public Class ConnectorInterface
             While Document.Read()
 
             End While
-            Document.Close()
+            End Using
 
             lcSettings = Nothing
 
