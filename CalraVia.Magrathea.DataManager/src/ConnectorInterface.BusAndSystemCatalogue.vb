@@ -358,8 +358,10 @@ Partial Public Class ConnectorInterface
                 Else
                     Return enListAllowBusOutByInterface.enNoBusAvailable
                 End If
-            Else
+            ElseIf _EnListBusesByInt = enRetriveListBusCatalogue.enNodata Then
                 Return enListAllowBusOutByInterface.enNoBusAvailable
+            Else
+                Return enListAllowBusOutByInterface.enGenericError
             End If
         Catch ex As Exception
             Ins2Log("ACTListAllowBusOutByInterface", ex.ToString)
