@@ -417,12 +417,13 @@ Partial Public Class ConnectorInterface
                                     If DT.Rows.Count > 0 Then
 
                                         For Each row As DataRow In DT.Rows
-                                            ' Null SLOTS and null VIRGIN_KEY_OBJECT values are
-                                            ' skipped separately. A row with only one of them null
-                                            ' makes the two lists differ in length, and then
-                                            ' Slot(i) no longer belongs to VirginKeyObject(i).
-                                            If Not IsDBNull(row("SLOTS")) Then Slot.Add(row("SLOTS"))
-                                            If Not IsDBNull(row("VIRGIN_KEY_OBJECT")) Then VirginKeyObject.Add(row("VIRGIN_KEY_OBJECT"))
+                                            ' A row with a null SLOTS or a null VIRGIN_KEY_OBJECT
+                                            ' is skipped whole, so the two lists keep the same
+                                            ' length and Slot(i) belongs to VirginKeyObject(i).
+                                            If Not IsDBNull(row("SLOTS")) AndAlso Not IsDBNull(row("VIRGIN_KEY_OBJECT")) Then
+                                                Slot.Add(row("SLOTS"))
+                                                VirginKeyObject.Add(row("VIRGIN_KEY_OBJECT"))
+                                            End If
                                         Next
                                         Ins2Log("ListAllowedVirginKeyObject4Device", "Procedure Ok")
                                         Return enRetriveListAllowedVirginKeyObject4Device.enNoError
@@ -576,13 +577,14 @@ Partial Public Class ConnectorInterface
             DBOnCopyPath = IO.Path.Combine(_PathWorking, ProjectGuid.ToString & ".db")
 
             ' File.Copy does not overwrite, so an existing file must be deleted before the
-            ' template is copied. Errors from both steps are ignored here, and the file is checked
-            ' again before it is opened.
+            ' template is copied. An error from the delete ends as enGenericError. An error from
+            ' the copy is ignored here, and the file is checked again before it is opened.
             If IO.File.Exists(DBOnCopyPath) Then
                 Try
                     IO.File.Delete(DBOnCopyPath)
                 Catch ex As Exception
-
+                    Ins2Log("NewProject", ex.ToString)
+                    Return enNewProject.enGenericError
                 End Try
             End If
             Try
