@@ -363,7 +363,8 @@ Partial Public Class ConnectorInterface
     End Function
 
     ''' <summary>
-    ''' Deletes the bus and all its systems in one project transaction.
+    ''' Deletes the bus's systems, each in the transaction of ACTDeleteSystem, then the bus in a
+    ''' project transaction of its own.
     ''' </summary>
     Private Function ACTDeleteBus(ByVal ID_RT_BUS As Integer) As enDeleteBus
 
@@ -380,10 +381,6 @@ Partial Public Class ConnectorInterface
             If lcCacheBTInstallation Is Nothing Then
                 Ins2Log("DeleteBus", "Project not Init")
                 Return enDeleteBus.enProjectNotinitialise
-            End If
-
-            If lcSqlConnector.BeginTransaction4Project = False Then
-                Return enDeleteBus.enDataInputError
             End If
 
             Dim lcBBuss = lcCacheBTInstallation.GetBTBuss
@@ -408,14 +405,18 @@ Partial Public Class ConnectorInterface
 
                             Dim select1 As enDeleteSystem = ACTDeleteSystem(lcSys.ID_RT_System)
                             If select1 <> enDeleteSystem.enNoError Then
-                                ' Any failed system delete rolls back the project transaction
-                                ' opened above and aborts the whole bus delete.
-                                lcSqlConnector.RollbackTransaction4Project()
+                                ' ACTDeleteSystem has already rolled back its own transaction.
                                 Return enDeleteBus.enDataInputError
                             End If
                             Exit For
                         Next
                     Loop
+
+                    ' Begun only now: ACTDeleteSystem begins and commits a transaction of its own,
+                    ' which would replace one opened before it.
+                    If lcSqlConnector.BeginTransaction4Project = False Then
+                        Return enDeleteBus.enDataInputError
+                    End If
 
                     lcRet = lcSqlConnector.DeleteBus(ID_RT_BUS)
                     If lcRet <> enDeleteBus.enNoError Then
@@ -426,7 +427,10 @@ Partial Public Class ConnectorInterface
                     ' The commit comes before the bus is taken out of the cache, so a failed
                     ' delete leaves the cache unchanged. Removing from lcBBuss inside its own For
                     ' Each is only possible because Exit For follows at once.
-                    lcSqlConnector.CommitTransaction4Project()
+                    If lcSqlConnector.CommitTransaction4Project() = False Then
+                        If lcSqlConnector.TransactionInAction Then lcSqlConnector.RollbackTransaction4Project()
+                        Return enDeleteBus.enDataInputError
+                    End If
                     lcBBuss.Remove(lcBBus)
 
                     lcBusDeleted = True
@@ -532,6 +536,8 @@ Partial Public Class ConnectorInterface
             End If
 
             If lcSqlConnector.CommitTransaction4Project = False Then
+                If lcSqlConnector.TransactionInAction Then lcSqlConnector.RollbackTransaction4Project()
+                Return enNewSystem.enErrorDuringInsert
             End If
 
             Ins2Log("NewSystem", "Procedure Ok")
@@ -539,6 +545,7 @@ Partial Public Class ConnectorInterface
 
         Catch ex As Exception
             Ins2Log("NewSystem", ex.ToString)
+            If lcSqlConnector.TransactionInAction Then lcSqlConnector.RollbackTransaction4Project()
             Return enNewSystem.enGenericError
         End Try
 
