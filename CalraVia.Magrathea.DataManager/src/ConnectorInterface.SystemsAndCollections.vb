@@ -341,6 +341,7 @@ BusFound:
 
         Try
             Dim wDeviceRemoved As Boolean = False
+            Dim wDeletedDevices As New List(Of BTDevice)
 
             'Start procedure
             If lcLibInit = False Then
@@ -362,14 +363,14 @@ BusFound:
 
             If Not lcCacheBtDevice Is Nothing Then
 
-                ' The query is rebuilt on each pass because a device is removed from
-                ' lcCacheBtDevice inside the loop. The GoTo leaves the For Each right after
-                ' that removal, so the changed collection is never enumerated further. The Do
-                ' repeats until a pass removes nothing.
+                ' The query is rebuilt on each pass and skips the devices already deleted in
+                ' this transaction; they leave lcCacheBtDevice only after the commit. The GoTo
+                ' leaves the For Each right after a device is deleted. The Do repeats until a
+                ' pass deletes nothing.
                 Do
                     wDeviceRemoved = False
                     Dim ListBTDevice = (From wBTDevice As BTDevice In lcCacheBtDevice.AsEnumerable()
-                                        Where (wBTDevice.ID_RT_System = ID_RT_System)
+                                        Where (wBTDevice.ID_RT_System = ID_RT_System) AndAlso Not wDeletedDevices.Contains(wBTDevice)
                                         Select wBTDevice)
 
                     If ListBTDevice.Count > 0 Then
@@ -406,7 +407,7 @@ BusFound:
                             wID_RT_Bus = wBTDevice.ID_RT_Bus
                             wDeviceRemoved = True
 
-                            lcCacheBtDevice.Remove(wBTDevice)
+                            wDeletedDevices.Add(wBTDevice)
 
                             GoTo ExitForForeach
                         Next
@@ -429,8 +430,13 @@ ExitForForeach:
             ' A failed commit returns without touching the cached installation.
             wResult = lcSqlConnector.CommitTransaction4Project()
             If wResult = False Then
+                If lcSqlConnector.TransactionInAction Then wResult = lcSqlConnector.RollbackTransaction4Project()
                 Return enDeleteSystem.enDataInputError
             End If
+
+            For Each wDeletedDevice As BTDevice In wDeletedDevices
+                lcCacheBtDevice.Remove(wDeletedDevice)
+            Next
 
             ' The system leaves the bus cache only after a successful commit. Exit For right
             ' after Remove stops enumerating the changed collection. The flag then ends the
