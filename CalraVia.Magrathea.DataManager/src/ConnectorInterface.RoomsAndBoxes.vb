@@ -195,7 +195,7 @@ Partial Public Class ConnectorInterface
     End Function
     ''' <summary>
     ''' Steps run in order: find the room in the cache, refuse fixed rooms, begin the transaction,
-    ''' delete in SQL, remove it from the cache, commit, then call UpdateRooms. A fixed room is
+    ''' delete in SQL, commit, remove it from the cache, then call UpdateRooms. A fixed room is
     ''' rejected before any transaction is opened.
     ''' </summary>
     Private Function ACTDeleteRoom(ByVal ID_RT_ROOM As Integer) As enDeleteRoom
@@ -255,13 +255,16 @@ Partial Public Class ConnectorInterface
             End If
 
 
-            ' The cache entry is removed before the commit runs.
-            MyBTRooms.Remove(MyBTRoom)
-
-
             If lcSqlConnector.CommitTransaction4Project = False Then
+                If lcSqlConnector.TransactionInAction = True Then
+                    If lcSqlConnector.RollbackTransaction4Project = False Then
+                    End If
+                End If
                 Return enDeleteRoom.enDataInputError
             End If
+
+            ' The cache entry is removed once the commit has succeeded.
+            MyBTRooms.Remove(MyBTRoom)
 
             ' Runs only after the commit has succeeded.
             UpdateRooms(ID_RT_ROOM)
@@ -593,6 +596,14 @@ Partial Public Class ConnectorInterface
                 Return enDeleteBox.enDataInputError
             End If
 
+            If lcSqlConnector.CommitTransaction4Project = False Then
+                If lcSqlConnector.TransactionInAction = True Then
+                    If lcSqlConnector.RollbackTransaction4Project = False Then
+                    End If
+                End If
+                Return enDeleteBox.enDataInputError
+            End If
+
             Dim myBTBoxes = lcCacheBTInstallation.GetBTBoxes
             Dim rows = From myBox As Box In myBTBoxes.AsEnumerable Where myBox.ID_RT_BOX = ID_RT_BOX Select myBox
             If rows.Count > 0 Then
@@ -602,10 +613,6 @@ Partial Public Class ConnectorInterface
                     myBTBoxes.Remove(myBox)
                     Exit For
                 Next
-            End If
-
-            If lcSqlConnector.CommitTransaction4Project = False Then
-                Return enDeleteBox.enDataInputError
             End If
 
             UpdateBoxes(ID_RT_BOX)
