@@ -321,6 +321,7 @@ Partial Public Class ConnectorInterface
             Return enResultInit.enNoNoDBProject
         End If
 
+        lcLibInit = False
         Try
             ' Only the constructor is guarded here. Exceptions from the SqlConnector Init, Open
             ' and LoadStaticData calls below are not caught in this method and reach the caller.
@@ -345,6 +346,7 @@ Partial Public Class ConnectorInterface
 
         If Not lcSqlConnector.OpenConnectionProject(_DBPathMHPrj) Then
             Ins2Log("Init", "Error during open db project")
+            lcSqlConnector.CloseConnectionCatalogue()
             Return enResultInit.enErrorOpenDBProject
         End If
 
@@ -352,6 +354,8 @@ Partial Public Class ConnectorInterface
         ' tables passed here.
         If Not lcSqlConnector.LoadStaticData(lcDT_EN_DEVICE, lcDT_EN_KEY_OBJECT, lcDT_EN_BUS, lcDT_EN_SYSTEM, lcDT_CONFIG_MODEbyID_DEVICE, lcDT_AS_DEVICE_SYSTEM, lcDT_AS_KEY_OBJECT_SYSTEM_BUS, lcDT_EN_CONV_RULE, lcDT_AS_HIDDEN_KCONF, lcDT_AS_BUS_INTERFACE, lcDT_EN_ICON, lcDT_AS_ICON_KO, lcDT_AS_BUS_SYSTEM) Then
             Ins2Log("Init", "Error during loading static data")
+            lcSqlConnector.CloseConnectionCatalogue()
+            lcSqlConnector.CloseConnectionProject()
             Return enResultInit.enErrorLoadingStaticData
         End If
 
@@ -365,8 +369,8 @@ Partial Public Class ConnectorInterface
 
         Ins2Log("Init", "Procedure OK")
 
-        ' Set only after every step has succeeded. An early return leaves lcLibInit as it was, so
-        ' a failed re-Init after a successful one still reports the library as initialised.
+        ' Set only after every step has succeeded. An early return once the connector is being
+        ' replaced leaves lcLibInit False, so a failed re-Init reports the library as not initialised.
         lcLibInit = True
         Return enResultInit.enNoError
 
