@@ -87,15 +87,15 @@ Public Class BtLogger
     End Sub
     Public Sub New(ByVal SwName As String, ByVal SwVer As Integer, ByVal SwRel As Integer, ByVal SwBuild As Integer, ByVal LogPath As String)
         Try
-            If My.Computer.FileSystem.DirectoryExists(LogPath) = False Then
-                My.Computer.FileSystem.CreateDirectory(LogPath)
-            End If
-            mvarLogPath = LogPath
-
             mvarSwName = SwName
             mvarSwVer = SwVer
             mvarSwRel = SwRel
             mvarSwBuild = SwBuild
+
+            If My.Computer.FileSystem.DirectoryExists(LogPath) = False Then
+                My.Computer.FileSystem.CreateDirectory(LogPath)
+            End If
+            mvarLogPath = LogPath
 
         Catch ex As Exception
             ' If the given folder cannot be used, a folder under the Personal folder is tried
