@@ -40,7 +40,7 @@ Public Partial Class SqlConnector
                 Condition = True
             End If
             If iID_Device > 0 Then
-                sSql = sSql & " WHERE (EN_DEVICE.ID_DEVICE = " & iID_Device & ")"
+                sSql = sSql & If(Condition, " AND", " WHERE") & " (EN_DEVICE.ID_DEVICE = " & iID_Device & ")"
                 Condition = True
             End If
             If Condition Then
