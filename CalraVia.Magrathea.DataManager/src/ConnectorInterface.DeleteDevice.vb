@@ -78,6 +78,7 @@ Partial Public Class ConnectorInterface
                     ' leaves it matching the database.
                     result = lcSqlConnector.CommitTransaction4Project()
                     If result = False Then
+                        If lcSqlConnector.TransactionInAction Then result = lcSqlConnector.RollbackTransaction4Project()
                         Return enDeleteDevice.enDataInputError
                     End If
                     BusToClear = BtArr26.ID_RT_Bus
