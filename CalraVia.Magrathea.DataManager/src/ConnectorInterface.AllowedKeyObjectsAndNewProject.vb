@@ -293,7 +293,7 @@ Partial Public Class ConnectorInterface
                                 KeyObject = New Generic.List(Of CatalogueKeyObject)
 
                                 ' Filtro lista catalogue con allow key object list
-                                Dim DTin_DTcatalogue = From row In DT_As_Whe_OI Order By row.Field(Of String)("Condition"), row.Field(Of Integer)("FIRST_SLOT") Select myKEY_OBJECT = CStr(row("KEY_OBJECT")), myFIRST_SLOT = row.Field(Of Integer)("FIRST_SLOT")
+                                Dim DTin_DTcatalogue = From row In DT_As_Whe_OI Order By row.Field(Of String)("Condition"), row.Field(Of Integer?)("FIRST_SLOT") Select myKEY_OBJECT = CStr(row("KEY_OBJECT")), myFIRST_SLOT = If(row.Field(Of Integer?)("FIRST_SLOT"), 0)
 
                                 If DTin_DTcatalogue.Count > 0 Then
 

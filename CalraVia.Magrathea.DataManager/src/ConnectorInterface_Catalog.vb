@@ -277,7 +277,7 @@ Partial Public Class ConnectorInterface
                                     ' Only single-slot key objects at or above the current slot
                                     ' are candidates. The one with the lowest FIRST_SLOT comes
                                     ' first and is the one taken, so the slots fill in order.
-                                    Dim q = (From slots In tb Where slots.Field(Of Integer)("FIRST_SLOT") >= ValIndex And slots.Field(Of Integer)("slots") = 1 Order By slots.Field(Of Integer)("FIRST_SLOT") Select slots)
+                                    Dim q = (From slots In tb Where slots.Field(Of Integer?)("FIRST_SLOT") >= ValIndex And slots.Field(Of Integer)("slots") = 1 Order By slots.Field(Of Integer?)("FIRST_SLOT") Select slots)
 
                                     If q.Count = 0 Then
 
