@@ -14,7 +14,7 @@ namespace CalraVia.VC3Util.Command.Util
         {
             if (aidToCheck==null || aidToCheck.Trim().Equals(string.Empty) || aidToCheck.Length  > 8)
                 return false;
-            return Regex.IsMatch(aidToCheck, @"\A\b[0-9a-fA-F]+\b\Z");
+            return Regex.IsMatch(aidToCheck, @"\A\b[0-9a-fA-F]+\b\z");
         }
 
         public static bool isValidAddress(string addrToCheck)
