@@ -80,6 +80,30 @@ Public Class ComponentManagerTests
     End Sub
 
     <Fact>
+    Public Sub ADropWritesTheDevicesConfiguratorValuesIntoTheItem()
+        ' Key object 5 also has the automation address A 2, PL 5.
+        Using P As New Pane("INSERT INTO AS_OBJECT_CONF VALUES (5,'A',9,3,1,1,0,'A','A',1,'INT','2','0','9',0),(5,'PL',10,3,1,1,0,'PL','PL',1,'INT','5','0','15',0);")
+            ' The item takes PL's value (matchtype 1) and the address made from A and PL (matchtype 2).
+            Dim Folder = P.Config(Function(Filter) Filter)
+            Dim Convert = Path.Combine(Folder, "babelshark_convert.xml")
+            File.WriteAllText(Convert, File.ReadAllText(Convert).Replace("</conf>",
+                "</conf><conf><matchtype>1</matchtype><conf>PL</conf><key_conf>enabled</key_conf></conf>" &
+                "<conf><matchtype>2</matchtype><conf type=""autom_act"">AB;PL</conf><key_conf>address</key_conf></conf>"))
+            Dim Template = Path.Combine(Folder, "project_template.xml")
+            File.WriteAllText(Template, File.ReadAllText(Template).Replace("<enabled>0</enabled>", "<enabled>0</enabled><address/>"))
+            P.Init(Folder)
+            Dim Project As New XmlDocument
+            Project.LoadXml("<configuratore><gui><page><id>1</id><cid>1</cid></page></gui></configuratore>")
+            P.Component.SetProjectXml(Me, Project, Nothing, Nothing)
+            Dim Parameters = Pane.Context(1, 1, "PageId", -1, "Square", 4, "LastItemID", 41)
+            Parameters("RowId") = P.Sources(0).GUID
+            Assert.Equal(IncomingCallResult.Success, P.Call_("DRAGPOSITION", Parameters, Nothing))
+            Dim Item = CType(P.Events.Single()("projectXml"), XmlDocument).SelectSingleNode("configuratore/gui/page[id=1 and cid=1]/item[cid=10]")
+            Assert.Equal({"5", "25"}, {Item("enabled").InnerText, Item("address").InnerText})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ADropThatNoTemplateFitsFailsAndLeavesTheProject()
         Using P As New Pane
             P.Init()

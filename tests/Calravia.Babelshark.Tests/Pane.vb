@@ -24,8 +24,9 @@ Public NotInheritable Class Pane
     Public ReadOnly Component As ComponentManager
     Public ReadOnly Events As New List(Of Dictionary(Of String, Object))
 
-    Public Sub New()
-        Devices.Run(Plant.Catalogue, Devices.CatalogueRows)
+    ''' <summary>Rows are more catalogue rows.</summary>
+    Public Sub New(Optional ByVal Rows As String = "")
+        Devices.Run(Plant.Catalogue, Devices.CatalogueRows & Rows)
         Dim Db = DatabaseManager.GetInstance(DatabaseManager.Databases.VirtualConfiguration)
         Dim Err As String = Nothing
         Assert.True(Db.VCInit(Plant.Catalogue, Plant.Template, Plant.Folder, Plant.Folder, 0, Err), Err)
