@@ -32,4 +32,16 @@ Public Class BtLoggerTests
         Assert.DoesNotContain("dropped", text)
         Assert.False(logger.IsLogging())
     End Sub
+
+    <Fact>
+    Public Sub AnUnusableFolderFallsBackAndKeepsTheNameAndVersion()
+        Dim blocker As String = Path.GetTempFileName()
+        Dim logger As New BtLogger("Calc", 2, 1, 37, Path.Combine(blocker, "logs"))
+        logger.StartLog()
+
+        Dim file As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal) & "\CalraVia" & "\" & "Calc_" & Format(Now, "yyyyMMdd") & ".log"
+        Dim text As String = System.IO.File.ReadAllText(file, System.Text.Encoding.Unicode)
+        System.IO.File.Delete(file) : System.IO.File.Delete(blocker)
+        Assert.Contains("[Calc]" & ControlChars.Tab & "[Start logging session]" & ControlChars.Tab & "Calc 2.1.37", text)
+    End Sub
 End Class
