@@ -35,7 +35,7 @@ Public Class ExchangeTests
         L.NewDevice(100, IdSys, "1235", "Fan", Nothing, Nothing, Id)
         Dim D As BTDevice = Nothing
         L.ReadDeviceDetail(Id, D)
-        L.UpdateKeyObject(D.GetKeyObjects(1).ID_RT_Object, "Fan light", Nothing, "3")
+        L.UpdateKeyObject(D.GetKeyObjects(1).ID_RT_Object, "Fan & light", Nothing, "3")
         Exported = Describe(L)
         Return L
     End Function

@@ -45,4 +45,19 @@ Public Class GatewayTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AGatewayWithoutI3AndI4KeepsItsOutputBus()
+        Using P As New Plant
+            Dim IdSys, IdGw, IdRiser As Integer
+            Dim L = WithSystem(P, IdSys, GatewayRows & "DELETE FROM AS_ITEM_CONF WHERE ID_ITEM=11;")
+            L.NewBus(1, "Riser", IdRiser)
+            L.NewDevice(101, IdSys, Nothing, Nothing, IdGw)
+            Dim Gw As BTDevice = Nothing
+            L.ReadDeviceDetail(IdGw, Gw)
+            Assert.Equal(ConnectorInterface.enUpdateInterface.enBusConnectionNotValid, L.UpdateInterface(Gw.GetKeyObjects.Single.ID_RT_Object, IdRiser))
+            L.ReadDeviceDetail(IdGw, Gw)
+            Assert.Equal(0, Gw.ID_RT_Bus_Out)
+        End Using
+    End Sub
+
 End Class

@@ -31,6 +31,17 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub AFailedReInitLeavesTheLibraryNotInitialised()
+        Using P As New Plant
+            Dim L = P.WithProject().Library
+            L.DBPathMHCatalogue = Path.Combine(P.Folder, "broken.db")
+            File.WriteAllText(L.DBPathMHCatalogue, "not a database")
+            Assert.Equal(ConnectorInterface.enResultInit.enErrorLoadingStaticData, L.Init())
+            Assert.False(L.LibStatus)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ACallWhileBusyAnswersBusy()
         Using P As New Plant
             Dim L = P.WithProject().Library

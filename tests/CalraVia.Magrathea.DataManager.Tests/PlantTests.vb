@@ -99,4 +99,21 @@ Public Class PlantTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub DeletingABusWithASystemIsSaved()
+        Using P As New Plant
+            Dim L = P.WithProject().Library
+            Dim IdBus, IdSys As Integer
+            L.NewBus(2, "Local", IdBus)
+            L.NewSystem(IdBus, 1, "Lights", IdSys)
+            Assert.Equal(ConnectorInterface.enDeleteBus.enNoError, L.DeleteBus(IdBus))
+            Dim Saved = IO.Path.Combine(P.Folder, "saved.db")
+            Assert.Equal(ConnectorInterface.enCloseProject.enNoError, L.CloseProject(Saved))
+            Using C As New SQLiteConnection("data source=" & Saved)
+                C.Open()
+                Assert.Equal("0|0", CStr(New SQLiteCommand("SELECT (SELECT COUNT(*) FROM RT_BUS) || '|' || (SELECT COUNT(*) FROM RT_SYSTEM)", C).ExecuteScalar()))
+            End Using
+        End Using
+    End Sub
+
 End Class
