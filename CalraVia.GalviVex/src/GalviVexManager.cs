@@ -1061,7 +1061,7 @@ namespace CalraVia.GalviVex
         private void UpdateModel(ProjectValidityGroup prjValidityGroup)
         {
             _modelInstance.ResetEntitiesStatusCheckingCustomErrorStatus();
-            int[] idsToQuery = new int[] { -100 };
+            int[] idsToQuery = new int[] { ProjectValidityGroup.ProjectOwnerId };
             List<ProjectValidity> prjErrors = ProjectValidityUtility.GetProjectsValidityFromIds(prjValidityGroup, idsToQuery);
             List<ValidityItem> items = ProjectValidityUtility.GetValidityItems(prjErrors);
 

@@ -143,7 +143,7 @@ namespace CalraVia.GUIDirector.Managers
                 _guiMasterModule.CallGMCMethod("validityManager", "SetActiveConfiguration",
                                                new Dictionary<string, object>
                                                    {
-                                                       {"ownerIds", new List<int> {-100}},
+                                                       {"ownerIds", new List<int> {ProjectValidityGroup.ProjectOwnerId}},
                                                        {"guid", _multiProjectDataFlow.GetCurrentGuid()}
                                                    });
         }
@@ -170,7 +170,7 @@ namespace CalraVia.GUIDirector.Managers
                 _guiMasterModule.CallGMCMethod("validityManager", "SetActiveConfiguration",
                                                new Dictionary<string, object>
                                                    {
-                                                       {"ownerIds", new List<int> {-100}},
+                                                       {"ownerIds", new List<int> {ProjectValidityGroup.ProjectOwnerId}},
                                                        {"guid", _multiProjectDataFlow.GetCurrentGuid()}
                                                    });
                 _guiMasterModule.RemoveValidator();
@@ -253,7 +253,7 @@ namespace CalraVia.GUIDirector.Managers
                 _guiMasterModule.CallGMCMethod("validityManager", "SetActiveConfiguration",
                                                new Dictionary<string, object>
                                                    {
-                                                       {"ownerIds", new List<int> { -101, -102, -103 }},
+                                                       {"ownerIds", new List<int> { ProjectValidityGroup.PlantOwnerId, ProjectValidityGroup.MultiProjectOwnerId, -103 }},
                                                        {"guid", Guid.Empty},
                                                        {"projectNameWithErrors", prjsNameWithErrors}
                                                    });
@@ -950,7 +950,7 @@ namespace CalraVia.GUIDirector.Managers
             CreateAndInitSdcModule(_deviceAttributes.DeviceFolder, _deviceAttributes.SdcXmlFileName);
             if (!_guiMasterModule.IsGMCNull("validityManager"))
             {
-                List<int> ownerIds = new List<int> { -100 };
+                List<int> ownerIds = new List<int> { ProjectValidityGroup.ProjectOwnerId };
                 if (!_guiMasterModule.IsGMCNull("sdc"))
                 {
                     object ids;
@@ -1316,8 +1316,8 @@ namespace CalraVia.GUIDirector.Managers
                                                        "ownerIds",
                                                        new List<int>
                                                            {
-                                                               -101,
-                                                               -102,
+                                                               ProjectValidityGroup.PlantOwnerId,
+                                                               ProjectValidityGroup.MultiProjectOwnerId,
                                                                -103
                                                            }
                                                        }

@@ -142,7 +142,7 @@ namespace CalraVia.BTValidityManagerWpf
         {
             List<ValidityItem> prjNotValidMessages = new List<ValidityItem>();
 
-            if (_projectNameWithErrors != null && _projectNameWithErrors.Count > 0 && _ownerIds.Contains(-101))
+            if (_projectNameWithErrors != null && _projectNameWithErrors.Count > 0 && _ownerIds.Contains(ProjectValidityGroup.PlantOwnerId))
                 _projectNameWithErrors.ForEach(prjName => prjNotValidMessages.Add(Utility.BTValidatorUtility.GetValidityItemForProjectNotValid(prjName)));
 
 
