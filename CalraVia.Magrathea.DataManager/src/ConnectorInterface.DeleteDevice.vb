@@ -40,9 +40,9 @@ Partial Public Class ConnectorInterface
                 Return enDeleteDevice.enProjectNotinitialise
             End If
 
-            Dim BTDeviceList = (From DevInsBtAR26 As BTDevice In lcCacheBtDevice
-                                Where DevInsBtAR26.ID_RT_Device = ID_RT_Device
-                                Select DevInsBtAR26)
+            Dim BTDeviceList = (From CachedDevice As BTDevice In lcCacheBtDevice
+                                Where CachedDevice.ID_RT_Device = ID_RT_Device
+                                Select CachedDevice)
             Dim BusToClear As Integer
             If BTDeviceList.Count > 0 Then
                 Dim result As Integer
@@ -52,11 +52,11 @@ Partial Public Class ConnectorInterface
                 If result = False Then
                     Return enDeleteDevice.enDataInputError
                 End If
-                For Each BtArr26 As BTDevice In BTDeviceList
-                    Dim KeyObjectList As SafeObservableCollection(Of KeyObject) = BtArr26.GetKeyObjects()
+                For Each DeviceToDelete As BTDevice In BTDeviceList
+                    Dim KeyObjectList As SafeObservableCollection(Of KeyObject) = DeviceToDelete.GetKeyObjects()
                     ' IDs of zero or less mean there is no output bus to reset.
-                    If BtArr26.ID_RT_Bus_Out > 0 Then
-                        result = ResetBus(BtArr26.ID_RT_Bus_Out)
+                    If DeviceToDelete.ID_RT_Bus_Out > 0 Then
+                        result = ResetBus(DeviceToDelete.ID_RT_Bus_Out)
                     End If
                     ' Key objects are removed before the device row, all inside the same
                     ' transaction, so any failure rolls back both.
@@ -69,7 +69,7 @@ Partial Public Class ConnectorInterface
                         End If
                     Next
                     Dim delresult As SqlConnector.enDeleteDevice
-                    delresult = lcSqlConnector.DeleteDevice(BtArr26.ID_RT_Device)
+                    delresult = lcSqlConnector.DeleteDevice(DeviceToDelete.ID_RT_Device)
                     If Not delresult = SqlConnector.enDeleteDevice.enNoError Then
                         result = lcSqlConnector.RollbackTransaction4Project()
                         Return enDeleteDevice.enDataInputError
@@ -81,8 +81,8 @@ Partial Public Class ConnectorInterface
                         If lcSqlConnector.TransactionInAction Then result = lcSqlConnector.RollbackTransaction4Project()
                         Return enDeleteDevice.enDataInputError
                     End If
-                    BusToClear = BtArr26.ID_RT_Bus
-                    lcCacheBtDevice.Remove(BtArr26)
+                    BusToClear = DeviceToDelete.ID_RT_Bus
+                    lcCacheBtDevice.Remove(DeviceToDelete)
                     UpdateCollection(BusToClear)
                     ' Only the first matching device is handled. Returning here also stops the
                     ' lazy query, which reads lcCacheBtDevice, from running on after Remove
