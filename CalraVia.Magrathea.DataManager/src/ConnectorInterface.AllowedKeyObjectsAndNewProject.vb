@@ -251,18 +251,18 @@ Partial Public Class ConnectorInterface
                 Ins2Log("ListAllowedKeyObject4Device", "No data")
                 Return enRetriveListAllowedKeyObject4Device.enNodata
             Else
-                Dim TmpID_Bus As Integer
+                Dim DeviceSlots As Integer
 
                 ' When several rows match, the last row with a non-null value sets each variable.
                 ' A null "slots" or ID_ITEM leaves the previous value, which starts at 0.
                 For Each row As DataRow In DT_Filtered
-                    If Not IsDBNull(row("slots")) Then TmpID_Bus = row("slots")
+                    If Not IsDBNull(row("slots")) Then DeviceSlots = row("slots")
                     If Not IsDBNull(row("ID_ITEM")) Then ID_ITEM = row("ID_ITEM")
                 Next
 
                 ' A "slots" value of 0, or no value at all, means the device has no slots for key
                 ' objects, so the catalogue query is skipped.
-                If TmpID_Bus = 0 Then
+                If DeviceSlots = 0 Then
                     Ins2Log("ListAllowedKeyObject4Device", "No data")
                     Return enRetriveListAllowedKeyObject4Device.enNodata
                 End If
