@@ -303,9 +303,9 @@ Partial Public Class ConnectorInterface
             End If
 
             'recupero il device
-            Dim lcBTDevice As IEnumerable(Of CyneVex.BTDevice) = From Iecc In lcCacheBtDevice _
-                                                Where Iecc.ID_RT_Device = ID_RT_Device _
-                                                Select Iecc
+            Dim lcBTDevice As IEnumerable(Of CyneVex.BTDevice) = From CachedDevice In lcCacheBtDevice _
+                                                Where CachedDevice.ID_RT_Device = ID_RT_Device _
+                                                Select CachedDevice
 
 
             ' If no cached device has the given ID, the method returns enDataInputError and
@@ -394,9 +394,9 @@ Partial Public Class ConnectorInterface
             Dim lcBTDevice As CyneVex.BTDevice = Nothing
             ' Cached IDs are compared through CInt against the incoming ID_RT_Device. Only the
             ' first match is used, even if the cache holds duplicates.
-            Dim lcBTDevices = From Iecc In lcCacheBtDevice
-                              Where CInt(Iecc.ID_RT_Device) = BtDevice.ID_RT_Device
-                               Select Iecc
+            Dim lcBTDevices = From CachedDevice In lcCacheBtDevice
+                              Where CInt(CachedDevice.ID_RT_Device) = BtDevice.ID_RT_Device
+                               Select CachedDevice
 
             If lcBTDevices.Count > 0 Then
 
