@@ -380,7 +380,7 @@ Partial Public Class ConnectorInterface
         Try
             ' This reads BtDevice before the init checks. A Nothing argument therefore ends in the
             ' catch rather than in enLibNotInit or enProjectNotinitialise.
-            Dim lcBT_ID As Boolean = BtDevice.Is_Interface
+            Dim lcIsInterface As Boolean = BtDevice.Is_Interface
             'controlla inizializzazione lib
             If Not lcLibInit Then
                 Ins2Log("ACTUpdateDevice", "Lib not Init")
@@ -436,7 +436,7 @@ Partial Public Class ConnectorInterface
                                 lcConfMode = False
 
                                 'verifica se l'ID_interface è cambiato
-                                If lcBT_ID Then
+                                If lcIsInterface Then
                                     Dim lc_BT_ID As Integer = 0
                                     Dim lcOld_BT_ID As Integer = 0
 
