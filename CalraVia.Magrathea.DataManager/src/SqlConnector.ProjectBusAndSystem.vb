@@ -29,10 +29,10 @@ Partial Public Class SqlConnector
                 Return enResultSetNewProject.enNoData
             End If
 
-            Dim lcID_SYSTEM As Integer
+            Dim lcProgressive As Integer
             ' The project's PROGRESSIVE is drawn from the same table as its ID, but as a separate
             ' number.
-            lcResult = GetNewIndex("RT_APARTMENT_FUNCTIONS", "PROGRESSIVE", lcID_SYSTEM)
+            lcResult = GetNewIndex("RT_APARTMENT_FUNCTIONS", "PROGRESSIVE", lcProgressive)
 
             If lcResult = False Then
                 Return enResultSetNewProject.enNoData
@@ -48,7 +48,7 @@ Partial Public Class SqlConnector
             Ins2Log("SetNewProject", "SQL:" & SQL)
             CMD.Parameters.AddWithValue("@ID_APARTMENT", ID_APARTMENT)
             CMD.Parameters.AddWithValue("@DESCR", Name)
-            CMD.Parameters.AddWithValue("@PROGRESSIVE", lcID_SYSTEM)
+            CMD.Parameters.AddWithValue("@PROGRESSIVE", lcProgressive)
             CMD.Parameters.AddWithValue("@CONFIG_TYPE", 1)
             ' The Guid is stored as its default text form, e.g. 36 characters with hyphens, so
             ' lookups by PROJECT_ID must compare with that text.
