@@ -584,30 +584,30 @@ Namespace GUI
 
             Try
 
-                Dim closedics As List(Of cDeviceSource) = Nothing
+                Dim lcListToUpdate As List(Of cDeviceSource) = Nothing
                 Dim StepUpdate As Integer
                 StepUpdate = 1
                 Do
 
                     Select Case StepUpdate
                         Case 1
-                            closedics = lcListDeviceSource
+                            lcListToUpdate = lcListDeviceSource
 
                         Case 2
-                            closedics = lcListDeviceSourceCard
+                            lcListToUpdate = lcListDeviceSourceCard
 
                         Case 3
-                            closedics = lcListDeviceSourcebyGroup
+                            lcListToUpdate = lcListDeviceSourcebyGroup
 
                         Case 4
-                            closedics = lcOriginalListDeviceSource
+                            lcListToUpdate = lcOriginalListDeviceSource
 
                         Case 5
-                            closedics = lcOriginalListDeviceSourcebyGroup
+                            lcListToUpdate = lcOriginalListDeviceSourcebyGroup
 
                     End Select
 
-                    Dim myqueryCdevices = From myQuery In CType(closedics, IEnumerable(Of cDeviceSource))
+                    Dim myqueryCdevices = From myQuery In CType(lcListToUpdate, IEnumerable(Of cDeviceSource))
                            Where myQuery.GUID = GUID
                            Select myQuery
 
@@ -636,30 +636,30 @@ Namespace GUI
 
             Try
 
-                Dim closedics As List(Of cDeviceSource) = Nothing
+                Dim lcListToUpdate As List(Of cDeviceSource) = Nothing
                 Dim StepUpdate As Integer
                 StepUpdate = 1
                 Do
 
                     Select Case StepUpdate
                         Case 1
-                            closedics = Me.lcListDeviceSource
+                            lcListToUpdate = Me.lcListDeviceSource
 
                         Case 2
-                            closedics = Me.lcListDeviceSourceCard
+                            lcListToUpdate = Me.lcListDeviceSourceCard
 
                         Case 3
-                            closedics = Me.lcListDeviceSourcebyGroup
+                            lcListToUpdate = Me.lcListDeviceSourcebyGroup
 
                         Case 4
-                            closedics = Me.lcOriginalListDeviceSource
+                            lcListToUpdate = Me.lcOriginalListDeviceSource
 
                         Case 5
-                            closedics = Me.lcOriginalListDeviceSourcebyGroup
+                            lcListToUpdate = Me.lcOriginalListDeviceSourcebyGroup
 
                     End Select
 
-                    Dim myqueryCdevices = From myQueryKO In CType(closedics, IEnumerable(Of cDeviceSource))
+                    Dim myqueryCdevices = From myQueryKO In CType(lcListToUpdate, IEnumerable(Of cDeviceSource))
                                           Where myQueryKO.GUID = GUID
                                           Select myQueryKO
 
