@@ -42,7 +42,7 @@ Partial Public Class ComponentManager
 
             Next
             DebugWriteAlldevice()
-            Dim myfilters = From filters In lcFilters Where filters.FilterContext.ContextType = ContextType And filters.AaPackage = AppName And filters.AaVersion = AppVersion And filters.FilterContext.FilterName = ContextName Select filters
+            Dim myfilters = From filters In lcFilters Where filters.FilterContext.ContextType = ContextType And filters.AppName = AppName And filters.AppVersion = AppVersion And filters.FilterContext.FilterName = ContextName Select filters
             If myfilters.Count > 0 Then
 
                 For Each myfilter In myfilters

@@ -8,20 +8,6 @@ Public Class cFilters
     Public Property ContextType As Integer
     Public Property Filters As New List(Of cFilter)
 
-    ''' <summary>The application under the name that the filtering reads.</summary>
-    Public ReadOnly Property AaPackage As String
-        Get
-            Return AppName
-        End Get
-    End Property
-
-    ''' <summary>The version under the name that the filtering reads.</summary>
-    Public ReadOnly Property AaVersion As Integer
-        Get
-            Return AppVersion
-        End Get
-    End Property
-
     ''' <summary>The context of these filters: its ContextType and, as FilterName, its ContextName.</summary>
     Public ReadOnly Property FilterContext As cFilters
         Get
