@@ -252,15 +252,15 @@ Partial Public Class ConnectorInterface
         Ins2Log("ExportThread", String.Format("End Thread {0}", CurrentThread.ManagedThreadId))
     End Sub
 
-    Private Sub ExportMHZState(ProgressStep As enStepExport, TotStepImport As Integer)
+    Private Sub ExportMHZState(ProgressStep As enStepExport, TotStepExport As Integer)
         Try
             If lcIsAsync Then
                 ' lcWorkerExport is only set in backgroundWorkerExport_DoWork, and ReportProgress
                 ' needs WorkerReportsProgress set to True. Any failure here is swallowed, so
                 ' progress reporting never stops an export.
-                lcWorkerExport.ReportProgress(CInt(ProgressStep / TotStepImport * 100))
+                lcWorkerExport.ReportProgress(CInt(ProgressStep / TotStepExport * 100))
             Else
-                RaiseEvent ProgressMHZState(CInt(ProgressStep / TotStepImport * 100))
+                RaiseEvent ProgressMHZState(CInt(ProgressStep / TotStepExport * 100))
             End If
         Catch ex As Exception
 
