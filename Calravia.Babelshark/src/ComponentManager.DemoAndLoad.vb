@@ -189,7 +189,7 @@ Partial Public Class ComponentManager
                 Dim listSystem As New List(Of BTSystem)
                 Dim listRoom As New List(Of Room)
 
-                Dim ris6 As ConnectorInterface.enNewSystem
+                Dim ris6 As ConnectorInterface.enListSystem
                 ris6 = sc.ListSystem(myBus.ID_RT_Bus, listSystem)
                 If Not ris6 = 0 Then
                     Return False
