@@ -58,7 +58,7 @@ Partial Public Class ComponentManager
             For i As Integer = 1 To 2
                 Dim ris As ConnectorInterface.enReadDeviceDetail
                 ris = conn.ReadDeviceDetail(i, BTDevice)
-                If ris = 0 Then
+                If ris = ConnectorInterface.enReadDeviceDetail.NoError Then
                     For Each ko As KeyObject In BTDevice.GetKeyObjects
                         ' Group numbering restarts at 1 for each key object.
                         Dim ID_Conf_Value As Integer = 1
@@ -146,13 +146,13 @@ Partial Public Class ComponentManager
 
 
             ris = sc.ListDevice(lcListBTDevice)
-            If Not ris = 0 Then
+            If Not ris = ConnectorInterface.enListDevice.NoError Then
                 Return False
             End If
             Dim listIcon As New List(Of CyneVex.BTIcon)
             Dim ris2 As ConnectorInterface.enListIcon
             ris2 = sc.ListIcon(listIcon)
-            If Not ris2 = 0 Then
+            If Not ris2 = ConnectorInterface.enListIcon.enNoError Then
                 Return False
             End If
 
@@ -181,7 +181,7 @@ Partial Public Class ComponentManager
 
             ' Buses are listed for lcProjectGuid, so the project must already be set.
             ris4 = sc.ListBus(lcProjectGuid, listBus)
-            If Not ris4 = 0 Then
+            If Not ris4 = ConnectorInterface.enListBus.NoError Then
                 Return False
             End If
             lcListDeviceSource = New List(Of cDeviceSource)
@@ -191,14 +191,14 @@ Partial Public Class ComponentManager
 
                 Dim ris6 As ConnectorInterface.enListSystem
                 ris6 = sc.ListSystem(myBus.ID_RT_Bus, listSystem)
-                If Not ris6 = 0 Then
+                If Not ris6 = ConnectorInterface.enListSystem.NoError Then
                     Return False
                 End If
 
                 Dim ris5 As ConnectorInterface.enListRoom
                 ' Rooms are project-wide but are read again for each bus.
                 ris5 = sc.ListRoom(lcProjectGuid, listRoom)
-                If Not ris5 = 0 Then
+                If Not ris5 = ConnectorInterface.enListRoom.NoError Then
                     Return False
                 End If
 
