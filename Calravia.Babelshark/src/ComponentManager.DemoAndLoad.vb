@@ -203,7 +203,7 @@ Partial Public Class ComponentManager
                 End If
 
                 For Each mySystem In listSystem
-                    Dim ID_RT_System As Integer = CInt(mySystem.ID_RT_System)
+                    Dim ID_RT_System As Integer = mySystem.ID_RT_System
                     ' Inner joins drop any key object whose room or icon is not in the lists just
                     ' read. Only devices of the current system are kept.
                     Dim resultsDevice = _

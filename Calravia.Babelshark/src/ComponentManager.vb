@@ -447,7 +447,7 @@ Partial Public Class ComponentManager
                 For Each lcDeviceSource In result_
 
                     Dim key_object As Integer
-                    key_object = CInt(lcDeviceSource.ID_RT_OBJECT)
+                    key_object = lcDeviceSource.ID_RT_OBJECT
                     Dim actCI As ConnectorInterface = DatabaseManager.GetInstance().ConnectorInterface
                     Dim ci As ConnectorInterface.enUpdateKeyObject = actCI.UpdateKeyObject(key_object, NewDecription, Nothing, "")
                     If ci = ConnectorInterface.enUpdateKeyObject.NoError Then

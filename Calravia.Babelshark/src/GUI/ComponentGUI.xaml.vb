@@ -607,7 +607,7 @@ Namespace GUI
 
                     End Select
 
-                    Dim myqueryCdevices = From myQuery In CType(lcListToUpdate, IEnumerable(Of cDeviceSource))
+                    Dim myqueryCdevices = From myQuery In lcListToUpdate
                            Where myQuery.GUID = GUID
                            Select myQuery
 
@@ -659,7 +659,7 @@ Namespace GUI
 
                     End Select
 
-                    Dim myqueryCdevices = From myQueryKO In CType(lcListToUpdate, IEnumerable(Of cDeviceSource))
+                    Dim myqueryCdevices = From myQueryKO In lcListToUpdate
                                           Where myQueryKO.GUID = GUID
                                           Select myQueryKO
 
