@@ -81,8 +81,8 @@ Partial Public Class ConnectorInterface
     Private lcCacheBtDevice As SafeObservableCollection(Of BTDevice) = Nothing 'Cache dei device BTDevice per poter accedere con velocità
 
 
-    Private Const lccTotStepImport As Integer = 24
-    Private Const lccTotStepExport As Integer = 26
+    Private Const lccTotStepImport As Integer = enStepImport.Finish
+    Private Const lccTotStepExport As Integer = enStepExport.Finish
 
 #Region "Properties"
     Public Property DBPathMHCatalogue As String = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "MHCatalogue.db")
