@@ -549,8 +549,8 @@ Partial Public Class ConnectorInterface
                         If BTCollectionEnumerableRowCollection.Count > 0 Then
                             ' With several matches the ID of the last collection is kept. When no
                             ' collection has that ID, ID_RT_Collection stays unchanged.
-                            For Each objDROutBulletCollectinEnumerableRowCollection As CyneVex.BTCollection In BTCollectionEnumerableRowCollectionn
-                                Kon.ID_RT_Collection = objDROutBulletCollectinEnumerableRowCollection.ID_RT_Collection
+                            For Each FoundBTCollection As CyneVex.BTCollection In BTCollectionEnumerableRowCollectionn
+                                Kon.ID_RT_Collection = FoundBTCollection.ID_RT_Collection
                             Next
                         End If
                     Next
