@@ -122,11 +122,9 @@ Partial Public Class ComponentManager
                         ' Only the first matching page receives the item, even if several
                         ' pages share the same id and cid.
                         For Each myElem As XElement In elementPrj
-                            Dim xElem As XElement
-                            xElem = myElem
                             ' The template still belongs to the template document, so LINQ to
                             ' XML adds a copy and leaves the template file's tree unchanged.
-                            xElem.Add(XElementTemplate)
+                            myElem.Add(XElementTemplate)
                             ' The field now points to a new XmlDocument, so code that kept the
                             ' old instance does not see the added item.
                             lcPrjXmlDocument = XDocument2XMLDocument(myXDocNew)

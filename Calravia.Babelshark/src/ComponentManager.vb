@@ -335,11 +335,8 @@ Partial Public Class ComponentManager
                                     Dim key_object As Integer
                                     key_object = lcDeviceSource.Key_Object
                                     Dim caseResult As Integer
-                                    Dim lmCDS As cDeviceSource
-
-                                    lmCDS = lcDeviceSource
                                     Dim lRetLog As String = ""
-                                    caseResult = GetXmlConvert(lmCDS, ContextName, AppName, AppVersion, MySelectedDeviceSourceID, MySelectedCID, key_object, SelectedPageID, SelectedSquare, SelectedLastItemID, lRetLog)
+                                    caseResult = GetXmlConvert(lcDeviceSource, ContextName, AppName, AppVersion, MySelectedDeviceSourceID, MySelectedCID, key_object, SelectedPageID, SelectedSquare, SelectedLastItemID, lRetLog)
                                     If caseResult = -1 Then
                                         Dim s As Object = Nothing
                                         Dim lmList As New List(Of String)
