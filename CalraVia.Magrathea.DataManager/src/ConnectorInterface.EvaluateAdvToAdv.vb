@@ -499,19 +499,19 @@ Partial Public Class ConnectorInterface
             '=================================================================================================================
             For Each Kon In BTDeviceOut.GetKeyObjects
                 Kon.ID_RT_Device = BTDeviceOut.ID_RT_Device
-                Dim lastKONE = (From bt As CyneVex.KeyObject In BTDeviceIn.GetKeyObjects() _
+                Dim KeyObjectQueryBTIn = (From bt As CyneVex.KeyObject In BTDeviceIn.GetKeyObjects() _
                                 Where Kon.ID_RT_Device = bt.ID_RT_Device AndAlso Kon.Slot = bt.Slot _
                                 Select bt)
-                If lastKONE.Count > 0 Then
-                    For Each vedKO As CyneVex.KeyObject In lastKONE
+                If KeyObjectQueryBTIn.Count > 0 Then
+                    For Each KOIn As CyneVex.KeyObject In KeyObjectQueryBTIn
                         ' Position, description, room and system are copied from the input key
                         ' objects with the same ID_RT_Device and slot. With several matches the values of
                         ' the last one remain. These replace the catalogue description and the
                         ' default room set earlier.
-                        Kon.Position = vedKO.Position
-                        Kon.User_Descr = vedKO.User_Descr
-                        Kon.ID_RT_Room = vedKO.ID_RT_Room
-                        Kon.ID_RT_System = vedKO.ID_RT_System
+                        Kon.Position = KOIn.Position
+                        Kon.User_Descr = KOIn.User_Descr
+                        Kon.ID_RT_Room = KOIn.ID_RT_Room
+                        Kon.ID_RT_System = KOIn.ID_RT_System
                     Next
                 End If
 
