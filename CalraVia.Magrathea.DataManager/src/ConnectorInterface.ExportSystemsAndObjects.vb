@@ -549,8 +549,8 @@ Partial Public Class ConnectorInterface
             Dim dtTable As DataTable = dsData.Tables("GETCONFBYID_RT_OBJECT")
 
             Dim Key As String
+            Dim KeyConf As String
             Dim KeyValue As String
-            Dim ID_RT_COLLECTION As String
 
             ' costruzione xml
             If dtTable.Rows.Count > 0 Then
@@ -572,8 +572,8 @@ Partial Public Class ConnectorInterface
                             ' These are reset for every row, so a value from the previous
                             ' setting never carries over.
                             Key = ""
+                            KeyConf = ""
                             KeyValue = ""
-                            ID_RT_COLLECTION = ""
 
                             ' creazione nodo
 
@@ -610,10 +610,10 @@ Partial Public Class ConnectorInterface
                                 iElement = oDoc.CreateElement("KEY_CONF")
                                 If Not IsDBNull(iDataRow("KEY_CONF")) Then
                                     iElement.InnerText = iDataRow("KEY_CONF")
-                                    ' KeyValue holds the KEY_CONF text and ID_RT_COLLECTION
+                                    ' KeyConf holds the KEY_CONF text and KeyValue
                                     ' holds the KEY_VALUE text. They are passed to
                                     ' MAKEXML_KPAR_CONFOBJECT in this order.
-                                    KeyValue = iDataRow("KEY_CONF")
+                                    KeyConf = iDataRow("KEY_CONF")
                                 End If
 
                                 If iElement.InnerText <> "" Then
@@ -623,7 +623,7 @@ Partial Public Class ConnectorInterface
                                 iElement = oDoc.CreateElement("KEY_VALUE")
                                 If Not IsDBNull(iDataRow("KEY_VALUE")) Then
                                     iElement.InnerText = iDataRow("KEY_VALUE")
-                                    ID_RT_COLLECTION = iDataRow("KEY_VALUE")
+                                    KeyValue = iDataRow("KEY_VALUE")
                                 End If
                                 ' A null KEY_VALUE is written as "0" to match the defaulting
                                 ' of Key above.
@@ -635,7 +635,7 @@ Partial Public Class ConnectorInterface
                                     iNode.AppendChild(iElement)
                                 End If
 
-                                Esito = MAKEXML_KPAR_CONFOBJECT(oDoc, iNode, ID_RT_OBJECT, KEY_OBJECT, KeyValue, ID_RT_COLLECTION)
+                                Esito = MAKEXML_KPAR_CONFOBJECT(oDoc, iNode, ID_RT_OBJECT, KEY_OBJECT, KeyConf, KeyValue)
                                 If Esito = 0 Then
                                     Return False
                                 End If
