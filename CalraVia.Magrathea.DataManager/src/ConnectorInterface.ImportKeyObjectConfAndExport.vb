@@ -247,7 +247,7 @@ Partial Public Class ConnectorInterface
             Ins2Log("ACTExportMHZ", "type:" & WhichType.ToString)
 
             ' Starts False. The file is saved only if it is True after MAKEXML_BUS.
-            Dim lcFirstVersion As Boolean = Nothing
+            Dim lcBusFound As Boolean = Nothing
             Dim lcXMLDoc As XmlDocument = New XmlDocument()
             ' Sections are appended under PLANT_PROJECT in this order: XML_DATA, COLLECTION_ROOMS,
             ' the functions section, then APARTMENT_PHY.
@@ -293,15 +293,15 @@ Partial Public Class ConnectorInterface
                 lcFather.AppendChild(lcNode)
             End If
 
-            If MAKEXML_BUS(lcXMLDoc, lcNode, WhichType, lcFirstVersion) = 0 Then
+            If MAKEXML_BUS(lcXMLDoc, lcNode, WhichType, lcBusFound) = 0 Then
                 Return False
             End If
 #End Region
 
 #Region "APART_PHY"
-            ' When lcFirstVersion is False, no file is written and the function still returns
+            ' When lcBusFound is False, no file is written and the function still returns
             ' True.
-            If lcFirstVersion Then
+            If lcBusFound Then
                 lcNode = lcXMLDoc.CreateElement("APARTMENT_PHY")
                 lcFather.AppendChild(lcNode)
                 If MAKEXML_BOX(lcXMLDoc, lcNode, WhichType) = 0 Then
