@@ -77,18 +77,18 @@ Partial Public Class ConnectorInterface
                                                     End Select
                                                 Next
 
-                                                Dim Id_é_rt_device As Integer = 0
+                                                Dim Id_rt_device As Integer = 0
                                                 ' Any failure of this lookup, including an
                                                 ' exception, leaves the id at 0. That is only logged
                                                 ' as a warning below and never stops the import.
                                                 Try
                                                     If lcDict_ITEM.ContainsKey(lcItemId) Then
-                                                        Id_é_rt_device = lcDict_ITEM(lcItemId)
+                                                        Id_rt_device = lcDict_ITEM(lcItemId)
                                                     End If
                                                 Catch ex As Exception
                                                 End Try
 
-                                                If Id_é_rt_device = 0 Then
+                                                If Id_rt_device = 0 Then
                                                     Ins2Log("ImportAPARTMENT_FUNCTIONS_KO", String.Format("%%%%%%%%%%%% WARNING %%%%%%%%%%%%:ID_RT_DEVICE not found for ID_Object {0}", lcMyInsertInfo.ID_Object))
                                                 End If
 
@@ -97,7 +97,7 @@ Partial Public Class ConnectorInterface
                                                 ' fails, the Case Else at the end logs the same
                                                 ' warning a second time and the INTERFACE is skipped
                                                 ' without failing the import.
-                                                Select Case ACTReadDeviceDetail(Id_é_rt_device, lcMyInsertInfo.Device)
+                                                Select Case ACTReadDeviceDetail(Id_rt_device, lcMyInsertInfo.Device)
                                                     Case enReadDeviceDetail.enNoError
                                                         Dim lcFunctionnal As BusLink.UC_Item.FunctionnalBusLink = New BusLink.UC_Item.FunctionnalBusLink
                                                         lcFunctionnal.ItemInfo = lcMyInsertInfo
@@ -187,7 +187,7 @@ Partial Public Class ConnectorInterface
                                                             Throw New Exception("Impossible find System for Item")
                                                         End If
 
-                                                        Dim Id_é_rt_object As Integer = 0
+                                                        Dim Id_rt_object As Integer = 0
                                                         lcFunctionnal.lcSlot = 0
                                                         ' The first match supplies both the RT object id
                                                         ' used for the bus interface and the slot set on
@@ -198,7 +198,7 @@ Partial Public Class ConnectorInterface
                                                              Select r
                                                         If q5.Count > 0 Then
                                                             For Each row As cRT_OBJECT In q5
-                                                                Id_é_rt_object = row.ID_RT_OBJECT
+                                                                Id_rt_object = row.ID_RT_OBJECT
                                                                 lcFunctionnal.lcSlot = row.SLOT
                                                                 Exit For
                                                             Next
@@ -278,7 +278,7 @@ Partial Public Class ConnectorInterface
                                                             ' Runs only when BUS_OUT resolved to an RT bus. The
                                                             ' connection is recorded on the RT object found in
                                                             ' lcList_Id_OBJECT, not on the device.
-                                                            Select Case ACTUpdateInterface(Id_é_rt_object, lcIdRTBusOut)
+                                                            Select Case ACTUpdateInterface(Id_rt_object, lcIdRTBusOut)
                                                                 Case enUpdateInterface.enNoError
 
                                                                 Case Else
@@ -325,15 +325,15 @@ Partial Public Class ConnectorInterface
                                                                 End Select
                                                             Next
 
-                                                            Dim Id_é_rt_device As Integer = 0
+                                                            Dim Id_rt_device As Integer = 0
                                                             Try
                                                                 If lcDict_ITEM.ContainsKey(lcItemId) Then
-                                                                    Id_é_rt_device = lcDict_ITEM(lcItemId)
+                                                                    Id_rt_device = lcDict_ITEM(lcItemId)
                                                                 End If
                                                             Catch ex As Exception
                                                             End Try
 
-                                                            If Id_é_rt_device = 0 Then
+                                                            If Id_rt_device = 0 Then
                                                                 Ins2Log("ImportAPARTMENT_FUNCTIONS_KO", String.Format("%%%%%%%%%%%% WARNING %%%%%%%%%%%%:ID_RT_DEVICE not found for ID_Object {0}", lcMyInsertInfoSub.ID_Object))
                                                                 ' Continue For moves on to the next element of
                                                                 ' COLLECTION_OBJECTS. An OBJECT whose item has no
@@ -348,20 +348,20 @@ Partial Public Class ConnectorInterface
                                                             Dim lcMyDevice As CyneVex.BTDevice = Nothing
                                                             ' Unlike the INTERFACE branch, a failed device read
                                                             ' here throws and aborts the whole import.
-                                                            Select Case ACTReadDeviceDetail(Id_é_rt_device, lcMyDevice)
+                                                            Select Case ACTReadDeviceDetail(Id_rt_device, lcMyDevice)
                                                                 Case enReadDeviceDetail.enNoError
                                                                 Case Else
                                                                     Throw New Exception(String.Format("Impossible insert DEVICE with ITEM_ID:{0}", lcItemId))
                                                             End Select
 
-                                                            Dim Id_é_rt_object As Integer = 0
+                                                            Dim Id_rt_object As Integer = 0
                                                             lcFunctionnal.lcSlot = 0
                                                             Dim q5 = From r As cRT_OBJECT In lcList_Id_OBJECT.AsEnumerable
                                                                  Where lcFunctionnal.lcEquals(r)
                                                                  Select r
                                                             If q5.Count > 0 Then
                                                                 For Each row As cRT_OBJECT In q5
-                                                                    Id_é_rt_object = row.ID_RT_OBJECT
+                                                                    Id_rt_object = row.ID_RT_OBJECT
                                                                     lcFunctionnal.lcSlot = row.SLOT
                                                                     Exit For
                                                                 Next
