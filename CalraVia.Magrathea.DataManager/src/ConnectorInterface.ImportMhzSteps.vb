@@ -28,12 +28,12 @@ Partial Public Class ConnectorInterface
                                    From myKeyOBJ In myBtd.GetKeyObjects
                                    Where Not myKeyOBJ.ID_RT_Collection <> IdCollection
                                    Select myKeyOBJ
-                Dim notificaImport = myCollection.Count
+                Dim NumObj = myCollection.Count
                 Ins2Log("UpdateCollection", String.Format("Update collection:{0} to NumObj:{1}", IdCollection, myCollection.Count))
                 Dim TempResult As enUpdateCollection = enUpdateCollection.enNoError
                 Select Case TempResult
                     Case enUpdateCollection.enNoError
-                        tmpCol.Num_Obj = notificaImport
+                        tmpCol.Num_Obj = NumObj
                 End Select
             Next
             Return True
