@@ -31,7 +31,7 @@ Partial Public Class ConnectorInterface
             Ins2Log("ACTInsertDevice", "========= Start procedure =========")
             Dim myDateTimeNow As Date = Now
             Dim I_Query As Integer
-            Dim intI_Query1 As Integer = 0
+            Dim ID_SYSTEM_MAIN As Integer = 0
             Dim lcCatalogueBTBus As Integer
             Dim lcIDRT_Bus As Integer = 0
             Dim lcListBusTCP As New List(Of CyneVex.BTBus)
@@ -250,12 +250,12 @@ Partial Public Class ConnectorInterface
             End If
 
             ' The first model object flagged MainSystem sets ModObj and the main catalogue system.
-            ' With none flagged, intI_Query1 stays 0 and the device system can only come from a
+            ' With none flagged, ID_SYSTEM_MAIN stays 0 and the device system can only come from a
             ' key object whose ID_System is 0.
             For Each myModObj As CyneVex.ObjectModel In CType(CType(BTDevice, CyneVex.CatalogueBTDevice).GetModObjs, System.Collections.ObjectModel.Collection(Of CyneVex.ObjectModel))
                 If myModObj.MainSystem Then
                     BTDevice.ModObj = myModObj.ModObj
-                    intI_Query1 = myModObj.System
+                    ID_SYSTEM_MAIN = myModObj.System
                     Exit For
                 End If
             Next
@@ -391,7 +391,7 @@ Partial Public Class ConnectorInterface
                     ' The device takes the system of the first key object that belongs to the main
                     ' catalogue system. Once set, it is not replaced by later key objects. A
                     ' failed name read leaves the old name alongside the new id.
-                    If intI_Query1 = BTKeyObject.ID_System Then
+                    If ID_SYSTEM_MAIN = BTKeyObject.ID_System Then
                         BTDevice.ID_RT_System = BTKeyObject.ID_RT_System
                         Dim lcreadsystem As CyneVex.BTSystem = New BTSystem
                         lcenReadSystem = ACTReadSystem(BTDevice.ID_RT_System, lcreadsystem)
