@@ -22,7 +22,7 @@ Partial Public Class ConnectorInterface
         Dim MainSystem As Integer
         Dim ModMainSystem As Integer
         Dim MainBus As Integer
-        Dim ID_RT_SYSTEM_bus As Integer
+        Dim ID_RT_Bus_Old As Integer
         Ins2Log("ACTMoveDeviceToBus", "========= Start procedure =========")
         ' This is the default result, returned by the Catch block when an exception occurs before
         ' a more specific code has been stored.
@@ -68,9 +68,9 @@ Partial Public Class ConnectorInterface
                 Ins2Log("ACTListDevice", "ID_RT_BUS not valid")
                 Return enRetriveMoveDeviceToBus.enSystemNotValid
             End If
-            ' Despite its name, this holds the bus the device is leaving, so that bus can have its
+            ' This holds the bus the device is leaving, so that bus can have its
             ' collections refreshed after the move.
-            ID_RT_SYSTEM_bus = BTDevice.ID_RT_Bus
+            ID_RT_Bus_Old = BTDevice.ID_RT_Bus
 
             ' The main-system value comes from the first mod object flagged MainSystem. It stays 0
             ' when none is flagged.
@@ -376,7 +376,7 @@ Partial Public Class ConnectorInterface
                     Ins2Log("ACTMoveDeviceToBus", String.Format("Update Collection"))
                     ' Both the bus the device left and the one it joined are refreshed before the
                     ' commit.
-                    UpdateCollection(ID_RT_SYSTEM_bus)
+                    UpdateCollection(ID_RT_Bus_Old)
                     UpdateCollection(Loc_ID_RT_BUS)
 
                     lcSqlConnector.CommitTransaction4Project()
