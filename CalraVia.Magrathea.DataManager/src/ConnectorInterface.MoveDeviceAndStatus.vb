@@ -18,7 +18,7 @@ Partial Public Class ConnectorInterface
     ''' and the collections of both buses are then updated.
     ''' </summary>
     Private Function ACTMoveDeviceToBus(ByVal BTDevice As BTDevice, ByVal ID_RT_SYSTEM As Integer) As enRetriveMoveDeviceToBus
-        Dim Exit_procedure As Boolean
+        Dim TransactionOpen As Boolean
         Dim MainSystem As Integer
         Dim ModMainSystem As Integer
         Dim MainBus As Integer
@@ -91,10 +91,10 @@ Partial Public Class ConnectorInterface
             If TmpListBus.Count > 0 Then
                 For Each aBe In TmpListBus
                     MainBus = CType(aBe, CatalogueBTBus).Id_Bus
-                    ' Exit_procedure records that a transaction is open, so the Catch block rolls
+                    ' TransactionOpen records that a transaction is open, so the Catch block rolls
                     ' back only when one was actually started.
                     If lcSqlConnector.BeginTransaction4Project Then
-                        Exit_procedure = True
+                        TransactionOpen = True
                     Else
                         Return enRetriveMoveDeviceToBus.enTransactionError
                     End If
@@ -392,7 +392,7 @@ Partial Public Class ConnectorInterface
         Catch ex As Exception
 
             Ins2Log("ACTMoveDeviceToBus", ex.ToString)
-            If Exit_procedure Then
+            If TransactionOpen Then
                 lcSqlConnector.RollbackTransaction4Project()
             End If
             Return ACTMoveDeviceToBus
