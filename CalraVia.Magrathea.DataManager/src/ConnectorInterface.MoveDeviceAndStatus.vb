@@ -74,9 +74,9 @@ Partial Public Class ConnectorInterface
 
             ' The main-system value comes from the first mod object flagged MainSystem. It stays 0
             ' when none is flagged.
-            For Each aKeyObject In CType(BTDevice, CatalogueBTDevice).GetModObjs
-                If aKeyObject.MainSystem Then
-                    ModMainSystem = aKeyObject.System
+            For Each aModObj In CType(BTDevice, CatalogueBTDevice).GetModObjs
+                If aModObj.MainSystem Then
+                    ModMainSystem = aModObj.System
                     Exit For
                 End If
             Next
