@@ -89,8 +89,8 @@ Partial Public Class ConnectorInterface
             ' the loop body means the transaction is opened and committed at most once. With no
             ' other bus in the installation the call returns enSystemNotValid.
             If TmpListBus.Count > 0 Then
-                For Each aBe In TmpListBus
-                    MainBus = CType(aBe, CatalogueBTBus).Id_Bus
+                For Each aBus In TmpListBus
+                    MainBus = CType(aBus, CatalogueBTBus).Id_Bus
                     ' TransactionOpen records that a transaction is open, so the Catch block rolls
                     ' back only when one was actually started.
                     If lcSqlConnector.BeginTransaction4Project Then
