@@ -251,7 +251,7 @@ Partial Public Class ConnectorInterface
     Private Function TraslateConfigdevice2Keyobject(ByRef BTDevice As CyneVex.BTDevice, ByRef KeyObject As CyneVex.KeyObject) As Boolean
         Ins2Log("TraslateConfigdevice2Keyobject", "========= Start procedure =========")
         Try
-            Dim Sender As String
+            Dim Key_System As String
 
             Dim myListBTDeviceConf = BTDevice.GetBTConfs()
 
@@ -268,7 +268,7 @@ Partial Public Class ConnectorInterface
                 Next
             End If
             'Ricavo il system su cui è installato il device
-            Sender = ""
+            Key_System = ""
             Dim idRTsystem = BTDevice.ID_RT_System
 
             Dim query_system = From mySystem In lcCacheBTInstallation.GetBTBuss() _
@@ -278,17 +278,17 @@ Partial Public Class ConnectorInterface
 
             If query_system.Count > 0 Then
                 For Each Hsystem In query_system
-                    Sender = Hsystem.Type
+                    Key_System = Hsystem.Type
                     Exit For
                 Next
             End If
-            If Sender <> "" Then
+            If Key_System <> "" Then
 
                 Dim TaskResult_SYM_REF As SqlConnector.enResultGetCONF_SYMBOL_REFbyKey_System
                 Dim dtsListKeyObject_CONF_SYMBOL_REF As DataSet = Nothing
                 Dim dtListKeyObject_CONF_SYMBOL_REF As DataTable
 
-                TaskResult_SYM_REF = lcSqlConnector.GetCONF_SYMBOL_REFbyKey_System(Sender, dtsListKeyObject_CONF_SYMBOL_REF)
+                TaskResult_SYM_REF = lcSqlConnector.GetCONF_SYMBOL_REFbyKey_System(Key_System, dtsListKeyObject_CONF_SYMBOL_REF)
                 Select Case TaskResult_SYM_REF
                     Case SqlConnector.enResultGetCONF_SYMBOL_REFbyKey_System.enNoError
                         'aggiungo tutti i device che sono definiti nella " & "KeyObject SINDICAZIONI per il CALRAVIA
