@@ -403,8 +403,8 @@ Partial Public Class ConnectorInterface
                         For Each lcBTSys In lcBTSystems
                             Dim lcSys As BTSystem = lcBTSys
 
-                            Dim select1 As enDeleteSystem = ACTDeleteSystem(lcSys.ID_RT_System)
-                            If select1 <> enDeleteSystem.enNoError Then
+                            Dim lcRetDeleteSystem As enDeleteSystem = ACTDeleteSystem(lcSys.ID_RT_System)
+                            If lcRetDeleteSystem <> enDeleteSystem.enNoError Then
                                 ' ACTDeleteSystem has already rolled back its own transaction.
                                 Return enDeleteBus.enDataInputError
                             End If
