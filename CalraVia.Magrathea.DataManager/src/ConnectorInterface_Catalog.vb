@@ -17,7 +17,7 @@ Partial Public Class ConnectorInterface
             Ins2Log("ActionRetriveCatalogDevice", "Start")
 
             Dim ds As DataSet = Nothing
-            Dim Module_Base_Objects As Integer = 0
+            Dim ID_SYSTEM_MAIN As Integer = 0
             Dim resultGetCatalogueDeviceGeneralData As SqlConnector.enResultGetCatalogueDeviceGeneralData = lcSqlConnector.GetCatalogueDeviceGeneralData(DictionaryIn, ds)
 
             If resultGetCatalogueDeviceGeneralData = SqlConnector.enResultGetCatalogueDeviceGeneralData.Ok Then
@@ -25,7 +25,7 @@ Partial Public Class ConnectorInterface
                 Device = New CatalogueBTDevice
 
                 ' Tables are handled in dataset order. CATALOGUEBTDEVICE must come before MODOBJ
-                ' and KEYOBJECT, because they read Module_Base_Objects and KeyObjectsSlots set
+                ' and KEYOBJECT, because they read ID_SYSTEM_MAIN and KeyObjectsSlots set
                 ' here.
                 For Each tb As DataTable In ds.Tables
                     Select Case tb.TableName
@@ -63,7 +63,7 @@ Partial Public Class ConnectorInterface
                                     ' The same ID_SYSTEM is kept as an integer to mark the main
                                     ' module object system. A non-numeric value throws and the
                                     ' whole load returns False.
-                                    Module_Base_Objects = CInt(tb.Rows(0)("ID_SYSTEM"))
+                                    ID_SYSTEM_MAIN = CInt(tb.Rows(0)("ID_SYSTEM"))
                                 End If
                                 If Not IsDBNull(tb.Rows(0)("slots")) Then
                                     Device.Slots = CInt(tb.Rows(0)("slots"))
@@ -114,8 +114,8 @@ Partial Public Class ConnectorInterface
                                         ModObj.System = CType(row("ID_SYSTEM"), String)
 
                                         ' Stays False when the device row had no ID_SYSTEM,
-                                        ' because Module_Base_Objects is then 0.
-                                        If Module_Base_Objects = row("ID_SYSTEM") Then
+                                        ' because ID_SYSTEM_MAIN is then 0.
+                                        If ID_SYSTEM_MAIN = row("ID_SYSTEM") Then
                                             ModObj.MainSystem = True
                                         End If
                                     End If
