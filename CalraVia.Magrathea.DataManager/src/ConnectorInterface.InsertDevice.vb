@@ -616,7 +616,7 @@ Partial Public Class ConnectorInterface
             ' take the device's ID_RT_Device.
             lcenResultInsertNewDevice = lcSqlConnector.InsertNewDevice(BTDevice, ForcedID_RT_DEVICE, ID_RT_DEVICE)
             If lcenResultInsertNewDevice = enResultInsertNewDevice.OK Then
-                Dim lcCollection As Boolean
+                Dim lcSlotsEnabled As Boolean
                 For Each BTKeyObject In BTDevice.GetKeyObjects
                     BTKeyObject.ID_RT_Device = BTDevice.ID_RT_Device
 
@@ -752,7 +752,7 @@ Partial Public Class ConnectorInterface
                         Ins2Log("ACTInsertDevice", "Found ID_RT_Collection:" & BTKeyObject.ID_RT_Collection)
                     End If
 
-                    ' lcCollection carries the slot-enabling result from the last slot-1 key
+                    ' lcSlotsEnabled carries the slot-enabling result from the last slot-1 key
                     ' object to the key objects that follow it, so slot 1 must come before the
                     ' other slots in GetKeyObjects. A slot-1 key object is always enabled. A key
                     ' object in another slot that is seen before any slot 1 gets False, the
@@ -770,18 +770,18 @@ Partial Public Class ConnectorInterface
                                 Dim lcSlotEnabling As cSlotEnabling
                                 For Each lcSlotEnabling In lcquerySlotEnabling
                                     If lcSlotEnabling.Mode = False Then
-                                        lcCollection = False
+                                        lcSlotsEnabled = False
                                     Else
-                                        lcCollection = True
+                                        lcSlotsEnabled = True
                                     End If
                                 Next
                             Else
-                                lcCollection = True
+                                lcSlotsEnabled = True
                             End If
                             BTKeyObject.Enable = True
 
                         Else
-                            BTKeyObject.Enable = lcCollection
+                            BTKeyObject.Enable = lcSlotsEnabled
                         End If
                         ' -1 means no object-in-struct row is written for this key object.
                         Dim lcPosition As Integer = -1
