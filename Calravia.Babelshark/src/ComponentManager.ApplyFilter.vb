@@ -31,8 +31,6 @@ Partial Public Class ComponentManager
             Dim myfilter As New cFilters
             Dim myfilterControl As New cFilter
 
-            Dim Myts As New cDeviceSource
-
             For Each myDevicesource As cDeviceSource In lcListDeviceSource
 
                 ' Contexts and flags from an earlier apply are dropped, so each run starts clean
@@ -343,7 +341,6 @@ Partial Public Class ComponentManager
                 ' Only the first matching appInfo node is checked.
                 FilterXmlNode = FilterXml.SelectSingleNode("//babelshark_filter/app/appInfo")
                 If (Not FilterXmlNode Is Nothing) Then
-                    Dim myfoundElement As Boolean = False
 
                     For Each myFilter As XmlNode In FilterXmlNode.ChildNodes
 

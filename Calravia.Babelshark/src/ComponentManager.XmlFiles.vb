@@ -205,7 +205,6 @@ Partial Public Class ComponentManager
                 ' If the file has no appInfo node, it is accepted without checking the name.
                 If Not appInfoElement Is Nothing Then
 
-                    Dim flgAppNameToUpper As Boolean = False
                     For Each appInfoElementChild As XmlNode In appInfoElement.ChildNodes
 
                         Select Case appInfoElementChild.Name

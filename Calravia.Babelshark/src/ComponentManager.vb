@@ -338,7 +338,6 @@ Partial Public Class ComponentManager
                                     Dim lRetLog As String = ""
                                     caseResult = GetXmlConvert(lcDeviceSource, ContextName, AppName, AppVersion, MySelectedDeviceSourceID, MySelectedCID, key_object, SelectedPageID, SelectedSquare, SelectedLastItemID, lRetLog)
                                     If caseResult = -1 Then
-                                        Dim s As Object = Nothing
                                         Dim lmList As New List(Of String)
                                         ' The conversion log becomes the only entry of the
                                         ' change list sent with the project-modified event.

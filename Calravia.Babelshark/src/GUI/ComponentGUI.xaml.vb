@@ -119,8 +119,6 @@ Namespace GUI
 
             lstView.Visibility = Visibility.Visible
 
-            Dim RadUniformGrid As Telerik.Windows.Controls.Primitives.RadUniformGrid = Nothing
-
             ' On the first call the template may not be applied yet, so this can return False.
             ' lstView_SizeChanged recalculates later.
             CalcCols()
@@ -1158,8 +1156,6 @@ Namespace GUI
                 ' Qua arrivo anche con il drag and drop carico l oggetto dalla lista e non dalla oggetto GUI del processo corrente
                 If e.LeftButton = MouseButtonState.Pressed And Not Me._IsDragging Then
 
-                    Dim lcCurrentPoint As Windows.Point = e.GetPosition(Nothing)
-
                     Dim currentPoint As Windows.Point = e.GetPosition(sender)
                     If (Math.Abs(currentPoint.X - Me._startPoint.X) > SystemParameters.MinimumHorizontalDragDistance) _
                                                                        Or (Math.Abs(currentPoint.Y - Me._startPoint.Y) _
@@ -1345,10 +1341,6 @@ Namespace GUI
         Private Function FindGrid(ByRef imagesListBox As ListBox) As Telerik.Windows.Controls.Primitives.RadUniformGrid
 
             Try
-
-                Dim childCount As Integer = VisualTreeHelper.GetChildrenCount(imagesListBox)
-
-                Dim template As Object = VisualTreeHelper.GetChild(imagesListBox, 0)
 
                 Dim Border = TryCast(VisualTreeHelper.GetChild(imagesListBox, 0), Border)
 
