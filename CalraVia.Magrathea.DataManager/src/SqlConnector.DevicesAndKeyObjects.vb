@@ -225,9 +225,8 @@ Partial Public Class SqlConnector
 
                 'Retrieve RT_OBJECT to update
                 Dim LocalDevice_RT_OBJECTS As New SafeObservableCollection(Of Integer)
-                Dim tmpInt As Integer = BTDevice.ID_RT_Device
                 Dim SQLCmd As New SQLiteDataAdapter
-                lcQuery = "SELECT * FROM RT_AS_KO_DEVICE WHERE ID_RT_DEVICE=" & tmpInt
+                lcQuery = "SELECT * FROM RT_AS_KO_DEVICE WHERE ID_RT_DEVICE=" & BTDevice.ID_RT_Device
 
                 Ins2Log("UpdateDevice", "SQL:" & lcQuery)
                 If lcTransactionInAction = True Then CMD_InsertNewDevice.Transaction = lcSQLiteTransaction
@@ -589,7 +588,7 @@ Partial Public Class SqlConnector
             ' and True is still returned, so callers must look for the COLLECTION table and not
             ' rely on the result alone.
             If recordcount > 0 Then
-                Ins2Log("GetCollection4KeyObject", "Recordcount:" & CStr(recordcount))
+                Ins2Log("GetCollection4KeyObject", "Recordcount:" & recordcount)
                 ' DS_out must already exist, because Nothing makes this line throw. A DataSet that
                 ' already holds a COLLECTION table also rejects a second one. Both cases are
                 ' caught and return False.
