@@ -427,16 +427,8 @@ Partial Public Class ConnectorInterface
 
                                                     BtKeyObject = CloneObject(BCkeyObject)
 
-                                                    If FIRST_SLOTValue > 0 Then
-                                                        Dim SlotsTaken As Boolean = False
-                                                        For CmdI = 0 To BtKeyObject.SlotsSize - 1
-                                                            If KeyObjectDefinedArray(FIRST_SLOTValue + CmdI) <> 0 Then
-                                                                SlotsTaken = True
-                                                            End If
-                                                        Next CmdI
-                                                        If SlotsTaken Then
-                                                            Exit For
-                                                        End If
+                                                    If FIRST_SLOTValue > 0 AndAlso SlotsTaken(KeyObjectDefinedArray, FIRST_SLOTValue, BtKeyObject.SlotsSize) Then
+                                                        Exit For
                                                     End If
 
                                                     result = MakeKODefaultConfig(BtKeyObject)
@@ -637,13 +629,7 @@ Partial Public Class ConnectorInterface
 
                                                     BtKeyObject = CloneObject(BCkeyObject)
 
-                                                    Dim SlotsTaken As Boolean = False
-                                                    For CmdI = 0 To BtKeyObject.SlotsSize - 1
-                                                        If KeyObjectDefinedArray(idx + CmdI) <> 0 Then
-                                                            SlotsTaken = True
-                                                        End If
-                                                    Next CmdI
-                                                    If SlotsTaken Then
+                                                    If SlotsTaken(KeyObjectDefinedArray, idx, BtKeyObject.SlotsSize) Then
                                                         Exit For
                                                     End If
 
@@ -847,5 +833,18 @@ Partial Public Class ConnectorInterface
     End Function
 
 #End Region
+
+    ''' <summary>
+    ''' True when one of the Size slots from FirstSlot already holds a key object. A slot past the
+    ''' last raises an index error, as the write into those slots would.
+    ''' </summary>
+    Private Function SlotsTaken(ByVal KeyObjectDefinedArray As Integer(), ByVal FirstSlot As Integer, ByVal Size As Integer) As Boolean
+        SlotsTaken = False
+        For CmdI As Integer = 0 To Size - 1
+            If KeyObjectDefinedArray(FirstSlot + CmdI) <> 0 Then
+                SlotsTaken = True
+            End If
+        Next CmdI
+    End Function
 
 End Class
