@@ -113,13 +113,13 @@ Partial Public Class ConnectorInterface
 
                             For Each aSystem In TmpSId
 
-                                ' The search for a system with the same ID_System spans every bus
-                                ' of the installation, and the first match supplies
-                                ' ID_RT_SYSTEM_DST. A new system is created on the destination bus
-                                ' only when no bus has one.
+                                ' The search for a system with the same ID_System is limited to the
+                                ' destination bus, and the first match supplies ID_RT_SYSTEM_DST. A
+                                ' new system is created on the destination bus only when it has none.
                                 Dim TmpId = From SrchBus In lcCacheBTInstallation.GetBTBuss() _
                                             , BTS In SrchBus.GetBTSystems() _
-                                            Where CType(BTS, CatalogueBTSystem).ID_System = CType(aSystem, CatalogueBTSystem).ID_System _
+                                            Where SrchBus.ID_RT_Bus = Loc_ID_RT_BUS _
+                                            And CType(BTS, CatalogueBTSystem).ID_System = CType(aSystem, CatalogueBTSystem).ID_System _
                                             Select BTS
 
                                 If TmpId.Count > 0 Then

@@ -56,4 +56,22 @@ Public Class DeviceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub MovedDeviceKeyObjectsLandOnTheDestinationBus()
+        Using P As New Plant
+            Dim IdSys, Id, IdBus2, IdSys2 As Integer
+            Dim L = WithSystem(P, IdSys)
+            L.NewDevice(100, IdSys, Nothing, Nothing, Id)
+            L.NewBus(1, "Riser", IdBus2)
+            L.NewSystem(IdBus2, 2, "Audio", IdSys2)
+            Dim D As BTDevice = Nothing
+            L.ReadDeviceDetail(Id, D)
+            Assert.Equal(ConnectorInterface.enRetriveMoveDeviceToBus.enNoError, L.MoveDeviceToBus(D, IdSys2))
+            L.ReadDeviceDetail(Id, D)
+            Dim KO = D.GetKeyObjects(0)
+            Dim Sys = L.BTInstallation.GetBTBuss.Single(Function(b) b.ID_RT_Bus = IdBus2).GetBTSystems.Single(Function(s) s.ID_RT_System = KO.ID_RT_System)
+            Assert.Equal(1, CType(Sys, CatalogueBTSystem).ID_System)
+        End Using
+    End Sub
+
 End Class
