@@ -174,14 +174,15 @@ Partial Public Class ConnectorInterface
                                         End If
 
                                         Ins2Log("ACTMoveDeviceToBus", String.Format("Found destination collection with key_conf_collection:{0} key_value_collection:{1} Collection_type:{2}", Out_key_conf_collection, Out_key_value_collection, Out_Collection_type))
-                                        ' Any collection in the installation with the same type,
-                                        ' conf key and value key qualifies, but only the first one
-                                        ' is tried. If the database check rejects it, the whole
+                                        ' Any collection of the destination system with the same
+                                        ' type, conf key and value key qualifies, but only the first
+                                        ' one is tried. If the database check rejects it, the whole
                                         ' move is aborted rather than trying the next.
                                         Dim TmpCollDest = From SrchBus In lcCacheBTInstallation.GetBTBuss() _
                                                      , SrchSystem In SrchBus.GetBTSystems() _
                                                      , SrchCollection In SrchSystem.GetBTCollections() _
-                                                     Where SrchCollection.Collection_type = Out_Collection_type _
+                                                     Where SrchSystem.ID_RT_System = ID_RT_SYSTEM_DST _
+                                                     And SrchCollection.Collection_type = Out_Collection_type _
                                                      And SrchCollection.key_conf_collection = Out_key_conf_collection _
                                                      And SrchCollection.key_value_collection = Out_key_value_collection _
                                                      Select SrchCollection

@@ -71,6 +71,7 @@ Public Class DeviceTests
             Dim KO = D.GetKeyObjects(0)
             Dim Sys = L.BTInstallation.GetBTBuss.Single(Function(b) b.ID_RT_Bus = IdBus2).GetBTSystems.Single(Function(s) s.ID_RT_System = KO.ID_RT_System)
             Assert.Equal(1, CType(Sys, CatalogueBTSystem).ID_System)
+            Assert.Contains(Sys.GetBTCollections, Function(c) c.ID_RT_Collection = KO.ID_RT_Collection)
         End Using
     End Sub
 
