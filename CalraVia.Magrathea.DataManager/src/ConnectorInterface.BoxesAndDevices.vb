@@ -427,12 +427,6 @@ Partial Public Class ConnectorInterface
                             ' A result of 0 from SqlConnector.UpdateDevice is taken as success.
                             ' Any other value falls through to the rollback further down.
                             If lcResult = 0 Then
-                                ' The new object goes in at the old object's index, so the cache
-                                ' keeps its order. This happens before the commit below, so the
-                                ' cache already holds BtDevice when the commit result is checked.
-                                Dim lcIndex As Integer = lcCacheBtDevice.IndexOf(lcBTDevice)
-                                lcCacheBtDevice.Remove(lcBTDevice)
-                                lcCacheBtDevice.Insert(lcIndex, BtDevice)
                                 lcConfMode = False
 
                                 'verifica se l'ID_interface è cambiato
@@ -473,10 +467,15 @@ Partial Public Class ConnectorInterface
                                 End If
 
                                 ' A non-zero result from CommitTransaction4Project means the
-                                ' commit went through. Only then do the bus reset, the interface
-                                ' update and the icon alignment run.
+                                ' commit went through. Only then does the cache take BtDevice,
+                                ' and the bus reset, the interface update and the icon alignment run.
                                 lcTransaction = (CInt(lcSqlConnector.CommitTransaction4Project))
                                 If lcTransaction <> 0 Then
+                                    ' The new object goes in at the old object's index, so the
+                                    ' cache keeps its order.
+                                    Dim lcIndex As Integer = lcCacheBtDevice.IndexOf(lcBTDevice)
+                                    lcCacheBtDevice.Remove(lcBTDevice)
+                                    lcCacheBtDevice.Insert(lcIndex, BtDevice)
                                     'il device si conferma comunque conf mode
                                     If lcConfMode Then
                                         ' When BT_ID changed, the output bus is reset first, and

@@ -57,6 +57,27 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
+    Public Sub AFailedDeviceUpdateLeavesTheCachedDevice()
+        Using P As New Plant
+            Dim IdSys, Id As Integer
+            Dim L = WithSystem(P, IdSys)
+            L.NewDevice(100, IdSys, Nothing, Nothing, Id)
+            Dim D As BTDevice = Nothing
+            L.ReadDeviceDetail(Id, D)
+            Dim Before = D.User_Desc
+            D.User_Desc = "Lamp 2"
+            D.Is_Interface = True
+            With D.GetBTConfs.Single(Function(c) c.Name = "ADDR")
+                .ID_RT_Business_Type = "BT_ID"
+                .ConfValue = ""
+            End With
+            Assert.Equal(ConnectorInterface.enRetriveUpdateDevice.enGenericError, L.UpdateDevice(D))
+            L.ReadDeviceDetail(Id, D)
+            Assert.Equal(Before, D.User_Desc)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MovedDeviceKeyObjectsLandOnTheDestinationBus()
         Using P As New Plant
             Dim IdSys, Id, IdBus2, IdSys2 As Integer
