@@ -67,7 +67,6 @@ namespace CalraVia.GalviVex.Model
       this.IsComputed = false;
       this.Cid = string.Empty;
       this.LinkedNodeId = string.Empty;
-      this.Progr = -1;
       this.IsScNode = false;
     }
 
