@@ -913,6 +913,7 @@ Partial Public Class ConnectorInterface
                 lcenum = enRetriveNewDevice.enNoError
                 Return lcenum
             Else
+                lcResult = lcSqlConnector.RollbackTransaction4Project()
                 lcenum = enRetriveNewDevice.enDataInputError
                 Return lcenum
             End If
