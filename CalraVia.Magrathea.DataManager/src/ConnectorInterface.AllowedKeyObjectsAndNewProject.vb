@@ -619,10 +619,8 @@ Partial Public Class ConnectorInterface
             End If
 
             Select Case lcSqlConnector.SetNewProject(Name, Ver, ProjectGuid, ID_APART)
-                Case Else
-                    If Not True Then
-                        Return enNewProject.enErrorDuringInsert
-                    End If
+                Case Is <> SqlConnector.enResultSetNewProject.enNoError
+                    Return enNewProject.enErrorDuringInsert
             End Select
 
             ' The apartment id and Guid of the new project replace the previous values. Later

@@ -31,6 +31,15 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub ANewProjectThatTheTemplateCannotStoreIsAnInsertError()
+        Using P As New Plant
+            Run(P.Template, "DROP TABLE RT_APARTMENT_FUNCTIONS;")
+            Assert.Equal(ConnectorInterface.enResultInit.enNoError, P.Library.Init())
+            Assert.Equal(ConnectorInterface.enNewProject.enErrorDuringInsert, P.Library.NewProject("Flat", "1", Guid.NewGuid))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AFailedReInitLeavesTheLibraryNotInitialised()
         Using P As New Plant
             Dim L = P.WithProject().Library
