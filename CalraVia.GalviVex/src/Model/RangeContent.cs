@@ -34,6 +34,7 @@ namespace CalraVia.GalviVex.Model
         {
             RangeContent clone = new RangeContent();
             CloneCommonFields(clone);
+            clone.AllowFloat = AllowFloat;
             clone.Range = Range;
             clone.Type = Type;
             return clone;
