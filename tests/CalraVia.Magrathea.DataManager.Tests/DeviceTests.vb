@@ -48,6 +48,11 @@ Public Class DeviceTests
             Assert.Equal(ConnectorInterface.enRetriveMoveDeviceToBus.enNoError, L.MoveDeviceToBus(D, IdSys2))
             L.ReadDeviceDetail(Id, D)
             Assert.Equal(IdBus2, D.ID_RT_Bus)
+            ' The key object lands in a system and collection of the destination bus.
+            Dim MovedKO = D.GetKeyObjects(0)
+            Dim Sys = L.BTInstallation.GetBTBuss.Single(Function(b) b.ID_RT_Bus = IdBus2).GetBTSystems.Single(Function(s) s.ID_RT_System = MovedKO.ID_RT_System)
+            Assert.Equal(1, CType(Sys, CatalogueBTSystem).ID_System)
+            Assert.Contains(Sys.GetBTCollections, Function(c) c.ID_RT_Collection = MovedKO.ID_RT_Collection)
 
             Assert.Equal(ConnectorInterface.enDeleteDevice.enNoError, L.DeleteDevice(Id))
             Assert.Equal(ConnectorInterface.enReadDeviceDetail.enNodata, L.ReadDeviceDetail(Id, D))
@@ -74,25 +79,6 @@ Public Class DeviceTests
             Assert.Equal(ConnectorInterface.enRetriveUpdateDevice.enGenericError, L.UpdateDevice(D))
             L.ReadDeviceDetail(Id, D)
             Assert.Equal(Before, D.User_Desc)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub MovedDeviceKeyObjectsLandOnTheDestinationBus()
-        Using P As New Plant
-            Dim IdSys, Id, IdBus2, IdSys2 As Integer
-            Dim L = WithSystem(P, IdSys)
-            L.NewDevice(100, IdSys, Nothing, Nothing, Id)
-            L.NewBus(1, "Riser", IdBus2)
-            L.NewSystem(IdBus2, 2, "Audio", IdSys2)
-            Dim D As BTDevice = Nothing
-            L.ReadDeviceDetail(Id, D)
-            Assert.Equal(ConnectorInterface.enRetriveMoveDeviceToBus.enNoError, L.MoveDeviceToBus(D, IdSys2))
-            L.ReadDeviceDetail(Id, D)
-            Dim KO = D.GetKeyObjects(0)
-            Dim Sys = L.BTInstallation.GetBTBuss.Single(Function(b) b.ID_RT_Bus = IdBus2).GetBTSystems.Single(Function(s) s.ID_RT_System = KO.ID_RT_System)
-            Assert.Equal(1, CType(Sys, CatalogueBTSystem).ID_System)
-            Assert.Contains(Sys.GetBTCollections, Function(c) c.ID_RT_Collection = KO.ID_RT_Collection)
         End Using
     End Sub
 
