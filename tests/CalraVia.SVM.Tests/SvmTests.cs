@@ -163,6 +163,16 @@ public class SvmTests
     }
 
     [Fact]
+    public void MinimumCountsOnlyTheItemsWhoseFixedLeavesHoldTheirValues()
+    {
+        Write("rules.xml", "<rules><rule name='minimum'><count>2</count><leaf dataSource='p/l' leaf='v'/><fixed_leaves><leaf value='1'>on</leaf></fixed_leaves></rule></rules>");
+        var svm = new SVM(_dir, "rules.xml", "en", null);
+
+        Assert.Empty(ValidateOne(svm, "<p><l><item><on>1</on><v/></item><item><on>1</on><v/></item></l></p>"));
+        Assert.Equal("p/l/v", Assert.Single(ValidateOne(svm, "<p><l><item><on>1</on><v/></item><item><on>0</on><v/></item></l></p>")).AbsolutePath);
+    }
+
+    [Fact]
     public void MultiProjectValidatesEachProjectThePlantAndTheCrossProjectRules()
     {
         string plantRules = Write("plant.xml", "<rules><rule name='macaddress'><leaf dataSource='plant/devices' leaf='macAddress'/></rule></rules>");

@@ -45,7 +45,11 @@ namespace CalraVia.SVM.Model.RulesImplementation.NumerosityRules
         {
             ProjectValidity result = new ProjectValidity();
             
-            XmlNodeList nl = doc.SelectNodes(_leaf.GetLeafXPath());                
+            // only the items whose fixed leaves hold their values are counted
+            String itemXPath = _leaf.GetItemLeaf();
+            foreach (var fixedLeaf in DictFixedLeaves)
+                itemXPath += String.Format("[{0}='{1}']", fixedLeaf.Key, fixedLeaf.Value);
+            XmlNodeList nl = doc.SelectNodes(String.IsNullOrEmpty(_leaf.DataSource) ? itemXPath : itemXPath + "/" + _leaf.Leaf);
 
             // check logic
             if (!Check(_count, nl))
