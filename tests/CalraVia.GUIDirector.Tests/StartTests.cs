@@ -282,6 +282,20 @@ namespace CalraVia.GUIDirector.Tests
         }
 
         [Fact]
+        public void ABTesuXPDeviceGetsTheBTesuProtocolProvider()
+        {
+            var protocol = new System.Xml.XmlDocument();
+            protocol.LoadXml("<protocol type='btesuxp'><btesu2Ver>1</btesu2Ver><watershedVer>1</watershedVer><requestUploadVer>1</requestUploadVer><passwords><ftp>"
+                + string.Concat(new[] { "uploadCfg", "downloadCfg", "updateFw", "ConfRecovery", "UpdateRecovery" }.Select(f => "<ftp_user_" + f + "/><ftp_pwd_" + f + "/>"))
+                + "</ftp><confPwd/><defaultPwd/><extraPwd/><zipFrwPassword/></passwords><deviceCodeEthOpen>0x3001</deviceCodeEthOpen>"
+                + "<deviceID>3001</deviceID><managedFirmwareVersion>1.0-2.9</managedFirmwareVersion><deviceFriendlyName>XP</deviceFriendlyName></protocol>");
+
+            CalraVia.GUIDirector.Model.ManagedProtocolProvider provider;
+            Assert.IsType<BTEsuProtocolInfos>(AppParamsParser.ParseProtocolNode(protocol.DocumentElement, "", "", out provider));
+            Assert.Equal(CalraVia.GUIDirector.Model.ManagedProtocolProvider.BTESU3, provider);
+        }
+
+        [Fact]
         public void UnhandledErrorIsReportedInNotHandledErrorTxt()
         {
             string report = ProductStart.Run("MonoDevice", "unhandled")["report"];

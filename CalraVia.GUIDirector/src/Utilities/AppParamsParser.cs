@@ -866,6 +866,7 @@ namespace CalraVia.GUIDirector.Utilities
             switch (protocolProvider)
             {
                 case _protocolBTEsu3:
+                case _protocolBTEsuXP:
                     return ManagedProtocolProvider.BTESU3;
                 case _protocolBTEsu2:
                     return ManagedProtocolProvider.BTESU2;
