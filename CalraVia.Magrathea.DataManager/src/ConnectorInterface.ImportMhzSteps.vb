@@ -61,16 +61,15 @@ Partial Public Class ConnectorInterface
                             Next
                         End If
 
-                        ' A device is also moved to the default room when any of its key
-                        ' objects lies in the deleted room. The device's room changes, not the
-                        ' key object's.
-                        Dim fromOut As IEnumerable(Of CyneVex.BTDevice) = From btd In lcCacheBtDevice
+                        ' A key object that lies in the deleted room is moved to the default
+                        ' room too, as the database does; its device keeps its own room.
+                        Dim fromOut As IEnumerable(Of CyneVex.KeyObject) = From btd In lcCacheBtDevice
                                                                                  From kObj In btd.GetKeyObjects
                                                                                  Where kObj.ID_RT_Room = ID_RT_ROOMDelete
-                                                                                 Select btd
+                                                                                 Select kObj
                         If fromOut.Count > 0 Then
-                            For Each btDevice In fromOut
-                                btDevice.ID_RT_Room = lcDefaultID_RT_ROOM
+                            For Each kObj In fromOut
+                                kObj.ID_RT_Room = lcDefaultID_RT_ROOM
                             Next
                         End If
                     End If

@@ -100,6 +100,24 @@ Public Class PlantTests
     End Sub
 
     <Fact>
+    Public Sub DeletingARoomMovesItsKeyObjectsAndNotTheirDeviceToTheDefaultRoom()
+        Using P As New Plant
+            Dim IdSys, IdHall, IdBedroom, IdKitchen, Id As Integer
+            Dim L = WithSystem(P, IdSys)
+            L.NewRoom("Hall", 1, 0, IdHall)
+            L.NewRoom("Bedroom", 2, 0, IdBedroom)
+            L.NewRoom("Kitchen", 1, 0, IdKitchen)
+            L.NewDevice(100, IdSys, IdBedroom, Nothing, Id)
+            Dim D As BTDevice = Nothing
+            L.ReadDeviceDetail(Id, D)
+            L.UpdateKeyObject(D.GetKeyObjects(0).ID_RT_Object, Nothing, IdKitchen, Nothing)
+            Assert.Equal(ConnectorInterface.enDeleteRoom.enNoError, L.DeleteRoom(IdKitchen))
+            L.ReadDeviceDetail(Id, D)
+            Assert.Equal({IdBedroom, IdHall}, {D.ID_RT_Room, D.GetKeyObjects(0).ID_RT_Room})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DeletingABusWithASystemIsSaved()
         Using P As New Plant
             Dim L = P.WithProject().Library
