@@ -269,13 +269,13 @@ Partial Public Class SqlConnector
                                       " RT_COLLECTION_OBJECTS.COLLECTION_TYPE," & _
                                       " RT_COLLECTION_OBJECTS.KEY_CONF_COLLECTION," & _
                                       " RT_COLLECTION_OBJECTS.KEY_VALUE_COLLECTION," & _
-                                      " RT_COLLECTION_OBJECTS.DESC" & _
+                                      " RT_COLLECTION_OBJECTS.DESCR" & _
                                       " FROM RT_COLLECTION_OBJECTS INNER JOIN RT_OBJECT ON " & _
                                       " (RT_COLLECTION_OBJECTS.ID_COLLECTION = RT_OBJECT.ID_COLLECTION)" & _
                                       " Where RT_COLLECTION_OBJECTS.ID_SYSTEM = " & ID_RT_SYSTEM & _
                                       " And RT_OBJECT.ESISTENZA = True AND RT_OBJECT.HIDDEN=FALSE  " & _
                                       " GROUP BY RT_COLLECTION_OBJECTS.ID_COLLECTION, RT_COLLECTION_OBJECTS.COLLECTION_TYPE, RT_COLLECTION_OBJECTS.KEY_CONF_COLLECTION, " & _
-                                      " RT_COLLECTION_OBJECTS.KEY_VALUE_COLLECTION, RT_COLLECTION_OBJECTS.DESC ORDER BY RT_COLLECTION_OBJECTS.ID_COLLECTION;"
+                                      " RT_COLLECTION_OBJECTS.KEY_VALUE_COLLECTION, RT_COLLECTION_OBJECTS.DESCR ORDER BY RT_COLLECTION_OBJECTS.ID_COLLECTION;"
 
             Ins2Log("GetCollectionComplexbySystem", "SQL:" & lcSQLText)
 

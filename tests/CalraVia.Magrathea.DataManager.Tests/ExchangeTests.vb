@@ -86,6 +86,22 @@ Public Class ExchangeTests
     End Sub
 
     <Fact>
+    Public Sub TheCollectionsOfASystemWithObjectsComeWithTheirDescription()
+        Using P As New Plant
+            Dim IdSys, Id As Integer
+            Dim L = WithSystem(P, IdSys)
+            L.NewDevice(100, IdSys, Nothing, Nothing, Id)
+            L.UpdateCollection(L.BTFlatPlant.Single.GetKeyObjects(0).ID_RT_Collection, "Hall")
+            Dim Sql As New SqlConnector With {.PathLogging = P.Folder}
+            Assert.True(Sql.OpenConnectionProject(IO.Path.Combine(P.Folder, L.BTInstallation.ID_Project & ".db")))
+            Dim Data As System.Data.DataSet = Nothing
+            Assert.True(Sql.GetCollectionComplexbySystem(IdSys, Data))
+            Assert.Equal("Hall", CStr(Data.Tables(0).Rows.Cast(Of System.Data.DataRow).Single()(4)))
+            Sql.CloseConnectionProject()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ABrokenMhzFileIsNotValidAndLeavesAnEmptyProject()
         Using P As New Plant
             Dim IdSys As Integer
