@@ -130,8 +130,8 @@ Partial Public Class ConnectorInterface
 
                                     ' 3. descrizione
                                     iSubElement = oDoc.CreateElement("AUX_DESC")
-                                    If Not IsDBNull(iDataRow("DESC")) Then
-                                        iSubElement.InnerText = iDataRow("DESC")
+                                    If Not IsDBNull(iDataRow("DESCR")) Then
+                                        iSubElement.InnerText = iDataRow("DESCR")
                                     End If
 
                                     If iSubElement.InnerText <> "" Then

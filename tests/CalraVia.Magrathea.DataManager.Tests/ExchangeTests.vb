@@ -102,6 +102,20 @@ Public Class ExchangeTests
     End Sub
 
     <Fact>
+    Public Sub AnAuxSystemIsExportedWithTheDescriptionOfItsCollection()
+        Using P As New Plant
+            Dim IdSys, Id As Integer
+            Dim L = WithSystem(P, IdSys, "UPDATE EN_SYSTEM SET XML_KEY_SYSTEM='AUX' WHERE ID_SYSTEM=1;")
+            L.NewDevice(100, IdSys, Nothing, Nothing, Id)
+            Assert.Equal(ConnectorInterface.enUpdateAux.enNoError, L.UpdateAux(L.BTFlatPlant.Single.GetKeyObjects(0).ID_RT_Collection, "Aux 1", Nothing))
+            Dim Mhz = IO.Path.Combine(P.Folder, "flat.mhz"), Out = IO.Path.Combine(P.Folder, "out")
+            Assert.Equal(ConnectorInterface.enExportMHZ.enNoError, L.ExportMHZ(Mhz))
+            CalraVia.Core.Utils.BTUtil.UnzipAll(Mhz, "", Out)
+            Assert.Contains("<AUX_DESC>Aux 1</AUX_DESC>", IO.File.ReadAllText(IO.Path.Combine(Out, "flat_L3.XML")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ABrokenMhzFileIsNotValidAndLeavesAnEmptyProject()
         Using P As New Plant
             Dim IdSys As Integer
