@@ -187,15 +187,18 @@ Partial Public Class ConnectorInterface
                                                 If myDT IsNot Nothing Then
                                                     Dim ID_RT_Bus_Next As Integer = myBusOut.ID_RT_Bus
                                                     Dim myEnd As Boolean = True
+                                                    Dim myWalked As New List(Of Integer)
                                                     ' Walks the chain downstream from the new output
                                                     ' bus. Each pass finds a row whose ID_BUS_IN is the
                                                     ' current bus, copies the address to that row's
                                                     ' ID_BUS_OUT bus and moves on to it. The walk ends
-                                                    ' when no row starts at the current bus. For
+                                                    ' when no row starts at the current bus, or when it
+                                                    ' comes back to a bus already walked. For
                                                     ' example, with rows 10→11 and 11→12, starting at 10
                                                     ' updates buses 11 and 12.
                                                     Do
                                                         myEnd = True
+                                                        myWalked.Add(ID_RT_Bus_Next)
                                                         Dim myRows = From qRow In myDT.AsEnumerable
                                                                      Where CInt(qRow("ID_BUS_IN")) = ID_RT_Bus_Next
                                                                      Select qRow
@@ -231,7 +234,7 @@ Partial Public Class ConnectorInterface
                                                                 Exit For
                                                             Next
                                                         End If
-                                                    Loop Until myEnd
+                                                    Loop Until myEnd OrElse myWalked.Contains(ID_RT_Bus_Next)
 
                                                     ' ID_RT_BUS_OUT holds the new value here.
                                                     ' The old chain is cleared only when the output
@@ -348,10 +351,12 @@ Partial Public Class ConnectorInterface
                     If myDT IsNot Nothing Then
                         Dim ID_RT_Bus_Next As Integer = ID_RT_Bus2Reset
                         Dim myEnd As Boolean = True
+                        Dim myWalked As New List(Of Integer)
                         ' This follows the same single-branch walk as in ACTUpdateInterface,
                         ' writing "" instead of an address.
                         Do
                             myEnd = True
+                            myWalked.Add(ID_RT_Bus_Next)
                             Dim myRows = From qRow In myDT.AsEnumerable
                                          Where CInt(qRow("ID_BUS_IN")) = ID_RT_Bus_Next
                                          Select qRow
@@ -377,7 +382,7 @@ Partial Public Class ConnectorInterface
                                     Exit For
                                 Next
                             End If
-                        Loop Until myEnd
+                        Loop Until myEnd OrElse myWalked.Contains(ID_RT_Bus_Next)
 
                         Return True
                     Else

@@ -548,8 +548,9 @@ Partial Public Class ConnectorInterface
     ''' <summary>
     ''' Depth-first walk over the interface table: for each row whose ID_BUS_IN equals the given
     ''' bus, appends ID_BUS_OUT to myBus and then walks from it. For example, rows 1→2, 2→4 and 1→3
-    ''' starting from myBus {1} give {1, 2, 4, 3}. Duplicates are not filtered here; callers remove
-    ''' them with Distinct. Any exception ends the walk silently and keeps the buses added so far.
+    ''' starting from myBus {1} give {1, 2, 4, 3}. A bus already in myBus is neither added nor walked
+    ''' again, so a cycle such as 1→2 and 2→1 ends. Any exception ends the walk silently and keeps
+    ''' the buses added so far.
     ''' </summary>
     Private Sub GetBusConnected(ByVal ID_RT_BUS As Integer, ByRef myBus As ArrayList, ByVal Datatable As DataTable)
 
@@ -566,6 +567,7 @@ Partial Public Class ConnectorInterface
 
                     id = CInt(itm.Item("ID_BUS_OUT"))
 
+                    If myBus.Contains(id) Then Continue For
                     myBus.Add(id)
 
                     'chiamata ricorsiva

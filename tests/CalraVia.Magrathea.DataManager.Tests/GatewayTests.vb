@@ -46,6 +46,27 @@ Public Class GatewayTests
     End Sub
 
     <Fact>
+    Public Sub GatewaysLinkingTheLocalBusAndTheRiserBothWaysListBothBuses()
+        Using P As New Plant
+            Dim IdSys, IdGw, IdRiser, IdAudio, IdGw2 As Integer
+            Dim L = WithSystem(P, IdSys, GatewayRows & "INSERT INTO AS_BUS_INTERFACE VALUES (74,74,1,2);INSERT INTO AS_DEVICE_SYSTEM VALUES (101,2,1);INSERT INTO AS_OBJECT_SYSTEM VALUES (74,2);INSERT INTO EN_COLLECTION VALUES (4,2,1,'Audio','A','1');INSERT INTO AS_OBJECT_COLLECTION VALUES (74,4,1);INSERT INTO AS_GROUP_MAX_DEVICE VALUES (2,1,99);INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (4,2,1,1,'A','1','Audio',0);")
+            L.NewBus(1, "Riser", IdRiser)
+            L.NewSystem(IdRiser, 2, "Audio", IdAudio)
+            L.NewDevice(101, IdSys, Nothing, Nothing, IdGw)
+            Assert.Equal(ConnectorInterface.enRetriveNewDevice.enNoError, L.NewDevice(101, IdAudio, Nothing, Nothing, IdGw2))
+            Dim Gw As BTDevice = Nothing, Gw2 As BTDevice = Nothing
+            L.ReadDeviceDetail(IdGw, Gw)
+            L.ReadDeviceDetail(IdGw2, Gw2)
+            Assert.Equal(ConnectorInterface.enUpdateInterface.enNoError, L.UpdateInterface(Gw.GetKeyObjects.Single.ID_RT_Object, IdRiser))
+            Assert.Equal(ConnectorInterface.enUpdateInterface.enNoError, L.UpdateInterface(Gw2.GetKeyObjects.Single.ID_RT_Object, Gw.ID_RT_Bus))
+
+            Dim Devices As New List(Of BTDevice)
+            Assert.Equal(ConnectorInterface.enListDeviceByGateway.enNoError, L.ListDeviceByGateway(IdGw, Devices))
+            Assert.Equal({IdGw, IdGw2}, Devices.Select(Function(d) d.ID_RT_Device))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AGatewayWithoutI3AndI4KeepsItsOutputBus()
         Using P As New Plant
             Dim IdSys, IdGw, IdRiser As Integer
