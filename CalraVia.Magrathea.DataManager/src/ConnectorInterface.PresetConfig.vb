@@ -124,7 +124,7 @@ Partial Public Class ConnectorInterface
                             Select myList
                     Else
                         myListBTCollection_result = From myList In myListBTCollection
-                           Where (myList.key_conf_collection = dtrowtrovato.Item("xml_key_collection") AndAlso myList.key_conf_collection = dtrowtrovato.Item("xml_key_conf"))
+                           Where (myList.Collection_type.ToString = dtrowtrovato.Item("xml_key_collection") AndAlso myList.key_conf_collection = dtrowtrovato.Item("xml_key_conf"))
                            Select myList
                     End If
 

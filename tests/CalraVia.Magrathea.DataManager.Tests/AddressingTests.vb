@@ -38,4 +38,15 @@ Public Class AddressingTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AddressingAppliesToAZoneCollectionNamedByItsConf()
+        Using P As New Plant
+            Dim IdSys, Id As Integer
+            Dim L = WithSystem(P, IdSys, ZoneRows.Replace("'Zones',NULL", "'Zones','Z'").Replace("3,3,'3'", "3,3,'Z'"))
+            L.AutomaticAddressing(True, SystemEnum.enSystem.P500)
+            L.NewDevice(100, IdSys, Nothing, Nothing, Id)
+            Assert.Equal({"1", "2"}, Zones(L, Id))
+        End Using
+    End Sub
+
 End Class
