@@ -6,7 +6,7 @@ Public Class AddressingTests
 
     ''' <summary>Devices in advanced mode with key object 5 in slots 1 and 2; it has a zone collection "3" of 8 points and the configurators AMB_AUT and ZONE_T that addressing presets.</summary>
     Private Const ZoneRows As String =
-        "UPDATE AS_ITEM_CONFIG_MODE SET CONFIG_MODE=2;UPDATE EN_ITEM SET SLOTS=2;UPDATE AS_OBJECT_ITEM SET FIRST_SLOT=1;INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,2,1,0);" &
+        "UPDATE AS_ITEM_CONFIG_MODE SET CONFIG_MODE=2;UPDATE EN_ITEM SET SLOTS=2;UPDATE AS_OBJECT_ITEM SET FIRST_SLOT=1;INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,2,1,0,0);" &
         "INSERT INTO EN_COLLECTION_TYPE VALUES (3,'3');INSERT INTO EN_COLLECTION VALUES (3,1,3,'Zones',NULL,'1');INSERT INTO AS_OBJECT_COLLECTION VALUES (5,3,1);" &
         "INSERT INTO RIF_MH_COLLECTION_OBJECTS VALUES (3,1,3,3,'3','1','Zone',8);" &
         "INSERT INTO AS_OBJECT_CONF VALUES (5,'AMB_AUT',10,3,3,1,0,'AMB_AUT','Room',7,'INT','0','0','9',0),(5,'ZONE_T',11,4,4,1,0,'ZONE_T','Point',8,'INT','0','0','99',0);"

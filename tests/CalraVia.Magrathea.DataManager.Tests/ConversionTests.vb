@@ -5,7 +5,7 @@ Imports CalraVia.Magrathea.DataManager
 Public Class ConversionTests
 
     ''' <summary>Item 10 with two slots, each fixed to key object 5, and a COMPLEX rule without condition, which places nothing.</summary>
-    Private Const FixedRows As String = "UPDATE EN_ITEM SET SLOTS=2;UPDATE AS_OBJECT_ITEM SET FIRST_SLOT=1, CONDITION_TYPE='FIXED_KO';INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,'FIXED_KO',0,2,1,0),(10,5,NULL,'COMPLEX',0,1,0,0);"
+    Private Const FixedRows As String = "UPDATE EN_ITEM SET SLOTS=2;UPDATE AS_OBJECT_ITEM SET FIRST_SLOT=1, CONDITION_TYPE='FIXED_KO';INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,'FIXED_KO',0,2,1,0,0),(10,5,NULL,'COMPLEX',0,1,0,0,0);"
 
     <Fact>
     Public Sub AVirtualDeviceConvertsToAdvancedAndComparesWithTheProject()
@@ -24,6 +24,10 @@ Public Class ConversionTests
             Adv.GetKeyObjects(0).User_Descr = "Left" : Adv.GetKeyObjects(1).User_Descr = "Right"
             Assert.Equal(ConnectorInterface.enEvaluateDeviceAdvToAdvConf.enNoError, L.EvaluateDeviceAdvToAdvConf(Adv, Again))
             Assert.Equal({"1:5:Left", "2:5:Right"}, Again.GetKeyObjects.Select(Function(k) k.Slot & ":" & k.ID_Object & ":" & k.User_Descr))
+            ' With the object of slot 2 removed, the free slot is filled again from the item's default condition for slot 2.
+            Adv.KeyObjects.Remove(Adv.GetKeyObjects(1))
+            Assert.Equal(ConnectorInterface.enEvaluateDeviceAdvToAdvConf.enNoError, L.EvaluateDeviceAdvToAdvConf(Adv, Again))
+            Assert.Equal({"1:5:Left", "2:5:Light"}, Again.GetKeyObjects.Select(Function(k) k.Slot & ":" & k.ID_Object & ":" & k.User_Descr))
             Adv.ConfigMode = ConfigModeEnum.PHYSICAL
             Assert.Equal(ConnectorInterface.enEvaluateDeviceAdvToAdvConf.enDeviceNotInAdvConf, L.EvaluateDeviceAdvToAdvConf(Adv, Hidden))
 

@@ -27,7 +27,7 @@ Public Class ExchangeTests
     Private Shared Function ExchangePlant(ByVal P As Plant, ByRef Exported As String) As ConnectorInterface
         Dim IdSys, IdRoom, IdBox, Id As Integer
         Dim L = WithSystem(P, IdSys, "INSERT INTO EN_BUS_TYPE VALUES (3,'Local');UPDATE EN_BUS SET ID_BUS_TYPE=3 WHERE ID_BUS=2;" &
-                                     "UPDATE EN_ITEM SET SLOTS=2;UPDATE AS_OBJECT_ITEM SET FIRST_SLOT=1;INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,2,1,0);")
+                                     "UPDATE EN_ITEM SET SLOTS=2;UPDATE AS_OBJECT_ITEM SET FIRST_SLOT=1;INSERT INTO AS_OBJECT_ITEM VALUES (10,5,NULL,0,0,2,1,0,0);")
         L.NewRoom("Hall", 1, 0, IdRoom)
         L.NewRoom("Kitchen", 1, 1, IdRoom)
         L.NewBox("Box A", 3, IdRoom, IdBox)
