@@ -263,7 +263,8 @@ Partial Public Class ConnectorInterface
                                                                     If Out_max_qta >= 0 Then
                                                                         Ris = lcSqlConnector.GetNumerKeyObject4Collection(CInt(CType(KO, ABaseKeyObject).Name), ID_RT_SYSTEM_DST, Loc_key_estesa, Loc_key_conf, Loc_key_value, NumRowsErr, collection_conta_ris)
                                                                         If Ris = False Then
-                                                                            Return enRetriveMoveDeviceToBus.enDataInputError
+                                                                            ACTMoveDeviceToBus = enRetriveMoveDeviceToBus.enDataInputError
+                                                                            Throw New Exception("Impossible count key objects of the destination collection")
                                                                         Else
                                                                             ' A bounded collection is accepted only while it has
                                                                             ' a free slot. With QTA_MAX 4 and three key objects
