@@ -371,8 +371,8 @@ Partial Public Class ConnectorInterface
                 For Each iBus In query.Distinct
                     Dim InID_BUS_OUT As Integer = CInt(iBus)
 
-                    ' Buses here are matched on ID_Bus, while ListBusByBus matches on ID_RT_Bus.
-                    Dim lcNewBTBus = From d In lcCacheBTInstallation.GetBTBuss Where d.ID_Bus = InID_BUS_OUT
+                    ' myBus holds plant bus ids, so buses are matched on ID_RT_Bus, as in ListBusByBus.
+                    Dim lcNewBTBus = From d In lcCacheBTInstallation.GetBTBuss Where d.ID_RT_Bus = InID_BUS_OUT
                     If lcNewBTBus.Count > 0 Then
                         For Each itm In lcNewBTBus
                             BTGatewayBus.Add(itm)

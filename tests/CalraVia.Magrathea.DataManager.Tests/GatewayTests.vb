@@ -37,7 +37,7 @@ Public Class GatewayTests
             Assert.Equal(ConnectorInterface.enListDeviceByGateway.enNoError, L.ListDeviceByGateway(IdGw, Devices))
             Assert.Equal({IdGw, IdDev}, Devices.Select(Function(d) d.ID_RT_Device))
             Assert.Equal(ConnectorInterface.enListBusByGateway.enNoError, L.ListBusByGateway(IdGw, Buses))
-            Assert.Equal({IdRiser, Gw.ID_RT_Bus}, Buses.Select(Function(b) b.ID_RT_Bus))
+            Assert.Equal({Gw.ID_RT_Bus, IdRiser}, Buses.Select(Function(b) b.ID_RT_Bus))
             Assert.Equal(ConnectorInterface.enListBusByBus.enNoError, L.ListBusByBus(New List(Of Integer) From {74}, Gw.ID_RT_Bus, Buses))
             Assert.Equal({Gw.ID_RT_Bus, IdRiser}, Buses.Select(Function(b) b.ID_RT_Bus))
             Assert.Equal(ConnectorInterface.enMapLogicbusByKeyoInterface.enNoError, L.MapLogicbusByKeyoInterface(New List(Of Integer) From {Interface_KO}, Logic))
