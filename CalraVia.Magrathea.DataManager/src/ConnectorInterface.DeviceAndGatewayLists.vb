@@ -487,7 +487,7 @@ Partial Public Class ConnectorInterface
                                     If Not DtAS_BUS_INTERFACE Is Nothing Then
                                         Dim arrayBusLogic As New List(Of BTBusLogic)
                                         ' The requested bus must be one of the project buses;
-                                        ' otherwise the mapping is skipped.
+                                        ' otherwise the mapping is skipped and enNodata returned.
                                         i = myBus.IndexOf(ID_RT_BUS)
                                         If i >= 0 Then
                                             Dim ACTcoll As enListBusByBus = ACTMapLogicbusByKeyoInterfaceAction(KeyObject, DtAS_BUS_INTERFACE, ID_RT_BUS, myBus, arrayBusLogic, 0)
@@ -512,9 +512,10 @@ Partial Public Class ConnectorInterface
                                                 Return ACTcoll
 
                                             End If
+                                            Return ACTcoll
 
                                         End If
-                                        Return enListBusByBus.enNoError
+                                        Return enListBusByBus.enNodata
                                     Else
                                         Return enListBusByBus.enNodata
                                     End If

@@ -40,6 +40,7 @@ Public Class GatewayTests
             Assert.Equal({Gw.ID_RT_Bus, IdRiser}, Buses.Select(Function(b) b.ID_RT_Bus))
             Assert.Equal(ConnectorInterface.enListBusByBus.enNoError, L.ListBusByBus(New List(Of Integer) From {74}, Gw.ID_RT_Bus, Buses))
             Assert.Equal({Gw.ID_RT_Bus, IdRiser}, Buses.Select(Function(b) b.ID_RT_Bus))
+            Assert.Equal(ConnectorInterface.enListBusByBus.enNodata, L.ListBusByBus(New List(Of Integer) From {74}, 99, Buses))
             Assert.Equal(ConnectorInterface.enMapLogicbusByKeyoInterface.enNoError, L.MapLogicbusByKeyoInterface(New List(Of Integer) From {Interface_KO}, Logic))
             Assert.Equal({Gw.ID_RT_Bus, IdRiser}, Logic.Select(Function(b) b.Id_RT_Bus))
         End Using
