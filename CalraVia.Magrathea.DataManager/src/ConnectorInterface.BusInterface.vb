@@ -311,8 +311,8 @@ Partial Public Class ConnectorInterface
     ''' <summary>
     ''' Clears the interface address of the given bus and of every bus reached from it along the
     ''' interconnection chain, in the cache and in the database. Returns False if the
-    ''' interconnection data cannot be read or the table is missing, and True even when the bus is
-    ''' not cached.
+    ''' interconnection data cannot be read, the table is missing or an address cannot be written,
+    ''' and True even when the bus is not cached.
     ''' </summary>
     Private Function ResetBus(ByVal ID_RT_Bus2Reset As Integer) As Boolean
 
@@ -339,6 +339,7 @@ Partial Public Class ConnectorInterface
                             ' rather than setting one.
                             myBus.Interface_Address = Interface_Address
                             res = CInt(lcSqlConnector.ResultUpdateInterface_Address4BUS(myBus.ID_RT_Bus, myBus.Interface_Address))
+                            If res = 0 Then Return False
                             ' Only the first cached bus with this id is updated.
                             Exit For
                         Next
@@ -374,6 +375,7 @@ Partial Public Class ConnectorInterface
                                         For Each myNextBus As BTBus In myNextBusses
                                             myNextBus.Interface_Address = Interface_Address
                                             res = CInt(lcSqlConnector.ResultUpdateInterface_Address4BUS(myNextBus.ID_RT_Bus, myNextBus.Interface_Address))
+                                            If res = 0 Then Return False
                                             Exit For
                                         Next
                                     End If
