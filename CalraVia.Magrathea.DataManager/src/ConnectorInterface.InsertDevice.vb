@@ -468,6 +468,7 @@ Partial Public Class ConnectorInterface
                                 ' assigned.
                                 lcenResultMakePresetConfig = MakePresetConfig(BTKeyObject, BTDevice.ID_RT_Bus, maxObject, BTDevice.ConfigMode, lcPosition)
                                 If lcenResultMakePresetConfig = enMakePresetConfig.enGenericError Then
+                                    lcResult = lcSqlConnector.RollbackTransaction4Project()
                                     lcenum = enRetriveNewDevice.enDataInputError
                                     Return lcenum
                                 End If
@@ -729,6 +730,7 @@ Partial Public Class ConnectorInterface
                                 End If
                                 lcResult = lcSqlConnector.GetNumerKeyObject4Collection(BTKeyObject.Name, BTKeyObject.ID_RT_System, xml_key_collection, xml_key_conf, xml_key_value, I_ID_RT_COLLECTION, lcNumerKeyObject4Collection)
                                 If lcResult = False Then
+                                    lcResult = lcSqlConnector.RollbackTransaction4Project()
                                     lcenum = enRetriveNewDevice.enDataInputError
                                     Return lcenum
                                 End If
@@ -814,6 +816,7 @@ Partial Public Class ConnectorInterface
 
                                     lcenResultMakePresetConfig = MakePresetConfig(BTKeyObject, BTDevice.ID_RT_Bus, 1, CyneVex.ConfigModeEnum.PartialSmartInstall, lcPosition)
                                     If lcenResultMakePresetConfig = enMakePresetConfig.enGenericError Then
+                                        lcResult = lcSqlConnector.RollbackTransaction4Project()
                                         lcenum = enRetriveNewDevice.enDataInputError
                                         Return lcenum
                                     End If
@@ -852,6 +855,7 @@ Partial Public Class ConnectorInterface
                                 End Select
 
                             Case Else
+                                lcResult = lcSqlConnector.RollbackTransaction4Project()
                                 lcenum = enRetriveNewDevice.enDataInputError
                                 Return lcenum
 

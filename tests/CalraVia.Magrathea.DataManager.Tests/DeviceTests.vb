@@ -1,6 +1,7 @@
 Imports Xunit
 Imports CyneVex
 Imports CalraVia.Magrathea.DataManager
+Imports System.Data.SQLite
 
 Public Class DeviceTests
 
@@ -79,6 +80,24 @@ Public Class DeviceTests
             Assert.Equal(ConnectorInterface.enRetriveUpdateDevice.enGenericError, L.UpdateDevice(D))
             L.ReadDeviceDetail(Id, D)
             Assert.Equal(Before, D.User_Desc)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARefusedConfigModeLeavesNoTransactionOpen()
+        Using P As New Plant
+            Dim IdSys, Id, IdRoom As Integer
+            Dim L = WithSystem(P, IdSys, "UPDATE AS_ITEM_CONFIG_MODE SET CONFIG_MODE=8;")
+            ' Mode 8 is none of the modes that the insert handles, so it is refused after the device row is written.
+            Assert.Equal(ConnectorInterface.enRetriveNewDevice.enDataInputError, L.NewDevice(100, IdSys, Nothing, Nothing, Id))
+            ' The room added next is saved with the project.
+            L.NewRoom("Hall", 1, 0, IdRoom)
+            Dim Saved = IO.Path.Combine(P.Folder, "saved.db")
+            L.CloseProject(Saved)
+            Using C As New SQLiteConnection("data source=" & Saved)
+                C.Open()
+                Assert.Equal("0|1", CStr(New SQLiteCommand("SELECT (SELECT COUNT(*) FROM RT_DEVICE) || '|' || (SELECT COUNT(*) FROM RT_COLLECTION_ROOM)", C).ExecuteScalar()))
+            End Using
         End Using
     End Sub
 
