@@ -923,8 +923,12 @@ Partial Public Class ConnectorInterface
             End If
 
         Catch exc As Exception
-            ' Every exception ends here and yields enGenericError.
+            ' Every exception ends here and yields enGenericError. A transaction still open is
+            ' rolled back.
             Ins2Log("ACTInsertDevice", exc.ToString)
+            If lcSqlConnector.TransactionInAction Then
+                lcSqlConnector.RollbackTransaction4Project()
+            End If
             lcenum = enRetriveNewDevice.enGenericError
         End Try
         Return lcenum
