@@ -166,7 +166,11 @@ Partial Public Class ConnectorInterface
                         lcenum = enRetriveNewDevice.enDataInputError
                         Return lcenum
                     End If
-                    lcSqlConnector.CommitTransaction4Project()
+                    If lcSqlConnector.CommitTransaction4Project() = False Then
+                        If lcSqlConnector.TransactionInAction Then lcSqlConnector.RollbackTransaction4Project()
+                        lcenum = enRetriveNewDevice.enDataInputError
+                        Return lcenum
+                    End If
                     BTDevice.ID_RT_Bus = lcIDRT_Bus
                     BTDevice.Bus = lcBTBus.Name
                 ElseIf BTDevice.ID_RT_Bus = 0 Then
@@ -365,7 +369,11 @@ Partial Public Class ConnectorInterface
                             lcenum = enRetriveNewDevice.enDataInputError
                             Return lcenum
                         End If
-                        lcSqlConnector.CommitTransaction4Project()
+                        If lcSqlConnector.CommitTransaction4Project() = False Then
+                            If lcSqlConnector.TransactionInAction Then lcSqlConnector.RollbackTransaction4Project()
+                            lcenum = enRetriveNewDevice.enDataInputError
+                            Return lcenum
+                        End If
                         BTKeyObject.ID_RT_System = lcIDRT_System
                         BTKeyObject.ID_System = lcID_SystemSelected
 
@@ -913,7 +921,11 @@ Partial Public Class ConnectorInterface
                 ' A single commit covers the device, its key objects, the struct rows and the
                 ' interface rows. Any bus or system created above was already committed.
                 AlignID_ICON4KO(BTDevice)
-                lcResult = lcSqlConnector.CommitTransaction4Project()
+                If lcSqlConnector.CommitTransaction4Project() = False Then
+                    If lcSqlConnector.TransactionInAction Then lcResult = lcSqlConnector.RollbackTransaction4Project()
+                    lcenum = enRetriveNewDevice.enDataInputError
+                    Return lcenum
+                End If
                 lcenum = enRetriveNewDevice.enNoError
                 Return lcenum
             Else
