@@ -251,7 +251,11 @@ Partial Public Class ConnectorInterface
                                                         End If
                                                     End If
 
-                                                    lcSqlConnector.CommitTransaction4Project()
+                                                    If lcSqlConnector.CommitTransaction4Project() = False Then
+                                                        RestoreBusAddresses(myOldAddresses)
+                                                        If lcSqlConnector.TransactionInAction Then lcSqlConnector.RollbackTransaction4Project()
+                                                        Return enUpdateInterface.enBusConnectionNotValid
+                                                    End If
                                                     myDevice.ID_RT_Bus_Out = ID_RT_BUS_OUT
                                                     Return enUpdateInterface.enNoError
                                                 Else

@@ -381,7 +381,10 @@ Partial Public Class ConnectorInterface
                     UpdateCollection(ID_RT_Bus_Old)
                     UpdateCollection(Loc_ID_RT_BUS)
 
-                    lcSqlConnector.CommitTransaction4Project()
+                    If lcSqlConnector.CommitTransaction4Project() = False Then
+                        ACTMoveDeviceToBus = enRetriveMoveDeviceToBus.enDataInputError
+                        Throw New Exception("Impossible commit the move")
+                    End If
 
                     Exit For
                 Next
