@@ -202,7 +202,7 @@ Partial Public Class ConnectorInterface
                                                         'aggiunta aprile 2011
                                                         'al posto di Roomcod c'è una stringa vuota
                                                         stKeyValue = ""
-                                                        stKeyValue = drowConf("KEY_VALUE")
+                                                        If Not IsDBNull(drowConf("KEY_VALUE")) Then stKeyValue = drowConf("KEY_VALUE")
                                                         ' An empty configuration value is exported as "0"
                                                         ' rather than dropped.
                                                         If stKeyValue = "" Then stKeyValue = "0"
@@ -402,7 +402,7 @@ Partial Public Class ConnectorInterface
                                             'aggiunta aprile 2011
                                             'al posto di Roomcod c'è una stringa vuota
                                             stKeyValue = ""
-                                            stKeyValue = drowConf("KEY_VALUE")
+                                            If Not IsDBNull(drowConf("KEY_VALUE")) Then stKeyValue = drowConf("KEY_VALUE")
                                             If stKeyValue = "" Then stKeyValue = "0"
                                             If stKeyValue <> "" Then
                                                 'crea configurazione

@@ -40,12 +40,12 @@ Public Class ExchangeTests
         Return L
     End Function
 
-    ''' <summary>The file of level 2 holds the riser and the interface of the gateway to it; its import (the last) leaves the riser with its system.</summary>
+    ''' <summary>The file of level 2 holds the riser and the interface of the gateway to it, whose label has no value; its import (the last) leaves the riser with its system.</summary>
     <Fact>
     Public Sub APlantWithAGatewayToTheRiserExportsAndImportsItsLevel2()
         Using P As New Plant
             Dim IdSys, IdRiser, IdAudio, IdGw As Integer
-            Dim L = WithSystem(P, IdSys, GatewayTests.GatewayRows)
+            Dim L = WithSystem(P, IdSys, GatewayTests.GatewayRows & "INSERT INTO AS_OBJECT_CONF VALUES (74,'LABEL',14,2,2,1,0,'LABEL','Label',2,'TEXT',NULL,'','',0);")
             L.NewBus(1, "Riser", IdRiser)
             L.NewSystem(IdRiser, 2, "Audio", IdAudio)
             L.NewDevice(101, IdSys, Nothing, Nothing, IdGw)
