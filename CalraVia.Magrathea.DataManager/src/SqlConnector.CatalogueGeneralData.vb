@@ -359,7 +359,7 @@ Public Partial Class SqlConnector
                                " WHERE (MyFIlter.idx IS NULL) AND (AS_OBJECT_CONF.key_object = " & iKO & ") AND (AS_OBJECT_CONF.visible <> 0) OR" & _
                                " (NOT (MyFIlter.idx IS NULL)) AND (AS_OBJECT_CONF.key_object = " & iKO & ") AND (AS_OBJECT_CONF.visible <> 0) AND (MyFIlter.whole_range = 0) ORDER BY AS_OBJECT_CONF.progressive"
                     Else
-                        sSql = "SELECT AS_OBJECT_CONF.* FROM(AS_OBJECT_CONF) WHERE (KEY_OBJECT = " & iKO & ") ORDER BY PROGRESSIVE"
+                        sSql = "SELECT AS_OBJECT_CONF.* FROM(AS_OBJECT_CONF) WHERE (KEY_OBJECT = " & iKO & ") AND (VISIBLE <> 0) ORDER BY PROGRESSIVE"
                     End If
 
 

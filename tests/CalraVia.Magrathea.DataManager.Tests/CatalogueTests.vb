@@ -8,6 +8,7 @@ Public Class CatalogueTests
     Public Sub ReadsDevicesKeyObjectsAndLookups()
         Using P As New Plant
             Dim L = P.Library
+            Run(P.Catalogue, "INSERT INTO AS_OBJECT_CONF VALUES (5,'SERVICE',12,2,2,0,0,'SERVICE','Service',1,'INT','0','0','9',0);")
             Assert.Equal(ConnectorInterface.enResultInit.enNoError, L.Init())
 
             Dim Device As CatalogueBTDevice = Nothing
