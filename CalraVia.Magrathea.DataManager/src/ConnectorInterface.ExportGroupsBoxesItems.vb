@@ -377,12 +377,12 @@ Partial Public Class ConnectorInterface
 
                     Dim BTBusquery = _
                         From bus In lcCacheBTInstallation.GetBTBuss _
-                        Where bus.Type = ID_BUS _
+                        Where bus.ID_RT_Bus = ID_BUS _
                         Select bus
 
                     If devqueryOUT.Count > 0 Then
-                        ' Every cached bus whose Type equals ID_BUS adds its own BUS_TYPE and
-                        ' BUS_LEVEL, so several matches repeat these elements.
+                        ' The item's own bus, found by its ID_BUS, adds its BUS_TYPE and
+                        ' BUS_LEVEL.
                         For Each BTBus In BTBusquery
                             oElem = oDoc.CreateElement("BUS_TYPE")
                             If Not IsDBNull(BTBus.Type) Then oElem.InnerText = BTBus.Type
@@ -398,12 +398,12 @@ Partial Public Class ConnectorInterface
 
                     End If
 
-                    ' Takes systems from every cached bus whose system Type equals ID_SYSTEM, not
-                    ' only from the bus matched above.
+                    ' The item's own system, found by its ID_SYSTEM on any cached bus, adds its
+                    ' SYSTEM_TYPE.
                     BTBusArrayQuery = _
                         From bt In lcCacheBTInstallation.GetBTBuss _
                         From bts In bt.GetBTSystems _
-                        Where bts.Type.Equals(ID_SYSTEM) _
+                        Where bts.ID_RT_System = ID_SYSTEM _
                         Select bts
 
                     If devqueryOUT.Count > 0 Then

@@ -101,17 +101,20 @@ Public Class ExchangeTests
         End Using
     End Sub
 
+    ''' <summary>On a local bus of type 3, the AUX collection's description goes to its AUX element, and the bus and system types to the item.</summary>
     <Fact>
     Public Sub AnAuxSystemIsExportedWithTheDescriptionOfItsCollection()
         Using P As New Plant
             Dim IdSys, Id As Integer
-            Dim L = WithSystem(P, IdSys, "UPDATE EN_SYSTEM SET XML_KEY_SYSTEM='AUX' WHERE ID_SYSTEM=1;")
+            Dim L = WithSystem(P, IdSys, "UPDATE EN_SYSTEM SET XML_KEY_SYSTEM='AUX' WHERE ID_SYSTEM=1;INSERT INTO EN_BUS_TYPE VALUES (3,'Local');UPDATE EN_BUS SET ID_BUS_TYPE=3 WHERE ID_BUS=2;")
             L.NewDevice(100, IdSys, Nothing, Nothing, Id)
             Assert.Equal(ConnectorInterface.enUpdateAux.enNoError, L.UpdateAux(L.BTFlatPlant.Single.GetKeyObjects(0).ID_RT_Collection, "Aux 1", Nothing))
             Dim Mhz = IO.Path.Combine(P.Folder, "flat.mhz"), Out = IO.Path.Combine(P.Folder, "out")
             Assert.Equal(ConnectorInterface.enExportMHZ.enNoError, L.ExportMHZ(Mhz))
             CalraVia.Core.Utils.BTUtil.UnzipAll(Mhz, "", Out)
             Assert.Contains("<AUX_DESC>Aux 1</AUX_DESC>", IO.File.ReadAllText(IO.Path.Combine(Out, "flat_L3.XML")))
+            Dim Item = XDocument.Load(IO.Path.Combine(Out, "flat_L3.XML")).Descendants("ITEM").Single
+            Assert.Equal({"3", "3", "S_AUX"}, {Item.Element("BUS_TYPE")?.Value, Item.Element("BUS_LEVEL")?.Value, Item.Element("SYSTEM_TYPE")?.Value})
         End Using
     End Sub
 
