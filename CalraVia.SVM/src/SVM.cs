@@ -698,7 +698,10 @@ namespace CalraVia.SVM
                     validateMultiPrj = true;
                     return true;
             }
-            return false;
+            // Combined reasons: a general validation, first removing the validity of the deleted projects if one of them is ProjectDeleted
+            deletePrjValidity = (validationReason & ValidationReason.ProjectDeleted) != 0;
+            prjToValidate = prjGuids ?? prjToValidate;
+            return (validationReason & ~(ValidationReason.ProjectModified | ValidationReason.PlantModified | ValidationReason.ProjectDeleted | ValidationReason.ProjectAdded)) == 0;
         }
 
         private ProjectValidity UpdateProjectValidity(ProjectValidity prjVal, List<int> checkIds)

@@ -207,5 +207,11 @@ public class SvmTests
         Assert.Empty(group.GetValidityItemsByOwnerIdsAndGuid(new List<int> { -102 }, Guid.Empty));
         Assert.Single(group.GetValidityItemsByOwnerIdsAndGuid(new List<int> { -100 }, g1));
         Assert.Equal(2, group.GetValidityItemsByOwnerIdsAndGuid(new List<int> { -101 }, Guid.Empty).Count);
+
+        // The first project and the plant are reported modified at once, as the flag-based reasons allow.
+        items[0].XmlToValidate = Doc("<p><v>5</v><a><item id='1'><lo>1</lo><hi>3</hi></item></a></p>");
+        group = Run(svm, () => svm.Validate(plant, items, new List<Guid> { g1 }, null, ValidationReason.ProjectModified | ValidationReason.PlantModified));
+
+        Assert.Empty(group.GetValidityItemsByOwnerIdsAndGuid(new List<int> { -100 }, g1));
     }
 }
