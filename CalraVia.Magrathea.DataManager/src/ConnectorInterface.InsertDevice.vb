@@ -108,9 +108,9 @@ Partial Public Class ConnectorInterface
                 Return lcenum
             End If
             ' The bus comes from the catalogue busses the device supports that already exist in
-            ' the project. lcCatalogueBTBus keeps the first catalogue bus in the list even when a
-            ' later one is the match. That value is what system validation and collection lookup
-            ' use below.
+            ' the project. lcCatalogueBTBus becomes the matched catalogue bus, or the first in the
+            ' list when none is in the project. That value is what system validation and
+            ' collection lookup use below.
             If BTDevice.ID_RT_Bus = 0 Then
                 Ins2Log("ACTInsertDevice", "Read busses for device:" & CType(BTDevice, CyneVex.CatalogueBTDevice).ID_Device)
                 'ACTListBussesByDevice returns the crossed busses
@@ -137,6 +137,7 @@ Partial Public Class ConnectorInterface
                     If myresBus.Count > 0 Then
                         For Each bs In myresBus
                             BTDevice.ID_RT_Bus = bs.ID_RT_Bus
+                            lcCatalogueBTBus = myCatalogueBTBus.Id_Bus
                             BTDevice.Bus = bs.Name
                             Exit For
                         Next

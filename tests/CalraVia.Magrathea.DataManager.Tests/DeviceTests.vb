@@ -101,4 +101,17 @@ Public Class DeviceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ADeviceOnTwoBussesTakesTheSystemOfTheBusInTheProject()
+        Using P As New Plant
+            Dim IdSys, Id As Integer
+            ' Through the Audio system the device also supports the riser, which comes first in the catalogue but isn't in the project.
+            Dim L = WithSystem(P, IdSys, "INSERT INTO AS_DEVICE_SYSTEM VALUES (100,2,1);")
+            Assert.Equal(ConnectorInterface.enRetriveNewDevice.enNoError, L.NewDevice(100, Id))
+            Dim D As BTDevice = Nothing
+            L.ReadDeviceDetail(Id, D)
+            Assert.Equal(IdSys, D.GetKeyObjects(0).ID_RT_System)
+        End Using
+    End Sub
+
 End Class
