@@ -255,7 +255,10 @@ namespace Nit.Pelsario.UploadLib
                         this.expected_response = responseMessage;
                         this.expected_plug = responsePlugQueue.Dequeue();
                         this.start_info_value = askMessage.FieldINFO;
-                        UploadPluggedInternal(askMessage, responseMessage);
+                        // the plugged ask goes straight to the core: the session with the go2cfg commands runs first
+                        sc.OnSessionError += new SessionController.OnSessionErrorEventHandler(sc_OnSessionError);
+                        sc.OnSessionResult += new SessionController.OnSessionResultEventHandler(sc_OnGo2CfgSessionResult);
+                        sc.Execute(session);
                         break;
                     default:
                         break;
@@ -263,6 +266,25 @@ namespace Nit.Pelsario.UploadLib
             }
             else
                 throw new Exception("Add at least one command to upload.");
+        }
+
+        [ComVisible(false)]
+        private void sc_OnGo2CfgSessionResult(Session sessionResult)
+        {
+            sc.OnSessionError -= new SessionController.OnSessionErrorEventHandler(sc_OnSessionError);
+            sc.OnSessionResult -= new SessionController.OnSessionResultEventHandler(sc_OnGo2CfgSessionResult);
+
+            sc.Close(session);
+
+            if (sessionResult.ExecuteOk)
+                UploadPluggedInternal(current_ask, expected_response);
+            else
+            {
+                if (OnUploadResult != null)
+                    OnUploadResult.Invoke(UploadError.Go2Config_Error, "Go to config failed.", null);
+                this.safety_close = true;
+                this.Close();
+            }
         }
 
         [ComVisible(false)]

@@ -109,6 +109,23 @@ namespace Nit.Pelsario.Tests
         }
 
         [Fact]
+        public void APluggedFirstCommandIsSentInConfigMode()
+        {
+            link.Device.Records[0x8B] = new List<byte[]> { new byte[] { 0, 0x10, 1 }, new byte[] { 1, 0x10, 2 } };
+            Uploader.UploadError error = Uploader.UploadError.Session_Error;
+            Core core = link.Core;
+            Uploader uploader = new Uploader(new byte[] { 1 }, ref core);
+            uploader.OnUploadResult += (e, text, session) => { error = e; done.Set(); };
+            uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 0xFF }, "ResponseKeyObject", Uploader.UploadPolitic.UploadPlugged, "ExecuteEndOfCfg");
+            uploader.AddUploadCommand("AskKeyObjectEx", new byte[] { 1 }, "ResponseKeyObject", Uploader.UploadPolitic.UploadPunctual);
+            uploader.Execute();
+            Assert.True(done.WaitOne(30000));
+
+            // A device left out of config mode refuses the end of config that closes the upload.
+            Assert.Equal(Uploader.UploadError.None, error);
+        }
+
+        [Fact]
         public void SendTheCharactersOfAnNfzFont()
         {
             string path = Path.Combine(Path.GetTempPath(), "test.NFZ");
